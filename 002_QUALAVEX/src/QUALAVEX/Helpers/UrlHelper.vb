@@ -1,0 +1,20 @@
+Namespace QUALAVEX.Helpers
+    Public Class UrlHelper
+        Implements IUrlHelper
+
+        Public Function GetFileUploadUrl(baseUrl As String) As String Implements IUrlHelper.GetFileUploadUrl
+            ' Trimmed first so that the scheme test sees the scheme at the very start.
+            Dim trimmedUrl As String = baseUrl.Trim()
+            baseUrl = trimmedUrl
+            Dim preferedProtocol As String = If(baseUrl.StartsWith("https", StringComparison.InvariantCultureIgnoreCase), "https", "ws")
+
+            Return New UriBuilder(baseUrl) With
+            {
+                .Scheme = preferedProtocol,
+                .Port = -1,
+                .Path = "labtech/transfer"
+            }.ToString()
+        End Function
+
+    End Class
+End Namespace

@@ -1,0 +1,11 @@
+Namespace Utilities
+''' <summary>
+''' This layout is received through a mouse hook's lParam.
+''' </summary>
+Public Structure MOUSEHOOKSTRUCT
+	Public pt As PT
+	Public HWND As Integer
+	Public wHitTestCode As Integer
+	Public dwExtraInfo As Integer
+End Structure
+End Namespace

@@ -1,0 +1,16 @@
+Namespace Utilities
+Public Enum SECURITY_INFORMATION As Integer
+    OWNER_SECURITY_INFORMATION = 1
+    GROUP_SECURITY_INFORMATION = 2
+    DACL_SECURITY_INFORMATION = 4
+    SACL_SECURITY_INFORMATION = 8
+    ''' <summary>
+    ''' &amp;H80000000 is the sign bit, so this value is negative as an Integer and must be combined
+    ''' with Or.
+    ''' </summary>
+    PROTECTED_DACL_SECURITY_INFORMATION = &H80000000
+    PROTECTED_SACL_SECURITY_INFORMATION = 1073741824
+    UNPROTECTED_DACL_SECURITY_INFORMATION = 536870912
+    UNPROTECTED_SACL_SECURITY_INFORMATION = 268435456
+End Enum
+End Namespace

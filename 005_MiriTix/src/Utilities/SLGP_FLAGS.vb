@@ -1,0 +1,8 @@
+Namespace Utilities
+<Flags>
+Public Enum SLGP_FLAGS As Integer
+    SLGP_SHORTPATH = 1
+    SLGP_UNCPRIORITY = 2
+    SLGP_RAWPATH = 4
+End Enum
+End Namespace

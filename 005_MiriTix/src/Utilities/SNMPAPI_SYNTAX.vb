@@ -1,0 +1,25 @@
+Namespace Utilities
+Public Enum SNMPAPI_SYNTAX As Integer
+    SNMP_SYNTAX_SEQUENCE = 48
+    ''' <summary>
+    ''' INT and INT32 share the value 2, so converting 2 to text may give either name.
+    ''' </summary>
+    SNMP_SYNTAX_INT = 2
+    SNMP_SYNTAX_INT32 = 2
+    SNMP_SYNTAX_BITS = 3
+    SNMP_SYNTAX_OCTETS = 4
+    SNMP_SYNTAX_NULL = 5
+    SNMP_SYNTAX_OID = 6
+    SNMP_SYNTAX_IPADDR = 64
+    SNMP_SYNTAX_CNTR32 = 65
+    SNMP_SYNTAX_GAUGE32 = 66
+    SNMP_SYNTAX_TIMETICKS = 67
+    SNMP_SYNTAX_OPAQUE = 68
+    SNMP_SYNTAX_NSAPADDR = 69
+    SNMP_SYNTAX_CNTR64 = 70
+    SNMP_SYNTAX_UINT32 = 71
+    SNMP_SYNTAX_NOSUCHOBJECT = 128
+    SNMP_SYNTAX_NOSUCHINSTANCE = 129
+    SNMP_SYNTAX_ENDOFMIBVIEW = 130
+End Enum
+End Namespace

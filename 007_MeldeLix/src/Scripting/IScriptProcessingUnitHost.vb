@@ -1,0 +1,27 @@
+Imports System.Text
+
+Namespace Scripting
+    Public Interface IScriptProcessingUnitHost
+        Sub LogErrorMessage(ByVal message As String)
+
+        Function LoadScript(ByVal scriptIdentifer As String) As PackedScript
+
+        Function GetComputerOperatingSystem(ByVal computerId As String) As String
+
+        Function GetComputerPassword(ByVal computerId As String) As String
+
+        Function CreateHostClone() As IScriptProcessingUnitHost
+
+        Function GetScriptTimeRecorder(ByVal scriptGuid As String) As ScriptTimeRecorder
+
+        Sub RecordScriptTime(ByVal scriptInstance As IScriptInstance)
+
+        Sub FinishTicketTime(ByVal scriptInstance As IScriptInstance)
+
+        ''' <summary>
+        ''' sb is passed ByRef, so an implementation may replace the caller's StringBuilder instead
+        ''' of only appending to it.
+        ''' </summary>
+        Sub DumpEventsToStringBuilder(ByRef sb As System.Text.StringBuilder)
+    End Interface
+End Namespace
