@@ -1,4 +1,4 @@
-Imports LabTech.Interfaces
+Imports EvvaLin.Interfaces
 
 Module AgentStatusReporter
   Public LastRunTimes(5) As Date
@@ -40,7 +40,7 @@ Module AgentStatusReporter
   Public Function BuildSettingsFingerprint() As String
     Dim settingsText As String = String.Format(StringTable.fmf(98239), QUALAVEX.Settings.GlobalSettings(GSettings.Server), QUALAVEX.Settings.GlobalSettings(GSettings.Port), QUALAVEX.Settings.GlobalSettings(GSettings.LocationID), QUALAVEX.Settings.GlobalSettings(GSettings.ID))
     Dim checksum As String = Nothing
-    Dim hasher As New MeldeLix.Utilities.LabTechHash
+    Dim hasher As New MeldeLix.Utilities.EvvaLinHash
     hasher.ComputeHash(Text.Encoding.UTF8.GetBytes(settingsText))
     checksum = BitConverter.ToString(hasher.GetDigestBytes()).Replace(StringTable.fmf(48089), "")
     Return String.Format(StringTable.fmf(94301), checksum, QUALAVEX.Settings.GlobalSettings(GSettings.ID))

@@ -1,6 +1,6 @@
 Imports System.Text
 Imports System.Text.RegularExpressions
-Imports LabTech.Interfaces
+Imports EvvaLin.Interfaces
 Imports MeldeLix.Constants.modEnums
 
 Module ConditionChecker
@@ -37,11 +37,11 @@ Module ConditionChecker
                     ' An empty FilePath means the check needs no file.
                     If check.FilePath = "" Then
                         fileFound = True
-                    ElseIf IO.File.Exists(SystemTasks.ExpandLabTechPath(check.FilePath)) Then
+                    ElseIf IO.File.Exists(SystemTasks.ExpandEvvaLinPath(check.FilePath)) Then
                         fileFound = True
                     End If
                     If fileFound And check.Definition.Trim().Length > 0 Then
-                        Dim value As String = SystemTasks.ExpandLabTechPath(check.Definition.Trim())
+                        Dim value As String = SystemTasks.ExpandEvvaLinPath(check.Definition.Trim())
                         If CompareValues(CType(check.Comparator, Comparors), check.Result, value) Then
                             idList.Append(check.Id)
                             idList.Append(StringTable.GetString(33910))

@@ -1,5 +1,5 @@
 #Region " Imports "
-Imports LabTech.Interfaces
+Imports EvvaLin.Interfaces
 
 #End Region
 

@@ -1,4 +1,4 @@
-Imports LabTech.Interfaces
+Imports EvvaLin.Interfaces
 
 Friend Class ConsoleInfo
 	Implements IConsole

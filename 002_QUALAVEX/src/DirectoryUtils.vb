@@ -47,8 +47,8 @@ Module DirectoryUtils
 
             End If
 
-            If Directory.Exists(SystemTasks.ExpandLabTechPath(StringTable.GetString(246679))) Then
-                For Each folderPath As String In Directory.GetDirectories(SystemTasks.ExpandLabTechPath(StringTable.GetString(246679)))
+            If Directory.Exists(SystemTasks.ExpandEvvaLinPath(StringTable.GetString(246679))) Then
+                For Each folderPath As String In Directory.GetDirectories(SystemTasks.ExpandEvvaLinPath(StringTable.GetString(246679)))
                     Dim folderName As String = Mid(folderPath, folderPath.LastIndexOf(StringTable.GetString(37746)) + 2)
 
                     If Not folders.Contains(folderName) Then
@@ -59,8 +59,8 @@ Module DirectoryUtils
 
             End If
 
-            If Directory.Exists(SystemTasks.ExpandLabTechPath(StringTable.GetString(246679))) Then
-                For Each folderPath As String In Directory.GetDirectories(SystemTasks.ExpandLabTechPath(StringTable.GetString(246679)))
+            If Directory.Exists(SystemTasks.ExpandEvvaLinPath(StringTable.GetString(246679))) Then
+                For Each folderPath As String In Directory.GetDirectories(SystemTasks.ExpandEvvaLinPath(StringTable.GetString(246679)))
                     Dim folderName As String = Mid(folderPath, folderPath.LastIndexOf(StringTable.GetString(37746)) + 2)
 
                     If Not folders.Contains(folderName) Then

@@ -1,7 +1,7 @@
 Imports System.IO
 Imports System.Text.RegularExpressions
 Imports System.Threading
-Imports LabTech.Interfaces
+Imports EvvaLin.Interfaces
 
 Friend Module FolderCleanupJob
     Private ProcessedPaths As New List(Of String)
@@ -16,10 +16,10 @@ Friend Module FolderCleanupJob
             If QUALAVEX.Settings.GlobalSettings(GSettings.FolderCleanup) IsNot Nothing Then
                 Dim rules As ArrayList = CType(QUALAVEX.Settings.GlobalSettings(GSettings.FolderCleanup), ArrayList)
                 ProcessedPaths.Clear()
-                Using writer As New StreamWriter(SystemTasks.ExpandLabTechPath(QUALAVEX.Settings.BasePath & StringTable.fmf(194096)), False) With {.AutoFlush = True}
+                Using writer As New StreamWriter(SystemTasks.ExpandEvvaLinPath(QUALAVEX.Settings.BasePath & StringTable.fmf(194096)), False) With {.AutoFlush = True}
                     For Each rule As CleanupRule In rules
                         If rule.Path.ToLower() <> StringTable.fmf(194081) Then
-                            Dim path As String = SystemTasks.ExpandLabTechPath(rule.Path).Replace(StringTable.fmf(34777), StringTable.fmf(37746))
+                            Dim path As String = SystemTasks.ExpandEvvaLinPath(rule.Path).Replace(StringTable.fmf(34777), StringTable.fmf(37746))
                             If path <> StringTable.fmf(34036) AndAlso path <> StringTable.fmf(118990) AndAlso Not path.ToLower().TrimEnd("*"c).TrimEnd("\"c).EndsWith(StringTable.fmf(194270)) Then
                                 If path.IndexOf("*"c) = -1 Then
                                     writer.WriteLine(String.Format(StringTable.fmf(194263), path, rule.AgeDays, rule.Recurse, rule.NamePattern))
@@ -99,7 +99,7 @@ Friend Module FolderCleanupJob
 
     Public Sub CleanSubdirectories(path As String, rule As CleanupRule, doDelete As Boolean, ByRef size As Double, writer As StreamWriter)
         For Each subDir As String In Directory.GetDirectories(path)
-            Dim dirWrapper As ConnectWise.System.Wrappers.IO.IDirectoryWrapper = New ConnectWise.System.Wrappers.IO.DirectoryWrapper()
+            Dim dirWrapper As GALRIZO.System.Wrappers.IO.IDirectoryWrapper = New GALRIZO.System.Wrappers.IO.DirectoryWrapper()
             writer.WriteLine(String.Format(StringTable.fmf(190700), subDir))
             If ProcessedPaths.Contains(subDir.ToLowerInvariant()) Then
                 writer.WriteLine(String.Format(StringTable.fmf(190600), subDir))
@@ -116,7 +116,7 @@ Friend Module FolderCleanupJob
 
     Public Sub CleanFiles(path As String, rule As CleanupRule, doDelete As Boolean, ByRef size As Double, writer As StreamWriter)
         For Each fileItem As FileInfo In New DirectoryInfo(path).GetFiles()
-            Dim wrapper As New ConnectWise.System.Wrappers.IO.FileInfoWrapper(fileItem)
+            Dim wrapper As New GALRIZO.System.Wrappers.IO.FileInfoWrapper(fileItem)
             If IsOlderThanAgeLimit(rule, wrapper) AndAlso MatchesNamePattern(rule, wrapper) Then
                 size = size + fileItem.Length
                 If doDelete AndAlso TryDeleteFile(fileItem, writer) Then
@@ -149,11 +149,11 @@ Friend Module FolderCleanupJob
         End Try
     End Sub
 
-    Public Function MatchesNamePattern(rule As CleanupRule, file As ConnectWise.System.Wrappers.IO.IFileInfoWrapper) As Boolean
+    Public Function MatchesNamePattern(rule As CleanupRule, file As GALRIZO.System.Wrappers.IO.IFileInfoWrapper) As Boolean
         Return Regex.IsMatch(file.Name, rule.NamePattern, RegexOptions.IgnoreCase)
     End Function
 
-    Public Function IsOlderThanAgeLimit(rule As CleanupRule, file As ConnectWise.System.Wrappers.IO.IFileInfoWrapper) As Boolean
+    Public Function IsOlderThanAgeLimit(rule As CleanupRule, file As GALRIZO.System.Wrappers.IO.IFileInfoWrapper) As Boolean
         If rule.AgeDays = 0 Then
             Return True
         End If
@@ -162,7 +162,7 @@ Friend Module FolderCleanupJob
         Return age.TotalDays >= rule.AgeDays
     End Function
 
-    Public Function IsEmptyDirectory(path As String, dirWrapper As ConnectWise.System.Wrappers.IO.IDirectoryWrapper) As Boolean
+    Public Function IsEmptyDirectory(path As String, dirWrapper As GALRIZO.System.Wrappers.IO.IDirectoryWrapper) As Boolean
         Return Not dirWrapper.GetFileSystemEntries(path).Any()
     End Function
 

@@ -1,6 +1,6 @@
 Imports System.Security.Principal
 Imports System.Web
-Imports LabTech.Interfaces
+Imports EvvaLin.Interfaces
 
 Friend Module ImpersonationHelper
     Public Sub ImpersonateFromCommand(cArgs() As String, i As Integer, ByRef pic As WindowsImpersonationContext)
@@ -11,7 +11,7 @@ Friend Module ImpersonationHelper
             AgentMaintenance.LogTraced(4, 2, "Got impersonation command: " & Command())
             Dim proxypass As String = HttpUtility.UrlDecode(cArgs(i + 1))
 
-            proxypass = (New MeldeLix.Utilities.LabTechSecurity(StringTable.fmf(37420))).Decrypt(proxypass)
+            proxypass = (New MeldeLix.Utilities.EvvaLinSecurity(StringTable.fmf(37420))).Decrypt(proxypass)
             Dim userdomain() As String = HttpUtility.UrlDecode(cArgs(i)).Split("\")
             If userdomain.Length = 2 Then
                 QUALAVEX.NetLogon.ImpersonateValidUser(userdomain(1), userdomain(0), proxypass, pic)

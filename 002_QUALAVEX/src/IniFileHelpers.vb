@@ -7,12 +7,12 @@ Friend Module IniFileHelpers
             ' which the Catch logs and turns into the error string.
             Dim parts As String() = spec.Split(New Char() {"|"c})
             Dim fields As String() = parts
-            Dim iniPath As String = SystemTasks.ExpandLabTechPath(fields(0))
+            Dim iniPath As String = SystemTasks.ExpandEvvaLinPath(fields(0))
             If System.IO.File.Exists(iniPath) Then
                 Dim ini As New MiriTix.Utilities.IniFile(iniPath)
                 ' Only the value goes through replacements; the section and key are written as
                 ' given.
-                ini.WriteString(fields(1), fields(2), QUALAVEX.Settings.LabTechReplacements(fields(3)))
+                ini.WriteString(fields(1), fields(2), QUALAVEX.Settings.EvvaLinReplacements(fields(3)))
                 status = 0
             End If
             result = StringTable.fmf(37896)
@@ -32,7 +32,7 @@ Friend Module IniFileHelpers
             Dim found As String = ""
             Dim parts As String() = spec.Split(New Char() {"|"c})
             Dim fields As String() = parts
-            Dim iniPath As String = SystemTasks.ExpandLabTechPath(fields(0))
+            Dim iniPath As String = SystemTasks.ExpandEvvaLinPath(fields(0))
             If System.IO.File.Exists(iniPath) Then
                 Dim ini As New MiriTix.Utilities.IniFile(iniPath)
                 Dim value As String = ini.GetString(fields(1), fields(2), StringTable.fmf(145117))

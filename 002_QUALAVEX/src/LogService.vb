@@ -6,7 +6,7 @@ Friend Module LogService
   ' <returns></returns>
   Private ReadOnly Property LogFilePath() As String
     Get
-      ' Both paths are expanded with SystemTasks.ExpandLabTechPath at each use, not here.
+      ' Both paths are expanded with SystemTasks.ExpandEvvaLinPath at each use, not here.
       Return IO.Path.Combine(QUALAVEX.Settings.BasePath, "LTAgentLog.txt")
     End Get
   End Property
@@ -32,21 +32,21 @@ Friend Module LogService
       ' rotation is simply lost, and rotation is tried again on the next write.
       Console.WriteLine(logText)
 
-      Using sw As New IO.StreamWriter(SystemTasks.ExpandLabTechPath(LogFilePath), True)
+      Using sw As New IO.StreamWriter(SystemTasks.ExpandEvvaLinPath(LogFilePath), True)
         sw.WriteLine(Diagnostics2.duv & " Version=" & CStr(Reflection.Assembly.GetExecutingAssembly().GetName().Version.Major) & "." & CStr(Reflection.Assembly.GetExecutingAssembly().GetName().Version.Minor) & ": " & CStr(Now()) & ": " & logText & ": ")
         sw.Close()
       End Using
 
       'Check if we need to create a new log file
-      Dim info As New IO.FileInfo(SystemTasks.ExpandLabTechPath(LogFilePath))
+      Dim info As New IO.FileInfo(SystemTasks.ExpandEvvaLinPath(LogFilePath))
       ' Rotation runs after the write, so the entry just written ends up in the old file. The old
       ' file is deleted first because File.Move throws when the target exists, so at most two
       ' files are kept.
       If info.Length > ServiceState2.MaxLogBytes Then
-        If IO.File.Exists(SystemTasks.ExpandLabTechPath(OldLogFilePath)) Then
-          IO.File.Delete(SystemTasks.ExpandLabTechPath(OldLogFilePath))
+        If IO.File.Exists(SystemTasks.ExpandEvvaLinPath(OldLogFilePath)) Then
+          IO.File.Delete(SystemTasks.ExpandEvvaLinPath(OldLogFilePath))
         End If
-        IO.File.Move(SystemTasks.ExpandLabTechPath(LogFilePath), SystemTasks.ExpandLabTechPath(OldLogFilePath))
+        IO.File.Move(SystemTasks.ExpandEvvaLinPath(LogFilePath), SystemTasks.ExpandEvvaLinPath(OldLogFilePath))
       End If
 
     Catch ex As Exception

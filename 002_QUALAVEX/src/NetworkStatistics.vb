@@ -27,17 +27,17 @@ Module NetworkStatistics
                     Dim interfProps As Net.NetworkInformation.IPInterfaceProperties = interf.GetIPProperties
                     If (interfProps.GatewayAddresses.Count <> 0) Then
                         If (interfProps.GatewayAddresses.Item(0).Address.ToString <> "0.0.0.0") Then
-                            QUALAVEX.Settings.GlobalSettings.Item(LabTech.Interfaces.GSettings.GATEWAY) = interfProps.GatewayAddresses.Item(0).Address.ToString
+                            QUALAVEX.Settings.GlobalSettings.Item(EvvaLin.Interfaces.GSettings.GATEWAY) = interfProps.GatewayAddresses.Item(0).Address.ToString
                             Dim addr As Net.NetworkInformation.UnicastIPAddressInformation
                             ' Only the first IPv4 address is kept, and IPv6 addresses are skipped.
                             For Each addr In interfProps.UnicastAddresses
                                 If addr.Address.AddressFamily = System.Net.Sockets.AddressFamily.InterNetwork Then
-                                    QUALAVEX.Settings.GlobalSettings.Item(LabTech.Interfaces.GSettings.IpAddress) = addr.Address.ToString
+                                    QUALAVEX.Settings.GlobalSettings.Item(EvvaLin.Interfaces.GSettings.IpAddress) = addr.Address.ToString
                                     Exit For
                                 End If
                             Next
                             QUALAVEX.Settings.SavedMac = interf.GetPhysicalAddress.ToString
-                            QUALAVEX.Settings.GlobalSettings.Item(LabTech.Interfaces.GSettings.LastLocalMac) = QUALAVEX.Settings.SavedMac
+                            QUALAVEX.Settings.GlobalSettings.Item(EvvaLin.Interfaces.GSettings.LastLocalMac) = QUALAVEX.Settings.SavedMac
                             ' Leaves the interface loop as soon as one interface with a real
                             ' gateway has been recorded.
                             Exit For
@@ -48,22 +48,22 @@ Module NetworkStatistics
 
             ' This fallback runs when no IPv4 address was stored. It takes the first Up interface
             ' even if it has no gateway, and keeps the earlier gateway value in that case.
-            If String.IsNullOrEmpty(DirectCast(QUALAVEX.Settings.GlobalSettings.Item(LabTech.Interfaces.GSettings.IpAddress), String)) Then
+            If String.IsNullOrEmpty(DirectCast(QUALAVEX.Settings.GlobalSettings.Item(EvvaLin.Interfaces.GSettings.IpAddress), String)) Then
                 For Each netI As Net.NetworkInformation.NetworkInterface In System.Net.NetworkInformation.NetworkInterface.GetAllNetworkInterfaces
                     If (netI.OperationalStatus = Net.NetworkInformation.OperationalStatus.Up) Then
                         Dim AdapProps As Net.NetworkInformation.IPInterfaceProperties = netI.GetIPProperties
                         If (AdapProps.GatewayAddresses.Count > 0) Then
-                            QUALAVEX.Settings.GlobalSettings.Item(LabTech.Interfaces.GSettings.GATEWAY) = AdapProps.GatewayAddresses.Item(0).Address.ToString
+                            QUALAVEX.Settings.GlobalSettings.Item(EvvaLin.Interfaces.GSettings.GATEWAY) = AdapProps.GatewayAddresses.Item(0).Address.ToString
                         End If
 
                         For Each addr As Net.NetworkInformation.UnicastIPAddressInformation In AdapProps.UnicastAddresses
                             If addr.Address.AddressFamily = Net.Sockets.AddressFamily.InterNetwork Then
-                                QUALAVEX.Settings.GlobalSettings.Item(LabTech.Interfaces.GSettings.IpAddress) = addr.Address.ToString
+                                QUALAVEX.Settings.GlobalSettings.Item(EvvaLin.Interfaces.GSettings.IpAddress) = addr.Address.ToString
                                 Exit For
                             End If
                         Next
                         QUALAVEX.Settings.SavedMac = netI.GetPhysicalAddress.ToString
-                        QUALAVEX.Settings.GlobalSettings.Item(LabTech.Interfaces.GSettings.LastLocalMac) = QUALAVEX.Settings.SavedMac
+                        QUALAVEX.Settings.GlobalSettings.Item(EvvaLin.Interfaces.GSettings.LastLocalMac) = QUALAVEX.Settings.SavedMac
                         Exit For
                     End If
                 Next
@@ -289,7 +289,7 @@ Module NetworkStatistics
 
         Try
             If CompatibilityChecker.IsCompatible(MeldeLix.Constants.modEnums.Compatiblity.ISWindows) Then
-                Dim g_lst As String = CStr(QUALAVEX.Settings.GlobalSettings.Item(LabTech.Interfaces.GSettings.GATEWAY))
+                Dim g_lst As String = CStr(QUALAVEX.Settings.GlobalSettings.Item(EvvaLin.Interfaces.GSettings.GATEWAY))
                 Dim ptrSize As Integer = Nothing
                 Dim retCode As Integer = MiriTix.Utilities.LibWrap.GetAdaptersInfo(Nothing, ptrSize)
                 ' 111 is ERROR_BUFFER_OVERFLOW, the expected result when sizing with no buffer.

@@ -5,7 +5,7 @@ Imports System.Text
 Imports System.Threading
 Imports System.Xml
 Imports Microsoft.Win32
-Imports LabTech.Interfaces
+Imports EvvaLin.Interfaces
 Imports MeldeLix.Constants
 Imports MeldeLix.Patching
 Imports QUALAVEX
@@ -66,7 +66,7 @@ Friend Module PatchingOrchestrator
         ' loop from indexing past the shortened list. Only the first node with this key is
         ' removed.
         For nodeIndex As Integer = 0 To cpy.RootNode.ChildrenNodes.Count - 1
-            If cpy.RootNode.ChildrenNodes(nodeIndex).LabTechObjectKey = StringTable.GetString(68170) Then
+            If cpy.RootNode.ChildrenNodes(nodeIndex).EvvaLinObjectKey = StringTable.GetString(68170) Then
                 cpy.RootNode.ChildrenNodes.RemoveAt(nodeIndex)
                 Exit For
             End If
@@ -93,7 +93,7 @@ Friend Module PatchingOrchestrator
                 Dim installedSoftware As IInstalledSoftware = PatchUtilities.FindSoftwareThatMatchesSearch(patchingHost.GetInstalledSoftware(), patch.InstallSearchCheck, patchingHost)
                 properties.Add(StringTable.GetString(68219), installedSoftware.InstallLocation)
                 If PatchUtilities.RunSoftwareDefinitionBasics(patch.RemovalBasics, patchingHost, ultimateHost, transcript, properties, Nothing) Then
-                    softwareDefinitionKey = patch.LabtechProductKey
+                    softwareDefinitionKey = patch.EvvaLinProductKey
                     PatchResultRecorder.RecordRemoval(softwareDefinitionKey.ToString())
                     AgentMaintenance.AppendRotatingLog(String.Format(StringTable.GetString(68199), patch.DefinitionName))
                 Else
@@ -111,7 +111,7 @@ Friend Module PatchingOrchestrator
                     basics = patch.InstallBasics
                 End If
                 If PatchUtilities.RunSoftwareDefinitionBasics(basics, patchingHost, ultimateHost, transcript, PatchResultRecorder.InstallProperties, patch.InstallSearchCheck) Then
-                    softwareDefinitionKey = patch.LabtechProductKey
+                    softwareDefinitionKey = patch.EvvaLinProductKey
                     PatchResultRecorder.RecordInstall(softwareDefinitionKey.ToString(), True, False)
                     AgentMaintenance.AppendRotatingLog(String.Format(StringTable.GetString(68296), patch.DefinitionName))
                 Else
@@ -227,13 +227,13 @@ Friend Module PatchingOrchestrator
                     Dim definitionToInstall As SoftwareDefinition = Nothing
                     For Each parsedSoftwareDefinition As SoftwareDefinition In PatchingSystem.SoftwareDefinitions
                         If Not String.IsNullOrEmpty(available(2)) Then
-                            If parsedSoftwareDefinition.LabtechProductKey.ToString() = available(0) _
+                            If parsedSoftwareDefinition.EvvaLinProductKey.ToString() = available(0) _
                                 And parsedSoftwareDefinition.SoftwareVersion.ToString() = available(2) Then
                                 definitionToInstall = parsedSoftwareDefinition
                                 Exit For
                             End If
                         Else
-                            If parsedSoftwareDefinition.LabtechProductKey.ToString() = available(0) Then
+                            If parsedSoftwareDefinition.EvvaLinProductKey.ToString() = available(0) Then
                                 If definitionToInstall Is Nothing Then
                                     definitionToInstall = parsedSoftwareDefinition
                                 ElseIf definitionToInstall.SoftwareVersion.CompareTo(parsedSoftwareDefinition.SoftwareVersion) < 0 Then
@@ -1461,7 +1461,7 @@ Friend Module PatchingOrchestrator
                 If key IsNot Nothing Then
                     ' Any failure, including a value that does not parse as a date, returns the
                     ' fallback text without escaping.
-                    result = QUALAVEX.Settings.FormatTimeForLabTechServer(Convert.ToDateTime(key.GetValue(StringTable.GetString(80863), StringTable.GetString(80847)).ToString()))
+                    result = QUALAVEX.Settings.FormatTimeForEvvaLinServer(Convert.ToDateTime(key.GetValue(StringTable.GetString(80863), StringTable.GetString(80847)).ToString()))
                     key.Close()
                 Else
                     result = StringTable.GetString(80847)

@@ -1,6 +1,6 @@
 Imports System.Net
 Imports System.Net.NetworkInformation
-Imports LabTech.Interfaces
+Imports EvvaLin.Interfaces
 
 Module PortReporter
     Public Sub ReportListenersInRange(ByVal minPort As Integer, ByVal portSpan As Integer)

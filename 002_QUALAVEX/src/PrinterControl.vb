@@ -18,7 +18,7 @@ Friend Module PrinterControl
                                 Dim trayName As String = ""
                                 ' The default printer is set by the user's tray, not by this
                                 ' service; the tray's reply is not checked.
-                                Dim tray As LabTech.Interfaces.IRemoteTray = CType(Diagnostics2.dxw(trayName, True).cqd, LabTech.Interfaces.IRemoteTray)
+                                Dim tray As EvvaLin.Interfaces.IRemoteTray = CType(Diagnostics2.dxw(trayName, True).cqd, EvvaLin.Interfaces.IRemoteTray)
                                 Dim reply As String = CStr(tray.MessageFromService(-103, printerName))
                                 resultCode = 0
                                 Return StringTable.fmf(157318) & printerName

@@ -1,4 +1,4 @@
-Imports LabTech.Interfaces
+Imports EvvaLin.Interfaces
 Imports MeldeLix.Constants.modEnums
 
 Module RoleDefinitionLoader
@@ -91,15 +91,15 @@ Module RoleDefinitionLoader
 			Return Nothing
 		End Select
 
-		Dim s As String = SystemTasks.ExpandLabTechPath(definition.FieldName)
+		Dim s As String = SystemTasks.ExpandEvvaLinPath(definition.FieldName)
 		' If expansion leaves the field unchanged or still wrapped in the marker strings, the
 		' field is treated as unresolved. It is logged and never matched.
 		If s = definition.FieldName OrElse (s.StartsWith(StringTable.fmf(73485)) AndAlso s.EndsWith(StringTable.fmf(94491))) Then
 			AgentMaintenance.LogTraced(1, 3, String.Format(StringTable.fmf(94494), definition.Id, s))
 		Else
-			If CompareValues(s, definition.ComparisonOperator, SystemTasks.ExpandLabTechPath(definition.Result)) Then
+			If CompareValues(s, definition.ComparisonOperator, SystemTasks.ExpandEvvaLinPath(definition.Result)) Then
 				AgentMaintenance.LogTraced(1, 3, StringTable.fmf(94675) & definition.Id)
-				Return New RoleMatch() With {.RoleId = definition.Id, .SecondaryValue = SystemTasks.ExpandLabTechPath(definition.AlternateValue), .PrimaryValue = SystemTasks.ExpandLabTechPath(definition.ValueTemplate)}
+				Return New RoleMatch() With {.RoleId = definition.Id, .SecondaryValue = SystemTasks.ExpandEvvaLinPath(definition.AlternateValue), .PrimaryValue = SystemTasks.ExpandEvvaLinPath(definition.ValueTemplate)}
 			End If
 		End If
 
@@ -231,7 +231,7 @@ Module RoleDefinitionLoader
 		Public Property SecondaryValue() As String = StringTable.fmf(40426)
 
 		Public Overrides Function ToString() As String
-			Return String.Format(StringTable.fmf(46120), RoleId, MeldeLix.Utilities.StringUtilities.LabTechStringEncode(PrimaryValue), MeldeLix.Utilities.StringUtilities.LabTechStringEncode(SecondaryValue))
+			Return String.Format(StringTable.fmf(46120), RoleId, MeldeLix.Utilities.StringUtilities.EvvaLinStringEncode(PrimaryValue), MeldeLix.Utilities.StringUtilities.EvvaLinStringEncode(SecondaryValue))
 		End Function
 	End Class
 End Module

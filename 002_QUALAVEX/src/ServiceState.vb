@@ -213,8 +213,8 @@ Module ServiceState
     Public Function GetDetectionTemplatesByGuid(ByVal protocolType As Integer, ByVal appliesToGuid As String) As List(Of QUALAVEX.clsDetectionTemplate)
         Dim templates As New List(Of QUALAVEX.clsDetectionTemplate)
         Try
-            If (Not QUALAVEX.Settings.GlobalSettings(LabTech.Interfaces.GSettings.CacheDetectionTemplates) Is Nothing) Then
-                Dim ht As Hashtable = DirectCast(QUALAVEX.Settings.GlobalSettings(LabTech.Interfaces.GSettings.CacheDetectionTemplates), Hashtable)
+            If (Not QUALAVEX.Settings.GlobalSettings(EvvaLin.Interfaces.GSettings.CacheDetectionTemplates) Is Nothing) Then
+                Dim ht As Hashtable = DirectCast(QUALAVEX.Settings.GlobalSettings(EvvaLin.Interfaces.GSettings.CacheDetectionTemplates), Hashtable)
                 ' If the cache entry is Nothing the result is empty. An exception during the scan
                 ' is logged, and the partial list is returned.
                 For Each key As Integer In ht.Keys
@@ -236,8 +236,8 @@ Module ServiceState
     ''' </summary>
     Public Function FindCollectionTemplateById(ByVal fromLocalList As Boolean, ByVal templateId As Integer) As QUALAVEX.clsCollectionTemplate
         If (fromLocalList = False) Then
-            If (Not QUALAVEX.Settings.GlobalSettings(LabTech.Interfaces.GSettings.CacheCollectionTemplatesIDs) Is Nothing) Then
-                Dim ht As Hashtable = DirectCast(QUALAVEX.Settings.GlobalSettings(LabTech.Interfaces.GSettings.CacheCollectionTemplatesIDs), Hashtable)
+            If (Not QUALAVEX.Settings.GlobalSettings(EvvaLin.Interfaces.GSettings.CacheCollectionTemplatesIDs) Is Nothing) Then
+                Dim ht As Hashtable = DirectCast(QUALAVEX.Settings.GlobalSettings(EvvaLin.Interfaces.GSettings.CacheCollectionTemplatesIDs), Hashtable)
                 If (ht.ContainsKey(templateId)) Then
                     Return DirectCast(ht(templateId), QUALAVEX.clsCollectionTemplate)
                 Else
@@ -264,8 +264,8 @@ Module ServiceState
 
     Public Function FindCollectionTemplateByGuid(ByVal fromLocalList As Boolean, ByVal collectionGuid As String) As QUALAVEX.clsCollectionTemplate
         If (fromLocalList = False) Then
-            If (Not QUALAVEX.Settings.GlobalSettings(LabTech.Interfaces.GSettings.CacheCollectionTemplatesIDs) Is Nothing) Then
-                Dim ht As Hashtable = DirectCast(QUALAVEX.Settings.GlobalSettings(LabTech.Interfaces.GSettings.CacheCollectionTemplatesIDs), Hashtable)
+            If (Not QUALAVEX.Settings.GlobalSettings(EvvaLin.Interfaces.GSettings.CacheCollectionTemplatesIDs) Is Nothing) Then
+                Dim ht As Hashtable = DirectCast(QUALAVEX.Settings.GlobalSettings(EvvaLin.Interfaces.GSettings.CacheCollectionTemplatesIDs), Hashtable)
                 ' Hashtable order is not defined. If two templates share a CollectionGuid, which
                 ' one is returned is not fixed.
                 For Each key As Object In ht.Keys
@@ -511,8 +511,8 @@ Module ServiceState
     ''' Same Integer key rule as the template cache: ContainsKey matches only boxed Integer keys.
     ''' </summary>
     Public Function LookupKnownDeviceById(ByVal deviceId As Integer) As QUALAVEX.clsKnownDevice
-        If (QUALAVEX.Settings.GlobalSettings(LabTech.Interfaces.GSettings.CacheKnownDevices) IsNot Nothing) Then
-            Dim ht As Hashtable = DirectCast(QUALAVEX.Settings.GlobalSettings(LabTech.Interfaces.GSettings.CacheKnownDevices), Hashtable)
+        If (QUALAVEX.Settings.GlobalSettings(EvvaLin.Interfaces.GSettings.CacheKnownDevices) IsNot Nothing) Then
+            Dim ht As Hashtable = DirectCast(QUALAVEX.Settings.GlobalSettings(EvvaLin.Interfaces.GSettings.CacheKnownDevices), Hashtable)
             If (ht.ContainsKey(deviceId)) Then
                 Return DirectCast(ht(deviceId), QUALAVEX.clsKnownDevice)
             Else
@@ -539,8 +539,8 @@ Module ServiceState
         End If
     End Function
     Public Function LookupKnownDeviceByGuid(ByVal deviceGuid As String) As QUALAVEX.clsKnownDevice
-        If (QUALAVEX.Settings.GlobalSettings(LabTech.Interfaces.GSettings.CacheKnownDevices) IsNot Nothing) Then
-            Dim ht As Hashtable = DirectCast(QUALAVEX.Settings.GlobalSettings(LabTech.Interfaces.GSettings.CacheKnownDevices), Hashtable)
+        If (QUALAVEX.Settings.GlobalSettings(EvvaLin.Interfaces.GSettings.CacheKnownDevices) IsNot Nothing) Then
+            Dim ht As Hashtable = DirectCast(QUALAVEX.Settings.GlobalSettings(EvvaLin.Interfaces.GSettings.CacheKnownDevices), Hashtable)
             ' Each key is converted to Integer. A key that cannot convert throws, and with no Try
             ' here the exception reaches the caller.
             For Each key As Integer In ht.Keys
@@ -837,7 +837,7 @@ Module ServiceState
     Public Sub WriteTextFile(ByVal fileName As String, ByVal content As String)
         Dim sr As IO.StreamWriter = Nothing
         Try
-            sr = New IO.StreamWriter(SystemTasks.ExpandLabTechPath(QUALAVEX.Settings.BasePath + StringTable.GetString(37746) + fileName), False)
+            sr = New IO.StreamWriter(SystemTasks.ExpandEvvaLinPath(QUALAVEX.Settings.BasePath + StringTable.GetString(37746) + fileName), False)
             sr.Write(content)
             sr.Close()
         Catch ex As Exception
@@ -857,7 +857,7 @@ Module ServiceState
         Dim fileText As String = ""
         Dim success As Boolean = False
         Try
-            sr = New IO.StreamReader(SystemTasks.ExpandLabTechPath(String.Format(StringTable.GetString(53653), QUALAVEX.Settings.BasePath, fileName)), False)
+            sr = New IO.StreamReader(SystemTasks.ExpandEvvaLinPath(String.Format(StringTable.GetString(53653), QUALAVEX.Settings.BasePath, fileName)), False)
             fileText = sr.ReadToEnd()
             sr.Close()
             content = fileText
@@ -1044,16 +1044,16 @@ Module ServiceState
         End If
         Try
             Dim request As New QUALAVEX.clsXmlTransmissionDocument
-            Dim enc As New MeldeLix.Utilities.LabTechSecurity(CStr(QUALAVEX.Settings.GlobalSettings(LabTech.Interfaces.GSettings.GS_GUID)))
+            Dim enc As New MeldeLix.Utilities.EvvaLinSecurity(CStr(QUALAVEX.Settings.GlobalSettings(EvvaLin.Interfaces.GSettings.GS_GUID)))
             Dim timestamp As String
             Dim counter As Integer = 0
             Dim rawResponse As String
             Dim readableResponse As String
             request.CreateRequestNodes()
-            request.SetMetaDataComputerId(CType(DirectCast(QUALAVEX.Settings.GlobalSettings(LabTech.Interfaces.GSettings.GS_ComputerID), Object), String))
+            request.SetMetaDataComputerId(CType(DirectCast(QUALAVEX.Settings.GlobalSettings(EvvaLin.Interfaces.GSettings.GS_ComputerID), Object), String))
             request.SetMetaDataVersion(CommandBuilder.EncodeValue(System.Reflection.Assembly.GetExecutingAssembly().GetName().Version.Major & StringTable.GetString(34036) & System.Reflection.Assembly.GetExecutingAssembly().GetName().Version.Minor))
-            request.SetMetaDataClientId(CType(DirectCast(QUALAVEX.Settings.GlobalSettings(LabTech.Interfaces.GSettings.GS_ClientID), Object), String))
-            request.SetMetaDataLocationId(CType(DirectCast(QUALAVEX.Settings.GlobalSettings(LabTech.Interfaces.GSettings.GS_LocationID), Object), String))
+            request.SetMetaDataClientId(CType(DirectCast(QUALAVEX.Settings.GlobalSettings(EvvaLin.Interfaces.GSettings.GS_ClientID), Object), String))
+            request.SetMetaDataLocationId(CType(DirectCast(QUALAVEX.Settings.GlobalSettings(EvvaLin.Interfaces.GSettings.GS_LocationID), Object), String))
             request.SetMetaDataCommandCode(commandCode.ToString())
             ' Whole seconds since the Unix epoch, rounded by Convert.ToInt64. The same string is
             ' hashed into the password and posted in clear below, so both must come from this
@@ -1093,7 +1093,7 @@ Module ServiceState
             x.Set(StringTable.GetString(116978), timestamp)
             x.Add(StringTable.GetString(116972), request.ConvertToEncodedString())
             ' The request path ends with the length of the encoded payload.
-            rawResponse = CommandBuilder.SendRequest(x, StringTable.GetString(98358) + CType(DirectCast(QUALAVEX.Settings.GlobalSettings(LabTech.Interfaces.GSettings.GS_ComputerID), Object), String) & StringTable.GetString(62798) & x(StringTable.GetString(116972)).Length)
+            rawResponse = CommandBuilder.SendRequest(x, StringTable.GetString(98358) + CType(DirectCast(QUALAVEX.Settings.GlobalSettings(EvvaLin.Interfaces.GSettings.GS_ComputerID), Object), String) & StringTable.GetString(62798) & x(StringTable.GetString(116972)).Length)
             ' A response of two characters or fewer is treated as no answer, and the request is
             ' queued for a later attempt.
             If rawResponse.Length > 2 Then
@@ -1209,11 +1209,11 @@ Module ServiceState
         'and -2 = no computer id entry
         If QUALAVEX.Settings.GlobalSettings Is Nothing Then
             Return -1
-        ElseIf Not QUALAVEX.Settings.GlobalSettings.ContainsKey(LabTech.Interfaces.GSettings.GS_ComputerID) Then
+        ElseIf Not QUALAVEX.Settings.GlobalSettings.ContainsKey(EvvaLin.Interfaces.GSettings.GS_ComputerID) Then
             Return -2
         Else
             ' CInt throws if the stored value is not numeric.
-            Return CInt(QUALAVEX.Settings.GlobalSettings(LabTech.Interfaces.GSettings.GS_ComputerID))
+            Return CInt(QUALAVEX.Settings.GlobalSettings(EvvaLin.Interfaces.GSettings.GS_ComputerID))
         End If
     End Function
 

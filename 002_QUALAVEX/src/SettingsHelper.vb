@@ -8,7 +8,7 @@ Friend Module SettingsHelper
     ''' Sets the setting to forcedEnabledState when forceEnabled is True, otherwise flips its
     ''' current value. mRestartConfig is reset to 0 only on success.
     ''' </summary>
-    Friend Function ApplyGlobalSetting(ByVal mSettingIndex As LabTech.Interfaces.GSettings, Optional ByRef mRestartConfig As Integer = 0, Optional ByVal forceEnabled As Boolean = False, Optional ByVal forcedEnabledState As Boolean = True) As String
+    Friend Function ApplyGlobalSetting(ByVal mSettingIndex As EvvaLin.Interfaces.GSettings, Optional ByRef mRestartConfig As Integer = 0, Optional ByVal forceEnabled As Boolean = False, Optional ByVal forcedEnabledState As Boolean = True) As String
         Try
             If forceEnabled Then
                 QUALAVEX.Settings.GlobalSettings(mSettingIndex) = forcedEnabledState
@@ -22,19 +22,19 @@ Friend Module SettingsHelper
             mRestartConfig = 0
             ' The reply is a per-setting prefix followed by the new value as True or False.
             Select Case mSettingIndex
-                Case LabTech.Interfaces.GSettings.scripting_enabled
+                Case EvvaLin.Interfaces.GSettings.scripting_enabled
                     Return StringTable.GetString(137788) & (CBool(QUALAVEX.Settings.GlobalSettings(mSettingIndex))).ToString
-                Case LabTech.Interfaces.GSettings.tickets_enabled
+                Case EvvaLin.Interfaces.GSettings.tickets_enabled
                     Return StringTable.GetString(137945) & (CBool(QUALAVEX.Settings.GlobalSettings(mSettingIndex))).ToString
-                Case LabTech.Interfaces.GSettings.assets_enabled
+                Case EvvaLin.Interfaces.GSettings.assets_enabled
                     Return StringTable.GetString(137933) & (CBool(QUALAVEX.Settings.GlobalSettings(mSettingIndex))).ToString
-                Case LabTech.Interfaces.GSettings.network_monitors_enabled
+                Case EvvaLin.Interfaces.GSettings.network_monitors_enabled
                     Return StringTable.GetString(137961) & (CBool(QUALAVEX.Settings.GlobalSettings(mSettingIndex))).ToString
                 Case Else
                     Return StringTable.GetString(137864) & CBool(QUALAVEX.Settings.GlobalSettings(mSettingIndex))
             End Select
         Catch ex As Exception
-            Diagnostics2.Log.WriteTraceException(ex, StringTable.GetString(137871), New Object() {[Enum].GetName(GetType(LabTech.Interfaces.GSettings), mSettingIndex), mRestartConfig, forceEnabled, forcedEnabledState})
+            Diagnostics2.Log.WriteTraceException(ex, StringTable.GetString(137871), New Object() {[Enum].GetName(GetType(EvvaLin.Interfaces.GSettings), mSettingIndex), mRestartConfig, forceEnabled, forcedEnabledState})
             AgentMaintenance.LogTraced(0, 1, StringTable.GetString(138092) & ex.Message)
             ' Failures come back as text with the exception message, not as a thrown exception.
             Return StringTable.GetString(138008) & ex.Message
@@ -46,11 +46,11 @@ Friend Module SettingsHelper
     ''' </summary>
     Friend Function LoadQueueFromText(ByVal mValue As String, Optional ByRef mRestartConfig As Integer = 0) As String
         Try
-            If CBool(QUALAVEX.Settings.GlobalSettings(LabTech.Interfaces.GSettings.settings_refreshed)) AndAlso mValue.Length = 0 Then
-                QUALAVEX.Settings.GlobalSettings(LabTech.Interfaces.GSettings.settings_refreshed) = False
+            If CBool(QUALAVEX.Settings.GlobalSettings(EvvaLin.Interfaces.GSettings.settings_refreshed)) AndAlso mValue.Length = 0 Then
+                QUALAVEX.Settings.GlobalSettings(EvvaLin.Interfaces.GSettings.settings_refreshed) = False
                 mRestartConfig = 0
                 Return StringTable.GetString(138044)
-            ElseIf Not CBool(QUALAVEX.Settings.GlobalSettings(LabTech.Interfaces.GSettings.settings_refreshed)) AndAlso mValue.Length > 1 Then
+            ElseIf Not CBool(QUALAVEX.Settings.GlobalSettings(EvvaLin.Interfaces.GSettings.settings_refreshed)) AndAlso mValue.Length > 1 Then
                 ' Only runs when the delimiter appears after position 0. Otherwise the call ends
                 ' at the final empty return.
                 If mValue.IndexOf(StringTable.GetString(40801)) > 0 Then
@@ -61,7 +61,7 @@ Friend Module SettingsHelper
                     Diagnostics2.aryGlobalSettings.AddRange(varData)
                     ' Setting the flag first sends a repeat call with text to the Else branch
                     ' instead of starting another updater.
-                    QUALAVEX.Settings.GlobalSettings(LabTech.Interfaces.GSettings.settings_refreshed) = True
+                    QUALAVEX.Settings.GlobalSettings(EvvaLin.Interfaces.GSettings.settings_refreshed) = True
                     Diagnostics2.thdSettingsUpdater = New Threading.Thread(AddressOf Diagnostics2.threadSettingsUpdater)
                     Diagnostics2.thdSettingsUpdater.Priority = Threading.ThreadPriority.Normal
                     Diagnostics2.thdSettingsUpdater.IsBackground = True

@@ -43,20 +43,20 @@ Module SettingsUpdater
             ' Sent as If-Modified-Since when there is no local copy to date from, so the server
             ' treats its file as newer.
             Dim modDate As New Date(1921, 1, 1)
-            If Directory.Exists(SystemTasks.ExpandLabTechPath(StringTable.fmf(48960) & Settings.MainRegkey & StringTable.fmf(237407))) = False Then
-                Directory.CreateDirectory(SystemTasks.ExpandLabTechPath(StringTable.fmf(48960) & Settings.MainRegkey & StringTable.fmf(237407)))
+            If Directory.Exists(SystemTasks.ExpandEvvaLinPath(StringTable.fmf(48960) & Settings.MainRegkey & StringTable.fmf(237407))) = False Then
+                Directory.CreateDirectory(SystemTasks.ExpandEvvaLinPath(StringTable.fmf(48960) & Settings.MainRegkey & StringTable.fmf(237407)))
             End If
-            If File.Exists(SystemTasks.ExpandLabTechPath(StringTable.fmf(48960) & Settings.MainRegkey & StringTable.fmf(237392) & fileName & StringTable.fmf(237386))) = True Then
+            If File.Exists(SystemTasks.ExpandEvvaLinPath(StringTable.fmf(48960) & Settings.MainRegkey & StringTable.fmf(237392) & fileName & StringTable.fmf(237386))) = True Then
                 ' An address of three characters or fewer deletes the local copy and keeps the
                 ' 1921 date.
                 If url.Length > 3 Then
-                    modDate = File.GetLastWriteTime(SystemTasks.ExpandLabTechPath(StringTable.fmf(48960) & Settings.MainRegkey & StringTable.fmf(237392) & fileName & StringTable.fmf(237386)))
+                    modDate = File.GetLastWriteTime(SystemTasks.ExpandEvvaLinPath(StringTable.fmf(48960) & Settings.MainRegkey & StringTable.fmf(237392) & fileName & StringTable.fmf(237386)))
                 Else
-                    File.Delete(SystemTasks.ExpandLabTechPath(StringTable.fmf(48960) & Settings.MainRegkey & StringTable.fmf(237392) & fileName & StringTable.fmf(237386)))
+                    File.Delete(SystemTasks.ExpandEvvaLinPath(StringTable.fmf(48960) & Settings.MainRegkey & StringTable.fmf(237392) & fileName & StringTable.fmf(237386)))
                 End If
             End If
 
-            Dim request As HttpWebRequest = CType(WebRequest.Create(SystemTasks.ExpandLabTechPath(url)), HttpWebRequest)
+            Dim request As HttpWebRequest = CType(WebRequest.Create(SystemTasks.ExpandEvvaLinPath(url)), HttpWebRequest)
             request.ProtocolVersion = HttpVersion.Version10
             request.KeepAlive = False
             request.Proxy = CType(CommandBuilder.dhh(), IWebProxy)
@@ -80,8 +80,8 @@ Module SettingsUpdater
                 Try
                     ' The old copy is deleted before parsing. If Load or Save throws, no file
                     ' remains but True is still returned.
-                    If File.Exists(SystemTasks.ExpandLabTechPath(StringTable.fmf(48960) & Settings.MainRegkey & StringTable.fmf(237392) & fileName & StringTable.fmf(237386))) = True Then
-                        File.Delete(SystemTasks.ExpandLabTechPath(StringTable.fmf(48960) & Settings.MainRegkey & StringTable.fmf(237392) & fileName & StringTable.fmf(237386)))
+                    If File.Exists(SystemTasks.ExpandEvvaLinPath(StringTable.fmf(48960) & Settings.MainRegkey & StringTable.fmf(237392) & fileName & StringTable.fmf(237386))) = True Then
+                        File.Delete(SystemTasks.ExpandEvvaLinPath(StringTable.fmf(48960) & Settings.MainRegkey & StringTable.fmf(237392) & fileName & StringTable.fmf(237386)))
                     End If
 
                     Dim dom As New Xml.XmlDocument
@@ -89,7 +89,7 @@ Module SettingsUpdater
                     ' that Load accepts is saved.
                     dom.XmlResolver = Nothing
                     dom.Load(response.GetResponseStream())
-                    dom.Save(SystemTasks.ExpandLabTechPath(SystemTasks.ExpandLabTechPath(StringTable.fmf(48960) & Settings.MainRegkey & StringTable.fmf(237392) & fileName & StringTable.fmf(237386))))
+                    dom.Save(SystemTasks.ExpandEvvaLinPath(SystemTasks.ExpandEvvaLinPath(StringTable.fmf(48960) & Settings.MainRegkey & StringTable.fmf(237392) & fileName & StringTable.fmf(237386))))
                 Catch ex As Exception
 
                 End Try
@@ -102,8 +102,8 @@ Module SettingsUpdater
                 ' Errors whose message contains this text keep the local copy. Any other failure
                 ' deletes it.
                 If ex.Message.IndexOf(StringTable.fmf(185259)) = -1 Then
-                    If File.Exists(SystemTasks.ExpandLabTechPath(StringTable.fmf(48960) & Settings.MainRegkey & StringTable.fmf(237392) & fileName & StringTable.fmf(237386))) = True Then
-                        File.Delete(SystemTasks.ExpandLabTechPath(StringTable.fmf(48960) & Settings.MainRegkey & StringTable.fmf(237392) & fileName & StringTable.fmf(237386)))
+                    If File.Exists(SystemTasks.ExpandEvvaLinPath(StringTable.fmf(48960) & Settings.MainRegkey & StringTable.fmf(237392) & fileName & StringTable.fmf(237386))) = True Then
+                        File.Delete(SystemTasks.ExpandEvvaLinPath(StringTable.fmf(48960) & Settings.MainRegkey & StringTable.fmf(237392) & fileName & StringTable.fmf(237386)))
                     End If
                 End If
                 DownloadFileIfModified = False

@@ -7,7 +7,7 @@ Imports System.Text
 Imports System.Text.RegularExpressions
 Imports System.Threading
 Imports System.Web
-Imports LabTech.Interfaces
+Imports EvvaLin.Interfaces
 Imports MeldeLix.Constants
 Imports MiriTix
 Imports QUALAVEX
@@ -67,7 +67,7 @@ Module SysInfoCollector
                     ' registry key exists. DisplayStep is decided only while it is 0: it becomes 1
                     ' when the COM server is available and 0 otherwise. Any failure forces it to
                     ' 0.
-                    If Not File.Exists(SystemTasks.ExpandLabTechPath(Settings.BasePath & StringTable.Lookup(145028))) AndAlso Not Diagnostics2.AgentRegistry.SafeCheckKey(StringTable.Lookup(145074)) Then
+                    If Not File.Exists(SystemTasks.ExpandEvvaLinPath(Settings.BasePath & StringTable.Lookup(145028))) AndAlso Not Diagnostics2.AgentRegistry.SafeCheckKey(StringTable.Lookup(145074)) Then
                         Try
                             If CInt(Settings.GlobalSettings(GSettings.DisplayStep)) = 0 Then
                                 If CompatibilityChecker.CompatiblityLevel(modEnums.Compatiblity.Windows7) AndAlso ShadowProtectAgent.IsComServerAvailable() Then
@@ -341,7 +341,7 @@ Module SysInfoCollector
             Catch ex As Exception
             End Try
 
-            postCollection.Add(StringTable.Lookup(141689), CommandBuilder.EncodeValue(Settings.FormatTimeForLabTechServer(Now)))
+            postCollection.Add(StringTable.Lookup(141689), CommandBuilder.EncodeValue(Settings.FormatTimeForEvvaLinServer(Now)))
 
             postCollection.Add(StringTable.Lookup(39642), StringTable.Lookup(39638))
 
@@ -430,7 +430,7 @@ Module SysInfoCollector
     End Function
 
     Public Function HasBaseFile() As Boolean
-        If File.Exists(SystemTasks.ExpandLabTechPath(Settings.BasePath & StringTable.Lookup(141827))) Then
+        If File.Exists(SystemTasks.ExpandEvvaLinPath(Settings.BasePath & StringTable.Lookup(141827))) Then
             Return True
         Else
             Return False
@@ -442,7 +442,7 @@ Module SysInfoCollector
     ''' every earlier check failed.
     ''' </summary>
     Public Function HasTokenFlag() As Boolean
-        If File.Exists(SystemTasks.ExpandLabTechPath(Settings.BasePath & StringTable.Lookup(141829))) Then
+        If File.Exists(SystemTasks.ExpandEvvaLinPath(Settings.BasePath & StringTable.Lookup(141829))) Then
             Return True
         End If
 
@@ -692,7 +692,7 @@ Module SysInfoCollector
                         ' The field separator is stripped from the name and time so a record
                         ' always has three fields. Size uses integer division: 1536 bytes gives 1,
                         ' and anything under 1024 gives 0.
-                        For Each agentFile As FileInfo In New DirectoryInfo(SystemTasks.ExpandLabTechPath(Settings.BasePath & StringTable.Lookup(119023))).GetFiles()
+                        For Each agentFile As FileInfo In New DirectoryInfo(SystemTasks.ExpandEvvaLinPath(Settings.BasePath & StringTable.Lookup(119023))).GetFiles()
                             fileList.Append(HttpUtility.UrlEncode(agentFile.Name.Replace(StringTable.Lookup(33910), "")))
                             fileList.Append(StringTable.Lookup(33910))
                             fileList.Append(CStr(agentFile.Length \ 1024))
@@ -714,7 +714,7 @@ Module SysInfoCollector
                 postCollection.Add(StringTable.Lookup(142588), StringTable.Lookup(59566))
             End Try
 
-            postCollection.Add(StringTable.Lookup(141689), CommandBuilder.EncodeValue(Settings.FormatTimeForLabTechServer(Now)))
+            postCollection.Add(StringTable.Lookup(141689), CommandBuilder.EncodeValue(Settings.FormatTimeForEvvaLinServer(Now)))
             postCollection.Add(StringTable.Lookup(39642), StringTable.Lookup(39638))
 
             Try
@@ -809,7 +809,7 @@ Module SysInfoCollector
                 postCollection.Add(StringTable.Lookup(142751), CommandBuilder.EncodeValue(GetWmiSignedValueList(StringTable.Lookup(142739), StringTable.Lookup(142721))))
                 postCollection.Add(StringTable.Lookup(142783), CommandBuilder.EncodeValue(GetWmiValueList(StringTable.Lookup(142771), StringTable.Lookup(142752))))
                 postCollection.Add(StringTable.Lookup(142943), CommandBuilder.EncodeValue(GetWmiValueList(StringTable.Lookup(142931), StringTable.Lookup(142918))))
-                postCollection.Add(StringTable.Lookup(141689), CommandBuilder.EncodeValue(Settings.FormatTimeForLabTechServer(Now)))
+                postCollection.Add(StringTable.Lookup(141689), CommandBuilder.EncodeValue(Settings.FormatTimeForEvvaLinServer(Now)))
             End If
 
             postCollection.Add(StringTable.Lookup(39642), StringTable.Lookup(39638))
@@ -951,7 +951,7 @@ Module SysInfoCollector
                 End Try
             Next
 
-            If File.Exists(SystemTasks.ExpandLabTechPath(Settings.BasePath & StringTable.Lookup(139307))) OrElse Diagnostics2.AgentRegistry.SafeCheckKey(StringTable.Lookup(139297)) Then
+            If File.Exists(SystemTasks.ExpandEvvaLinPath(Settings.BasePath & StringTable.Lookup(139307))) OrElse Diagnostics2.AgentRegistry.SafeCheckKey(StringTable.Lookup(139297)) Then
                 SendRegexReport(driveLetter, driveQueued)
                 Exit Sub
             End If
@@ -966,10 +966,10 @@ Module SysInfoCollector
                 End If
 
                 ' The first run's output is discarded; only the second run's output is parsed.
-                ProcessRunner2.RunProcess(SystemTasks.ExpandLabTechPath(StringTable.Lookup(139485)), String.Format(StringTable.Lookup(139518), driveLetter), 0, "", False, "", "", "", False)
+                ProcessRunner2.RunProcess(SystemTasks.ExpandEvvaLinPath(StringTable.Lookup(139485)), String.Format(StringTable.Lookup(139518), driveLetter), 0, "", False, "", "", "", False)
                 ' Line-break variants are normalized and the pattern replaced, then the text is
                 ' split on "=", so each piece begins with the text that followed an "=".
-                Dim analysisLines As String() = Regex.Replace(ProcessRunner2.RunProcess(SystemTasks.ExpandLabTechPath(StringTable.Lookup(139485)), String.Format(StringTable.Lookup(139518), driveLetter), 0, "", False, "", "", "", False).Replace(StringTable.Lookup(34862), StringTable.Lookup(40955)).Replace(StringTable.Lookup(34860), StringTable.Lookup(40955)), StringTable.Lookup(139508), StringTable.Lookup(40955)).Split("="c)
+                Dim analysisLines As String() = Regex.Replace(ProcessRunner2.RunProcess(SystemTasks.ExpandEvvaLinPath(StringTable.Lookup(139485)), String.Format(StringTable.Lookup(139518), driveLetter), 0, "", False, "", "", "", False).Replace(StringTable.Lookup(34862), StringTable.Lookup(40955)).Replace(StringTable.Lookup(34860), StringTable.Lookup(40955)), StringTable.Lookup(139508), StringTable.Lookup(40955)).Split("="c)
 
                 If CompatibilityChecker.CompatiblityLevel(modEnums.Compatiblity.WindowsVista) Then
                     postCollection.Add(StringTable.Lookup(139369), StringTable.Lookup(36307))
@@ -1027,7 +1027,7 @@ Module SysInfoCollector
                 ' fragmentation figure, and two characters from offset 2 of the trimmed fourth
                 ' piece are the second value. Both are posted only when the figure is numeric.
                 Dim reported As Boolean = False
-                Dim analyzerPath As String = SystemTasks.ExpandLabTechPath(String.Format(StringTable.Lookup(139494), Settings.BasePath))
+                Dim analyzerPath As String = SystemTasks.ExpandEvvaLinPath(String.Format(StringTable.Lookup(139494), Settings.BasePath))
                 If File.Exists(analyzerPath) Then
                     Dim output As String = ProcessRunner2.RunProcess(analyzerPath, String.Format(StringTable.Lookup(139409), driveLetter), 0, "", True, "", "", "", False)
                     postCollection.Add(StringTable.Lookup(139369), StringTable.Lookup(39638))
@@ -1534,7 +1534,7 @@ Module SysInfoCollector
     ''' Runs the helper for the drive and posts two values taken from its output matches.
     ''' </summary>
     Public Sub SendRegexReport(ByVal driveLetter As String, ByVal driveQueued As String)
-        Dim output As String = ProcessRunner2.RunProcess(SystemTasks.ExpandLabTechPath(StringTable.Lookup(140348)), StringTable.Lookup(140505) & driveLetter, 0, "", False, "", "", "", False)
+        Dim output As String = ProcessRunner2.RunProcess(SystemTasks.ExpandEvvaLinPath(StringTable.Lookup(140348)), StringTable.Lookup(140505) & driveLetter, 0, "", False, "", "", "", False)
         Dim resultMatches As MatchCollection = Regex.Matches(output, StringTable.Lookup(140494))
         ' Exactly three matches are required. The first is ignored and the second and third are
         ' posted; any other count logs the raw output instead.
@@ -1571,7 +1571,7 @@ Module SysInfoCollector
                             ' string is kept.
                             result.Append(item(StringTable.Lookup(52582)).ToString().Substring(item(StringTable.Lookup(52582)).ToString().LastIndexOf(StringTable.Lookup(37746)) + 1))
                             result.Append(StringTable.Lookup(33910))
-                            Dim fileVersion As String = FileVersionInfo.GetVersionInfo(SystemTasks.ExpandLabTechPath(item(StringTable.Lookup(52582)).ToString())).FileVersion
+                            Dim fileVersion As String = FileVersionInfo.GetVersionInfo(SystemTasks.ExpandEvvaLinPath(item(StringTable.Lookup(52582)).ToString())).FileVersion
                             ' Drops everything from the first space, so a version such as
                             ' "6.1.7601.17514 (build info)" becomes "6.1.7601.17514". A space at
                             ' index 0 leaves the text unchanged.

@@ -43,7 +43,7 @@ Module SystemInventory
         ' Collect Pluggable Module data
         Try
             If Diagnostics2.ServiceContainer IsNot Nothing Then
-                For Each plugin As LabTech.Interfaces.IGather In Diagnostics2.ServiceContainer._plugins.Values
+                For Each plugin As EvvaLin.Interfaces.IGather In Diagnostics2.ServiceContainer._plugins.Values
                     ' Only plugins in inventory section 3 are gathered. Each plugin's data is
                     ' submitted separately, and its result does not affect the return value.
                     If plugin.InventorySection = 3 Then
@@ -82,7 +82,7 @@ Module SystemInventory
         'Process Hardware Interfaces
         Try
             If Diagnostics2.ServiceContainer IsNot Nothing Then
-                For Each item As LabTech.Interfaces.IInventory In Diagnostics2.ServiceContainer._Hardware
+                For Each item As EvvaLin.Interfaces.IInventory In Diagnostics2.ServiceContainer._Hardware
                     Dim result = item.HardwareInventory()
 
                     If result IsNot Nothing Then
@@ -805,7 +805,7 @@ Module SystemInventory
                 AgentMaintenance.LogTraced(1, 3, StringTable.Lookup(249396))
                 AddNetworkAdapters(tmpResults)
                 AddOperatingSystemInfo(tmpResults)
-                tmpResults.Add(StringTable.Lookup(141689), CommandBuilder.GetSmbString(QUALAVEX.Settings.FormatTimeForLabTechServer(Now)))
+                tmpResults.Add(StringTable.Lookup(141689), CommandBuilder.GetSmbString(QUALAVEX.Settings.FormatTimeForEvvaLinServer(Now)))
                 ' The plugin payloads set this same key to the 39597 lookup instead.
                 tmpResults.Add(StringTable.Lookup(39642), StringTable.Lookup(185630))
 
@@ -814,7 +814,7 @@ Module SystemInventory
                         ' Overrides run in order, and each one receives the collection returned by
                         ' the previous one. An exception from any override silently stops the rest
                         ' and keeps the last collection returned.
-                        For Each item As LabTech.Interfaces.IInvOverride In Diagnostics2.ServiceContainer._overrides
+                        For Each item As EvvaLin.Interfaces.IInvOverride In Diagnostics2.ServiceContainer._overrides
                             tmpResults = item.HardwareOverRide(tmpResults)
                         Next
                     End If

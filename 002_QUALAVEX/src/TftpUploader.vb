@@ -11,7 +11,7 @@ Module TftpUploader
             Using ftp = New nsoftware.IPWorks.Tftp(Diagnostics2.ComponentHost.Container)
                 ' The local copy is read from under BasePath, but the remote name is FileName
                 ' exactly as given.
-                ftp.LocalFile = SystemTasks.ExpandLabTechPath(QUALAVEX.Settings.BasePath & "\" & FileName)
+                ftp.LocalFile = SystemTasks.ExpandEvvaLinPath(QUALAVEX.Settings.BasePath & "\" & FileName)
                 ftp.RemoteFile = FileName
                 ftp.TFTPServer = Server
                 ftp.PutFile()

@@ -111,7 +111,7 @@ Module DriveInfoReader
         Try
             ' The first inventory provider that returns non-Nothing wins. Any exception here drops
             ' through to reading the drive directly.
-            For Each _Inventory As LabTech.Interfaces.IInventory In Diagnostics2.AL.Inventory
+            For Each _Inventory As EvvaLin.Interfaces.IInventory In Diagnostics2.AL.Inventory
                 Dim _DriveSmartStats As String = _Inventory.SmartStatus(DriveNumber.ToString())
 
                 If _DriveSmartStats IsNot Nothing Then
@@ -297,26 +297,26 @@ Module DriveInfoReader
                     ' that range Choose yields Nothing and only the prefix remains.
                     _NewModelName = StringTable.GetString(250595) & CStr(Choose(DriveNumber + 1, StringTable.GetString(179191), StringTable.GetString(179189), StringTable.GetString(187626), StringTable.GetString(35401), StringTable.GetString(235978), StringTable.GetString(35371), StringTable.GetString(179270), StringTable.GetString(62842), StringTable.GetString(62814), StringTable.GetString(250523), StringTable.GetString(250521), StringTable.GetString(75671), StringTable.GetString(179268), StringTable.GetString(75669), StringTable.GetString(250527), StringTable.GetString(62798), StringTable.GetString(235988), StringTable.GetString(250525), StringTable.GetString(75659), StringTable.GetString(179264), StringTable.GetString(39859), StringTable.GetString(60783), StringTable.GetString(250515), StringTable.GetString(62747), StringTable.GetString(171722), StringTable.GetString(250513)))
 
-                    If _NewModelName <> "" AndAlso File.Exists(SystemTasks.ExpandLabTechPath(QUALAVEX.Settings.BasePath & StringTable.GetString(250519))) Then
+                    If _NewModelName <> "" AndAlso File.Exists(SystemTasks.ExpandEvvaLinPath(QUALAVEX.Settings.BasePath & StringTable.GetString(250519))) Then
 
                         AgentMaintenance.WriteLog(StringTable.GetString(250497) & _NewModelName, True, False)
 
                         Dim ExitCode As Integer = 0
-                        Dim ReturnData As String = ProcessRunner2.RunProcess(SystemTasks.ExpandLabTechPath(QUALAVEX.Settings.BasePath & StringTable.GetString(250519)), StringTable.GetString(250548) & _NewModelName & StringTable.GetString(250537), ExitCode, "", True, "", "", "", False)
+                        Dim ReturnData As String = ProcessRunner2.RunProcess(SystemTasks.ExpandEvvaLinPath(QUALAVEX.Settings.BasePath & StringTable.GetString(250519)), StringTable.GetString(250548) & _NewModelName & StringTable.GetString(250537), ExitCode, "", True, "", "", "", False)
                         ' Up to four runs are tried, each with a different argument suffix. The
                         ' next run happens only while either output marker is missing.
                         If ReturnData.IndexOf(StringTable.GetString(250713)) = -1 OrElse ReturnData.IndexOf(StringTable.GetString(250738)) = -1 Then
                             ExitCode = 0
-                            ReturnData = ProcessRunner2.RunProcess(SystemTasks.ExpandLabTechPath(QUALAVEX.Settings.BasePath & StringTable.GetString(250519)), StringTable.GetString(250548) & _NewModelName & StringTable.GetString(250653), ExitCode, "", True, "", "", "", False)
+                            ReturnData = ProcessRunner2.RunProcess(SystemTasks.ExpandEvvaLinPath(QUALAVEX.Settings.BasePath & StringTable.GetString(250519)), StringTable.GetString(250548) & _NewModelName & StringTable.GetString(250653), ExitCode, "", True, "", "", "", False)
 
                             If ReturnData.IndexOf(StringTable.GetString(250713)) = -1 OrElse ReturnData.IndexOf(StringTable.GetString(250738)) = -1 Then
                                 ExitCode = 0
-                                ReturnData = ProcessRunner2.RunProcess(SystemTasks.ExpandLabTechPath(QUALAVEX.Settings.BasePath & StringTable.GetString(250519)), StringTable.GetString(250548) & _NewModelName & StringTable.GetString(250637), ExitCode, "", True, "", "", "", False)
+                                ReturnData = ProcessRunner2.RunProcess(SystemTasks.ExpandEvvaLinPath(QUALAVEX.Settings.BasePath & StringTable.GetString(250519)), StringTable.GetString(250548) & _NewModelName & StringTable.GetString(250637), ExitCode, "", True, "", "", "", False)
 
                                 If ReturnData.IndexOf(StringTable.GetString(250713)) = -1 OrElse ReturnData.IndexOf(StringTable.GetString(250738)) = -1 Then
                                     ExitCode = 0
                                     ' The last attempt also swaps the device name prefix.
-                                    ReturnData = ProcessRunner2.RunProcess(SystemTasks.ExpandLabTechPath(QUALAVEX.Settings.BasePath & StringTable.GetString(250519)), StringTable.GetString(250548) & _NewModelName.Replace(StringTable.GetString(250595), StringTable.GetString(250682)) & StringTable.GetString(40955), ExitCode, "", True, "", "", "", False)
+                                    ReturnData = ProcessRunner2.RunProcess(SystemTasks.ExpandEvvaLinPath(QUALAVEX.Settings.BasePath & StringTable.GetString(250519)), StringTable.GetString(250548) & _NewModelName.Replace(StringTable.GetString(250595), StringTable.GetString(250682)) & StringTable.GetString(40955), ExitCode, "", True, "", "", "", False)
                                 End If
                             End If
                         End If

@@ -1,4 +1,4 @@
-Imports ConnectWise.System.Wrappers
+Imports GALRIZO.System.Wrappers
 Imports System.Globalization
 Imports System.Linq
 Imports System.Web

@@ -1,8 +1,8 @@
 Imports System.Net
 Imports System.Text
 Imports System.Text.RegularExpressions
-Imports LabTech.Interfaces
-Imports LabTech.Interfaces.Consumers.Metrics
+Imports EvvaLin.Interfaces
+Imports EvvaLin.Interfaces.Consumers.Metrics
 Imports MeldeLix.Constants
 Imports MeldeLix.Metrics
 Imports QUALAVEX.Interfaces.RemoteAgentCommands

@@ -5,12 +5,12 @@ Imports System.Text
 Imports System.Text.RegularExpressions
 Imports System.Threading
 Imports System.Web
-Imports LabTech.Interfaces
-Imports LabTech.NetInventory
+Imports EvvaLin.Interfaces
+Imports EvvaLin.NetInventory
 Imports Microsoft.Win32
 Imports System.IO
 Imports System.Management
-Imports LabTech.Extensions
+Imports EvvaLin.Extensions
 
 Namespace QUALAVEX
 Module Inventory
@@ -157,7 +157,7 @@ Module Inventory
                     mcafeeversion = ","
                     ' CreateSubKey creates the Tools key when it is missing. Value names form a
                     ' list wrapped in commas: A and B give ",A,B,", and no values give ",".
-                    Using regKey As RegistryKey = Registry.LocalMachine.CreateSubKey(LabTechSvcBaseRegKey & "Tools")
+                    Using regKey As RegistryKey = Registry.LocalMachine.CreateSubKey(EvvaLinSvcBaseRegKey & "Tools")
                         If regKey IsNot Nothing Then
                             If regKey.ValueCount > 0 Then
                                 Dim valNames() As String = regKey.GetValueNames()
@@ -400,7 +400,7 @@ Module Inventory
 
             End Try
 
-            Parameters.Add("pcd", FormatString(FormatTimeForLabTechServer(Now)))
+            Parameters.Add("pcd", FormatString(FormatTimeForEvvaLinServer(Now)))
 
             ' SCMD is set before the overrides so plugins see it and may change it. Each override
             ' receives the previous one's result. A Nothing result makes the next Add throw, and
@@ -510,7 +510,7 @@ Module Inventory
     End Function
 
     Public Function HeartbeatRunningCheck() As Boolean
-        Using regKey = Registry.LocalMachine.OpenSubKey(LabTechSvcBaseRegKey)
+        Using regKey = Registry.LocalMachine.OpenSubKey(EvvaLinSvcBaseRegKey)
             If (regKey IsNot Nothing) Then
                 Dim sentDatetime As DateTime
                 Try
@@ -534,7 +534,7 @@ Module Inventory
     End Function
 
     Public Function HeartbeatResponseCheck() As Boolean
-        Using regKey = Registry.LocalMachine.OpenSubKey(LabTechSvcBaseRegKey)
+        Using regKey = Registry.LocalMachine.OpenSubKey(EvvaLinSvcBaseRegKey)
             If (regKey IsNot Nothing) Then
                 Dim recvDatetime As DateTime
                 Try
@@ -598,7 +598,7 @@ Module Inventory
                 End Try
                 ' The port list, including the ":" fallback, is written to the registry on every
                 ' run before it is sent.
-                RegWrite("HKLM\SOFTWARE\LabTech\Service\Ports:ListeningPorts:%3a" & Parameters("prt"), 0)
+                RegWrite("HKLM\SOFTWARE\EvvaLin\Service\Ports:ListeningPorts:%3a" & Parameters("prt"), 0)
                 Thread.Sleep(2)
 
                 GetNewNicInfo(Parameters)
@@ -767,7 +767,7 @@ Module Inventory
                 Parameters.Add("TFTPFiles", ";")
             End Try
 
-            Parameters.Add("pcd", FormatString(FormatTimeForLabTechServer(Now)))
+            Parameters.Add("pcd", FormatString(FormatTimeForEvvaLinServer(Now)))
 
             Parameters.Add("SCMD", "2")
             Try
@@ -860,7 +860,7 @@ Module Inventory
                 Parameters.Add("irq", FormatString(CollectIRQData("Win32_IRQResource", "IRQNumber")))
                 Parameters.Add("dma", FormatString(CollectData("Win32_DMAChannel", "dmachannel")))
                 Parameters.Add("add", FormatString(CollectData("Win32_PortResource", "StartingAddress")))
-                Parameters.Add("pcd", FormatString(FormatTimeForLabTechServer(Now)))
+                Parameters.Add("pcd", FormatString(FormatTimeForEvvaLinServer(Now)))
             End If
 
 
@@ -1189,7 +1189,7 @@ Module Inventory
             Dim volumeList As New ArrayList
             ' CreateSubKey creates the key when it is missing. The IDs stored here supply the "i"
             ' values on later runs.
-            Using regKey As RegistryKey = Registry.LocalMachine.CreateSubKey(LabTechSvcBaseRegKey & "Inventory\Disks")
+            Using regKey As RegistryKey = Registry.LocalMachine.CreateSubKey(EvvaLinSvcBaseRegKey & "Inventory\Disks")
                 Try
                     For Each Plugin As IInventory In ObjPlugin.InventoryPlugin
                         Dim pluginData As Specialized.NameValueCollection = Plugin.DiskInventroy()
@@ -1673,7 +1673,7 @@ Module Inventory
         If ReturnBuf.Length = 0 Then ReturnBuf.Append(",Unknown,Unknown")
 
         'Check registry for previous data
-        Using regKey As RegistryKey = Registry.LocalMachine.CreateSubKey(LabTechSvcBaseRegKey & "Inventory\Drivers")
+        Using regKey As RegistryKey = Registry.LocalMachine.CreateSubKey(EvvaLinSvcBaseRegKey & "Inventory\Drivers")
             If regKey IsNot Nothing Then
 
                 ' "-9999" marks a device that is not cached yet. Once a value is stored, later

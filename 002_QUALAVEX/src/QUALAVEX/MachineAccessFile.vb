@@ -68,7 +68,7 @@ Public Class MachineAccessFile
                     Case "Hash"
                         ' A missing file hashes to "". Both names were checked above, so this only
                         ' differs if a file disappears in between.
-                        If (MachineAccessFile.LabTechHashFile(rah, FileName1) = MachineAccessFile.LabTechHashFile(rah, FileName2)) Then
+                        If (MachineAccessFile.EvvaLinHashFile(rah, FileName1) = MachineAccessFile.EvvaLinHashFile(rah, FileName2)) Then
                             CompareFiles = "Y"
                         Else
                             CompareFiles = "N"
@@ -99,7 +99,7 @@ Public Class MachineAccessFile
                 CheckFile = FileName
                 ErrorLevel = 0
             ElseIf (CheckType = "Hash") Then
-                CheckFile = MachineAccessFile.LabTechHashFile(rah, FileName)
+                CheckFile = MachineAccessFile.EvvaLinHashFile(rah, FileName)
                 ' An empty hash means the file was not found, and ErrorLevel is then left as
                 ' passed in.
                 If (Not String.IsNullOrEmpty(CheckFile)) Then
@@ -136,7 +136,7 @@ Public Class MachineAccessFile
                 ' Expects "path1&path2". Anything after the second part is ignored.
                 Dim Files As String() = FileName.Split("&"c)
                 If (Files.Length > 1) Then
-                    CheckFile = MachineAccessFile.CompareFiles(rah, CheckType, SystemTasks.ExpandLabTechPath(Files(0)), SystemTasks.ExpandLabTechPath(Files(1)), ErrorLevel)
+                    CheckFile = MachineAccessFile.CompareFiles(rah, CheckType, SystemTasks.ExpandEvvaLinPath(Files(0)), SystemTasks.ExpandEvvaLinPath(Files(1)), ErrorLevel)
                 Else
                     CheckFile = "Invalid compare criteria."
                 End If
@@ -183,8 +183,8 @@ Public Class MachineAccessFile
         End Try
     End Function
 
-    Public Shared Function LabTechHashFile(ByVal mah As IRemoteAgentHost, ByVal FileName As String) As String
-        LabTechHashFile = "" ' Initialize the returned value.
+    Public Shared Function EvvaLinHashFile(ByVal mah As IRemoteAgentHost, ByVal FileName As String) As String
+        EvvaLinHashFile = "" ' Initialize the returned value.
         If (File.Exists(FileName)) Then
             ' The whole file is read into memory at once.
             Using streamLocal As FileStream = File.OpenRead(FileName) ' Use and wrap the filestream.
@@ -195,7 +195,7 @@ Public Class MachineAccessFile
                 streamLocal.Read(_BytesFromFile, 0, _BytesFromFile.Length)
                 streamLocal.Close()
                 Try
-                    Dim Hash As LabTechHash = New LabTechHash()
+                    Dim Hash As EvvaLinHash = New EvvaLinHash()
                     Hash.ComputeHash(_BytesFromFile)
                     Dim HashBuilder As StringBuilder = New StringBuilder() ' String Builder
                     Dim HashBytes As Byte() = Hash.GetDigestBytes
@@ -205,7 +205,7 @@ Public Class MachineAccessFile
                         ' 16-byte digest gives 32 characters.
                         HashBuilder.Append(HashBytes(Iterator).ToString("X2"))
                     Next
-                    LabTechHashFile = HashBuilder.ToString
+                    EvvaLinHashFile = HashBuilder.ToString
                 Finally
                     _BytesFromFile = Nothing ' The byte array
                 End Try

@@ -1,4 +1,4 @@
-Imports MeldeLix.Utilities.LabTechHash
+Imports MeldeLix.Utilities.EvvaLinHash
 Imports System.IO
 Imports System.Text
 
@@ -115,9 +115,9 @@ Public Class ManagedDictionary
                 If bFirst Then
                     bsbIniBuilder.Append(vbCrLf)
                 End If
-                bsbIniBuilder.Append(MeldeLix.Utilities.StringUtilities.LabTechStringEncode(strKey))
+                bsbIniBuilder.Append(MeldeLix.Utilities.StringUtilities.EvvaLinStringEncode(strKey))
                 bsbIniBuilder.Append("=")
-                bsbIniBuilder.Append(MeldeLix.Utilities.StringUtilities.LabTechStringEncode(m_Dictionary.Item(strKey)))
+                bsbIniBuilder.Append(MeldeLix.Utilities.StringUtilities.EvvaLinStringEncode(m_Dictionary.Item(strKey)))
                 bFirst = True
             Next
         End If
@@ -148,8 +148,8 @@ Public Class ManagedDictionary
                 ' dropped.
                 arrStrKeyValue = Split(arrStrings(i), "=") 'Split the key from the value.
                 If arrStrKeyValue.Length > 1 Then
-                    strKey = MeldeLix.Utilities.StringUtilities.LabTechStringDecode(arrStrKeyValue(0))
-                    strValue = MeldeLix.Utilities.StringUtilities.LabTechStringDecode(arrStrKeyValue(1))
+                    strKey = MeldeLix.Utilities.StringUtilities.EvvaLinStringDecode(arrStrKeyValue(0))
+                    strValue = MeldeLix.Utilities.StringUtilities.EvvaLinStringDecode(arrStrKeyValue(1))
 
                     If m_Dictionary.ContainsKey(strKey) Then
                         'Handle duplicate keys by just overwriting the key/value pair.

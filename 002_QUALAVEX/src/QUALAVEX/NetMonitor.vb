@@ -195,7 +195,7 @@ Public Module NetMonitor
                 End If
 
                 Select Case nm.Comparer
-                    Case LabTechComparer.Comparers.None
+                    Case EvvaLinComparer.Comparers.None
                         ' None and NoComparer behave the same way. A Closed or
                         ' Loading_AdminPassword result gives False, and anything else goes to the
                         ' typed comparison.
@@ -203,7 +203,7 @@ Public Module NetMonitor
                             GoTo Evaluate
                         End If
                         CompareResult = False
-                    Case LabTechComparer.Comparers.NoComparer
+                    Case EvvaLinComparer.Comparers.NoComparer
                         If (Result.Trim() = StringConstants.Closed OrElse Result.Trim() = StringConstants.Loading_AdminPassword) Then
                             CompareResult = False
                         Else
@@ -213,7 +213,7 @@ Public Module NetMonitor
 Evaluate:
                         ' For string results the expected text is first adjusted against the
                         ' actual result before comparing.
-                        If nm.ResultType = LabTechComparer.ValueType.StringValue Then
+                        If nm.ResultType = EvvaLinComparer.ValueType.StringValue Then
                             DataInValue = NormalizeMonitorValues.CheckCompareTypes( _
                                 InPutValue:=Result, CompareType:=CInt(nm.Comparer), _
                                 CompareValue:=DataInValue)
@@ -222,9 +222,9 @@ Evaluate:
                         ' The result parses with ResultCulture and the expected value with
                         ' DataInCulture; both default to the current culture. This matches how
                         ' NormalizeValue and GetDataInText format DataIn.
-                        CompareResult = LabTechComparer.DoComparison( _
-                            New LabTechComparer.TypedComparisonValue(Result, nm.ResultType, If(ResultCulture Is Nothing, System.Globalization.CultureInfo.CurrentCulture, ResultCulture)), CInt(nm.Comparer), _
-                            New LabTechComparer.TypedComparisonValue(DataInValue, nm.ResultType, nm.DataInCulture), False, True)
+                        CompareResult = EvvaLinComparer.DoComparison( _
+                            New EvvaLinComparer.TypedComparisonValue(Result, nm.ResultType, If(ResultCulture Is Nothing, System.Globalization.CultureInfo.CurrentCulture, ResultCulture)), CInt(nm.Comparer), _
+                            New EvvaLinComparer.TypedComparisonValue(DataInValue, nm.ResultType, nm.DataInCulture), False, True)
                 End Select
             End If
         Catch ex As Exception
@@ -273,7 +273,7 @@ Evaluate:
                             key = String.Format(StringTable.GetString(58889), indexText, pointIndex.ToString())
                             payload.Add(key, dataPoint.Value.ToString())
                             key = String.Format(StringTable.GetString(58885), indexText, pointIndex.ToString())
-                            payload.Add(key, Settings.FormatTimeForLabTechServer(dataPoint.SampleDate))
+                            payload.Add(key, Settings.FormatTimeForEvvaLinServer(dataPoint.SampleDate))
                             dataPointCount += 1
                             pointIndex += 1
                         Next
@@ -358,7 +358,7 @@ Evaluate:
     ''' rather than thrown.
     ''' </summary>
     Public Class MonitorDef
-        Implements LabTech.Interfaces.IRemoteMonitorConfiguration
+        Implements EvvaLin.Interfaces.IRemoteMonitorConfiguration
 
 
         Private _state As MonitorDefState
@@ -412,7 +412,7 @@ Evaluate:
             Me.Address = h
             Me.Port = p
             Me.Action = CType(a, MeldeLix.Constants.modEnums.Actions)
-            Me.DataOut = dout.Replace(LabTechStrings.UDPCRLFReplace, StringConstants.UDPCRLF)
+            Me.DataOut = dout.Replace(EvvaLinStrings.UDPCRLFReplace, StringConstants.UDPCRLF)
             Me.Interval = i
             ' LastScan is set one Interval back, so LastScan plus Interval equals the construction
             ' time.
@@ -441,14 +441,14 @@ Evaluate:
                 ' index 3. A string shorter than three characters falls to NoComparer with an
                 ' empty DataIn.
                 If din.Substring(2, 1) = "," Then
-                    Me.Comparer = LabTechComparer.ConvertTextComparerToEnum(din.Substring(0, 2))
-                    Me.DataIn = StringUtilities.LabTechStringDecode(din.Substring(3))
+                    Me.Comparer = EvvaLinComparer.ConvertTextComparerToEnum(din.Substring(0, 2))
+                    Me.DataIn = StringUtilities.EvvaLinStringDecode(din.Substring(3))
                 Else
-                    Me.Comparer = LabTechComparer.Comparers.None
-                    Me.DataIn = StringUtilities.LabTechStringDecode(din.Substring(3))
+                    Me.Comparer = EvvaLinComparer.Comparers.None
+                    Me.DataIn = StringUtilities.EvvaLinStringDecode(din.Substring(3))
                 End If
             Catch
-                Me.Comparer = LabTechComparer.Comparers.NoComparer
+                Me.Comparer = EvvaLinComparer.Comparers.NoComparer
                 Me.DataIn = ""
             End Try
             Me.OriginalDataIn = Me.DataIn
@@ -479,7 +479,7 @@ Evaluate:
                     If data.Length >= 5 Then
                         If (CInt(data(0)) >= 1) Then
                             Try
-                                Me.DataIn = StringUtilities.LabTechStringDecode(data(3))
+                                Me.DataIn = StringUtilities.EvvaLinStringDecode(data(3))
                                 Me.OriginalDataIn = Me.DataIn
                                 AgentMaintenance.LogTraced(5, 3, String.Format("DataIn = '{0}'", OriginalDataIn))
                             Catch ex As Exception
@@ -517,7 +517,7 @@ Evaluate:
                                             Dim pair() As String = combinedPairs(index).Split("|"c)
                                             If pair.Length > 1 Then
                                                 If Not Me.LanguageOverrides.ContainsKey(pair(0)) Then
-                                                    Me.LanguageOverrides.Add(pair(0), StringUtilities.LabTechStringDecode(pair(1)))
+                                                    Me.LanguageOverrides.Add(pair(0), StringUtilities.EvvaLinStringDecode(pair(1)))
                                                 End If
                                             End If
                                         Next
@@ -530,19 +530,19 @@ Evaluate:
                         End If
                         If (CInt(data(0)) >= 3) Then
                             Try
-                                Dim tmpResultType As Integer = LabTechComparer.ValueType.StringValue
+                                Dim tmpResultType As Integer = EvvaLinComparer.ValueType.StringValue
                                 ' Only a defined ValueType overrides ResultType; anything else
                                 ' keeps StringValue.
-                                If ((data.Length > 6) AndAlso Integer.TryParse(data(6), tmpResultType) AndAlso [Enum].IsDefined(GetType(LabTechComparer.ValueType), tmpResultType)) Then
+                                If ((data.Length > 6) AndAlso Integer.TryParse(data(6), tmpResultType) AndAlso [Enum].IsDefined(GetType(EvvaLinComparer.ValueType), tmpResultType)) Then
                                     AgentMaintenance.LogTraced(5, 3, "Overriding ResultType to '" & CStr(tmpResultType))
-                                    Me.ResultType = CType(tmpResultType, LabTechComparer.ValueType)
+                                    Me.ResultType = CType(tmpResultType, EvvaLinComparer.ValueType)
                                 End If
                             Catch ex As Exception
                                 Diagnostics2.Tracer.WriteTraceException(ex, "", Me.Name)
                                 AgentMaintenance.LogTraced(5, 1, StringTable.GetString(6878) & ex.Message)
                             End Try
                             Try
-                                AgentMaintenance.LogTraced(5, 3, String.Format(StringTable.GetString(6901), Me.Name, Me.DataIn, Me.ResultType, Me.Comparer, System.Globalization.CultureInfo.CurrentCulture, MeldeLix.Utilities.LabTechComparer.ValueType.StringValue))
+                                AgentMaintenance.LogTraced(5, 3, String.Format(StringTable.GetString(6901), Me.Name, Me.DataIn, Me.ResultType, Me.Comparer, System.Globalization.CultureInfo.CurrentCulture, MeldeLix.Utilities.EvvaLinComparer.ValueType.StringValue))
                                 ' Normalization runs only for version 3 and up. It rewrites
                                 ' numeric and date values into current-culture text, while
                                 ' OriginalDataIn keeps the text from before it.
@@ -578,7 +578,7 @@ Evaluate:
         Public Action As MeldeLix.Constants.modEnums.Actions
         Public DataIn As String
         Public DataOut As String
-        Public Comparer As LabTechComparer.Comparers
+        Public Comparer As EvvaLinComparer.Comparers
         Public Name As String
         Public Interval As Integer
         Public LastScan As Date
@@ -600,7 +600,7 @@ Evaluate:
         Public DataTrackingDictionary As New System.Collections.Generic.Dictionary(Of Integer, MonitorTendingDataTracker)
         Public ValueToUse As MonitorDef.ValueToUseType
         Public LanguageOverrides As New System.Collections.Generic.Dictionary(Of String, String)
-        Public ResultType As LabTechComparer.ValueType = MeldeLix.Utilities.LabTechComparer.ValueType.StringValue
+        Public ResultType As EvvaLinComparer.ValueType = MeldeLix.Utilities.EvvaLinComparer.ValueType.StringValue
         Public DataInCulture As System.Globalization.CultureInfo = Globalization.CultureInfo.CurrentCulture
         Public NeedRegistrySave As Boolean = False
         Public Property LastAlertTimestamp As Date = Date.Now
@@ -704,7 +704,7 @@ Evaluate:
         ''' Name goes directly into the file name.
         ''' </summary>
         Private Function GetTrackingSavePath() As String
-            Return SystemTasks.ExpandLabTechPath(Settings.BasePath & StringTable.GetString(7866) & Name & ".xml")
+            Return SystemTasks.ExpandEvvaLinPath(Settings.BasePath & StringTable.GetString(7866) & Name & ".xml")
         End Function
 
         ''' <summary>
@@ -1040,8 +1040,8 @@ Evaluate:
         Public Shared Function PackMonitorInformation(argDataIn As String, argCoefficient As Double, argIsExpression As Boolean, _
                                                       Optional ByVal argValueToUse As Integer = 0, _
                                                       Optional ByVal argLanguageOverrides As Dictionary(Of String, String) = Nothing, _
-                                                      Optional ByVal resultType As LabTechComparer.ValueType = LabTechComparer.ValueType.StringValue) As String
-            If argIsExpression OrElse argLanguageOverrides IsNot Nothing OrElse resultType <> LabTechComparer.ValueType.StringValue Then
+                                                      Optional ByVal resultType As EvvaLinComparer.ValueType = EvvaLinComparer.ValueType.StringValue) As String
+            If argIsExpression OrElse argLanguageOverrides IsNot Nothing OrElse resultType <> EvvaLinComparer.ValueType.StringValue Then
                 Dim langOverridesString As String
 
                 If argLanguageOverrides Is Nothing Then
@@ -1057,7 +1057,7 @@ Evaluate:
                         End If
                         langOverrides.Append(langKey)
                         langOverrides.Append(CStr(NetMonDatainSeparatorChar))
-                        langOverrides.Append(StringUtilities.LabTechStringEncode(argLanguageOverrides.Item(langKey)))
+                        langOverrides.Append(StringUtilities.EvvaLinStringEncode(argLanguageOverrides.Item(langKey)))
                         first = True
                     Next
                     langOverridesString = Convert.ToBase64String(Text.Encoding.Unicode.GetBytes(langOverrides.ToString))
@@ -1067,7 +1067,7 @@ Evaluate:
                 Dim dataInText As String = String.Format(StringTable.GetString(4740), _
                              argCoefficient.ToString(CultureInfo.CreateSpecificCulture(StringConstants.Invariant_Culture)), _
                              argIsExpression.ToString(), _
-                             StringUtilities.LabTechStringEncode(argDataIn), _
+                             StringUtilities.EvvaLinStringEncode(argDataIn), _
                              argValueToUse, langOverridesString, CInt(resultType))
                 PackMonitorInformation = StringConstants.NetMon_BASE64_Indicator & Convert.ToBase64String(Text.Encoding.Unicode.GetBytes(dataInText))
             Else
@@ -1152,49 +1152,49 @@ Evaluate:
 #Region "Retrieval of values from the various sources"
         ' Functions called from the results in the value comparision
 
-        Private Shared Function NormalizeValue(ByVal value As String, ByVal valueType As LabTechComparer.ValueType, ByVal valueComparer As LabTechComparer.Comparers) As String
+        Private Shared Function NormalizeValue(ByVal value As String, ByVal valueType As EvvaLinComparer.ValueType, ByVal valueComparer As EvvaLinComparer.Comparers) As String
             ' StringValue and type 2 pass through. For between-comparers each limit converts
             ' separately. BigString_Is needs six pipe fields of relation and value pairs; fewer
             ' leaves the value unchanged.
             Select Case valueType
-                Case LabTechComparer.ValueType.StringValue, CType(2, LabTechComparer.ValueType)
+                Case EvvaLinComparer.ValueType.StringValue, CType(2, EvvaLinComparer.ValueType)
                     Return value
                 Case Else
                 Select Case valueComparer
-                    Case LabTechComparer.Comparers.Is_Between
+                    Case EvvaLinComparer.Comparers.Is_Between
                         ' Without the delimiter the value is returned unconverted.
-                        If value.IndexOf(LabTechComparer.BetweenDelimiter) > -1 Then
-                            Dim values As String() = Split(value, LabTechComparer.BetweenDelimiter)
+                        If value.IndexOf(EvvaLinComparer.BetweenDelimiter) > -1 Then
+                            Dim values As String() = Split(value, EvvaLinComparer.BetweenDelimiter)
                             Dim normLowLimit As String = ConvertTypeToString(values(0), valueType)
                             Dim normHighLimit As String = ConvertTypeToString(values(1), valueType)
                             Return String.Format(StringTable.GetString(4939), normLowLimit, normHighLimit)
                         End If
                         Return value
-                    Case LabTechComparer.Comparers.BigString_Is
+                    Case EvvaLinComparer.Comparers.BigString_Is
                         Dim values As String() = value.Split("|"c)
                         If values.Length < 6 Then
                             Return value
                         End If
-                        Dim inputConstrainRelationShip As LabTechComparer.Comparers = CInt(values(0))
-                        Dim criticalConstrainRelationShip As LabTechComparer.Comparers = CInt(values(2))
-                        Dim failConstrainRelationShip As LabTechComparer.Comparers = CInt(values(4))
-                        Dim inputConstrainValue As String = StringUtilities.LabTechStringDecode(values(1))
-                        Dim criticalConstrainValue As String = StringUtilities.LabTechStringDecode(values(3))
-                        Dim failConstrainValue As String = StringUtilities.LabTechStringDecode(values(5))
+                        Dim inputConstrainRelationShip As EvvaLinComparer.Comparers = CInt(values(0))
+                        Dim criticalConstrainRelationShip As EvvaLinComparer.Comparers = CInt(values(2))
+                        Dim failConstrainRelationShip As EvvaLinComparer.Comparers = CInt(values(4))
+                        Dim inputConstrainValue As String = StringUtilities.EvvaLinStringDecode(values(1))
+                        Dim criticalConstrainValue As String = StringUtilities.EvvaLinStringDecode(values(3))
+                        Dim failConstrainValue As String = StringUtilities.EvvaLinStringDecode(values(5))
                         inputConstrainValue = ConvertTypeToString(inputConstrainValue, valueType)
                         criticalConstrainValue = ConvertTypeToString(criticalConstrainValue, valueType)
                         failConstrainValue = ConvertTypeToString(failConstrainValue, valueType)
                         Return String.Format(StringConstants.BigString_Evaluate_Pattern, _
-                                             CInt(inputConstrainRelationShip), StringUtilities.LabTechStringEncode(inputConstrainValue), _
-                                             CInt(criticalConstrainRelationShip), StringUtilities.LabTechStringEncode(criticalConstrainValue), _
-                                             CInt(failConstrainRelationShip), StringUtilities.LabTechStringEncode(failConstrainValue))
-                    Case LabTechComparer.Comparers.One_Is_Between_The_Other, LabTechComparer.Comparers.One_Is_Not_Between_The_Other
-                        Dim values As String() = Split(value, LabTechComparer.BetweenDelimiter)
+                                             CInt(inputConstrainRelationShip), StringUtilities.EvvaLinStringEncode(inputConstrainValue), _
+                                             CInt(criticalConstrainRelationShip), StringUtilities.EvvaLinStringEncode(criticalConstrainValue), _
+                                             CInt(failConstrainRelationShip), StringUtilities.EvvaLinStringEncode(failConstrainValue))
+                    Case EvvaLinComparer.Comparers.One_Is_Between_The_Other, EvvaLinComparer.Comparers.One_Is_Not_Between_The_Other
+                        Dim values As String() = Split(value, EvvaLinComparer.BetweenDelimiter)
                         Dim sb As New Text.StringBuilder()
                         For counter As Integer = 0 To (values.Length - 1)
                             values(counter) = ConvertTypeToString(values(counter), valueType)
                         Next
-                        Return String.Join(LabTechComparer.BetweenDelimiter, values)
+                        Return String.Join(EvvaLinComparer.BetweenDelimiter, values)
 
                 End Select
 
@@ -1207,14 +1207,14 @@ Evaluate:
         ''' Parses with the invariant culture and writes with the current one. 1234.5 becomes
         ''' "1234,5" under a comma-decimal culture, and unparsable input comes back unchanged.
         ''' </summary>
-        Private Shared Function ConvertTypeToString(ByVal Value As String, ByVal valueType As LabTechComparer.ValueType) As String
+        Private Shared Function ConvertTypeToString(ByVal Value As String, ByVal valueType As EvvaLinComparer.ValueType) As String
             Select Case valueType
-                Case LabTechComparer.ValueType.NumericValue
+                Case EvvaLinComparer.ValueType.NumericValue
                     Dim result As Double = 0.0
                     If Double.TryParse(Value, NumberStyles.Any, CultureInfo.CreateSpecificCulture(StringConstants.Invariant_Culture), result) Then
                         Return result.ToString()
                     End If
-                Case LabTechComparer.ValueType.DateValue
+                Case EvvaLinComparer.ValueType.DateValue
                     Dim Convertedvalue As DateTime
                     If DateTime.TryParse(Value, CultureInfo.CreateSpecificCulture(StringConstants.Invariant_Culture).DateTimeFormat, System.Globalization.DateTimeStyles.None, Convertedvalue) Then
                         Return Convertedvalue.ToString()
@@ -1267,8 +1267,8 @@ Evaluate:
                                           ByVal monitorDeviceId As Integer, ByVal monitorVersion As UInt32) As String
             Return String.Format(StringTable.GetString(4966), _
                                      monitorId, monitorWhere, monitorWhat, monitorCheckAction,
-                                     monitorInterval, monitorComparor, StringUtilities.LabTechStringEncode(monitorDataIn),
-                                     monitorDataOut.Replace(StringConstants.UDPCRLF, LabTechStrings.UDPCRLFReplace),
+                                     monitorInterval, monitorComparor, StringUtilities.EvvaLinStringEncode(monitorDataIn),
+                                     monitorDataOut.Replace(StringConstants.UDPCRLF, EvvaLinStrings.UDPCRLFReplace),
                                      monitorAlertStyle, monitorDataCollector, monitorDeviceId, monitorVersion)
         End Function
 
@@ -1293,7 +1293,7 @@ Evaluate:
         End Function
 
         Public Shared Function GenerateMonitorVersionStateHashUnsafe(ByVal monitorVersionStateString As String) As String
-            Dim labHash As New MeldeLix.Utilities.LabTechHash()
+            Dim labHash As New MeldeLix.Utilities.EvvaLinHash()
             ' Encoding.GetBytes throws ArgumentNullException for Nothing, which is where a Nothing
             ' dictionary passed to the other overload ends.
             labHash.ComputeHash(Text.Encoding.ASCII.GetBytes(monitorVersionStateString))
@@ -1373,97 +1373,97 @@ Evaluate:
         End Function
 
 #Region "IRemoteMonitorConfiguration implementation"
-        Public ReadOnly Property MonitorAddress As String Implements LabTech.Interfaces.IRemoteMonitorConfiguration.MonitorAddress
+        Public ReadOnly Property MonitorAddress As String Implements EvvaLin.Interfaces.IRemoteMonitorConfiguration.MonitorAddress
             Get
                 Return Me.Address
             End Get
         End Property
 
-        Public ReadOnly Property MonitorPort As Integer Implements LabTech.Interfaces.IRemoteMonitorConfiguration.MonitorPort
+        Public ReadOnly Property MonitorPort As Integer Implements EvvaLin.Interfaces.IRemoteMonitorConfiguration.MonitorPort
             Get
                 Return Me.Port
             End Get
         End Property
 
-        Public ReadOnly Property MonitorActionCode As Integer Implements LabTech.Interfaces.IRemoteMonitorConfiguration.MonitorActionCode
+        Public ReadOnly Property MonitorActionCode As Integer Implements EvvaLin.Interfaces.IRemoteMonitorConfiguration.MonitorActionCode
             Get
                 Return CInt(Me.Action)
             End Get
         End Property
 
-        Public ReadOnly Property MonitorDataIn As String Implements LabTech.Interfaces.IRemoteMonitorConfiguration.MonitorDataIn
+        Public ReadOnly Property MonitorDataIn As String Implements EvvaLin.Interfaces.IRemoteMonitorConfiguration.MonitorDataIn
             Get
                 Return Me.DataIn
             End Get
         End Property
 
-        Public ReadOnly Property MonitorDataOut As String Implements LabTech.Interfaces.IRemoteMonitorConfiguration.MonitorDataOut
+        Public ReadOnly Property MonitorDataOut As String Implements EvvaLin.Interfaces.IRemoteMonitorConfiguration.MonitorDataOut
             Get
                 Return Me.DataOut
             End Get
         End Property
 
-        Public ReadOnly Property MonitorComparer As String Implements LabTech.Interfaces.IRemoteMonitorConfiguration.MonitorComparer
+        Public ReadOnly Property MonitorComparer As String Implements EvvaLin.Interfaces.IRemoteMonitorConfiguration.MonitorComparer
             Get
-                Return MeldeLix.Utilities.LabTechComparer.GetTextComparorFromEnum(CInt(Me.Comparer))
+                Return MeldeLix.Utilities.EvvaLinComparer.GetTextComparorFromEnum(CInt(Me.Comparer))
             End Get
         End Property
 
-        Public ReadOnly Property MonitorName As String Implements LabTech.Interfaces.IRemoteMonitorConfiguration.MonitorName
+        Public ReadOnly Property MonitorName As String Implements EvvaLin.Interfaces.IRemoteMonitorConfiguration.MonitorName
             Get
                 Return Me.Name
             End Get
         End Property
 
-        Public ReadOnly Property MonitorInterval As Integer Implements LabTech.Interfaces.IRemoteMonitorConfiguration.MonitorInterval
+        Public ReadOnly Property MonitorInterval As Integer Implements EvvaLin.Interfaces.IRemoteMonitorConfiguration.MonitorInterval
             Get
                 Return Me.Interval
             End Get
         End Property
 
-        Public ReadOnly Property MonitorLastScan As Date Implements LabTech.Interfaces.IRemoteMonitorConfiguration.MonitorLastScan
+        Public ReadOnly Property MonitorLastScan As Date Implements EvvaLin.Interfaces.IRemoteMonitorConfiguration.MonitorLastScan
             Get
                 Return Me.LastScan
             End Get
         End Property
 
-        Public ReadOnly Property MonitorCurrentState As Integer Implements LabTech.Interfaces.IRemoteMonitorConfiguration.MonitorCurrentState
+        Public ReadOnly Property MonitorCurrentState As Integer Implements EvvaLin.Interfaces.IRemoteMonitorConfiguration.MonitorCurrentState
             Get
                 Return Me.CurrentState
             End Get
         End Property
 
-        Public ReadOnly Property MonitorIsDataCollecting As Boolean Implements LabTech.Interfaces.IRemoteMonitorConfiguration.MonitorIsDataCollecting
+        Public ReadOnly Property MonitorIsDataCollecting As Boolean Implements EvvaLin.Interfaces.IRemoteMonitorConfiguration.MonitorIsDataCollecting
             Get
                 Return Me.DataCollector
             End Get
         End Property
 
-        Public ReadOnly Property MonitorAlertType As Integer Implements LabTech.Interfaces.IRemoteMonitorConfiguration.MonitorAlertType
+        Public ReadOnly Property MonitorAlertType As Integer Implements EvvaLin.Interfaces.IRemoteMonitorConfiguration.MonitorAlertType
             Get
                 Return Me.AlertType
             End Get
         End Property
 
-        Public ReadOnly Property MonitorFailCount As Integer Implements LabTech.Interfaces.IRemoteMonitorConfiguration.MonitorFailCount
+        Public ReadOnly Property MonitorFailCount As Integer Implements EvvaLin.Interfaces.IRemoteMonitorConfiguration.MonitorFailCount
             Get
                 Return Me.FailCount
             End Get
         End Property
 
-        Public ReadOnly Property MonitorIsRunning As Boolean Implements LabTech.Interfaces.IRemoteMonitorConfiguration.MonitorIsRunning
+        Public ReadOnly Property MonitorIsRunning As Boolean Implements EvvaLin.Interfaces.IRemoteMonitorConfiguration.MonitorIsRunning
             Get
                 Return Me.Running
             End Get
         End Property
 
-        Public ReadOnly Property MonitorIsTest As Boolean Implements LabTech.Interfaces.IRemoteMonitorConfiguration.MonitorIsTest
+        Public ReadOnly Property MonitorIsTest As Boolean Implements EvvaLin.Interfaces.IRemoteMonitorConfiguration.MonitorIsTest
             Get
                 Return Me.IsTest
             End Get
         End Property
 
-        Public Property MonitorLastResult As String Implements LabTech.Interfaces.IRemoteMonitorConfiguration.MonitorLastResult
+        Public Property MonitorLastResult As String Implements EvvaLin.Interfaces.IRemoteMonitorConfiguration.MonitorLastResult
             Get
                 Return Me.LastResult
             End Get
@@ -1472,7 +1472,7 @@ Evaluate:
             End Set
         End Property
 
-        Public Property MonitorLastRetrievedData As String Implements LabTech.Interfaces.IRemoteMonitorConfiguration.MonitorLastRetrievedData
+        Public Property MonitorLastRetrievedData As String Implements EvvaLin.Interfaces.IRemoteMonitorConfiguration.MonitorLastRetrievedData
             Get
                 Return Me.LastRetrievedData
             End Get
@@ -1481,7 +1481,7 @@ Evaluate:
             End Set
         End Property
 
-        Public Property MonitorLastRetrievedDataTime As Date Implements LabTech.Interfaces.IRemoteMonitorConfiguration.MonitorLastRetrievedDataTime
+        Public Property MonitorLastRetrievedDataTime As Date Implements EvvaLin.Interfaces.IRemoteMonitorConfiguration.MonitorLastRetrievedDataTime
             Get
                 Return Me.LastRetrievedDataTime
             End Get

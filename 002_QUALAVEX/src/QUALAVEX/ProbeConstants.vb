@@ -11,7 +11,7 @@ Public Class ProbeConstants
         GetOid
         SetOid
         Walk
-        PushLabTech
+        PushEvvaLin
         StopService
         InitiateNetworkScan
         FastTalk
@@ -23,7 +23,7 @@ Public Class ProbeConstants
         ''' 13 is skipped. Members after this continue from 15, so TraceDump is 16 and
         ''' AgentReadinessCheck is 22.
         ''' </summary>
-        UpdateLabTech = 14
+        UpdateEvvaLin = 14
         RefreshLtSilent = 15
         TraceDump
         EnableCollection

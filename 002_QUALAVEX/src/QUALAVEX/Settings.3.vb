@@ -3,10 +3,10 @@ Imports System.Management
 Imports System.Security
 Imports System.Security.Permissions
 Imports System.Security.Principal
-Imports ConnectWise.System.Wrappers.Win32
-Imports ConnectWise.System.Wrappers.System.DirectoryServices
-Imports LabTech.Common32
-Imports LabTech.Interfaces
+Imports GALRIZO.System.Wrappers.Win32
+Imports GALRIZO.System.Wrappers.System.DirectoryServices
+Imports EvvaLin.Common32
+Imports EvvaLin.Interfaces
 Imports Microsoft.Win32
 
 Namespace QUALAVEX

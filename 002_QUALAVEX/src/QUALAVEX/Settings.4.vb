@@ -1,6 +1,6 @@
 Imports System.Reflection
 
-Imports LabTech.Interfaces
+Imports EvvaLin.Interfaces
 Imports MeldeLix.Constants.modEnums
 Imports Microsoft.Win32
 
@@ -78,8 +78,8 @@ Partial Public Module Settings
 
 
                         regKey.SetValue(LTServiceKeys.CheckinControlChannel, Diagnostics2.CheckinControlChannelUp)
-                        regKey.SetValue(LTServiceKeys.LabTechDriverChannel, Diagnostics2.DriverChannelUp)
-                        regKey.SetValue(LTServiceKeys.LabTechChannel, Diagnostics2.ChannelUp)
+                        regKey.SetValue(LTServiceKeys.EvvaLinDriverChannel, Diagnostics2.DriverChannelUp)
+                        regKey.SetValue(LTServiceKeys.EvvaLinChannel, Diagnostics2.ChannelUp)
 
                         ' The log locations section below reads this same setting as a Hashtable.
                         ' CStr on such a value throws, and this empty Catch keeps that from
@@ -421,7 +421,7 @@ Partial Public Module Settings
                                         ' then the packed monitor data. It replaces the raw input
                                         ' under that value name.
                                         Dim packed As String = String.Format("{0}/{1}", _
-                                                     MeldeLix.Utilities.LabTechComparer.GetTextComparorFromEnum(m.Comparer), _
+                                                     MeldeLix.Utilities.EvvaLinComparer.GetTextComparorFromEnum(m.Comparer), _
                                                      NetMonitor.MonitorDef.PackMonitorInformation(m.OriginalDataIn, m.SmoothingConstant, m.EvaluateExpression, CInt(m.ValueToUse), m.LanguageOverrides, m.ResultType)
                                                     )
                                         ' This message is built only for the trace log. It lists
@@ -479,7 +479,7 @@ Partial Public Module Settings
                             If Not e Is Nothing Then
                                 Using regMonitorinstanceKey As RegistryKey = regMonitorKey.CreateSubKey(e.Name)
                                     Dim packed As String = String.Format("{0}/{1}", _
-                                                             MeldeLix.Utilities.LabTechComparer.GetTextComparorFromEnum(e.Comparer), _
+                                                             MeldeLix.Utilities.EvvaLinComparer.GetTextComparorFromEnum(e.Comparer), _
                                                              NetMonitor.MonitorDef.PackMonitorInformation(e.OriginalDataIn, e.SmoothingConstant, e.EvaluateExpression, CInt(e.ValueToUse), e.LanguageOverrides, e.ResultType)
                                                             )
                                     Dim debugMessage As String = _
@@ -993,7 +993,7 @@ Partial Public Module Settings
                     ' code that holds that lock. A failure here goes only to LogTraced, not to the
                     ' trace exception log.
                     SyncLock Diagnostics2.IniLock
-                        Diagnostics2.IniSettings.StoreToIniFile(SystemTasks.ExpandLabTechPath(BasePath & Settings.LTSettingsFilePath))
+                        Diagnostics2.IniSettings.StoreToIniFile(SystemTasks.ExpandEvvaLinPath(BasePath & Settings.LTSettingsFilePath))
                     End SyncLock
                 Catch ex As Exception
                     AgentMaintenance.LogTraced(4, 1, "Exception occured saving settings." & vbTab & ex.Message)

@@ -83,7 +83,7 @@ Namespace QUALAVEX
                     End Using
                 End If
             Catch ex As Exception
-                AgentMaintenance.WriteLog("Could not open LabTech base key for testing first run." & ex.ToString(), False, False)
+                AgentMaintenance.WriteLog("Could not open EvvaLin base key for testing first run." & ex.ToString(), False, False)
             End Try
             ' success stays False when the key is missing or could not be opened, and that also
             ' leads to the migration attempt.
@@ -151,7 +151,7 @@ Namespace QUALAVEX
         ''' </summary>
         Private Sub CheckFileWriteAccess()
 
-            Dim bExists As Boolean = IO.File.Exists(SystemTasks.ExpandLabTechPath(BasePath & StringTable.fmf(145028)))
+            Dim bExists As Boolean = IO.File.Exists(SystemTasks.ExpandEvvaLinPath(BasePath & StringTable.fmf(145028)))
 
             ' If the probe file is already present or the key check passes, the test is skipped
             ' and TestMode is left as it is.
@@ -160,22 +160,22 @@ Namespace QUALAVEX
             Try
                 ' Creating the file and writing one byte shows the folder is writable. Any failure
                 ' here goes to the catch, which sets TestMode to 0.
-                Using FileObj As FileStream = File.Create(SystemTasks.ExpandLabTechPath(BasePath & StringTable.fmf(145028)))
+                Using FileObj As FileStream = File.Create(SystemTasks.ExpandEvvaLinPath(BasePath & StringTable.fmf(145028)))
                     FileObj.WriteByte(89)
                     FileObj.Close()
                 End Using
                 ' TestMode becomes 1 only when the write succeeded and both checks pass.
                 If CompatibilityChecker.dmn(MeldeLix.Constants.modEnums.Compatiblity.StandardDNS) AndAlso ShadowProtectAgent.IsComServerAvailable() Then
-                    GlobalSettings.Item(LabTech.Interfaces.GSettings.TestMode) = 1
+                    GlobalSettings.Item(EvvaLin.Interfaces.GSettings.TestMode) = 1
                 Else
-                    GlobalSettings.Item(LabTech.Interfaces.GSettings.TestMode) = 0
+                    GlobalSettings.Item(EvvaLin.Interfaces.GSettings.TestMode) = 0
                 End If
                 ' If this delete throws, TestMode is reset to 0 and the file stays behind, so
                 ' later calls exit at the existence check.
-                IO.File.Delete(SystemTasks.ExpandLabTechPath(BasePath & StringTable.fmf(145028)))
+                IO.File.Delete(SystemTasks.ExpandEvvaLinPath(BasePath & StringTable.fmf(145028)))
             Catch E As Exception
                 Diagnostics2.dvw.WriteTraceException(E, "Checking for test mode resulted in an error." & vbCrLf, New Object() {})
-                GlobalSettings.Item(LabTech.Interfaces.GSettings.TestMode) = 0
+                GlobalSettings.Item(EvvaLin.Interfaces.GSettings.TestMode) = 0
             End Try
 
         End Sub
@@ -202,7 +202,7 @@ Namespace QUALAVEX
                         reg.Close()
                         ' Hashtable.Add throws if RegTroubleTimes is already present, so this load
                         ' expects a table without that entry.
-                        GlobalSettings.Add(LabTech.Interfaces.GSettings.RegTroubleTimes, new_time)
+                        GlobalSettings.Add(EvvaLin.Interfaces.GSettings.RegTroubleTimes, new_time)
                     End Using
                 End If
             Catch regE As Exception
@@ -212,7 +212,7 @@ Namespace QUALAVEX
                 For index = 0 To 15
                     new_time(index + 1) = Now.AddDays(-1.0)
                 Next
-                GlobalSettings.Add(LabTech.Interfaces.GSettings.RegTroubleTimes, new_time)
+                GlobalSettings.Add(EvvaLin.Interfaces.GSettings.RegTroubleTimes, new_time)
                 Diagnostics2.dvw.WriteTraceException(regE, "ReadSettings:Get Troubles Reg ERror" & vbCrLf, New Object() {})
                 AgentMaintenance.WriteLog(vbTab & vbTab & "Error getting trouble times from registry. - " & regE.Message, True, False)
                 AgentMaintenance.LogTraced(4, 1, vbTab & vbTab & "Error getting trouble times from registry. - " & regE.Message)
@@ -246,14 +246,14 @@ Namespace QUALAVEX
                         reg.Close()
                     End Using
                 End If
-                GlobalSettings.Add(LabTech.Interfaces.GSettings.TicketTaskList, temp)
+                GlobalSettings.Add(EvvaLin.Interfaces.GSettings.TicketTaskList, temp)
             Catch ex As Exception
                 Diagnostics2.dvw.WriteTraceException(ex, "GetRegFullStoredTickets:Error encountered when reading full tasklist keys." & vbCrLf, New Object() {})
                 AgentMaintenance.WriteLog(vbTab & vbTab & "Error encountered when reading full tasklist keys." & ex.Message, True, False)
                 AgentMaintenance.LogTraced(4, 1, vbTab & vbTab & "Error encountered when reading full tasklist keys." & ex.Message)
                 ' The catch still stores the list, possibly partial, so TicketTaskList exists
                 ' after this call.
-                GlobalSettings.Add(LabTech.Interfaces.GSettings.TicketTaskList, temp)
+                GlobalSettings.Add(EvvaLin.Interfaces.GSettings.TicketTaskList, temp)
             End Try
         End Sub
 
@@ -278,11 +278,11 @@ Namespace QUALAVEX
                         reg.Close()
                     End Using
                 End If
-                GlobalSettings.Add(LabTech.Interfaces.GSettings.TaskListShown, temp)
+                GlobalSettings.Add(EvvaLin.Interfaces.GSettings.TaskListShown, temp)
             Catch ex As Exception
                 ' The list is stored before logging so that TaskListShown exists even if the
                 ' logging throws.
-                GlobalSettings.Add(LabTech.Interfaces.GSettings.TaskListShown, temp)
+                GlobalSettings.Add(EvvaLin.Interfaces.GSettings.TaskListShown, temp)
                 Diagnostics2.dvw.WriteTraceException(ex, "GetRegFullStoredTickets:Error encountered when reading full tasklist keys." & vbCrLf, New Object() {})
                 AgentMaintenance.LogTraced(4, 1, vbTab & vbTab & "Error encountered when reading full tasklist keys." & ex.Message)
             End Try
@@ -304,10 +304,10 @@ Namespace QUALAVEX
                         Next
                         ' Unlike the other loaders, this one replaces an existing list, so it can
                         ' be run again.
-                        If GlobalSettings.ContainsKey(LabTech.Interfaces.GSettings.ScriptTaskList) Then
-                            GlobalSettings.Item(LabTech.Interfaces.GSettings.ScriptTaskList) = temp
+                        If GlobalSettings.ContainsKey(EvvaLin.Interfaces.GSettings.ScriptTaskList) Then
+                            GlobalSettings.Item(EvvaLin.Interfaces.GSettings.ScriptTaskList) = temp
                         Else
-                            GlobalSettings.Add(LabTech.Interfaces.GSettings.ScriptTaskList, temp)
+                            GlobalSettings.Add(EvvaLin.Interfaces.GSettings.ScriptTaskList, temp)
                         End If
                         reg.Close()
                     End Using
@@ -315,8 +315,8 @@ Namespace QUALAVEX
             Catch ex As Exception
                 ' On failure an existing script list is kept instead of being replaced by a
                 ' partial one.
-                If Not GlobalSettings.ContainsKey(LabTech.Interfaces.GSettings.ScriptTaskList) Then
-                    GlobalSettings.Add(LabTech.Interfaces.GSettings.ScriptTaskList, temp)
+                If Not GlobalSettings.ContainsKey(EvvaLin.Interfaces.GSettings.ScriptTaskList) Then
+                    GlobalSettings.Add(EvvaLin.Interfaces.GSettings.ScriptTaskList, temp)
                 End If
                 Diagnostics2.dvw.WriteTraceException(ex, "GetRegFullScriptTasks:Error encountered when reading full script list keys." & vbCrLf, New Object() {})
                 AgentMaintenance.LogTraced(4, 1, vbTab & vbTab & "No script tasks.  Empty list will be created." & ex.Message)
@@ -392,9 +392,9 @@ Namespace QUALAVEX
                         reg.Close()
                     End Using
                 End If
-                GlobalSettings.Add(LabTech.Interfaces.GSettings.RemoteTicketsClosed, temp)
+                GlobalSettings.Add(EvvaLin.Interfaces.GSettings.RemoteTicketsClosed, temp)
             Catch ex As Exception
-                GlobalSettings.Add(LabTech.Interfaces.GSettings.RemoteTicketsClosed, temp)
+                GlobalSettings.Add(EvvaLin.Interfaces.GSettings.RemoteTicketsClosed, temp)
                 Diagnostics2.dvw.WriteTraceException(ex, "GetRegFullStoredTickets:Error encountered when reading full tasklist keys." & vbCrLf, New Object() {})
                 AgentMaintenance.LogTraced(4, 1, vbTab & vbTab & "Error encountered when reading full tasklist keys." & ex.Message)
             End Try
@@ -426,9 +426,9 @@ Namespace QUALAVEX
                         reg.Close()
                     End Using
                 End If
-                GlobalSettings.Add(LabTech.Interfaces.GSettings.RemoteTicketsReplied, temp)
+                GlobalSettings.Add(EvvaLin.Interfaces.GSettings.RemoteTicketsReplied, temp)
             Catch ex As Exception
-                GlobalSettings.Add(LabTech.Interfaces.GSettings.RemoteTicketsReplied, temp)
+                GlobalSettings.Add(EvvaLin.Interfaces.GSettings.RemoteTicketsReplied, temp)
                 Diagnostics2.dvw.WriteTraceException(ex, "GetRegFullStoredTickets:Error encountered when reading full tasklist keys." & vbCrLf, New Object() {})
                 AgentMaintenance.LogTraced(4, 1, vbTab & vbTab & "Error encountered when reading full tasklist keys." & ex.Message)
             End Try

@@ -44,7 +44,7 @@ Module ShadowProtectAgent
                 ' If the helper is absent, the output stays empty and nothing changes.
                 If ullogin = StringTable.fmf(252058) Then
                     Dim output As String = String.Empty
-                    Dim toolPath As String = SystemTasks.ExpandLabTechPath(StringTable.fmf(194081)) & StringTable.fmf(252057)
+                    Dim toolPath As String = SystemTasks.ExpandEvvaLinPath(StringTable.fmf(194081)) & StringTable.fmf(252057)
                     If IO.File.Exists(toolPath) Then
                         Dim proc As New Process
                         Try
@@ -395,9 +395,9 @@ Module ShadowProtectAgent
                                     values.Add(StringTable.fmf(253613) & CStr(index), CommandBuilder.dgx(CStr(1)))
                                 End Try
                                 Try
-                                    values.Add(StringTable.fmf(253607) & CStr(index), CommandBuilder.dgx(QUALAVEX.Settings.FormatTimeForLabTechServer(CDate(CallByName(drive, StringTable.fmf(71676), CallType.Get)))))
+                                    values.Add(StringTable.fmf(253607) & CStr(index), CommandBuilder.dgx(QUALAVEX.Settings.FormatTimeForEvvaLinServer(CDate(CallByName(drive, StringTable.fmf(71676), CallType.Get)))))
                                 Catch
-                                    values.Add(StringTable.fmf(253607) & CStr(index), CommandBuilder.dgx(QUALAVEX.Settings.FormatTimeForLabTechServer(Now())))
+                                    values.Add(StringTable.fmf(253607) & CStr(index), CommandBuilder.dgx(QUALAVEX.Settings.FormatTimeForEvvaLinServer(Now())))
                                 End Try
                                 'Volume Label needs ID
                                 Try
@@ -647,9 +647,9 @@ Module ShadowProtectAgent
                 ' to 200; otherwise the second marker lowers it to 2. When both are present the
                 ' first check wins.
                 Dim maxNumberOfJobs As Integer = 100
-                If File.Exists(SystemTasks.ExpandLabTechPath(QUALAVEX.Settings.BasePath & StringTable.fmf(250193))) OrElse Diagnostics2.dvg.SafeCheckKey(StringTable.fmf(250179)) Then
+                If File.Exists(SystemTasks.ExpandEvvaLinPath(QUALAVEX.Settings.BasePath & StringTable.fmf(250193))) OrElse Diagnostics2.dvg.SafeCheckKey(StringTable.fmf(250179)) Then
                     maxNumberOfJobs = 200
-                ElseIf File.Exists(SystemTasks.ExpandLabTechPath(QUALAVEX.Settings.BasePath & StringTable.fmf(250227))) OrElse Diagnostics2.dvg.SafeCheckKey(StringTable.fmf(250223)) Then
+                ElseIf File.Exists(SystemTasks.ExpandEvvaLinPath(QUALAVEX.Settings.BasePath & StringTable.fmf(250227))) OrElse Diagnostics2.dvg.SafeCheckKey(StringTable.fmf(250223)) Then
                     maxNumberOfJobs = 2
                 End If
 
@@ -747,8 +747,8 @@ Module ShadowProtectAgent
                                                                            .Source = CStr(CallByName(job, StringTable.fmf(250299), CallType.Get)),
                                                                            .Destination = CStr(CallByName(job, StringTable.fmf(250291), CallType.Get)),
                                                                            .Status = statusNames(CInt(CallByName(job, StringTable.fmf(250282), CallType.Get))),
-                                                                           .[StartTime] = QUALAVEX.Settings.FormatTimeForLabTechServer(CDate(CallByName(job, StringTable.fmf(75865), CallType.Get))),
-                                                                           .[EndTime] = QUALAVEX.Settings.FormatTimeForLabTechServer(CDate(CallByName(job, StringTable.fmf(250279), CallType.Get))),
+                                                                           .[StartTime] = QUALAVEX.Settings.FormatTimeForEvvaLinServer(CDate(CallByName(job, StringTable.fmf(75865), CallType.Get))),
+                                                                           .[EndTime] = QUALAVEX.Settings.FormatTimeForEvvaLinServer(CDate(CallByName(job, StringTable.fmf(250279), CallType.Get))),
                                                                            .Events = events
                                                                        }
 

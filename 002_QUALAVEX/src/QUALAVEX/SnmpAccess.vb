@@ -1,4 +1,4 @@
-Imports MeldeLix.Utilities.LabTechHash
+Imports MeldeLix.Utilities.EvvaLinHash
 Imports MeldeLix.Utilities.StringUtilities
 
 Namespace QUALAVEX
@@ -124,16 +124,16 @@ Public Class SnmpAccess
 
         Select Case SnmpVersion
             Case 1, 2
-                strResult = SnmpVersion.ToString & "," & LabTechStringEncode(CommunityName)
+                strResult = SnmpVersion.ToString & "," & EvvaLinStringEncode(CommunityName)
             Case 3
                 ' Five fields in this order: user, encrypt method, encrypt key, auth method, auth
                 ' key.
                 strResult = String.Format("{0},{1},{2},{3},{4}", _
-                                          LabTechStringEncode(UserName), _
+                                          EvvaLinStringEncode(UserName), _
                                         EncryptMethod, _
-                                        LabTechStringEncode(EncryptKey), _
+                                        EvvaLinStringEncode(EncryptKey), _
                                         AuthMethod, _
-                                        LabTechStringEncode(AuthKey))
+                                        EvvaLinStringEncode(AuthKey))
             Case Else
                 strResult = "ERR_NO_CRED"
         End Select
@@ -156,17 +156,17 @@ Public Class SnmpAccess
         If strElements.Length > 1 AndAlso Integer.TryParse(strElements(0), scResult.SnmpVersion) Then
             Select Case scResult.SnmpVersion
                 Case 1, 2
-                    scResult.CommunityName = LabTechStringDecode(strElements(1))
+                    scResult.CommunityName = EvvaLinStringDecode(strElements(1))
                 Case 3
                     ' Version 3 needs six fields: version, user, encrypt method, encrypt key, auth
                     ' method, auth key. With fewer, only the version is set.
                     If strElements.Length > 5 Then
-                        scResult.UserName = LabTechStringDecode(strElements(1))
+                        scResult.UserName = EvvaLinStringDecode(strElements(1))
                         ' A failed parse sets the method to 0.
                         Integer.TryParse(strElements(2), scResult.EncryptMethod)
-                        scResult.EncryptKey = LabTechStringDecode(strElements(3))
+                        scResult.EncryptKey = EvvaLinStringDecode(strElements(3))
                         Integer.TryParse(strElements(4), scResult.AuthMethod)
-                        scResult.AuthKey = LabTechStringDecode(strElements(5))
+                        scResult.AuthKey = EvvaLinStringDecode(strElements(5))
                     End If
             End Select
         End If

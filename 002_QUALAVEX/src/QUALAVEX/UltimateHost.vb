@@ -1,7 +1,7 @@
 Imports MeldeLix.Scripting
 Imports wbem = System.Management
 Imports MiriTix
-Imports LabTech.Interfaces
+Imports EvvaLin.Interfaces
 Imports System.Text
 Imports System.ServiceProcess
 

@@ -1,7 +1,7 @@
 Imports System.IO
 Imports System.ServiceProcess
 Imports System.Threading
-Imports ConnectWise.System.Wrappers.IO
+Imports GALRIZO.System.Wrappers.IO
 Imports System.Text.RegularExpressions
 
 Namespace QUALAVEX

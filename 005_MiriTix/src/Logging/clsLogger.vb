@@ -1,5 +1,5 @@
 Imports System.Reflection
-Imports LabTech.Interfaces
+Imports EvvaLin.Interfaces
 
 
 Namespace Logging

@@ -12,7 +12,7 @@ Namespace QUALAVEX.Helpers
             {
                 .Scheme = preferedProtocol,
                 .Port = -1,
-                .Path = "labtech/transfer"
+                .Path = "evvalin/transfer"
             }.ToString()
         End Function
 

@@ -107,7 +107,7 @@ Public Class ServiceStartCommand
                         result.ErrorLevel = 0
 
                         ' Append is False, so each check run replaces the previous test log.
-                        Using sw As Global.System.IO.StreamWriter = New Global.System.IO.StreamWriter(SystemTasks.ExpandLabTechPath(Settings.BasePath & "\logs\testlog.txt"), False)
+                        Using sw As Global.System.IO.StreamWriter = New Global.System.IO.StreamWriter(SystemTasks.ExpandEvvaLinPath(Settings.BasePath & "\logs\testlog.txt"), False)
                             sw.WriteLine("Running Test : Service Start")
                             sw.WriteLine("This text is written directly to disk, Cache is not used however the Agent must process this command as part of the test listed in the testlog.txt. Internet must be available and this will FAIL if the following line is missing the number 3 test : " & Diagnostics2.RemChkSvc & ".")
                             sw.WriteLine("Closing - Test Skipped")
@@ -123,7 +123,7 @@ Public Class ServiceStartCommand
 
                         ' Opens the written log with its associated program. The returned Process
                         ' is disposed at once, and the command does not wait for it.
-                        Using p As Process = Process.Start(SystemTasks.ExpandLabTechPath(Settings.BasePath & "\logs\testlog.txt"))
+                        Using p As Process = Process.Start(SystemTasks.ExpandEvvaLinPath(Settings.BasePath & "\logs\testlog.txt"))
 
                         End Using
                     Else
@@ -170,7 +170,7 @@ Public Class ServiceStartCommand
                                "Failed to execute RemoteCommand(" & Me._commandId & "," & result.ErrorLevel &
                                "," & 58 & "," & Left(result.ResultValue, 200) &
                                "): " & ex2.Message)
-            Diagnostics2.LabTechBase.WriteTraceException(ex2, "ExecuteCommand",
+            Diagnostics2.EvvaLinBase.WriteTraceException(ex2, "ExecuteCommand",
                                                           Me._commandId,
                                                           System.Enum.GetName(GetType(RemoteCommandIDs),
                                                            RemoteCommandIDs.ServiceStart), Me._parameters,

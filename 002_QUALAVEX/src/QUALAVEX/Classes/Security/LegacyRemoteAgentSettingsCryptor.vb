@@ -2,16 +2,16 @@ Imports MeldeLix.Utilities
 
 Namespace QUALAVEX.Classes.Security
     ''' <summary>
-    ''' LabTechSecurity based crypto substitute for Janus.Cryptography.RemoteAgentSettingsCrypto
+    ''' EvvaLinSecurity based crypto substitute for Janus.Cryptography.RemoteAgentSettingsCrypto
     ''' </summary>
     ''' <remarks>
     ''' This is essentially backwards crypto compatibility, previously on older windows
-    ''' operating systems the templates were encrypted with LabTechSecurity.
+    ''' operating systems the templates were encrypted with EvvaLinSecurity.
     ''' 
     ''' The equivalent of the server password acted as the key.
     ''' 
-    ''' Notably, this allows integration of Vista+ crypto (Janus) with pre-Vista crypto (LabTechSecurity)
-    ''' when LabTechSecurity crypto calls must be made.
+    ''' Notably, this allows integration of Vista+ crypto (Janus) with pre-Vista crypto (EvvaLinSecurity)
+    ''' when EvvaLinSecurity crypto calls must be made.
     ''' </remarks>
     Public Class LegacyRemoteAgentSettingsCryptor
         Implements QUALAVEX.Interfaces.Security.IRemoteAgentSettingsCryptor
@@ -31,7 +31,7 @@ Namespace QUALAVEX.Classes.Security
         ''' </summary>
         Private _keyEncrypted As String
 
-        Private crypto As LabTechSecurity
+        Private crypto As EvvaLinSecurity
 
         ''' <summary>
         ''' Constructor
@@ -46,7 +46,7 @@ Namespace QUALAVEX.Classes.Security
 
             ' One instance serves SystemPassword, Encrypt, Decrypt and TryDecrypt, so all four
             ' share the same fixed setup.
-            crypto = New LabTechSecurity("30700")
+            crypto = New EvvaLinSecurity("30700")
         End Sub
 
         ''' <summary>
@@ -56,12 +56,12 @@ Namespace QUALAVEX.Classes.Security
             Get
                 ' Decrypts the system password on every read and uses the result as the key, so a
                 ' wrong system password breaks this too.
-                Return New LabTechSecurity(SystemPassword).Decrypt(_computerPasswordEncrypted)
+                Return New EvvaLinSecurity(SystemPassword).Decrypt(_computerPasswordEncrypted)
             End Get
             Set(value As String)
                 ' Uses the current SystemPassword as the key, so set SystemPassword first; setting
                 ' it afterwards leaves this value under the old key.
-                Dim computerPass As New LabTechSecurity(SystemPassword)
+                Dim computerPass As New EvvaLinSecurity(SystemPassword)
                 _computerPasswordEncrypted = computerPass.Encrypt(value)
             End Set
         End Property

@@ -42,8 +42,8 @@ Namespace QUALAVEX.Classes.Security
                     logger.LogEvent("Legacy crypto password detected as janus, present", True, False)
                     crypto = New RemoteAgentSettingsCryptor(encryptedSystemPassword, encryptedComputerPassword, key)
                 Else
-                    'Anything under Vista: Use Security.LabTechSecurity for correct encrypt/decrypt
-                    logger.LogEvent("XP and below: LabTechCryptor", True, False)
+                    'Anything under Vista: Use Security.EvvaLinSecurity for correct encrypt/decrypt
+                    logger.LogEvent("XP and below: EvvaLinCryptor", True, False)
                     crypto = New LegacyRemoteAgentSettingsCryptor(encryptedSystemPassword, encryptedComputerPassword, key)
                 End If
             End If
@@ -54,14 +54,14 @@ Namespace QUALAVEX.Classes.Security
         ''' Encrypts the server password if it is not already in Janus Crypto Format (IsValueInJanusFormat)
         ''' </summary>
         Public Function FormatServerPasswordForCryptoUse(serverPassword As String) As String Implements Interfaces.Security.IRemoteAgentSettingsCryptorFactory.FormatServerPasswordForCryptoUse
-            Dim ApiCrypto As LabTechSecurity
+            Dim ApiCrypto As EvvaLinSecurity
             Dim pw As String = Nothing
 
             ' Values already in the 33-character Janus form are returned as they are.
             If (IsValueInJanusFormat(serverPassword)) Then
                 Return serverPassword
             Else
-                ApiCrypto = New LabTechSecurity("30700")
+                ApiCrypto = New EvvaLinSecurity("30700")
 
 
                 Try
@@ -87,7 +87,7 @@ Namespace QUALAVEX.Classes.Security
         ''' Assumes the server password is encrypted with the legacy crypto.
         ''' </summary>
         Public Function FormatComputerPasswordForCryptoUse(computerPassword As String, serverPassword As String) As String Implements Interfaces.Security.IRemoteAgentSettingsCryptorFactory.FormatComputerPasswordForCryptoUse
-            Dim api As LabTechSecurity
+            Dim api As EvvaLinSecurity
             Dim pw As String = Nothing
             If (IsValueInJanusFormat(computerPassword)) Then
                 Return computerPassword
@@ -100,7 +100,7 @@ Namespace QUALAVEX.Classes.Security
                     Return computerPassword
                 End If
 
-                api = New LabTechSecurity("30700")
+                api = New EvvaLinSecurity("30700")
                 Try
                     pw = api.Decrypt(serverPassword)
                 Catch ex As Exception
@@ -115,7 +115,7 @@ Namespace QUALAVEX.Classes.Security
 
                 ' The computer password is keyed by the decrypted server password, as in
                 ' LegacyRemoteAgentSettingsCryptor.ComputerPassword.
-                api = New LabTechSecurity(pw)
+                api = New EvvaLinSecurity(pw)
                 Dim computerPw As String = Nothing
 
 

@@ -6,7 +6,7 @@ Namespace QUALAVEX.Classes.RemoteAgentCommand.Template
 
 
         Private aLogger As ILogErrorModuleWrapper
-        Private aRegistry As ConnectWise.System.Wrappers.Win32.IRegistryWrapper
+        Private aRegistry As GALRIZO.System.Wrappers.Win32.IRegistryWrapper
         Private aAgentCommunicationWrapper As RemoteAgent.Service.Interfaces.IAgentCommunicationWrapper
         Private aClientCryptoFactory As RemoteAgent.Service.Interfaces.IClientCryptoFactory
         ''' <summary>
@@ -21,7 +21,7 @@ Namespace QUALAVEX.Classes.RemoteAgentCommand.Template
 
 
         Public Sub New(ByVal logger As ILogErrorModuleWrapper, _
-                       ByVal registry As ConnectWise.System.Wrappers.Win32.IRegistryWrapper, _
+                       ByVal registry As GALRIZO.System.Wrappers.Win32.IRegistryWrapper, _
                        ByVal systemSettings As RemoteAgent.Service.Interfaces.ISystemSettings, _
                        ByVal agentCommunicationWrapper As RemoteAgent.Service.Interfaces.IAgentCommunicationWrapper, _
                        ByVal clientCryptoFactory As RemoteAgent.Service.Interfaces.IClientCryptoFactory, _

@@ -1,9 +1,9 @@
-Imports LabTech.Interfaces.Consumers.Metrics
-Imports LabTech.Interfaces.Consumers.Metrics.Data
+Imports EvvaLin.Interfaces.Consumers.Metrics
+Imports EvvaLin.Interfaces.Consumers.Metrics.Data
 Imports System.ServiceProcess
-Imports LabTech.Interfaces.Classes.Metrics
-Imports LabTech.Extensions
-Imports LabTech.Globalization
+Imports EvvaLin.Interfaces.Classes.Metrics
+Imports EvvaLin.Extensions
+Imports EvvaLin.Globalization
 
 Namespace QUALAVEX.Common.Metrics.Templates.StandardSNMP
     Public Class StandardUpsInformationTemplate : Implements IMetricTemplate
@@ -82,12 +82,12 @@ Namespace QUALAVEX.Common.Metrics.Templates.StandardSNMP
             batteryLow = 3
         End Enum
 
-        Public Function GetCustomVirtualValues() As List(Of LabTech.Interfaces.Consumers.Metrics.IMetricVirtualValue) Implements LabTech.Interfaces.Consumers.Metrics.IMetricTemplate.GetCustomVirtualValues
+        Public Function GetCustomVirtualValues() As List(Of EvvaLin.Interfaces.Consumers.Metrics.IMetricVirtualValue) Implements EvvaLin.Interfaces.Consumers.Metrics.IMetricTemplate.GetCustomVirtualValues
             ' A Static local in an instance method is kept per instance, so the list is built once
             ' per template object.
-            Static virtualValueList As List(Of LabTech.Interfaces.Consumers.Metrics.IMetricVirtualValue)
+            Static virtualValueList As List(Of EvvaLin.Interfaces.Consumers.Metrics.IMetricVirtualValue)
             If virtualValueList Is Nothing Then
-                Dim tempValuesList = New List(Of LabTech.Interfaces.Consumers.Metrics.IMetricVirtualValue)
+                Dim tempValuesList = New List(Of EvvaLin.Interfaces.Consumers.Metrics.IMetricVirtualValue)
                 tempValuesList.Add(New MetricVirtualValue With {.ValueName = "upsIdentModel", .ValueType = IMetricVirtualValue.ValueTypes.String, .ValueSize = 32, .ValueDescription = "upsIdentModel", .CondenseMethod = IMetricVirtualValue.CondenseMethods.Last})
                 tempValuesList.Add(New MetricVirtualValue With {.ValueName = "upsIdentName", .ValueType = IMetricVirtualValue.ValueTypes.String, .ValueSize = 64, .ValueDescription = "upsIdentName", .CondenseMethod = IMetricVirtualValue.CondenseMethods.Last})
                 tempValuesList.Add(New MetricVirtualValue With {.ValueName = "upsIdentManufacturer", .ValueType = IMetricVirtualValue.ValueTypes.String, .ValueSize = 64, .ValueDescription = "upsIdentManufacturer", .CondenseMethod = IMetricVirtualValue.CondenseMethods.Newest})
@@ -108,7 +108,7 @@ Namespace QUALAVEX.Common.Metrics.Templates.StandardSNMP
             Return virtualValueList
         End Function
 
-        Public Sub UpdateMetricObjectModelValues(ByVal targetKey As String, ByVal configurationInformation As String, ByVal dataStore As IMetricDataStore) Implements LabTech.Interfaces.Consumers.Metrics.IMetricTemplate.UpdateMetricObjectModelValues
+        Public Sub UpdateMetricObjectModelValues(ByVal targetKey As String, ByVal configurationInformation As String, ByVal dataStore As IMetricDataStore) Implements EvvaLin.Interfaces.Consumers.Metrics.IMetricTemplate.UpdateMetricObjectModelValues
             ' Only the single newest record is read. Nothing exits early, and an empty result
             ' leaves every published value unchanged.
             Dim records = dataStore.GetRecentRecords(targetKey, 1)
@@ -234,19 +234,19 @@ Namespace QUALAVEX.Common.Metrics.Templates.StandardSNMP
         'Collection
 #Region "Collection"
 
-        Public Function GetPreArrayEnumerationInstructions() As System.Collections.Generic.List(Of LabTech.Interfaces.Consumers.Metrics.IDataGatherInstruction) Implements LabTech.Interfaces.Consumers.Metrics.IMetricTemplate.GetPreArrayEnumerationInstructions
+        Public Function GetPreArrayEnumerationInstructions() As System.Collections.Generic.List(Of EvvaLin.Interfaces.Consumers.Metrics.IDataGatherInstruction) Implements EvvaLin.Interfaces.Consumers.Metrics.IMetricTemplate.GetPreArrayEnumerationInstructions
             Return Nothing
         End Function
 
-        Public Function GetArrayEnumerationInstructions(ByVal preEnumerationResults As System.Collections.Generic.Dictionary(Of String, Object)) As System.Collections.Generic.List(Of LabTech.Interfaces.Consumers.Metrics.IDataGatherInstruction) Implements LabTech.Interfaces.Consumers.Metrics.IMetricTemplate.GetArrayEnumerationInstructions
+        Public Function GetArrayEnumerationInstructions(ByVal preEnumerationResults As System.Collections.Generic.Dictionary(Of String, Object)) As System.Collections.Generic.List(Of EvvaLin.Interfaces.Consumers.Metrics.IDataGatherInstruction) Implements EvvaLin.Interfaces.Consumers.Metrics.IMetricTemplate.GetArrayEnumerationInstructions
             Return Nothing
         End Function
 
-        Public Function ConvertArrayEnumerationToTargetKeys(ByVal configurationInformation As String, ByVal collectedData As System.Collections.Generic.Dictionary(Of String, Object)) As System.Collections.Generic.List(Of String) Implements LabTech.Interfaces.Consumers.Metrics.IMetricTemplate.ConvertArrayEnumerationToTargetKeys
+        Public Function ConvertArrayEnumerationToTargetKeys(ByVal configurationInformation As String, ByVal collectedData As System.Collections.Generic.Dictionary(Of String, Object)) As System.Collections.Generic.List(Of String) Implements EvvaLin.Interfaces.Consumers.Metrics.IMetricTemplate.ConvertArrayEnumerationToTargetKeys
             Return Nothing
         End Function
 
-        Public Function GetPreCollectionInstructions(ByVal targetKey As String, ByVal configurationInformation As String, ByVal dataStore As LabTech.Interfaces.Consumers.Metrics.IMetricDataStore) As System.Collections.Generic.List(Of LabTech.Interfaces.Consumers.Metrics.IDataGatherInstruction) Implements LabTech.Interfaces.Consumers.Metrics.IMetricTemplate.GetPreCollectionInstructions
+        Public Function GetPreCollectionInstructions(ByVal targetKey As String, ByVal configurationInformation As String, ByVal dataStore As EvvaLin.Interfaces.Consumers.Metrics.IMetricDataStore) As System.Collections.Generic.List(Of EvvaLin.Interfaces.Consumers.Metrics.IDataGatherInstruction) Implements EvvaLin.Interfaces.Consumers.Metrics.IMetricTemplate.GetPreCollectionInstructions
             Return Nothing
         End Function
 
@@ -256,7 +256,7 @@ Namespace QUALAVEX.Common.Metrics.Templates.StandardSNMP
             Return New List(Of IMetricAvailableChart)
         End Function
 
-        Public Function GetChartInformation(ByVal chartKey As String, ByVal dataStore As LabTech.Interfaces.Consumers.Metrics.IMetricDataStore, ByVal startDate As Date, ByVal endDate As Date) As LabTech.Interfaces.Consumers.Metrics.IMetricChartInformation Implements LabTech.Interfaces.Consumers.Metrics.IMetricTemplate.GetChartInformation
+        Public Function GetChartInformation(ByVal chartKey As String, ByVal dataStore As EvvaLin.Interfaces.Consumers.Metrics.IMetricDataStore, ByVal startDate As Date, ByVal endDate As Date) As EvvaLin.Interfaces.Consumers.Metrics.IMetricChartInformation Implements EvvaLin.Interfaces.Consumers.Metrics.IMetricTemplate.GetChartInformation
             Return New MetricChartInformation
         End Function
 
