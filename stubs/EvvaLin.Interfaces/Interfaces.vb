@@ -17,8 +17,6 @@ Namespace EvvaLin.Interfaces
         Sub Trace(message As String, ParamArray args() As String)
         Sub Warn(message As String)
         Sub Warn(message As String, ParamArray args() As String)
-        Sub ErrorHandler(ID As String, ex As Exception)
-        Sub LogEvent(message As String, Optional eType As EventLogEntryType = EventLogEntryType.Information, Optional EventID As Integer = 1, Optional IsPlugin As Boolean = False)
     End Interface
 
     Public Interface IRemoteTray

@@ -219,8 +219,8 @@ Friend Module SystemCmds
     Friend Function IsIDLE(Optional ByVal LibMode As Boolean = True) As Boolean
         Try
             If CompatOS(modEnums.Compatiblity.Win2000) And LibMode Then
-                Dim liInfo As LASTINPUTINFO
-                liInfo = New LASTINPUTINFO
+                Dim liInfo As MiriTix.Utilities.LASTINPUTINFO
+                liInfo = New MiriTix.Utilities.LASTINPUTINFO
                 liInfo.cbSize = CType(Marshal.SizeOf(liInfo), UInt32)
                 If LibWrap.GetLastInputInfo(liInfo) Then
                     If liInfo.dwTime <> llTime Then

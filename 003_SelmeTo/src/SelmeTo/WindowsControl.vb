@@ -132,7 +132,7 @@ Friend Module WindowsControl
                     If LibWrap.OpenProcessToken(Process.GetCurrentProcess().Handle, 40, hToken) = 0 Then _
                         Throw New PrivilegeException(FormatError(Marshal.GetLastWin32Error()))
 
-                    Dim privLuid As LUID
+                    Dim privLuid As MiriTix.Utilities.LUID
                     If LibWrap.LookupPrivilegeValue("", privilege, privLuid) = 0 Then _
                         Throw New PrivilegeException(FormatError(Marshal.GetLastWin32Error()))
 

@@ -129,6 +129,10 @@ Public Class clsLogger
 
     End Sub
 
+    Private Sub LogWrapperEvent(msg As String) Implements ILoggerWrapper.LogEvent
+        LogEvent(msg)
+    End Sub
+
 #Region "Implementation of ILogger"
 
     ''' <summary>
@@ -171,7 +175,7 @@ Public Class clsLogger
         Info(String.Format(message, args))
     End Sub
 
-    Public Property TargetClass As Type Implements ILoggerWrapper.TargetClass
+    Public Property TargetClass As Type Implements ILogger.TargetClass
 
     Public Sub Trace(message As String) Implements ILogger.Trace
         LogEvent(message, EventLogEntryType.Information)

@@ -78,6 +78,24 @@ Public Class PackedScript
     End Enum
 
     ''' <summary>
+    ''' Step logging state of a running instance, kept in ScriptInstance.CurrentScriptLoggingState
+    ''' and set through SetLoggingEnum: 0 not decided yet, 1 on, 2 off with the notice logged.
+    ''' </summary>
+    Public Enum LoggingStates
+        DecideOnLogging = 0
+        EnableLogging = 1
+        DisableLoggingWarningSent = 2
+    End Enum
+
+    ''' <summary>
+    ''' The state of a running instance whose current step has not started yet; the same number as
+    ''' ScriptInstance.ScriptStates.NewStep.
+    ''' </summary>
+    Public Enum StepStates
+        StepNew = 0
+    End Enum
+
+    ''' <summary>
     ''' These numbers are stored in the FunctionId column of saved scripts, so existing values must
     ''' never change. Numbers 38, 112, 145 and 232 to 234 are not assigned.
     ''' </summary>
@@ -2085,7 +2103,7 @@ Public Class PackedScript
             ' Any nonzero Continue value counts as True.
             functionObject.ContinueOnFailure = CBool(row(ScriptStepsTableParamContinue))
             functionObject.OsLimit = CInt(row(ScriptStepsTableParamOsLimit))
-            functionObject.IndentationCount = CInt(row(ScriptStepsTableIndentation))
+            functionObject.IndentationCount = GetIndentationValue(row)
 
             returnedData.Add(functionObject)
         Next

@@ -10,7 +10,7 @@ Public Class ScriptParameters
     ''' one is skipped, and since later ones are missing too, indices stay aligned. Calling this
     ''' twice appends duplicates.
     ''' </summary>
-    Public Sub DoStandardConversion(ByVal si As MeldeLix.IScriptInstance, ByVal numberOfParameters As Integer)
+    Public Sub DoStandardConversion(ByVal si As IScriptInstance, ByVal numberOfParameters As Integer)
         For i As Integer = 0 To numberOfParameters - 1
             If OriginalParameters.Count > i Then
                 Dim p1 As String = si.DoVariableReplacements(OriginalParameters.Item(i))
@@ -24,7 +24,7 @@ Public Class ScriptParameters
     ''' Falls back to a single replacement pass on the original when the parameter was never
     ''' processed. Returns "" when index is past both lists.
     ''' </summary>
-    Public Function SafeGetProcessedParameter(ByVal si As MeldeLix.IScriptInstance, ByVal index As Integer) As String
+    Public Function SafeGetProcessedParameter(ByVal si As IScriptInstance, ByVal index As Integer) As String
         If index < Me.ProcessedParameters.Count Then
             Return Me.ProcessedParameters.Item(index)
         ElseIf index < Me.OriginalParameters.Count Then

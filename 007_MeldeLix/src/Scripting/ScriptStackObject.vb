@@ -119,12 +119,8 @@ Namespace Scripting
     Public Class ScriptTimeRecorder
         Implements ITimeRecorder
 
-        ''' <summary>
-        ''' TimeRecords stays Nothing here, so PipeSerialize and PipeDeserialize throw until a list
-        ''' is assigned.
-        ''' </summary>
         Public Sub New()
-
+            Me.TimeRecords = New List(Of ITimeRecord)
         End Sub
 
         Public Sub New(ByVal T As String, ByVal o As Integer, ByVal s As String, ByVal c As String, ByVal r As String)
@@ -176,8 +172,7 @@ Namespace Scripting
         End Function
 
         ''' <summary>
-        ''' Rebuilds this recorder from PipeSerialize output. A null input throws, and TimeRecords
-        ''' must already hold a list.
+        ''' Rebuilds this recorder from PipeSerialize output. A null input throws.
         ''' </summary>
         Public Sub PipeDeserialize(inputString As String) Implements ITimeRecorder.PipeDeserialize
             Dim records() As String = inputString.Split("|"c)

@@ -63,6 +63,7 @@ Public Class ServerConnectionInfo
                     ' Writes back into the caller's entry objects instead of copying them.
                     server.ServerUrl = serverUrl
                     server.Rank = NextRank
+                    If server.Id = Guid.Empty Then server.Id = Guid.NewGuid()
                     Servers_.Add(server.Id, server)
                 End If
             Next
@@ -104,7 +105,7 @@ Public Class ServerConnectionInfo
             If (server.StartsWith("https://")) Then
                 Return server
             ElseIf (server.StartsWith("localhost")) Then
-                Return "https://" + server.Substring(7)
+                Return "https://" + server
             Else
                 Return "https://" + server
             End If

@@ -1,6 +1,6 @@
 Imports QUALAVEX
 
-Namespace QUALAVEX
+Namespace Scripting
 <CLSCompliant(True)> Public MustInherit Class ScriptFunctionBase
 
   ' Give each script function a unique identifier
@@ -175,6 +175,7 @@ Public Class ScriptFunctionResult
     StepSucceeded = 1
     StepProcessing = 2
     StepCallingScript = 3
+    StillProcessingAsync = 4
   End Enum
 
   Public Property ResultCode() As ResultCodes
@@ -214,10 +215,10 @@ Public Class ScriptFunctionResult
   End Function
 
   Public Function PipeSerialize() As String
-    ' Fields are joined in this order: code as integer, identifier, data, flag. AdvanceScript is
-    ' not written, so it is lost in this form. The Boolean is written as "True" or "False", which
-    ' CBool reads back.
-    Return String.Format("{0}|{1}|{2}|{3}", CType(Me.ResultCode, Integer), StringUtilities.EvvaLinStringEncode(Me.ResultIdentier), StringUtilities.EvvaLinStringEncode(Me.ResultData), Me.FailStepOnProblem)
+    ' Fields are joined in this order: the literal "ScriptFunctionResult" that PipeDeserialize
+    ' checks, code as integer, identifier, data, the two flags. The Booleans are written as "True"
+    ' or "False", which CBool reads back.
+    Return String.Format("ScriptFunctionResult|{0}|{1}|{2}|{3}|{4}", CType(Me.ResultCode, Integer), StringUtilities.EvvaLinStringEncode(Me.ResultIdentier), StringUtilities.EvvaLinStringEncode(Me.ResultData), Me.FailStepOnProblem, Me.AdvanceScript)
   End Function
 
   Public Sub PipeDeserialize(ByVal serializedString As String)
@@ -231,6 +232,9 @@ Public Class ScriptFunctionResult
           Me.ResultIdentier = StringUtilities.EvvaLinStringDecode(splitString(2))
           Me.ResultData = StringUtilities.EvvaLinStringDecode(splitString(3))
           Me.FailStepOnProblem = CBool(splitString(4))
+          If splitString.Length >= 6 Then
+            Me.AdvanceScript = CBool(splitString(5))
+          End If
         End If
     End Select
   End Sub

@@ -1,6 +1,6 @@
 Imports System.Security.Cryptography
 
-Namespace SelmeTo
+Namespace Utilities
 Public Class EvvaLinSecurity
     Private m_iv As Byte() = New Byte() {240, 3, 45, 29, 0, 76, 173, 59}
     Public CryptoKey As String

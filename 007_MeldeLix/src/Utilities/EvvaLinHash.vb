@@ -1,7 +1,7 @@
 Imports System.IO
 Imports System.Security.Cryptography
 
-Namespace SelmeTo
+Namespace Utilities
 Public Class EvvaLinHash
     Const BlockSize As Int32 = 64
     Const MaxUInt32 As UInt64 = 4294967295         'UInt32.MaxValue

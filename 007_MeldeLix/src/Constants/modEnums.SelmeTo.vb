@@ -1,7 +1,7 @@
 Imports System.ComponentModel
 Imports System.Reflection
 
-Namespace SelmeTo
+Namespace Constants
 Public Module modEnums
 
 #Region "Declarations"
@@ -1844,7 +1844,7 @@ Public Module modEnums
     Public Function GetDescriptionList(ByVal type As Type) As List(Of String)
         Dim x As New List(Of String)
 
-        For Each val In [Enum].GetNames(type)
+        For Each val As String In [Enum].GetNames(type)
             For Each attribute As DescriptionAttribute In type.GetField(val).GetCustomAttributes(GetType(DescriptionAttribute), True)
                 x.Add(attribute.Description)
             Next

@@ -1,6 +1,6 @@
 Imports System.Text
 
-Namespace QUALAVEX
+Namespace Scripting.Helpers
 Public Class SqlHelper
 
 #Region " Public Constants "
@@ -687,7 +687,7 @@ Public Class SqlHelper
             Throw New ManagedException("Quick statments can not be used unless quick values have been added.")
         End If
 
-        sb.Append(String.Format("INSERT {1} INTO `{0}` ( ", m_sTableName, If(doInsertIgnore, "IGNORE", "")))
+        sb.Append(String.Format("INSERT {1} INTO `{0}` SET ", m_sTableName, If(doInsertIgnore, "IGNORE", "")))
 
         For Each cnv As ColNameSqlValType In m_QuickDataValues
             If argIncludeNulls = False AndAlso cnv.ColumnValue Is Nothing Then

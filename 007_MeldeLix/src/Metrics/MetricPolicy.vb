@@ -1,4 +1,4 @@
-Namespace QUALAVEX
+Namespace Metrics
 ''' <summary>
 ''' Plain settings holder with no checks; unset numbers stay 0, strings Nothing, TemplateGuid
 ''' Guid.Empty and CreationDate DateTime.MinValue, so readers must handle defaults.

@@ -1,5 +1,5 @@
 Imports System.Xml
-Namespace QUALAVEX
+Namespace Scripting
 Public Class ScriptDebuggingInformation
     ''' <summary>
     ''' These element names are stored in the database XML. Changing a value makes previously saved
@@ -591,12 +591,12 @@ Public Class ScriptDebuggingInformation
     End Sub
 
     ''' <summary>
-    ''' Fields are joined with "|". Integers cannot contain "|", so only the parameter text is
-    ''' passed through the encoder. For example, (12, 3, 1, 40, 0, p) gives "12|3|1|40|0|" followed
-    ''' by the encoded p.
+    ''' Fields are joined with "|", after the format number 1 that DecodeScriptStartInformation
+    ''' reads first. Integers cannot contain "|", so only the parameter text is passed through the
+    ''' encoder. For example, (12, 3, 1, 40, 0, p) gives "1|12|3|1|40|0|" followed by the encoded p.
     ''' </summary>
     Public Shared Function EncodeScriptStartInformation(scriptId As Integer, userId As Integer, targetType As Integer, targetId As Integer, groupId As Integer, parameters As String) As String
-        Return String.Format("{0}|{1}|{2}|{3}|{4}|{5}", scriptId, userId, targetType, targetId, groupId, StringUtilities.EvvaLinStringEncode(parameters))
+        Return String.Format("1|{0}|{1}|{2}|{3}|{4}|{5}", scriptId, userId, targetType, targetId, groupId, StringUtilities.EvvaLinStringEncode(parameters))
     End Function
 
     Public Shared Function DecodeScriptStartInformation(encodedString As String) As ScriptStartInformation

@@ -3,7 +3,7 @@ Imports System.Text
 Imports System.IO
 Imports CommunicationLibrary
 
-Namespace QUALAVEX
+Namespace Scripting
 Public Class ScriptInstance : Implements IScriptInstance
 
 #Region "Clas Members"

@@ -1,0 +1,5 @@
+Namespace Utilities
+Public Enum CurrentState As UInteger
+    SERVICE_STOPPED = &H1
+End Enum
+End Namespace
