@@ -187,7 +187,7 @@ Friend Module PatchingOrchestrator
                 ' The first pipe field is a compressed Base64 list of definition GUIDs separated
                 ' by commas. The comparison is exact and case-sensitive against Guid.ToString(),
                 ' which gives the lowercase hyphenated form.
-                Dim removalIds() As String = PayloadCodec.DecompressFromBase64(responseParts(0)).Split(New Char() {","c})
+                Dim removalIds() As String = StringUtilities.GunzipString(responseParts(0)).Split(New Char() {","c})
                 For Each removalId As String In removalIds
                     For Each parsedSoftwareDefinition As SoftwareDefinition In PatchingSystem.SoftwareDefinitions
                         If removalId = parsedSoftwareDefinition.DefinitionGuid.ToString() Then
@@ -217,7 +217,7 @@ Friend Module PatchingOrchestrator
                 Dim patchingHost As New PatchingHost()
                 Dim installedSoftwareList As List(Of IInstalledSoftware) = patchingHost.GetInstalledSoftware()
                 Dim installedSoftware As IInstalledSoftware
-                Dim availableSoftwareDefinitions() As String = PayloadCodec.DecompressFromBase64(responseParts(0)).Split(New Char() {","c})
+                Dim availableSoftwareDefinitions() As String = StringUtilities.GunzipString(responseParts(0)).Split(New Char() {","c})
                 For Each availableSoftwareDefinition As String In availableSoftwareDefinitions
                     ' Each entry has the form key~flag~version. When a version is given, key and
                     ' version must both match. When the version is empty, the highest
@@ -1329,7 +1329,7 @@ Friend Module PatchingOrchestrator
         Dim parameters As New NameValueCollection()
         ' An empty key is sent as it is rather than compressed.
         If patchKey.Length > 0 Then
-            parameters.Add(StringTable.GetString(37726), PayloadCodec.CompressToBase64(patchKey))
+            parameters.Add(StringTable.GetString(37726), StringUtilities.GzipString(patchKey))
         Else
             parameters.Add(StringTable.GetString(37726), patchKey)
         End If
@@ -1342,8 +1342,8 @@ Friend Module PatchingOrchestrator
         parameters.Add(StringTable.GetString(80551), TimeZone.CurrentTimeZone.GetUtcOffset(Now).ToString())
         parameters.Add(StringTable.GetString(80730), patchJobId)
         parameters.Add(StringTable.GetString(37706), CStr(statusCode))
-        parameters.Add(StringTable.GetString(80729), PayloadCodec.CompressToBase64(resultText))
-        parameters.Add(StringTable.GetString(80732), PayloadCodec.CompressToBase64(errorText))
+        parameters.Add(StringTable.GetString(80729), StringUtilities.GzipString(resultText))
+        parameters.Add(StringTable.GetString(80732), StringUtilities.GzipString(errorText))
         Dim query As String = CommandBuilder.BuildCommand(39, parameters, "")
         Dim responses As List(Of String) = Nothing
         AgentCommands.ProcessIncomingCommands(query, responses)
@@ -1352,7 +1352,7 @@ Friend Module PatchingOrchestrator
     Public Function SendPatchJobRecord(ByVal job As PatchJob) As Boolean
         Dim parameters As New NameValueCollection()
         parameters.Add(StringTable.GetString(80551), TimeZone.CurrentTimeZone.GetUtcOffset(Now).ToString())
-        parameters.Add(StringTable.GetString(80723), PayloadCodec.CompressToBase64(job.Serialize()))
+        parameters.Add(StringTable.GetString(80723), StringUtilities.GzipString(job.Serialize()))
         Dim query As String = CommandBuilder.BuildCommand(43, parameters, "")
         Dim responses As List(Of String) = Nothing
         AgentCommands.ProcessIncomingCommands(query, responses)
@@ -1384,7 +1384,7 @@ Friend Module PatchingOrchestrator
     Public Function SendRebootRecord(ByVal reboot As PatchJobReboot) As Boolean
         Dim parameters As New NameValueCollection()
         parameters.Add(StringTable.GetString(80551), TimeZone.CurrentTimeZone.GetUtcOffset(Now).ToString())
-        parameters.Add(StringTable.GetString(80763), PayloadCodec.CompressToBase64(reboot.Serialize()))
+        parameters.Add(StringTable.GetString(80763), StringUtilities.GzipString(reboot.Serialize()))
         Dim query As String = CommandBuilder.BuildCommand(43, parameters, "")
         Dim responses As List(Of String) = Nothing
         AgentCommands.ProcessIncomingCommands(query, responses)
@@ -1409,7 +1409,7 @@ Friend Module PatchingOrchestrator
 
     Public Function SendPatchJobPatch(ByVal patch As PatchJobPatch) As Boolean
         Dim parameters As New NameValueCollection()
-        parameters.Add(StringTable.GetString(80767), PayloadCodec.CompressToBase64(patch.Serialize()))
+        parameters.Add(StringTable.GetString(80767), StringUtilities.GzipString(patch.Serialize()))
         Dim query As String = CommandBuilder.BuildCommand(43, parameters, "")
         Dim responses As List(Of String) = Nothing
         Dim sent As Boolean = AgentCommands.ProcessIncomingCommands(query, responses)
@@ -1424,7 +1424,7 @@ Friend Module PatchingOrchestrator
     Public Function ReportPatchJobCompletion(ByVal PatchJobGUID As Guid, ByVal details As String) As Boolean
         Dim parameters As New NameValueCollection()
         parameters.Add(StringTable.GetString(80718), PatchJobGUID.ToString())
-        parameters.Add(StringTable.GetString(80755), PayloadCodec.CompressToBase64(details))
+        parameters.Add(StringTable.GetString(80755), StringUtilities.GzipString(details))
         Dim query As String = CommandBuilder.BuildCommand(43, parameters, "")
         Dim responses As List(Of String) = Nothing
         AgentCommands.ProcessIncomingCommands(query, responses)
@@ -1437,7 +1437,7 @@ Friend Module PatchingOrchestrator
         Dim query As String = CommandBuilder.BuildCommand(37, parameters, "")
         Dim responses As List(Of String) = Nothing
         AgentCommands.ProcessIncomingCommands(query, responses)
-        Dim statsXml As String = PayloadCodec.DecompressFromBase64(query.Split(New Char() {"|"c})(0))
+        Dim statsXml As String = StringUtilities.GunzipString(query.Split(New Char() {"|"c})(0))
         Dim document As New XmlDocument()
         ' With no resolver, external DTDs and entities are not fetched while the document loads.
         document.XmlResolver = Nothing

@@ -1,6 +1,13 @@
 Imports QUALAVEX
 
 Friend Module ServiceState2
+    ''' <summary>
+    ''' Declared so that the fields are set at the first use of the module and not before the
+    ''' method that uses them starts, so the caller's own Try sees a failing initializer.
+    ''' </summary>
+    Sub New()
+    End Sub
+
     Public Const ProductGuid As String = "bdb865d9-2d57-11e0-9cb5-ba61b8772d7c"
 
     Public ProbeSystem As QUALAVEX.BranoViaLibrary.BranoViaSystem = Nothing

@@ -367,7 +367,7 @@ Module SysInfoCollector
 
             Dim asioSerializer As JsonSerializer = New JsonSerializer()
             ' The JSON is compressed and base64-encoded before it is added.
-            postCollection.Add(StringTable.Lookup(187623), PayloadCodec.CompressToBase64(asioSerializer.GetJson(asioInformation)))
+            postCollection.Add(StringTable.Lookup(187623), StringUtilities.GzipString(asioSerializer.GetJson(asioInformation)))
 
             postCollection.Add(StringTable.Lookup(141596), RoleDefinitionLoader.JoinRoleEntries(RoleDefinitionLoader.LoadRoleDefinitions()))
             If startScript Then

@@ -14,7 +14,6 @@ Namespace QUALAVEX
         Public Const WelcomeMessage As String = "Thank you for using Fabrikam."
 
 
-        Public SettingsCrypter As Interfaces.Security.IRemoteAgentSettingsCryptor
 
         Public Updating As Boolean
 

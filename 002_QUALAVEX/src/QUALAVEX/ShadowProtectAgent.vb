@@ -781,7 +781,7 @@ Module ShadowProtectAgent
             ' compressed and Base64-encoded.
             If backups.Count > 0 Then
                 Dim serializer As New JsonSerializer
-                values.Add(StringTable.fmf(250478), PayloadCodec.CompressToBase64(serializer.GetJson(backups)))
+                values.Add(StringTable.fmf(250478), StringUtilities.GzipString(serializer.GetJson(backups)))
             End If
             Dim command As String = CommandBuilder.dha(3, values, "")
             Dim responses As List(Of String) = Nothing

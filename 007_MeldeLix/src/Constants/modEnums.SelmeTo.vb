@@ -425,6 +425,21 @@ Public Module modEnums
         LessThanOrEqual = 12
         GreaterThanOrEqual = 13
         Missing = 14
+        Exists = 15
+        StartsWith = 16
+        NotStartsWith = 17
+        EndsWith = 18
+        NotEndsWith = 19
+        IsEmpty = 20
+        IsNotEmpty = 21
+        Equal = Equals
+        EqualTo = Equals
+        NotEqual = NotEquals
+        NotEqualTo = NotEquals
+        LessThanEqualTo = LessThanOrEqual
+        RegexMatch = RegexLike
+        MatchesRegex = RegexLike
+        NotRegexMatch = NotRegexLike
     End Enum
 
     Public Enum Compatiblity
@@ -441,6 +456,8 @@ Public Module modEnums
         MAC
         LINUX
         BASIC
+        StandardDNS
+        ATI
     End Enum
 
     ''' <summary>

@@ -1,0 +1,29 @@
+Imports System.ServiceProcess
+
+Namespace QUALAVEX
+    ''' <summary>
+    ''' The agent's Windows service: OnStart sets the agent's names, paths and logs and starts its
+    ''' parts; OnStop ends them.
+    ''' </summary>
+    Public Class AgentService
+        Inherits ServiceBase
+
+        Public Sub New()
+            ServiceName = LTServiceName
+        End Sub
+
+        Protected Overrides Sub OnStart(ByVal args() As String)
+            Settings.MainRegkey = "EvvaLin"
+            If My.Settings.BasePath <> "" Then Settings.BasePath = Environment.ExpandEnvironmentVariables(My.Settings.BasePath)
+            IO.Directory.CreateDirectory(SystemTasks.ExpandEvvaLinPath(Settings.BasePath))
+            Diagnostics2.dtf.CreateSources()
+            LogEvent(String.Format("{0} starting in {1}", LTServiceName, Settings.BasePath), False, False)
+            Settings.GlobalSettings = Hashtable.Synchronized(New Hashtable)
+            LogEvent(LTServiceName & " started", False, False)
+        End Sub
+
+        Protected Overrides Sub OnStop()
+            LogEvent(LTServiceName & " stopped", False, False)
+        End Sub
+    End Class
+End Namespace

@@ -1,0 +1,7 @@
+Namespace QUALAVEX
+    ''' <summary>
+    ''' A network device that the probe watches.
+    ''' </summary>
+    Public Class clsMonitoredDevice
+    End Class
+End Namespace
