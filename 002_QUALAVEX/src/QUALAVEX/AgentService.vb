@@ -18,7 +18,9 @@ Namespace QUALAVEX
             IO.Directory.CreateDirectory(SystemTasks.ExpandEvvaLinPath(Settings.BasePath))
             Diagnostics2.dtf.CreateSources()
             LogEvent(String.Format("{0} starting in {1}", LTServiceName, Settings.BasePath), False, False)
-            Settings.GlobalSettings = Hashtable.Synchronized(New Hashtable)
+            Settings.ReadSettings(String.Empty)
+            LogEvent(String.Format("Settings loaded: computer {0}, server {1}, passwords decrypted: {2}", Settings.GlobalSettings(GSettings.ID), Settings.GlobalSettings(GSettings.Server),
+                                   CStr(Settings.GlobalSettings(GSettings.Pass)) <> "" AndAlso CStr(Settings.GlobalSettings(GSettings.SvrPass)) <> ""), False, False)
             LogEvent(LTServiceName & " started", False, False)
         End Sub
 

@@ -41,7 +41,7 @@ Partial Public Module Settings
             If computerId > 0 Then
                 ' Runs only for a positive computer ID; zero or negative keeps any existing ID
                 ' value.
-                baseKey.SetValue("ID", systemPasswordEncrypted)
+                baseKey.SetValue("ID", computerId)
                 Call logger.LogEvent("ID Written.")
             End If
 
