@@ -15,6 +15,7 @@ Namespace QUALAVEX
             form("ID") = CStr(Settings.GlobalSettings(GSettings.ID))
             Try
                 Using client As New WebClient()
+                    client.Proxy = CommandBuilder.dhh()
                     Return Text.Encoding.UTF8.GetString(client.UploadValues(GetServers(extra).Split("|"c)(0), form))
                 End Using
             Catch ex As WebException

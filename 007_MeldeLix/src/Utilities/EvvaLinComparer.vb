@@ -693,6 +693,7 @@ Public Class EvvaLinComparer
         <Description("DateTime")> <LocalizationAttribute("ValueType", "DateTime")> DateTime = 1
         <Description("Version")> <LocalizationAttribute("ValueType", "Version")> Version = 2
         <Description("String")> <LocalizationAttribute("ValueType", "String")> Varchar = 3
+        StringValue = Varchar
     End Enum
 
     ''' <summary>
