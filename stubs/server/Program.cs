@@ -1,0 +1,239 @@
+// Part of a stand-in for the management server: one small HTTP server on 127.0.0.1.
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Net;
+using System.Text;
+using System.Threading;
+
+namespace StubServer
+{
+    /// <summary>
+    /// StubServer.exe &lt;port&gt; &lt;data folder&gt;. Every request is appended to &lt;data&gt;/requests.log.
+    /// GET /files/&lt;name&gt; serves &lt;data&gt;/files/&lt;name&gt;; GET /push?id=N[&amp;wait=ms] is held until
+    /// POST /push?id=N pushes a check-in; any other request is the main channel: form field CMD=1 is
+    /// answered "1|" and the commands of &lt;data&gt;/queue.txt, everything else "1".
+    /// </summary>
+    internal static class Program
+    {
+        private const int DefaultHoldMilliseconds = 30000;
+
+        private static string _dataFolder;
+        private static readonly object LogLock = new object();
+        private static readonly object QueueLock = new object();
+        private static readonly object PushLock = new object();
+        private static readonly HashSet<string> PushedIds = new HashSet<string>();
+
+        private static int Main(string[] args)
+        {
+            int port;
+            if (args.Length != 2 || !int.TryParse(args[0], out port) || port < 1 || port > 65535)
+            {
+                Console.Error.WriteLine("usage: StubServer.exe <port> <data folder>");
+                return 2;
+            }
+            _dataFolder = Path.GetFullPath(args[1]);
+            Directory.CreateDirectory(_dataFolder);
+
+            var listener = new HttpListener();
+            listener.Prefixes.Add("http://127.0.0.1:" + port + "/");
+            listener.Start();
+            Console.WriteLine("StubServer listening on http://127.0.0.1:" + port + "/, data in " + _dataFolder);
+
+            // Runs until Ctrl-C or SIGTERM ends the process; each request line is already on disk.
+            while (true)
+            {
+                HttpListenerContext context = listener.GetContext();
+                new Thread(() => Handle(context)) { IsBackground = true }.Start();
+            }
+        }
+
+        private static void Handle(HttpListenerContext context)
+        {
+            HttpListenerRequest request = context.Request;
+            HttpListenerResponse response = context.Response;
+            try
+            {
+                List<KeyValuePair<string, string>> form = ReadForm(request);
+                string line = DateTime.Now.ToString("yyyy-MM-ddTHH:mm:ss") + " " + request.HttpMethod + " " + request.RawUrl;
+                if (form.Count > 0) line += " " + JoinFields(form);
+                lock (LogLock)
+                {
+                    File.AppendAllText(Path.Combine(_dataFolder, "requests.log"), line + "\n");
+                }
+
+                string path = request.Url.AbsolutePath;
+                string answer;
+                if (path == "/push")
+                {
+                    string id = request.QueryString["id"] ?? "";
+                    if (request.HttpMethod == "POST")
+                    {
+                        Push(id);
+                        answer = "pushed";
+                    }
+                    else
+                    {
+                        int wait;
+                        if (!int.TryParse(request.QueryString["wait"], out wait) || wait < 0) wait = DefaultHoldMilliseconds;
+                        answer = WaitForPush(id, wait) ? "checkin" : "";
+                    }
+                }
+                else if (path.StartsWith("/files/") && request.HttpMethod == "GET")
+                {
+                    Console.WriteLine(line + " -> " + ServeFile(Uri.UnescapeDataString(path.Substring("/files/".Length)), response));
+                    return;
+                }
+                else
+                {
+                    answer = Value(form, "CMD") == "1" ? "1|" + TakeQueue() : "1";
+                }
+
+                Console.WriteLine(line + " -> " + answer);
+                byte[] body = Encoding.UTF8.GetBytes(answer);
+                response.ContentType = "text/plain; charset=utf-8";
+                response.ContentLength64 = body.Length;
+                response.OutputStream.Write(body, 0, body.Length);
+            }
+            catch (Exception ex)
+            {
+                Console.WriteLine("error: " + ex.Message);
+            }
+            finally
+            {
+                try { response.Close(); } catch (Exception) { }
+            }
+        }
+
+        /// <summary>The fields of an application/x-www-form-urlencoded body, decoded, in order.</summary>
+        private static List<KeyValuePair<string, string>> ReadForm(HttpListenerRequest request)
+        {
+            var fields = new List<KeyValuePair<string, string>>();
+            if (!request.HasEntityBody || request.ContentType == null ||
+                !request.ContentType.StartsWith("application/x-www-form-urlencoded", StringComparison.OrdinalIgnoreCase))
+            {
+                return fields;
+            }
+            string body;
+            using (var reader = new StreamReader(request.InputStream, Encoding.UTF8))
+            {
+                body = reader.ReadToEnd();
+            }
+            foreach (string pair in body.Split('&'))
+            {
+                if (pair.Length == 0) continue;
+                int equals = pair.IndexOf('=');
+                string name = equals < 0 ? pair : pair.Substring(0, equals);
+                string value = equals < 0 ? "" : pair.Substring(equals + 1);
+                fields.Add(new KeyValuePair<string, string>(FormDecode(name), FormDecode(value)));
+            }
+            return fields;
+        }
+
+        private static string FormDecode(string text)
+        {
+            return Uri.UnescapeDataString(text.Replace('+', ' '));
+        }
+
+        /// <summary>name=value pairs joined by "&amp;", names and values percent-encoded again.</summary>
+        private static string JoinFields(List<KeyValuePair<string, string>> fields)
+        {
+            var parts = new List<string>();
+            foreach (var field in fields)
+            {
+                parts.Add(Uri.EscapeDataString(field.Key) + "=" + Uri.EscapeDataString(field.Value));
+            }
+            return string.Join("&", parts);
+        }
+
+        private static string Value(List<KeyValuePair<string, string>> fields, string name)
+        {
+            foreach (var field in fields)
+            {
+                if (field.Key == name) return field.Value;
+            }
+            return null;
+        }
+
+        /// <summary>
+        /// The commands of queue.txt joined by "|", each "id,number,encoded parameters", and empties
+        /// the queue.
+        /// </summary>
+        private static string TakeQueue()
+        {
+            string queueFile = Path.Combine(_dataFolder, "queue.txt");
+            var commands = new List<string>();
+            lock (QueueLock)
+            {
+                if (!File.Exists(queueFile)) return "";
+                foreach (string line in File.ReadAllLines(queueFile))
+                {
+                    if (line.Trim().Length == 0) continue;
+                    string[] parts = line.Split(new[] { ',' }, 3);
+                    string id = parts[0];
+                    string number = parts.Length > 1 ? parts[1] : "";
+                    string parameters = parts.Length > 2 ? parts[2] : "";
+                    commands.Add(id + "," + number + "," + Encode(parameters));
+                }
+                File.WriteAllText(queueFile, "");
+            }
+            return string.Join("|", commands);
+        }
+
+        /// <summary>Each of % | , = ; &amp; CR LF TAB becomes "%" and two uppercase hex digits.</summary>
+        private static string Encode(string text)
+        {
+            const string encoded = "%|,=;&\r\n\t";
+            var sb = new StringBuilder(text.Length + 8);
+            foreach (char c in text)
+            {
+                if (encoded.IndexOf(c) >= 0) sb.Append('%').Append(((int)c).ToString("X2"));
+                else sb.Append(c);
+            }
+            return sb.ToString();
+        }
+
+        private static void Push(string id)
+        {
+            lock (PushLock)
+            {
+                PushedIds.Add(id);
+                Monitor.PulseAll(PushLock);
+            }
+        }
+
+        /// <summary>True when a check-in was pushed for id within wait ms; takes the push.</summary>
+        private static bool WaitForPush(string id, int wait)
+        {
+            DateTime deadline = DateTime.UtcNow.AddMilliseconds(wait);
+            lock (PushLock)
+            {
+                while (!PushedIds.Contains(id))
+                {
+                    int left = (int)(deadline - DateTime.UtcNow).TotalMilliseconds;
+                    if (left <= 0) return false;
+                    Monitor.Wait(PushLock, left);
+                }
+                PushedIds.Remove(id);
+                return true;
+            }
+        }
+
+        /// <summary>Sends data/files/name, or 404; gives what was sent for the console.</summary>
+        private static string ServeFile(string name, HttpListenerResponse response)
+        {
+            string file = Path.Combine(_dataFolder, "files", name);
+            bool plainName = name.Length > 0 && name == Path.GetFileName(name) && name != "." && name != "..";
+            if (!plainName || !File.Exists(file))
+            {
+                response.StatusCode = 404;
+                return "404";
+            }
+            byte[] body = File.ReadAllBytes(file);
+            response.ContentType = "application/octet-stream";
+            response.ContentLength64 = body.Length;
+            response.OutputStream.Write(body, 0, body.Length);
+            return body.Length + " bytes";
+        }
+    }
+}
