@@ -4,6 +4,8 @@ Imports MeldeLix.Constants
 Imports QUALAVEX
 Imports Xunit
 
+' OnStart replaces the settings tables that the server channel's tests use.
+<Collection("Server channel")>
 Public Class AgentServiceTests
 
     Private Shared Function NewBasePath() As String

@@ -21,10 +21,12 @@ Namespace QUALAVEX
             Settings.ReadSettings(String.Empty)
             LogEvent(String.Format("Settings loaded: computer {0}, server {1}, passwords decrypted: {2}", Settings.GlobalSettings(GSettings.ID), Settings.GlobalSettings(GSettings.Server),
                                    CStr(Settings.GlobalSettings(GSettings.Pass)) <> "" AndAlso CStr(Settings.GlobalSettings(GSettings.SvrPass)) <> ""), False, False)
+            AgentCommands.StartCheckIns()
             LogEvent(LTServiceName & " started", False, False)
         End Sub
 
         Protected Overrides Sub OnStop()
+            AgentCommands.StopCheckIns()
             LogEvent(LTServiceName & " stopped", False, False)
         End Sub
     End Class

@@ -29,6 +29,11 @@ Namespace QUALAVEX
             LoadCollectionTemplates(reg)
             LoadIniSettings()
             CheckFileWriteAccess()
+            ' SaveSettings writes the intervals under the agent's key; the check-ins read them here.
+            Using agentKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.CreateSubKey(RegistryHelpers.DisplayTitle)
+                GlobalSettings(GSettings.HeartbeatInterval) = agentKey.GetValue(LTServiceKeys.HeartbeatInterval, 0)
+                GlobalSettings(GSettings.CheckinInterval) = agentKey.GetValue(LTServiceKeys.CheckinInterval, 0)
+            End Using
             ' The server channels read these under their GlobalSettings names.
             GlobalSettings(GSettings.ID) = SystemSettings(10)
             GlobalSettings(GSettings.Pass) = SystemSettings(14)
