@@ -34,6 +34,10 @@ Public NotInheritable Class CompatibilityChecker
         Return CompatiblityLevel <= level
     End Function
 
+    Public Shared Function IsCompat(ByVal level As Compatiblity) As Boolean
+        Return dmn(level)
+    End Function
+
     Private Shared wowRedirection As Integer
 
     ''' <summary>

@@ -18,10 +18,41 @@ Public Module Diagnostics2
 
     ''' <summary>
     ''' The agent's key-value settings, kept in RegistrySafe.ini under the base path; CustomSettings
-    ''' and dvg are the same store.
+    ''' dvg and RegistryAccess are the same store.
     ''' </summary>
     Public KeyValStorage As New QUALAVEX.ManagedDictionary
     Public KeyValStorageLock As New Object
     Public CustomSettings As QUALAVEX.ManagedDictionary = KeyValStorage
     Public dvg As QUALAVEX.ManagedDictionary = KeyValStorage
+    Public RegistryAccess As QUALAVEX.ManagedDictionary = KeyValStorage
+    ''' <summary>
+    ''' SaveSettings stores IniSettings in the RegistrySafe.ini that ReadSettings loads into
+    ''' KeyValStorage, so they are the same store under the same lock.
+    ''' </summary>
+    Public IniSettings As QUALAVEX.ManagedDictionary = KeyValStorage
+    Public IniLock As Object = KeyValStorageLock
+
+    ''' <summary>
+    ''' The tray's password and ticket link and the proxy server's password, as the server set them.
+    ''' </summary>
+    Public TrayPassword As String = ""
+    Public TicketLink As String = ""
+    Public ProxyServerPassword As String = ""
+
+    ''' <summary>
+    ''' Whether the check-in control channel, the driver channel and the agent channel are up.
+    ''' </summary>
+    Public CheckinControlChannelUp As Boolean
+    Public DriverChannelUp As Boolean
+    Public ChannelUp As Boolean
+
+    ''' <summary>
+    ''' The event-log monitors, by name.
+    ''' </summary>
+    Public Events As New Hashtable
+
+    ''' <summary>
+    ''' Set while SaveSettings must not refresh the settings files.
+    ''' </summary>
+    Public SkipPasswordSave As Boolean
 End Module

@@ -15,6 +15,16 @@ Public Module Main
 
     Public ScanNumber As Integer
 
+    ''' <summary>
+    ''' The agent's properties, such as lt_noshadow or galrizo_con2: the same store as
+    ''' Diagnostics2.KeyValStorage, kept in RegistrySafe.ini.
+    ''' </summary>
+    Public ReadOnly Property ManagedDictionaryTemplateProperties As QUALAVEX.ManagedDictionary
+        Get
+            Return Diagnostics2.KeyValStorage
+        End Get
+    End Property
+
     Public Sub Main()
         ServiceBase.Run(New QUALAVEX.AgentService())
     End Sub

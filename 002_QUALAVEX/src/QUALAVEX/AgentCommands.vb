@@ -60,6 +60,18 @@ Namespace QUALAVEX
         End Function
 
         ''' <summary>
+        ''' Asks the server to run a script on this computer; the server answers with the id of
+        ''' the command it queued, 0 when it queued none.
+        ''' </summary>
+        Public Shared Function RunScriptOnMe(ByVal script As String, ByVal parameters As String, ByVal priority As Integer) As Integer
+            Dim reply() As String = AgentCommunications.SendInfo(modEnums.AgentCommandIDs.cmdRunScriptonMe, New NameValueCollection From {
+                {"ScriptID", script}, {"Parameters", AgentCommunications.FormatString(parameters)}, {"Priority", CStr(priority)}}, "").Split("|"c)
+            Dim commandId As Integer
+            If reply.Length > 1 AndAlso Integer.TryParse(reply(1), commandId) Then Return commandId
+            Return 0
+        End Function
+
+        ''' <summary>
         ''' Checks in every CheckinInterval seconds, or every SystemSettings(0) seconds when no
         ''' interval is set, until StopCheckIns.
         ''' </summary>

@@ -9,6 +9,13 @@ Namespace QUALAVEX
     ''' ID. The reply is the server's text, or "" when the server can't be reached.
     ''' </summary>
     Public NotInheritable Class AgentCommunications
+        ''' <summary>
+        ''' Request codes named by what they send.
+        ''' </summary>
+        Public Enum InfoType
+            GETDETECTEDROLES = modEnums.AgentCommandIDs.cmdGetServerDetectedRoles
+        End Enum
+
         Public Shared Function SendInfo(ByVal code As Integer, ByVal values As NameValueCollection, ByVal extra As String) As String
             Dim form As New NameValueCollection(values)
             form("CMD") = CStr(code)
@@ -29,6 +36,55 @@ Namespace QUALAVEX
         ''' </summary>
         Public Shared Function GetServers(ByVal extra As String) As String
             Return CStr(Settings.SystemSettings(16))
+        End Function
+
+        ''' <summary>
+        ''' Uploads a file to the server under the request code, with CMD and ID in the query; the
+        ''' reply is the server's text, or "" when the server can't be reached.
+        ''' </summary>
+        Public Shared Function SendFile(ByVal path As String, ByVal code As Integer) As String
+            Try
+                Using client As New WebClient()
+                    client.Proxy = CommandBuilder.dhh()
+                    Dim address As String = String.Format("{0}?CMD={1}&ID={2}", GetServers("").Split("|"c)(0), code, Settings.GlobalSettings(GSettings.ID))
+                    Return Text.Encoding.UTF8.GetString(client.UploadFile(address, path))
+                End Using
+            Catch ex As WebException
+                LogAgentEvent(AgentConstants.LogSection.Communication, AgentConstants.LogLevel.Errors, "SendFile " & path & ": " & ex.Message)
+                Return ""
+            End Try
+        End Function
+
+        ''' <summary>
+        ''' Downloads url to target; an existing target is kept unless overwrite is set. False when
+        ''' the download fails.
+        ''' </summary>
+        Public Shared Function GetRemoteFile(ByVal url As String, ByVal target As String, ByVal overwrite As Boolean) As Boolean
+            If IO.File.Exists(target) AndAlso Not overwrite Then Return True
+            Try
+                Using client As New WebClient()
+                    client.Proxy = CommandBuilder.dhh()
+                    client.DownloadFile(url, target)
+                End Using
+                Return True
+            Catch ex As WebException
+                LogAgentEvent(AgentConstants.LogSection.Communication, AgentConstants.LogLevel.Errors, "GetRemoteFile " & url & ": " & ex.Message)
+                Return False
+            End Try
+        End Function
+
+        ''' <summary>
+        ''' Downloads a dependency file the server serves under its id in its files folder.
+        ''' </summary>
+        Public Shared Function GetDependancyFile(ByVal dependencyId As String, ByVal target As String) As Boolean
+            Return GetRemoteFile(GetServers("").Split("|"c)(0) & "/files/" & Uri.EscapeDataString(dependencyId), target, True)
+        End Function
+
+        ''' <summary>
+        ''' A value followed by the record's terminator, in the form FormatString gives.
+        ''' </summary>
+        Public Shared Function CheckString(ByVal value As String, ByVal terminator As String) As String
+            Return FormatString(value) & terminator
         End Function
 
         ''' <summary>

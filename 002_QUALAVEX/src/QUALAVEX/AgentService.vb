@@ -19,13 +19,16 @@ Namespace QUALAVEX
             Diagnostics2.dtf.CreateSources()
             LogEvent(String.Format("{0} starting in {1}", LTServiceName, Settings.BasePath), False, False)
             Settings.ReadSettings(String.Empty)
-            LogEvent(String.Format("Settings loaded: computer {0}, server {1}, passwords decrypted: {2}", Settings.GlobalSettings(GSettings.ID), Settings.GlobalSettings(GSettings.Server),
-                                   CStr(Settings.GlobalSettings(GSettings.Pass)) <> "" AndAlso CStr(Settings.GlobalSettings(GSettings.SvrPass)) <> ""), False, False)
+            LogEvent(String.Format("Settings loaded: computer {0}, server {1}, check-in interval {2} s, passwords decrypted: {3}", Settings.GlobalSettings(GSettings.ID), Settings.GlobalSettings(GSettings.Server),
+                                   Settings.GlobalSettings(GSettings.CheckinInterval), CStr(Settings.GlobalSettings(GSettings.Pass)) <> "" AndAlso CStr(Settings.GlobalSettings(GSettings.SvrPass)) <> ""), False, False)
+            Net.ServicePointManager.CertificatePolicy = New CertificateProblemPolicy()
             AgentCommands.StartCheckIns()
+            InitCommunicationLibarary()
             LogEvent(LTServiceName & " started", False, False)
         End Sub
 
         Protected Overrides Sub OnStop()
+            StopCommunicationLibrary(LTServiceName & " stopping")
             AgentCommands.StopCheckIns()
             LogEvent(LTServiceName & " stopped", False, False)
         End Sub

@@ -12,7 +12,47 @@ Namespace QUALAVEX
             Return AgentCommunications.SendInfo(code, values, extra)
         End Function
 
+        Public Shared Function BuildCommand(ByVal code As Integer, ByVal values As NameValueCollection, ByVal extra As String) As String
+            Return AgentCommunications.SendInfo(code, values, extra)
+        End Function
+
+        Public Shared Function ConvertInfoToPostCommands(ByVal code As Integer, ByVal values As NameValueCollection, ByVal extra As String) As String
+            Return AgentCommunications.SendInfo(code, values, extra)
+        End Function
+
+        Public Shared Function GetInventory(ByVal code As Integer, ByVal values As NameValueCollection, ByVal extra As String) As String
+            Return AgentCommunications.SendInfo(code, values, extra)
+        End Function
+
+        ''' <summary>
+        ''' Posts the fields to the path under the first server address and returns the reply, or
+        ''' "" when the server can't be reached.
+        ''' </summary>
+        Public Shared Function SendRequest(ByVal values As NameValueCollection, ByVal path As String) As String
+            Try
+                Using client As New Net.WebClient()
+                    client.Proxy = dhh()
+                    Return Text.Encoding.UTF8.GetString(client.UploadValues(AgentCommunications.GetServers("").Split("|"c)(0) & path, values))
+                End Using
+            Catch ex As Net.WebException
+                LogAgentEvent(AgentConstants.LogSection.Communication, AgentConstants.LogLevel.Errors, "SendRequest " & path & ": " & ex.Message)
+                Return ""
+            End Try
+        End Function
+
+        ''' <summary>
+        ''' Downloads url to path through GetRemoteFile; overwrite replaces an existing file.
+        ''' </summary>
+        Public Shared Function DownloadFile(ByVal url As String, ByVal path As String, ByVal overwrite As Boolean, ByVal createFolder As Boolean) As Boolean
+            If createFolder Then IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(path))
+            Return AgentCommunications.GetRemoteFile(url, path, overwrite)
+        End Function
+
         Public Shared Function dgx(ByVal value As String) As String
+            Return AgentCommunications.FormatString(value)
+        End Function
+
+        Public Shared Function EncodeValue(ByVal value As String) As String
             Return AgentCommunications.FormatString(value)
         End Function
 

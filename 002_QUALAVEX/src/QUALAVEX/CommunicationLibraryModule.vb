@@ -36,9 +36,9 @@ Module CommunicationLibraryModule
         _communicationConfiguration = New CommunicationLibrary.CommunicationConfiguration()
 
         With _communicationConfiguration
-            .ComputerID = CInt(Settings.GlobalSettings(Settings.GSettings.ID))
-            .ComputerPassword = Settings.GlobalSettings(Settings.GSettings.Pass).ToString()
-            .ServerPassword = Settings.GlobalSettings(Settings.GSettings.SvrPass).ToString()
+            .ComputerID = CInt(Settings.GlobalSettings(GSettings.ID))
+            .ComputerPassword = Settings.GlobalSettings(GSettings.Pass).ToString()
+            .ServerPassword = Settings.GlobalSettings(GSettings.SvrPass).ToString()
             .Enabled = True
 
             .GetServers = Function() AgentCommunications.GetServers("")

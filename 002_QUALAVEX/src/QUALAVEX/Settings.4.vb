@@ -118,7 +118,7 @@ Partial Public Module Settings
                     ' and index 0 is never saved. The value names are "1" to "16". A DateTime is
                     ' not a native registry type, so each value is stored as its ToString text in
                     ' the current culture.
-                    Dim LTTagNames As DateTime() = CType(GlobalSettings(GSettings.LTTagNames), DateTime())
+                    Dim LTTagNames As DateTime() = CType(GlobalSettings(GSettings.RegTroubleTimes), DateTime())
                     For i As Integer = 1 To 16
                         ltss.SetValue(CStr(i), LTTagNames(i))
                         ' Sleep(0) gives up the rest of the time slice to any ready thread of
@@ -142,7 +142,7 @@ Partial Public Module Settings
                 ' The list is read before the subtree is deleted. If the setting is Nothing, the
                 ' key is still recreated empty; Count then throws and the section Catch logs it.
                 Dim startupItems As ArrayList = _
-                        CType(GlobalSettings(GSettings.StartupItems), ArrayList)
+                        CType(GlobalSettings(GSettings.TicketTaskList), ArrayList)
 
                 Try
                     Registry.LocalMachine.DeleteSubKeyTree(RegistryHelpers.DisplayTitle & Settings.LTStartupSetKeys)
@@ -185,7 +185,7 @@ Partial Public Module Settings
             Try
                 ' Obtain a reference to all the active event settings
                 Dim EventSet As ArrayList =
-                        CType(GlobalSettings(GSettings.Events), ArrayList)
+                        CType(GlobalSettings(GSettings.TaskListShown), ArrayList)
 
                 Try
                     Registry.LocalMachine.DeleteSubKeyTree(RegistryHelpers.DisplayTitle & Settings.LTEventSetKeys)
@@ -282,7 +282,7 @@ Partial Public Module Settings
             ' Save the role definitions
             Try
                 Dim RoleDefinitionSet As ArrayList =
-                        CType(GlobalSettings(GSettings.RoleDefinitions), ArrayList)
+                        CType(GlobalSettings(GSettings.RoleDefinitionPaths), ArrayList)
 
                 Try
                     Registry.LocalMachine.DeleteSubKeyTree(RegistryHelpers.DisplayTitle & Settings.LTRoleDefinitionSetKeys)
@@ -324,7 +324,7 @@ Partial Public Module Settings
             ' Save the folder cleanup rules
             Try
                 Dim CleanupRuleSet As ArrayList =
-                        CType(GlobalSettings(GSettings.CleanupRules), ArrayList)
+                        CType(GlobalSettings(GSettings.FolderCleanup), ArrayList)
 
                 Try
                     Registry.LocalMachine.DeleteSubKeyTree(RegistryHelpers.DisplayTitle & Settings.LTCleanupRuleSetKeys)
@@ -361,7 +361,7 @@ Partial Public Module Settings
             ' Save the condition check items
             Try
                 Dim CheckItemSet As ArrayList =
-                        CType(GlobalSettings(GSettings.CheckItems), ArrayList)
+                        CType(GlobalSettings(GSettings.TriggerChecks), ArrayList)
 
                 Try
                     Registry.LocalMachine.DeleteSubKeyTree(RegistryHelpers.DisplayTitle & Settings.LTCheckItemSetKeys)

@@ -3,6 +3,16 @@ Namespace QUALAVEX
         Public traceSvc As ServiceTrace = Diagnostics2.TraceService
 
         ''' <summary>
+        ''' Indexes of SystemSettings.
+        ''' </summary>
+        Public Enum SSettings
+            ''' <summary>
+            ''' Slot 0, which LoadRegistrySettings fixes at 300.
+            ''' </summary>
+            PokeSeconds = 0
+        End Enum
+
+        ''' <summary>
         ''' Loads the agent's settings into a new GlobalSettings: moves the settings key into place,
         ''' builds SettingsCrypter from the stored server and computer passwords and key, then runs the
         ''' loaders, the INI settings before the test-mode check that reads them.
@@ -29,16 +39,54 @@ Namespace QUALAVEX
             LoadCollectionTemplates(reg)
             LoadIniSettings()
             CheckFileWriteAccess()
-            ' SaveSettings writes the intervals under the agent's key; the check-ins read them here.
+            ' SaveSettings writes these under the agent's key; texts default to "", numbers to 0.
             Using agentKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.CreateSubKey(RegistryHelpers.DisplayTitle)
-                GlobalSettings(GSettings.HeartbeatInterval) = agentKey.GetValue(LTServiceKeys.HeartbeatInterval, 0)
-                GlobalSettings(GSettings.CheckinInterval) = agentKey.GetValue(LTServiceKeys.CheckinInterval, 0)
+                For Each entry In {(GSettings.ProxyUser, LTServiceKeys.ProxyUser), (GSettings.ProxyServerURL, LTServiceKeys.ProxyServerUrl),
+                                   (GSettings.ProxyServerPort, LTServiceKeys.ProxyServerPort), (GSettings.ProxyDomain, LTServiceKeys.ProxyDomain)}
+                    GlobalSettings(entry.Item1) = CStr(agentKey.GetValue(entry.Item2, ""))
+                Next
+                For Each entry In {(GSettings.CheckinControlChannelPort, LTServiceKeys.CheckinControlChannelPort), (GSettings.CommandTimeout, LTServiceKeys.CommandTimeout),
+                                   (GSettings.Logging, LTServiceKeys.Debuging), (GSettings.MaxServerCount, LTServiceKeys.MaxServerCount),
+                                   (GSettings.HeartbeatInterval, LTServiceKeys.HeartbeatInterval), (GSettings.CheckinInterval, LTServiceKeys.CheckinInterval)}
+                    GlobalSettings(entry.Item1) = CInt(agentKey.GetValue(entry.Item2, 0))
+                Next
+                GlobalSettings(GSettings.UsingProxy) = CBool(agentKey.GetValue(LTServiceKeys.UsingProxy, False))
+                For Each entry In {(GSettings.ServerPassword, LTServiceKeys.ServerPassword), (GSettings.ProxyPassword, LTServiceKeys.ProxyPassword)}
+                    Dim secret As String = ""
+                    SettingsCrypter.TryDecrypt(CStr(agentKey.GetValue(entry.Item2, "")), secret)
+                    GlobalSettings(entry.Item1) = secret
+                Next
+                Diagnostics2.TrayPassword = CStr(agentKey.GetValue(LTServiceKeys.TrayPassword, ""))
+                Diagnostics2.TicketLink = CStr(agentKey.GetValue(LTServiceKeys.TicketLink, ""))
+                Diagnostics2.ProxyServerPassword = CStr(agentKey.GetValue(LTServiceKeys.ProxyServerPassword, ""))
+                AgentConfig.Deployment = CStr(agentKey.GetValue(LTSettingsKeys.Deployment, ""))
+                SavedMac = CStr(agentKey.GetValue(LTServiceKeys.SavedMAC, ""))
             End Using
             ' The server channels read these under their GlobalSettings names.
             GlobalSettings(GSettings.ID) = SystemSettings(10)
             GlobalSettings(GSettings.Pass) = SystemSettings(14)
             GlobalSettings(GSettings.Server) = SystemSettings(16)
             GlobalSettings(GSettings.SvrPass) = SystemSettings(59)
+        End Sub
+
+        ''' <summary>
+        ''' True while the agent has no computer ID or cryptor yet, so there are no signup keys to
+        ''' keep.
+        ''' </summary>
+        Public Function ShouldValidateSignUpKeys() As Boolean
+            Return SettingsCrypter Is Nothing OrElse Val(GlobalSettings(GSettings.ID)) <= 0
+        End Function
+
+        ''' <summary>
+        ''' Keeps the cryptor's key, the computer password and the computer ID in the settings key,
+        ''' where ReadSettings finds them.
+        ''' </summary>
+        Public Sub SaveSignupKeys()
+            Dim password As String = CStr(SystemSettings(14))
+            Using signup As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.CreateSubKey(IO.Path.Combine(RegistryHelpers.DisplayTitle, Defaults.SettingsSubKey))
+                SaveSignupKeysToRegistry(SettingsCrypter.KeyEncrypted, password, SettingsCrypter.Encrypt(password), SettingsCrypter.SystemPasswordEncrypted,
+                                         CInt(Val(GlobalSettings(GSettings.ID))), New GALRIZO.System.Wrappers.Win32.RegistryKeyWrapper(signup), New LogErrorModuleWrapper())
+            End Using
         End Sub
 
         ''' <summary>

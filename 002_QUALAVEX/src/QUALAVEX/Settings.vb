@@ -303,10 +303,10 @@ Namespace QUALAVEX
                         Next
                         ' Unlike the other loaders, this one replaces an existing list, so it can
                         ' be run again.
-                        If GlobalSettings.ContainsKey(EvvaLin.Interfaces.GSettings.ScriptTaskList) Then
-                            GlobalSettings.Item(EvvaLin.Interfaces.GSettings.ScriptTaskList) = temp
+                        If GlobalSettings.ContainsKey(EvvaLin.Interfaces.GSettings.RoleDefinitionPaths) Then
+                            GlobalSettings.Item(EvvaLin.Interfaces.GSettings.RoleDefinitionPaths) = temp
                         Else
-                            GlobalSettings.Add(EvvaLin.Interfaces.GSettings.ScriptTaskList, temp)
+                            GlobalSettings.Add(EvvaLin.Interfaces.GSettings.RoleDefinitionPaths, temp)
                         End If
                         reg.Close()
                     End Using
@@ -314,8 +314,8 @@ Namespace QUALAVEX
             Catch ex As Exception
                 ' On failure an existing script list is kept instead of being replaced by a
                 ' partial one.
-                If Not GlobalSettings.ContainsKey(EvvaLin.Interfaces.GSettings.ScriptTaskList) Then
-                    GlobalSettings.Add(EvvaLin.Interfaces.GSettings.ScriptTaskList, temp)
+                If Not GlobalSettings.ContainsKey(EvvaLin.Interfaces.GSettings.RoleDefinitionPaths) Then
+                    GlobalSettings.Add(EvvaLin.Interfaces.GSettings.RoleDefinitionPaths, temp)
                 End If
                 Diagnostics2.dvw.WriteTraceException(ex, "GetRegFullScriptTasks:Error encountered when reading full script list keys." & vbCrLf, New Object() {})
                 AgentMaintenance.LogTraced(4, 1, vbTab & vbTab & "No script tasks.  Empty list will be created." & ex.Message)
@@ -391,9 +391,9 @@ Namespace QUALAVEX
                         reg.Close()
                     End Using
                 End If
-                GlobalSettings.Add(EvvaLin.Interfaces.GSettings.RemoteTicketsClosed, temp)
+                GlobalSettings.Add(EvvaLin.Interfaces.GSettings.FolderCleanup, temp)
             Catch ex As Exception
-                GlobalSettings.Add(EvvaLin.Interfaces.GSettings.RemoteTicketsClosed, temp)
+                GlobalSettings.Add(EvvaLin.Interfaces.GSettings.FolderCleanup, temp)
                 Diagnostics2.dvw.WriteTraceException(ex, "GetRegFullStoredTickets:Error encountered when reading full tasklist keys." & vbCrLf, New Object() {})
                 AgentMaintenance.LogTraced(4, 1, vbTab & vbTab & "Error encountered when reading full tasklist keys." & ex.Message)
             End Try
@@ -425,9 +425,9 @@ Namespace QUALAVEX
                         reg.Close()
                     End Using
                 End If
-                GlobalSettings.Add(EvvaLin.Interfaces.GSettings.RemoteTicketsReplied, temp)
+                GlobalSettings.Add(EvvaLin.Interfaces.GSettings.TriggerChecks, temp)
             Catch ex As Exception
-                GlobalSettings.Add(EvvaLin.Interfaces.GSettings.RemoteTicketsReplied, temp)
+                GlobalSettings.Add(EvvaLin.Interfaces.GSettings.TriggerChecks, temp)
                 Diagnostics2.dvw.WriteTraceException(ex, "GetRegFullStoredTickets:Error encountered when reading full tasklist keys." & vbCrLf, New Object() {})
                 AgentMaintenance.LogTraced(4, 1, vbTab & vbTab & "Error encountered when reading full tasklist keys." & ex.Message)
             End Try

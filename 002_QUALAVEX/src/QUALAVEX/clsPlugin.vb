@@ -12,12 +12,20 @@ Namespace QUALAVEX
         ''' </summary>
         Public Shared cuv As Hashtable
         ''' <summary>
-        ''' Version of each plugin, as saved to the registry.
+        ''' The name SaveSettings saves cuu under.
         ''' </summary>
-        Public Shared PluginVersions As Hashtable
+        Public Shared ReadOnly Property PluginVersions As Hashtable
+            Get
+                Return cuu
+            End Get
+        End Property
         ''' <summary>
-        ''' Update time of each plugin, as saved to the registry.
+        ''' The name SaveSettings saves cuv under.
         ''' </summary>
-        Public Shared PluginUpdateTimes As Hashtable
+        Public Shared ReadOnly Property PluginUpdateTimes As Hashtable
+            Get
+                Return cuv
+            End Get
+        End Property
     End Class
 End Namespace

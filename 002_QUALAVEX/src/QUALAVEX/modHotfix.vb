@@ -1651,7 +1651,7 @@ Friend Module modHotfix
                     Dim localHost As New PatchingHost
                     Dim installedSoftwareList As List(Of IInstalledSoftware) = localHost.GetInstalledSoftware
                     Dim remTemplates As New List(Of String)
-                    Dim lid As String = Settings.GlobalSettings(Settings.GSettings.ID).ToString
+                    Dim lid As String = Settings.GlobalSettings(GSettings.ID).ToString
 
                     For Each sd In PatchingSystem.SoftwareDefinitions
                         ' remTemplates here is a list of product keys already handled, so each key

@@ -458,6 +458,7 @@ Public Module modEnums
         BASIC
         StandardDNS
         ATI
+        LTServerExtensionSupport
     End Enum
 
     ''' <summary>

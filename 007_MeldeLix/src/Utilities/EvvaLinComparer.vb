@@ -22,6 +22,11 @@ Public Class EvvaLinComparer
     Public Const STATE_ERROR As Integer = 1 'int representation of monitor types and modules.
     Public Const STATE_WARNING As Integer = 2 'int representation of monitor types and modules.
 
+    ''' <summary>
+    ''' Separates the values of a set, as InSet and NotInSet read them: "aa,bb".
+    ''' </summary>
+    Public Const BetweenDelimiter As String = ","
+
     Public Const LOCALIZATION_CATEGORY As String = "ComparerData"
     Public Const LOCALIZATION_GUID As String = "47A6FFE5-68B2-431D-95E2-DBDE2A245326"
 
@@ -694,6 +699,8 @@ Public Class EvvaLinComparer
         <Description("Version")> <LocalizationAttribute("ValueType", "Version")> Version = 2
         <Description("String")> <LocalizationAttribute("ValueType", "String")> Varchar = 3
         StringValue = Varchar
+        <Description("Numeric")> <LocalizationAttribute("ValueType", "Numeric")> NumericValue = Numeric
+        <Description("DateTime")> <LocalizationAttribute("ValueType", "DateTime")> DateValue = DateTime
     End Enum
 
     ''' <summary>
@@ -719,6 +726,14 @@ Public Class EvvaLinComparer
         <LocalizationAttribute(EvvaLinComparer.LOCALIZATION_CATEGORY, "NotInSet")> NotInSet = 15
         <LocalizationAttribute(EvvaLinComparer.LOCALIZATION_CATEGORY, "StateBased")> StateBased = 16
         <LocalizationAttribute(EvvaLinComparer.LOCALIZATION_CATEGORY, "NeverMatch")> NeverMatch = 17
+        ' The names the monitor code uses. None and NoComparer, a monitor without a comparer,
+        ' match any answer.
+        <LocalizationAttribute(EvvaLinComparer.LOCALIZATION_CATEGORY, "Anything")> None = Anything
+        <LocalizationAttribute(EvvaLinComparer.LOCALIZATION_CATEGORY, "Anything")> NoComparer = Anything
+        <LocalizationAttribute(EvvaLinComparer.LOCALIZATION_CATEGORY, "Between")> Is_Between = Between
+        <LocalizationAttribute(EvvaLinComparer.LOCALIZATION_CATEGORY, "InSet")> One_Is_Between_The_Other = InSet
+        <LocalizationAttribute(EvvaLinComparer.LOCALIZATION_CATEGORY, "NotInSet")> One_Is_Not_Between_The_Other = NotInSet
+        <LocalizationAttribute(EvvaLinComparer.LOCALIZATION_CATEGORY, "StateBased")> BigString_Is = StateBased
     End Enum
 
     ''' <summary>
