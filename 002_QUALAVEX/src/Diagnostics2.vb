@@ -55,4 +55,38 @@ Public Module Diagnostics2
     ''' Set while SaveSettings must not refresh the settings files.
     ''' </summary>
     Public SkipPasswordSave As Boolean
+
+    ''' <summary>
+    ''' The global settings the server last queued (SettingsHelper.LoadQueueFromText), Nothing until
+    ''' it queues some; serverOnline is set while the list is replaced.
+    ''' </summary>
+    Public aryGlobalSettings As ArrayList
+    Public serverOnline As Boolean
+
+    ''' <summary>
+    ''' The thread that refreshes the settings files after the server queued its settings.
+    ''' </summary>
+    Public thdSettingsUpdater As Threading.Thread
+
+    Public Sub threadSettingsUpdater()
+        SettingsUpdater.UpdateSystemSettings()
+    End Sub
+
+    ''' <summary>
+    ''' When the next full refresh is due.
+    ''' </summary>
+    Public NextDeferredFullRefresh As New DueTime
 End Module
+
+''' <summary>
+''' A time that several threads set and read.
+''' </summary>
+Public Class DueTime
+    Private time As Date
+
+    Public Sub SetValue(ByVal value As Date)
+        SyncLock Me
+            time = value
+        End SyncLock
+    End Sub
+End Class
