@@ -20,15 +20,7 @@ Namespace QUALAVEX
             Dim form As New NameValueCollection(values)
             form("CMD") = CStr(code)
             form("ID") = CStr(Settings.GlobalSettings(GSettings.ID))
-            Try
-                Using client As New WebClient()
-                    client.Proxy = CommandBuilder.dhh()
-                    Return Text.Encoding.UTF8.GetString(client.UploadValues(GetServers(extra).Split("|"c)(0), form))
-                End Using
-            Catch ex As WebException
-                LogAgentEvent(AgentConstants.LogSection.Communication, AgentConstants.LogLevel.Errors, "SendInfo " & code & ": " & ex.Message)
-                Return ""
-            End Try
+            Return CommandBuilder.SendRequest(form, "")
         End Function
 
         ''' <summary>
