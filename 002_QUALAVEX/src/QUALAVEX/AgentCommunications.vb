@@ -24,6 +24,13 @@ Namespace QUALAVEX
         End Function
 
         ''' <summary>
+        ''' The address the agent's requests go to: the first of the server addresses.
+        ''' </summary>
+        Public Shared Function FirstServer() As String
+            Return GetServers("").Split("|"c)(0)
+        End Function
+
+        ''' <summary>
         ''' The server addresses, joined by "|".
         ''' </summary>
         Public Shared Function GetServers(ByVal extra As String) As String
@@ -38,7 +45,7 @@ Namespace QUALAVEX
             Try
                 Using client As New WebClient()
                     client.Proxy = CommandBuilder.dhh()
-                    Dim address As String = String.Format("{0}?CMD={1}&ID={2}", GetServers("").Split("|"c)(0), code, Settings.GlobalSettings(GSettings.ID))
+                    Dim address As String = String.Format("{0}?CMD={1}&ID={2}", FirstServer(), code, Settings.GlobalSettings(GSettings.ID))
                     Return Text.Encoding.UTF8.GetString(client.UploadFile(address, path))
                 End Using
             Catch ex As WebException
@@ -69,7 +76,7 @@ Namespace QUALAVEX
         ''' Downloads a dependency file the server serves under its id in its files folder.
         ''' </summary>
         Public Shared Function GetDependancyFile(ByVal dependencyId As String, ByVal target As String) As Boolean
-            Return GetRemoteFile(GetServers("").Split("|"c)(0) & "/files/" & Uri.EscapeDataString(dependencyId), target, True)
+            Return GetRemoteFile(FirstServer() & "/files/" & Uri.EscapeDataString(dependencyId), target, True)
         End Function
 
         ''' <summary>

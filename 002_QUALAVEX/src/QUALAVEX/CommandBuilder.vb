@@ -32,7 +32,7 @@ Namespace QUALAVEX
             Try
                 Using client As New Net.WebClient()
                     client.Proxy = dhh()
-                    Return Text.Encoding.UTF8.GetString(client.UploadValues(AgentCommunications.GetServers("").Split("|"c)(0) & path, values))
+                    Return Text.Encoding.UTF8.GetString(client.UploadValues(AgentCommunications.FirstServer() & path, values))
                 End Using
             Catch ex As Net.WebException
                 LogAgentEvent(AgentConstants.LogSection.Communication, AgentConstants.LogLevel.Errors, "SendRequest " & path & ": " & ex.Message)
