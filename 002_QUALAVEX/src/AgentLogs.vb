@@ -88,3 +88,41 @@ Public Class ServiceTrace
         Return String.Format(text, args)
     End Function
 End Class
+
+''' <summary>
+''' The section the older modules log their events under.
+''' </summary>
+Public Enum WTEventType
+    Information = EventLogEntryType.Information
+End Enum
+
+''' <summary>
+''' Sections and levels under the names the patching, role, backup and probe modules pass to
+''' LogAgentEvent; their values are those of AgentConstants.
+''' </summary>
+Public Enum LogSource
+    Commands = AgentConstants.LogSection.Commands
+End Enum
+
+Public Enum LogLevel
+    Errors = AgentConstants.LogLevel.Errors
+    SignificantActivity = AgentConstants.LogLevel.SignificantActivity
+    NormalActivity = AgentConstants.LogLevel.NormalActivity
+    Progress = AgentConstants.LogLevel.NormalActivity
+End Enum
+
+Public Enum LTErrorLoggingOptions
+    lnErrors1 = AgentConstants.LogSection.Inventory
+End Enum
+
+Public Enum LogType
+    ERRORS = AgentConstants.LogLevel.Errors
+    NETWORK = AgentConstants.LogLevel.SignificantActivity
+    File_System = AgentConstants.LogLevel.SignificantActivity
+    Backup = AgentConstants.LogLevel.SignificantActivity
+End Enum
+
+Public Enum LogLevels
+    Warning = AgentConstants.LogSection.Generic
+    ALL_MSG = AgentConstants.LogLevel.NormalActivity
+End Enum

@@ -38,6 +38,23 @@ Public NotInheritable Class CompatibilityChecker
         Return dmn(level)
     End Function
 
+    Public Shared Function CheckCompatibility(ByVal level As Compatiblity) As Boolean
+        Return dmn(level)
+    End Function
+
+    Private Shared busyCount As Integer
+
+    ''' <summary>
+    ''' Counts the long folder and file scans under way; each PushBusy is paired with a ReleaseBusy.
+    ''' </summary>
+    Public Shared Sub PushBusy()
+        Threading.Interlocked.Increment(busyCount)
+    End Sub
+
+    Public Shared Sub ReleaseBusy()
+        Threading.Interlocked.Decrement(busyCount)
+    End Sub
+
     Private Shared wowRedirection As Integer
 
     ''' <summary>
@@ -52,7 +69,7 @@ Public NotInheritable Class CompatibilityChecker
         If IsWow64() Then MiriTix.Utilities.LibWrap.Wow64RevertWow64FsRedirection(wowRedirection)
     End Sub
 
-    Private Shared Function IsWow64() As Boolean
+    Public Shared Function IsWow64() As Boolean
         Return Environment.OSVersion.Platform = PlatformID.Win32NT AndAlso Environment.Is64BitOperatingSystem AndAlso Not Environment.Is64BitProcess
     End Function
 End Class

@@ -16,6 +16,39 @@ Public Module Main
     Public ScanNumber As Integer
 
     ''' <summary>
+    ''' The plugins the agent has loaded.
+    ''' </summary>
+    Public ObjPlugin As New QUALAVEX.clsPlugin
+
+    ''' <summary>
+    ''' The tray of the console session: of the registered trays (GSettings.UserConsoles), the one
+    ''' with the lowest session number, or Nothing when none is registered. userSid gets its
+    ''' user's SID. With connectedOnly, consoles whose tray connection is not set are passed over.
+    ''' </summary>
+    Friend Function FindRootConsole(ByRef userSid As String, ByVal connectedOnly As Boolean) As QUALAVEX.clsConsoles
+        Dim consoles As Hashtable = TryCast(QUALAVEX.Settings.GlobalSettings(GSettings.UserConsoles), Hashtable)
+        If consoles Is Nothing Then Return Nothing
+        Dim root As QUALAVEX.clsConsoles = Nothing
+        SyncLock consoles.SyncRoot
+            For Each console As QUALAVEX.clsConsoles In consoles.Values
+                If connectedOnly AndAlso console.Tray Is Nothing Then Continue For
+                If root Is Nothing OrElse console.Console < root.Console Then root = console
+            Next
+        End SyncLock
+        If root IsNot Nothing Then userSid = root.UserSid
+        Return root
+    End Function
+
+    ''' <summary>
+    ''' Ends the tray program in every session and forgets the registered trays.
+    ''' </summary>
+    Public Sub EndAllTrayPrograms()
+        Processes.KillProcess("SelmeTo")
+        Dim consoles As Hashtable = TryCast(QUALAVEX.Settings.GlobalSettings(GSettings.UserConsoles), Hashtable)
+        If consoles IsNot Nothing Then consoles.Clear()
+    End Sub
+
+    ''' <summary>
     ''' The agent's properties, such as lt_noshadow or galrizo_con2: the same store as
     ''' Diagnostics2.KeyValStorage, kept in RegistrySafe.ini.
     ''' </summary>
@@ -45,5 +78,18 @@ End Module
 Public NotInheritable Class SystemTasks
     Public Shared Function ExpandEvvaLinPath(ByVal path As String) As String
         Return Environment.ExpandEnvironmentVariables(path)
+    End Function
+End Class
+
+''' <summary>
+''' Checks of the agent's properties (Main.ManagedDictionaryTemplateProperties).
+''' </summary>
+Public NotInheritable Class DebugFunctions
+    ''' <summary>
+    ''' True when the property is set, and, when value is not empty, set to value (ignoring case).
+    ''' </summary>
+    Public Shared Function EvvaLinPropertyExists(ByVal name As String, ByVal value As String) As Boolean
+        If Not ManagedDictionaryTemplateProperties.SafeCheckKey(name) Then Return False
+        Return value = "" OrElse String.Equals(ManagedDictionaryTemplateProperties.SafeGetValue(name), value, StringComparison.OrdinalIgnoreCase)
     End Function
 End Class

@@ -111,7 +111,7 @@ Module DriveInfoReader
         Try
             ' The first inventory provider that returns non-Nothing wins. Any exception here drops
             ' through to reading the drive directly.
-            For Each _Inventory As EvvaLin.Interfaces.IInventory In Diagnostics2.AL.Inventory
+            For Each _Inventory As EvvaLin.Interfaces.IInventory In Main.ObjPlugin.InventoryPlugin
                 Dim _DriveSmartStats As String = _Inventory.SmartStatus(DriveNumber.ToString())
 
                 If _DriveSmartStats IsNot Nothing Then
@@ -302,21 +302,21 @@ Module DriveInfoReader
                         AgentMaintenance.WriteLog(StringTable.GetString(250497) & _NewModelName, True, False)
 
                         Dim ExitCode As Integer = 0
-                        Dim ReturnData As String = ProcessRunner2.RunProcess(SystemTasks.ExpandEvvaLinPath(QUALAVEX.Settings.BasePath & StringTable.GetString(250519)), StringTable.GetString(250548) & _NewModelName & StringTable.GetString(250537), ExitCode, "", True, "", "", "", False)
+                        Dim ReturnData As String = Processes.RunProcess(SystemTasks.ExpandEvvaLinPath(QUALAVEX.Settings.BasePath & StringTable.GetString(250519)), StringTable.GetString(250548) & _NewModelName & StringTable.GetString(250537), ExitCode, "", True, "", "", "", False)
                         ' Up to four runs are tried, each with a different argument suffix. The
                         ' next run happens only while either output marker is missing.
                         If ReturnData.IndexOf(StringTable.GetString(250713)) = -1 OrElse ReturnData.IndexOf(StringTable.GetString(250738)) = -1 Then
                             ExitCode = 0
-                            ReturnData = ProcessRunner2.RunProcess(SystemTasks.ExpandEvvaLinPath(QUALAVEX.Settings.BasePath & StringTable.GetString(250519)), StringTable.GetString(250548) & _NewModelName & StringTable.GetString(250653), ExitCode, "", True, "", "", "", False)
+                            ReturnData = Processes.RunProcess(SystemTasks.ExpandEvvaLinPath(QUALAVEX.Settings.BasePath & StringTable.GetString(250519)), StringTable.GetString(250548) & _NewModelName & StringTable.GetString(250653), ExitCode, "", True, "", "", "", False)
 
                             If ReturnData.IndexOf(StringTable.GetString(250713)) = -1 OrElse ReturnData.IndexOf(StringTable.GetString(250738)) = -1 Then
                                 ExitCode = 0
-                                ReturnData = ProcessRunner2.RunProcess(SystemTasks.ExpandEvvaLinPath(QUALAVEX.Settings.BasePath & StringTable.GetString(250519)), StringTable.GetString(250548) & _NewModelName & StringTable.GetString(250637), ExitCode, "", True, "", "", "", False)
+                                ReturnData = Processes.RunProcess(SystemTasks.ExpandEvvaLinPath(QUALAVEX.Settings.BasePath & StringTable.GetString(250519)), StringTable.GetString(250548) & _NewModelName & StringTable.GetString(250637), ExitCode, "", True, "", "", "", False)
 
                                 If ReturnData.IndexOf(StringTable.GetString(250713)) = -1 OrElse ReturnData.IndexOf(StringTable.GetString(250738)) = -1 Then
                                     ExitCode = 0
                                     ' The last attempt also swaps the device name prefix.
-                                    ReturnData = ProcessRunner2.RunProcess(SystemTasks.ExpandEvvaLinPath(QUALAVEX.Settings.BasePath & StringTable.GetString(250519)), StringTable.GetString(250548) & _NewModelName.Replace(StringTable.GetString(250595), StringTable.GetString(250682)) & StringTable.GetString(40955), ExitCode, "", True, "", "", "", False)
+                                    ReturnData = Processes.RunProcess(SystemTasks.ExpandEvvaLinPath(QUALAVEX.Settings.BasePath & StringTable.GetString(250519)), StringTable.GetString(250548) & _NewModelName.Replace(StringTable.GetString(250595), StringTable.GetString(250682)) & StringTable.GetString(40955), ExitCode, "", True, "", "", "", False)
                                 End If
                             End If
                         End If

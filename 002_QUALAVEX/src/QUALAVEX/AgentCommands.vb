@@ -15,7 +15,58 @@ Namespace QUALAVEX
         ''' parameters and gives the result text, or throws when the command fails.
         ''' </summary>
         Public Shared ReadOnly Handlers As New Dictionary(Of Integer, Func(Of String, String)) From {
-            {modEnums.QualaVexCommandIDs.SendStatus, Function(parameters) CStr(SendStatus(False, parameters))}}
+            {modEnums.QualaVexCommandIDs.SendStatus, Function(parameters) CStr(SendStatus(False, parameters))},
+            {modEnums.RemoteCommandIDs.INIRead, Function(parameters) WithErrorLevel(AddressOf modINI.iniRead, parameters)},
+            {modEnums.RemoteCommandIDs.INIWrite, Function(parameters) WithErrorLevel(AddressOf modINI.iniWrite, parameters)},
+            {modEnums.RemoteCommandIDs.getPrinters, Function(parameters) Succeeded(Printers.SendPrinters())},
+            {modEnums.QualaVexCommandIDs.SendPrinters, Function(parameters) Succeeded(Printers.SendPrinters())},
+            {modEnums.RemoteCommandIDs.printCancelAll, PrinterCommand(Printer_Control_Commands.PRINTER_CONTROL_PURGE)},
+            {modEnums.RemoteCommandIDs.printResume, PrinterCommand(Printer_Control_Commands.PRINTER_CONTROL_RESUME)},
+            {modEnums.RemoteCommandIDs.printDefault, PrinterCommand(Printer_Control_Commands.PRINTER_SET_DEFAULT)},
+            {modEnums.RemoteCommandIDs.printTest, PrinterCommand(Printer_Control_Commands.PRINTER_CONTROL_TESTPAGE)},
+            {modEnums.RemoteCommandIDs.Logoff, ShutdownCommand(modEnums.RestartOptions.LogOff)},
+            {modEnums.RemoteCommandIDs.Reboot, ShutdownCommand(modEnums.RestartOptions.Reboot)},
+            {modEnums.RemoteCommandIDs.Shutdown, ShutdownCommand(modEnums.RestartOptions.ShutDown)},
+            {modEnums.RemoteCommandIDs.Hibernate, ShutdownCommand(modEnums.RestartOptions.Hibernate)},
+            {modEnums.RemoteCommandIDs.Suspend, ShutdownCommand(modEnums.RestartOptions.Suspend)}}
+
+        ''' <summary>
+        ''' A routine that sets errorLevel to 0 when it succeeds and leaves it as the caller set it
+        ''' otherwise.
+        ''' </summary>
+        Public Delegate Function ErrorLevelRoutine(ByVal parameters As String, ByRef errorLevel As Integer) As String
+
+        ''' <summary>
+        ''' Runs the routine with errorLevel 1; its result goes back as failed unless it set 0.
+        ''' </summary>
+        Private Shared Function WithErrorLevel(ByVal routine As ErrorLevelRoutine, ByVal parameters As String) As String
+            Dim errorLevel As Integer = 1
+            Dim result As String = routine(parameters, errorLevel)
+            If errorLevel <> 0 Then Throw New CommandFailedException(result)
+            Return result
+        End Function
+
+        Private Shared Function Succeeded(ByVal done As Boolean) As String
+            If Not done Then Throw New CommandFailedException(CStr(done))
+            Return CStr(done)
+        End Function
+
+        ''' <summary>
+        ''' The print commands: the parameters are the printer's name.
+        ''' </summary>
+        Private Shared Function PrinterCommand(ByVal command As Printer_Control_Commands) As Func(Of String, String)
+            Return Function(parameters) WithErrorLevel(Function(name As String, ByRef errorLevel As Integer) Printers.PrinterControl(command, name, errorLevel), parameters)
+        End Function
+
+        ''' <summary>
+        ''' The power commands, through WindowsControl.ShutdownControl, which gives 1 when it fails.
+        ''' </summary>
+        Private Shared Function ShutdownCommand(ByVal how As modEnums.RestartOptions) As Func(Of String, String)
+            Return Function(parameters)
+                       If WindowsControl.ShutdownControl(how) <> 0 Then Throw New CommandFailedException("1")
+                       Return "0"
+                   End Function
+        End Function
 
         Private Shared checkInThread As Threading.Thread
         Private Shared ReadOnly checkInStop As New Threading.ManualResetEvent(False)
@@ -102,5 +153,16 @@ Namespace QUALAVEX
             If Integer.TryParse(CStr(Settings.GlobalSettings(GSettings.CheckinInterval)), seconds) AndAlso seconds > 0 Then Return seconds
             Return CInt(Settings.SystemSettings(0))
         End Function
+    End Class
+
+    ''' <summary>
+    ''' A command's routine ended without success; the message is its result.
+    ''' </summary>
+    Public Class CommandFailedException
+        Inherits Exception
+
+        Public Sub New(ByVal result As String)
+            MyBase.New(result)
+        End Sub
     End Class
 End Namespace

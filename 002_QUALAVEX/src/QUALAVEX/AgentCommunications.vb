@@ -55,20 +55,19 @@ Namespace QUALAVEX
         End Function
 
         ''' <summary>
-        ''' Downloads url to target; an existing target is kept unless overwrite is set. False when
-        ''' the download fails.
+        ''' Downloads url to target, replacing it, through the agent's proxy when useProxy is set.
+        ''' Gives "OK", or "ERR" and the reason when the download fails.
         ''' </summary>
-        Public Shared Function GetRemoteFile(ByVal url As String, ByVal target As String, ByVal overwrite As Boolean) As Boolean
-            If IO.File.Exists(target) AndAlso Not overwrite Then Return True
+        Public Shared Function GetRemoteFile(ByVal url As String, ByVal target As String, ByVal useProxy As Boolean) As String
             Try
                 Using client As New WebClient()
-                    client.Proxy = CommandBuilder.dhh()
+                    If useProxy Then client.Proxy = CommandBuilder.dhh()
                     client.DownloadFile(url, target)
                 End Using
-                Return True
+                Return "OK"
             Catch ex As WebException
                 LogAgentEvent(AgentConstants.LogSection.Communication, AgentConstants.LogLevel.Errors, "GetRemoteFile " & url & ": " & ex.Message)
-                Return False
+                Return "ERR " & ex.Message
             End Try
         End Function
 
@@ -76,7 +75,7 @@ Namespace QUALAVEX
         ''' Downloads a dependency file the server serves under its id in its files folder.
         ''' </summary>
         Public Shared Function GetDependancyFile(ByVal dependencyId As String, ByVal target As String) As Boolean
-            Return GetRemoteFile(FirstServer() & "/files/" & Uri.EscapeDataString(dependencyId), target, True)
+            Return GetRemoteFile(FirstServer() & "/files/" & Uri.EscapeDataString(dependencyId), target, True).StartsWith("OK")
         End Function
 
         ''' <summary>

@@ -41,11 +41,18 @@ Namespace QUALAVEX
         End Function
 
         ''' <summary>
-        ''' Downloads url to path through GetRemoteFile; overwrite replaces an existing file.
+        ''' Downloads url to path through GetRemoteFile, creating its folder when createFolder is set.
         ''' </summary>
-        Public Shared Function DownloadFile(ByVal url As String, ByVal path As String, ByVal overwrite As Boolean, ByVal createFolder As Boolean) As Boolean
+        Public Shared Function DownloadFile(ByVal url As String, ByVal path As String, ByVal useProxy As Boolean, ByVal createFolder As Boolean) As Boolean
             If createFolder Then IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(path))
-            Return AgentCommunications.GetRemoteFile(url, path, overwrite)
+            Return AgentCommunications.GetRemoteFile(url, path, useProxy).StartsWith("OK")
+        End Function
+
+        ''' <summary>
+        ''' A text read from a device with its control characters taken out and its ends trimmed.
+        ''' </summary>
+        Public Shared Function Sanitize(ByVal value As String) As String
+            Return New String(value.Where(Function(c) Not Char.IsControl(c)).ToArray()).Trim()
         End Function
 
         Public Shared Function dgx(ByVal value As String) As String

@@ -13,7 +13,7 @@ Module Printers
             ' Every command returns "ERR" on pre-NT systems.
             If Not ModCompatiblity.CompatOS(modEnums.Compatiblity.WinNT) Then Return "ERR"
             Select Case Command
-                Case Printer_Control_Commands.PRINTER_CONTROL_DEFAULT
+                Case Printer_Control_Commands.PRINTER_SET_DEFAULT
                     ' The default printer is a per-user setting, so it is changed through the
                     ' console user's tray. Any failure falls through to "ERR".
                     If Not ModCompatiblity.CompatOS(modEnums.Compatiblity.Win2000) Then Exit Select
@@ -69,7 +69,7 @@ Module Printers
             If Main.ObjPlugin IsNot Nothing Then
                 ' Gather plugins run before the inventory. One Try covers the whole loop, so an
                 ' exception abandons the remaining gather plugins.
-                For Each objGather As Interfaces.IGather In Main.ObjPlugin.GatherPlugin.Values
+                For Each objGather As EvvaLin.Interfaces.IGather In Main.ObjPlugin.GatherPlugin.Values
                     If objGather.InventorySection = 10 Then
                         Dim Params As New System.Collections.Specialized.NameValueCollection
                         Params.Add("SCMD", "255")
@@ -93,7 +93,7 @@ Module Printers
         End Try
         Try
             If Main.ObjPlugin IsNot Nothing Then
-                For Each objInv As Interfaces.IInventory In Main.ObjPlugin.InventoryPlugin
+                For Each objInv As EvvaLin.Interfaces.IInventory In Main.ObjPlugin.InventoryPlugin
                     Dim Params As NameValueCollection = objInv.PrinterInventroy
                     If Params IsNot Nothing Then
                         Params.Add("SCMD", "7")
@@ -185,7 +185,7 @@ Module Printers
                 Try
                     If Main.RemotingEnabled Then
                         Dim ThisHash As System.Collections.Hashtable =
-                                CType(Settings.GlobalSettings(Settings.GSettings.UserConsoles), System.Collections.Hashtable)
+                                CType(Settings.GlobalSettings(GSettings.UserConsoles), System.Collections.Hashtable)
 
                         For Each tmpObj In ThisHash.Values
                             Dim Printers = Split(CType(CType(tmpObj, clsConsoles).TrayObject, IRemoteTray).GetUserPrinters, "||")

@@ -329,3 +329,15 @@ Namespace QUALAVEX
         Public Const RegKeyRuleBase As String = "Req_"
     End Class
 End Namespace
+
+''' <summary>
+''' The agent's key under HKEY_LOCAL_MACHINE, ending in a backslash, as the patching and
+''' inventory modules name it.
+''' </summary>
+Public Module modLabReg
+    Public ReadOnly Property EvvaLinSvcBaseRegKey As String
+        Get
+            Return QUALAVEX.RegistryHelpers.DisplayTitle
+        End Get
+    End Property
+End Module

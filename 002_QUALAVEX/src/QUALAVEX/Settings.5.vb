@@ -90,6 +90,25 @@ Namespace QUALAVEX
         End Sub
 
         ''' <summary>
+        ''' Replaces the agent's own %tokens% in a script or command value, ignoring case: its folder
+        ''' (%ltsvcdir% and %startpath%), its service name, the computer and location IDs, the server
+        ''' address, the domain, and this computer's address and MAC as the agent last saw them.
+        ''' Other text, and a token whose value is not known, stay as they are.
+        ''' </summary>
+        Public Function EvvaLinReplacements(ByVal value As String) As String
+            If String.IsNullOrEmpty(value) Then Return value
+            For Each token In {("%ltsvcdir%", SystemTasks.ExpandEvvaLinPath(BasePath)), ("%startpath%", SystemTasks.ExpandEvvaLinPath(BasePath)),
+                               ("%ltsvcinstallname%", LTServiceName), ("%computerid%", GlobalSettings(GSettings.ID)), ("%ID%", GlobalSettings(GSettings.ID)),
+                               ("%locationid%", GlobalSettings(GSettings.LocationId)), ("%server%", GlobalSettings(GSettings.Server)),
+                               ("%domain%", Environment.UserDomainName), ("%IP%", GlobalSettings(GSettings.IpAddress)), ("%MAC%", SavedMac)}
+                If token.Item2 IsNot Nothing Then
+                    value = Text.RegularExpressions.Regex.Replace(value, token.Item1, CStr(token.Item2).Replace("$", "$$"), Text.RegularExpressions.RegexOptions.IgnoreCase)
+                End If
+            Next
+            Return value
+        End Function
+
+        ''' <summary>
         ''' A time as the server stores it: yyyy-MM-dd HH:mm:ss.
         ''' </summary>
         Public Function FormatTimeForEvvaLinServer(ByVal time As Date) As String

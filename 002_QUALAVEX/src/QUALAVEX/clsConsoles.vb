@@ -13,6 +13,14 @@ Friend Class clsConsoles
     ''' </summary>
     Friend Property CreationDate As Date = Now
     Public Property Tray As EvvaLin.Interfaces.IRemoteTray Implements EvvaLin.Interfaces.IConsole.Tray
+    ''' <summary>
+    ''' The tray, under the name the printer, inventory and patching modules read it by.
+    ''' </summary>
+    Friend ReadOnly Property TrayObject As EvvaLin.Interfaces.IRemoteTray
+        Get
+            Return Tray
+        End Get
+    End Property
     Property UserSid As String = "" Implements EvvaLin.Interfaces.IConsole.UserSid
 End Class
 End Namespace

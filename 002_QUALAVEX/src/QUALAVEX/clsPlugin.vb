@@ -4,6 +4,14 @@ Namespace QUALAVEX
     ''' </summary>
     Public Class clsPlugin
         ''' <summary>
+        ''' The loaded plugins by the parts of the agent they serve: gather plugins by their
+        ''' configuration number, inventory plugins and inventory overrides in load order.
+        ''' </summary>
+        Public ReadOnly GatherPlugin As New Dictionary(Of Integer, EvvaLin.Interfaces.IGather)
+        Public ReadOnly InventoryPlugin As New List(Of EvvaLin.Interfaces.IInventory)
+        Public ReadOnly InvOveridePlugin As New List(Of EvvaLin.Interfaces.IInvOverride)
+
+        ''' <summary>
         ''' Last run time of each plugin, as loaded from the registry.
         ''' </summary>
         Public Shared cuu As Hashtable

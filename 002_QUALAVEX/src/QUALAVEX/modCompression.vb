@@ -68,7 +68,7 @@ Module modCompression
                     ms.Close()
                 End Using
             Else
-                Ret = BZipUncompress(bytestr, CLng(Data.Substring(0, Data.IndexOf("-"))))
+                Ret = DecompressBZip2ToString(bytestr, CLng(Data.Substring(0, Data.IndexOf("-"))))
             End If
         Catch ex As Exception
             traceSvc.WriteTraceException(ex, "General error in modCompression - Uncompress(Data: ""{0}"")", Data)

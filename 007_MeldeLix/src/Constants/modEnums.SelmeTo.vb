@@ -459,6 +459,7 @@ Public Module modEnums
         StandardDNS
         ATI
         LTServerExtensionSupport
+        SmartMonitor
     End Enum
 
     ''' <summary>
