@@ -1420,8 +1420,8 @@ Public Module modEnums
     End Enum
 
     ''' <summary>
-    ''' All negative, -1 to -7, so they never share a number with RemoteCommandIDs, which are all
-    ''' positive.
+    ''' All negative, -1 to -8, so they never share a number with RemoteCommandIDs, which are all
+    ''' positive. RegisterTray enters the tray's session in the service's console list.
     ''' </summary>
     Public Enum RemoteTrayToRemoteAgentCommands
         KillVNC = -1
@@ -1431,6 +1431,7 @@ Public Module modEnums
         GetTicketStatus = -5
         SendMessageResponse = -6
         DeleteFile = -7
+        RegisterTray = -8
     End Enum
 
     ''' <summary>
