@@ -76,6 +76,18 @@ Public Module Diagnostics2
     ''' When the next full refresh is due.
     ''' </summary>
     Public NextDeferredFullRefresh As New DueTime
+
+    ''' <summary>
+    ''' The name the trays' remoting addresses are built on: the service's name.
+    ''' </summary>
+    Public TrayAddress As String = LTServiceName
+
+    ''' <summary>
+    ''' The tray of the console session, as Main.FindRootConsole finds it.
+    ''' </summary>
+    Friend Function UpdateTrayContext(ByRef userSid As String, ByVal connectedOnly As Boolean) As QUALAVEX.clsConsoles
+        Return Main.FindRootConsole(userSid, connectedOnly)
+    End Function
 End Module
 
 ''' <summary>

@@ -19,13 +19,20 @@ Module modTray
         Try
             ' The target port is TrayPort + 1 + x, so x = 0 gives 9001 when TrayPort is 9000.
             ' Failures are logged and never rethrown.
-            Dim ContextTray As EvvaLin.Interfaces.IRemoteTray = CType(Activator.GetObject(GetType(EvvaLin.Interfaces.IRemoteTray), String.Format("tcp://127.0.0.1:{0}/{1}SelmeTo.rem", Settings.TrayPort + 1 + x, LTServiceName)), EvvaLin.Interfaces.IRemoteTray)
+            Dim ContextTray As EvvaLin.Interfaces.IRemoteTray = TrayAt(x)
             ContextTray.ReRegisterClient()
         Catch ex As Exception
             traceSvc.WriteTraceException(ex, "General error in modTray - RegistrTray(x: {0})", New Object() {x})
             LogAgentEvent(4, 2, "Error in RegistrTray: " + ex.Message)
         End Try
     End Sub
+
+    ''' <summary>
+    ''' The tray of session x, at tcp://127.0.0.1:TrayPort+1+x/LTServiceNameSelmeTo.rem.
+    ''' </summary>
+    Public Function TrayAt(ByVal x As Integer) As EvvaLin.Interfaces.IRemoteTray
+        Return CType(Activator.GetObject(GetType(EvvaLin.Interfaces.IRemoteTray), String.Format("tcp://127.0.0.1:{0}/{1}SelmeTo.rem", Settings.TrayPort + 1 + x, LTServiceName)), EvvaLin.Interfaces.IRemoteTray)
+    End Function
 
 End Module
 End Namespace
