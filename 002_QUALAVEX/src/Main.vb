@@ -40,10 +40,21 @@ Public Module Main
     End Function
 
     ''' <summary>
-    ''' Ends the tray program in every session and forgets the registered trays.
+    ''' Ends the tray program in every session and forgets the registered trays. A tray that a
+    ''' runtime runs (mono SelmeTo.exe) carries the runtime's process name, so it is told by the
+    ''' command line /proc gives: the first argument after the runtime's options is SelmeTo.exe.
     ''' </summary>
     Public Sub EndAllTrayPrograms()
         Processes.KillProcess("SelmeTo")
+        For Each running As Process In Process.GetProcesses()
+            Try
+                Dim commandLine As String = "/proc/" & running.Id & "/cmdline"
+                If IO.File.Exists(commandLine) AndAlso String.Equals(IO.Path.GetFileName(IO.File.ReadAllText(commandLine).Split(ChrW(0)).Skip(1).FirstOrDefault(
+                    Function(arg) Not arg.StartsWith("-"))), "SelmeTo.exe", StringComparison.OrdinalIgnoreCase) Then running.Kill()
+            Catch ex As Exception
+                LogAgentEvent(0, 1, "EndAllTrayPrograms " & running.Id & ": " & ex.Message)
+            End Try
+        Next
         Dim consoles As Hashtable = TryCast(QUALAVEX.Settings.GlobalSettings(GSettings.UserConsoles), Hashtable)
         If consoles IsNot Nothing Then consoles.Clear()
     End Sub
