@@ -1,0 +1,9 @@
+using System.Collections.Generic;
+
+namespace GALRIZO.Components.SystemEventing.Windows.Interfaces
+{
+    public interface IWindowsEventLogSystemInformation
+    {
+        IEnumerable<string> GetEventLogChannels();
+    }
+}
