@@ -148,9 +148,9 @@ Friend Class PilotEventLogMonitorSubscriptionManager
             Dim isEventQ3Full As Boolean = False
             Dim eventText = $"{windowsEvent.EventId}: {windowsEvent.GenerationDate}  {windowsEvent.Source}-{windowsEvent.Message}"
 
-            Interfaces.LogError.LogEvent($"Event Log Monitor {definition.Name} Triggered by Event - Channel:'{windowsEvent.LogName}', Source:'{windowsEvent.Source}', EventId:{ windowsEvent.EventId}, Level: {windowsEvent.WindowsLevel}, Keywords: {windowsEvent.Keywords}, Time Generated: {windowsEvent.GenerationDate }", True, False)
+            LogError.LogEvent($"Event Log Monitor {definition.Name} Triggered by Event - Channel:'{windowsEvent.LogName}', Source:'{windowsEvent.Source}', EventId:{ windowsEvent.EventId}, Level: {windowsEvent.WindowsLevel}, Keywords: {windowsEvent.Keywords}, Time Generated: {windowsEvent.GenerationDate }", True, False)
             ' The log line carries URL-encoded text, while the registry below stores the raw text.
-            Interfaces.LogError.LogAgentEvent(5, 2, $"Queue Event Log Monitor Alert for {definition.Name}: {HttpUtility.UrlEncode(eventText)}")
+            LogError.LogAgentEvent(5, 2, $"Queue Event Log Monitor Alert for {definition.Name}: {HttpUtility.UrlEncode(eventText)}")
             ' Serializes writes to the alert queue with other code that locks the same object.
             SyncLock (Main.SyncLockAlertObject)
                 definition.LastAlertTimestamp = DateTime.Now
@@ -186,11 +186,11 @@ Friend Class PilotEventLogMonitorSubscriptionManager
                 End Using
             End SyncLock
             If isEventQ3Full Then
-                Interfaces.LogError.LogAgentEvent(5, 1, $"Unable to Queue Event Log Monitor Alert due to Alerting Limits")
+                LogError.LogAgentEvent(5, 1, $"Unable to Queue Event Log Monitor Alert due to Alerting Limits")
             End If
         Catch ex As Exception
             ' Any failure is logged and not rethrown, so the event is dropped without an alert.
-            Interfaces.LogError.LogEvent($"Pilot Event Log Engine: Failed to handle event: {ex.Message}", True, False)
+            LogError.LogEvent($"Pilot Event Log Engine: Failed to handle event: {ex.Message}", True, False)
         End Try
     End Sub
 
@@ -264,7 +264,7 @@ Friend Class PilotEventLogMonitorSubscriptionManager
 
             Return True
         Catch ex As Exception
-            Interfaces.LogError.LogEvent($"Pilot Event Log Engine: Failed to determine if Event should be handled: {ex.Message}", True, False)
+            LogError.LogEvent($"Pilot Event Log Engine: Failed to determine if Event should be handled: {ex.Message}", True, False)
             ' Any error means the event is not alerted.
             Return False
         End Try

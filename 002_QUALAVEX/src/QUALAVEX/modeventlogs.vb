@@ -39,6 +39,18 @@ Module modEventLogs
 
     Const ETLUpdateBuildNumber As Integer = 16299
     Friend InvRepo As Repositories.InventoryRepo.Interfaces.IInventoryRepository
+
+    ''' <summary>
+    ''' The legacy monitor table the classic matcher reads: an event id maps to the name of its one
+    ''' monitor, or to Nothing when several share it; key 0 counts the id-0 monitors.
+    ''' </summary>
+    Public EventIDs As New Hashtable
+    ''' <summary>
+    ''' Set, the event-log monitors go to the pilot engine over the event log subscription library
+    ''' instead of the legacy table.
+    ''' </summary>
+    Public IsUsingPilotEventLogMonitorEngine As Boolean
+    Private SyncLockEventLogObject As New Object
     
     Public Sub EventLogWatcherHandler(ByVal Sender As Object,
                                       ByVal e As System.Diagnostics.EntryWrittenEventArgs)
@@ -83,14 +95,14 @@ Module modEventLogs
             If Not IsUsingPilotEventLogMonitorEngine Then
                 'Test against monitors
                 If EventIDs IsNot Nothing AndAlso
-                    EventLogDefs IsNot Nothing Then
+                    Diagnostics2.Events IsNot Nothing Then
                     ' EventIDs maps an event id to one monitor key. An entry that is Nothing means
                     ' every definition with this id, or with id 0, has to be tried in turn.
                     If EventId <> 0 AndAlso EventIDs.ContainsKey(CInt(EventId)) Then
                         'id found in at least one monitor
                         If EventIDs.Item(CInt(EventId)) Is Nothing Then
                             LogError.LogAgentEvent(5, 3, "Nothing EventID")
-                            For Each ED In EventLogDefs.Values
+                            For Each ED In Diagnostics2.Events.Values
 
                                 LogError.LogAgentEvent(5, 3, "Event Log Pattern " & EventId & " " & ED.EventType.ToString & " " & ED.LogFile.ToLower.Trim & " " & _
                                     ED.Source.ToLower.Trim & " " & ED.MsgPattern & " ")
@@ -105,8 +117,8 @@ Module modEventLogs
                             Next
                         Else
                             ' Only one monitor is registered for this id, so its definition is
-                            ' read straight from EventLogDefs using the key stored in EventIDs.
-                            ED = DirectCast(EventLogDefs.Item(EventIDs.Item(CInt(EventId)).ToString), NetMonitor.EventDef)
+                            ' read straight from Diagnostics2.Events using the key stored in EventIDs.
+                            ED = DirectCast(Diagnostics2.Events.Item(EventIDs.Item(CInt(EventId)).ToString), NetMonitor.EventDef)
                             LogError.LogAgentEvent(5, 3, "Event Log Pattern " & EventId & " " & ED.EventType.ToString & " " & ED.LogFile.ToLower.Trim & " " & _
                                 ED.Source.ToLower.Trim & " " & ED.MsgPattern & " ")
                             'id matches specific monitor (the one that was found by the id above
@@ -122,7 +134,7 @@ Module modEventLogs
 
                         ' The event's id has no entry of its own, but id-0 monitors exist. Every
                         ' definition is tried, and the first one that matches wins.
-                        For Each ED In EventLogDefs.Values
+                        For Each ED In Diagnostics2.Events.Values
 
                             LogError.LogAgentEvent(5, 3, "Event Log Pattern " & EventId & " " & ED.EventType.ToString & " " & ED.LogFile.ToLower.Trim & " " & _
                                 ED.Source.ToLower.Trim & " " & ED.MsgPattern & " ")
@@ -905,7 +917,7 @@ Module modEventLogs
                                 If ObjPlugin IsNot Nothing Then
                                     ' Each override plugin receives the collection from the one
                                     ' before it and may replace it before it is sent.
-                                    For Each overridetest As EvvaLin.Interfaces.IInvOverride In ObjPlugin.InvOveridePlugin()
+                                    For Each overridetest As EvvaLin.Interfaces.IInvOverride In ObjPlugin.InvOveridePlugin
                                         eventDataBuff = overridetest.EventsOverRide(eventDataBuff)
                                     Next
                                 End If
@@ -1148,7 +1160,7 @@ Module modEventLogs
 
                             Try
                                 If ObjPlugin IsNot Nothing Then
-                                    For Each overridetest As EvvaLin.Interfaces.IInvOverride In ObjPlugin.InvOveridePlugin()
+                                    For Each overridetest As EvvaLin.Interfaces.IInvOverride In ObjPlugin.InvOveridePlugin
                                         eventDataBuff = overridetest.EventsOverRide(eventDataBuff)
                                     Next
                                 End If
@@ -1174,11 +1186,11 @@ Module modEventLogs
                 eventCount = 0
                 ' ProbeInstalled and the last scan time are logged first, so a skipped syslog
                 ' upload can be traced.
-                LogError.LogAgentEvent(1, 2, $"Checking if syslogs should be sent - probe installed: {Settings.GlobalSettings(Settings.GSettings.ProbeInstalled)}   Last Scan: {LastEventScan}")
+                LogError.LogAgentEvent(1, 2, $"Checking if syslogs should be sent - probe installed: {Settings.GlobalSettings(GSettings.ProbeInstalled)}   Last Scan: {LastEventScan}")
 
                 ' Syslog entries are sent only when ProbeInstalled is 1. They are read from
                 ' Syslog.txt in BasePath.
-                If CInt(Settings.GlobalSettings(Settings.GSettings.ProbeInstalled)) = 1 Then
+                If CInt(Settings.GlobalSettings(GSettings.ProbeInstalled)) = 1 Then
                     Dim syslogFilePath As String = ExpandEnvironment(BasePath & "\Syslog.txt")
                     If System.IO.File.Exists(syslogFilePath) Then
                         Dim fileContents As String = ""
@@ -1427,13 +1439,13 @@ Module modEventLogs
     ''' used, so "de-AT" takes a "de-DE" pattern. With no match, MsgPattern is left unchanged.
     ''' </summary>
     Public Sub TestCultureAndSubstituteEventValues(ByVal ed As NetMonitor.EventDef)
-        For Each kv As KeyValuePair(Of String, String) In ed.LanguageOverrides()
+        For Each kv As KeyValuePair(Of String, String) In ed.LanguageOverrides
             If cultureCode = kv.Key Then
                 ed.MsgPattern = kv.Value
                 Exit Sub
             End If
         Next
-        For Each kv As KeyValuePair(Of String, String) In ed.LanguageOverrides()
+        For Each kv As KeyValuePair(Of String, String) In ed.LanguageOverrides
             If cultureCode.Split("-"c)(0) = kv.Key.Split("-"c)(0) Then
                 ed.MsgPattern = kv.Value
                 Exit For

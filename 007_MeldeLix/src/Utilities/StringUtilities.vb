@@ -119,5 +119,14 @@ Public Class StringUtilities
         Return sb.ToString()
     End Function
 
+    ''' <summary>
+    ''' The text without its control characters (line breaks, tabs, NUL ...), so "a" CR LF "b"
+    ''' becomes "ab"; Nothing gives "".
+    ''' </summary>
+    Public Shared Function RemoveSpecialCharactersFromString(ByVal text As String) As String
+        If text Is Nothing Then Return ""
+        Return New String(text.Where(Function(c) Not Char.IsControl(c)).ToArray())
+    End Function
+
 End Class
 End Namespace
