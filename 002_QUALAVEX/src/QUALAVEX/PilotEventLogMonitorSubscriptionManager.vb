@@ -124,10 +124,10 @@ Friend Class PilotEventLogMonitorSubscriptionManager
                 selectors.Add("(Level=4 or Level=0)")
                 Exit Select
             Case NetMonitor.EventLogType.Successful
-                selectors.Add($"(band(Keywords,{StandardEventKeywords.AuditSuccess}))")
+                selectors.Add($"(band(Keywords,{Convert.ToUInt64(StandardEventKeywords.AuditSuccess)}))")
                 Exit Select
             Case NetMonitor.EventLogType.Unsuccessful
-                selectors.Add($"(band(Keywords,{StandardEventKeywords.AuditFailure}))")
+                selectors.Add($"(band(Keywords,{Convert.ToUInt64(StandardEventKeywords.AuditFailure)}))")
                 Exit Select
             Case NetMonitor.EventLogType.All
         End Select
