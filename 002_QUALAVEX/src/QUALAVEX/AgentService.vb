@@ -24,11 +24,13 @@ Namespace QUALAVEX
             Net.ServicePointManager.CertificatePolicy = New CertificateProblemPolicy()
             AgentCommands.StartCheckIns()
             InitCommunicationLibarary()
+            modEventLogs.StartEventLogging()
             LogEvent(LTServiceName & " started", False, False)
         End Sub
 
         Protected Overrides Sub OnStop()
             StopCommunicationLibrary(LTServiceName & " stopping")
+            modEventLogs.StopEventLogging()
             AgentCommands.StopCheckIns()
             LogEvent(LTServiceName & " stopped", False, False)
         End Sub

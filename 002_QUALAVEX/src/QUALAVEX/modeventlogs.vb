@@ -50,7 +50,9 @@ Module modEventLogs
     ''' instead of the legacy table.
     ''' </summary>
     Public IsUsingPilotEventLogMonitorEngine As Boolean
+    Public EventLogMonitorSubscriptionManager As IEventLogMonitorSubscriptionManager
     Private SyncLockEventLogObject As New Object
+    Private ClassicEventLogs As New List(Of EventLog)
     
     Public Sub EventLogWatcherHandler(ByVal Sender As Object,
                                       ByVal e As System.Diagnostics.EntryWrittenEventArgs)
@@ -933,7 +935,9 @@ Module modEventLogs
                     LogError.LogEvent("Event Update Scan " & ex.Message, False, False)
 
                 End Try
-            ElseIf ModCompatiblity.CompatOS(modEnums.Compatiblity.WinNT) Then
+            Else
+                ' The classic EventLog API: before Vista, and under Mono, where no Windows level is met and
+                ' EventLog is its local event log.
 
                 Dim myEventLogs As EventLog() = EventLog.GetEventLogs
 
@@ -1432,6 +1436,78 @@ Module modEventLogs
         Catch ex As Exception
             LogError.LogAgentEvent(4, 1, "Error stopping vista event logging:" & ex.Message)
         End Try
+    End Sub
+
+    ''' <summary>
+    ''' Starts the live event capture: the event-log monitors the settings saved are loaded into
+    ''' Diagnostics2.Events, take their culture's message pattern and go to the monitor manager the
+    ''' engine switch picks; then the channel subscriptions run on Vista and later, the classic
+    ''' EventLog watchers otherwise.
+    ''' </summary>
+    Public Sub StartEventLogging()
+        Try
+            LoadEventMonitors()
+            If IsUsingPilotEventLogMonitorEngine Then
+                EventLogMonitorSubscriptionManager = New PilotEventLogMonitorSubscriptionManager()
+            Else
+                EventLogMonitorSubscriptionManager = New StandardEventLogMonitorSubscriptionManager(EventIDs)
+            End If
+            Dim definitions As List(Of NetMonitor.EventDef) = Diagnostics2.Events.Values.Cast(Of NetMonitor.EventDef).ToList()
+            definitions.ForEach(AddressOf TestCultureAndSubstituteEventValues)
+            EventLogMonitorSubscriptionManager.AddMonitorSubscription(definitions)
+            LogError.LogAgentEvent(5, 2, "Event log monitors: " & definitions.Count)
+        Catch ex As Exception
+            LogError.LogAgentEvent(5, 1, "Error starting event log monitors:" & ex.Message)
+        End Try
+
+        If ModCompatiblity.CompatOS(modEnums.Compatiblity.VISTA) Then
+            StartVistaEventLogging()
+            LaunchFileSystemWatcher()
+        Else
+            Try
+                For Each log As EventLog In EventLog.GetEventLogs()
+                    AddHandler log.EntryWritten, AddressOf EventLogWatcherHandler
+                    log.EnableRaisingEvents = True
+                    ClassicEventLogs.Add(log)
+                Next
+            Catch ex As Exception
+                LogError.LogAgentEvent(4, 1, "Error starting event log watchers:" & ex.Message)
+            End Try
+        End If
+    End Sub
+
+    Public Sub StopEventLogging()
+        StopVistaEventLogging()
+        For Each log As EventLog In ClassicEventLogs
+            RemoveHandler log.EntryWritten, AddressOf EventLogWatcherHandler
+            log.Dispose()
+        Next
+        ClassicEventLogs.Clear()
+    End Sub
+
+    ''' <summary>
+    ''' SaveSettings keeps the event-log monitors under LTMonitorSetKeys beside the other monitors,
+    ''' with the same values less DataCollector, DeviceId and FailCount; the subkeys without
+    ''' DataCollector come back here, by name.
+    ''' </summary>
+    Private Sub LoadEventMonitors()
+        Using monitors As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(RegistryHelpers.DisplayTitle & Settings.LTMonitorSetKeys)
+            If monitors Is Nothing Then Exit Sub
+            For Each name As String In monitors.GetSubKeyNames()
+                Using monitor As Microsoft.Win32.RegistryKey = monitors.OpenSubKey(name)
+                    If monitor.GetValue(LTMonitorKeys.DataCollector) Is Nothing AndAlso Not Diagnostics2.Events.ContainsKey(name) Then
+                        Try
+                            Diagnostics2.Events(name) = New NetMonitor.EventDef(name, CStr(monitor.GetValue(LTMonitorKeys.Address, "")), CInt(monitor.GetValue(LTMonitorKeys.Port, 0)),
+                                CInt(monitor.GetValue(LTMonitorKeys.Action, 0)), CInt(monitor.GetValue(LTMonitorKeys.Interval, 0)), CStr(monitor.GetValue(LTMonitorKeys.OriginalDataIn, "")),
+                                CStr(monitor.GetValue(LTMonitorKeys.DataOut, "")), CInt(monitor.GetValue(LTMonitorKeys.AlertType, 0)), CInt(monitor.GetValue(LTMonitorKeys.LastCollection, -1)),
+                                CUInt(monitor.GetValue(LTMonitorKeys.Version, 0)))
+                        Catch ex As Exception
+                            LogError.LogAgentEvent(5, 1, "Error loading event log monitor " & name & ":" & ex.Message)
+                        End Try
+                    End If
+                End Using
+            Next
+        End Using
     End Sub
 
     ''' <summary>
