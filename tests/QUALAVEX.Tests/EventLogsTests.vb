@@ -1,0 +1,117 @@
+Imports System.IO
+Imports System.IO.Compression
+Imports System.Net
+Imports System.Net.Sockets
+Imports Microsoft.Win32
+Imports QUALAVEX
+Imports Xunit
+
+' The event log jobs on Mono's local event log (the classic EventLog here), against the stand-in
+' server; they share the settings tables with the server channel's tests.
+<Collection("Server channel")>
+Public Class EventLogsTests
+    Private Const TestLog As String = "QualavexTests"
+    Private server As Process
+    Private data As String
+    Private source As String = "Qv" & Path.GetRandomFileName().Replace(".", "")
+
+    Public Sub New()
+        If Environment.GetEnvironmentVariable("MONO_EVENTLOG_TYPE") Is Nothing Then
+            Environment.SetEnvironmentVariable("MONO_EVENTLOG_TYPE", "local:" & Path.Combine(Path.GetTempPath(), "qualavex-tests-eventlog"))
+        End If
+        EventLog.CreateEventSource(source, TestLog)
+        data = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
+        Directory.CreateDirectory(data)
+        Dim probe As New TcpListener(IPAddress.Loopback, 0)
+        probe.Start()
+        Dim port As Integer = CType(probe.LocalEndpoint, IPEndPoint).Port
+        probe.Stop()
+        server = Process.Start(New ProcessStartInfo("mono", String.Format("""{0}"" {1} ""{2}""", Reflection.Assembly.Load("StubServer").Location, port, data)) With {.UseShellExecute = False})
+        Settings.MainRegkey = "EvvaLinTest" & Path.GetRandomFileName().Replace(".", "")
+        Settings.BasePath = data
+        Settings.ReadSettings(String.Empty)
+        Settings.GlobalSettings(EvvaLin.Interfaces.GSettings.ID) = 42
+        Settings.SystemSettings(16) = "http://127.0.0.1:" & port
+        Dim deadline As Date = Now.AddSeconds(20)
+        While Not AgentCommands.SendStatus(False, "")
+            Assert.True(Now < deadline, "the stand-in server did not answer")
+            Threading.Thread.Sleep(200)
+        End While
+    End Sub
+
+    ' modEventLogs is a Friend module of the agent.
+    Private Shared Function EventLogs(name As String, ParamArray args() As Object) As Object
+        Return GetType(AgentService).Assembly.GetType("QUALAVEX.modEventLogs").GetMethod(name).Invoke(Nothing, args)
+    End Function
+
+    Private Function Requests() As String
+        Return File.ReadAllText(Path.Combine(data, "requests.log"))
+    End Function
+
+    <Fact>
+    Public Sub GetEventsPostsTheEntriesOfEachLogAsCompressedRows()
+        EventLog.WriteEntry(source, "bad, block", EventLogEntryType.Error, 1001)
+        EventLog.WriteEntry(source, "done", EventLogEntryType.Information, 3000)
+        Try
+            Assert.Equal("True", AgentCommands.Handlers(MeldeLix.Constants.modEnums.RemoteCommandIDs.getEvents)(""))
+            Dim fields As String = Requests().Split({vbLf}, StringSplitOptions.None).Single(Function(line) line.Contains("LG=" & TestLog & "&"))
+            Assert.Contains("&SCMD=6&EventLogV2=1&CMD=3&ID=42", fields)
+            Dim packed As String = Uri.UnescapeDataString(fields.Split("&"c).Single(Function(field) field.StartsWith("cevtdata=")).Substring(9))
+            Dim rows As String
+            Using unzip As New StreamReader(New GZipStream(New MemoryStream(Convert.FromBase64String(packed.Substring(packed.IndexOf("-"c) + 1))), CompressionMode.Decompress))
+                rows = unzip.ReadToEnd()
+            End Using
+            Dim entries = New EventLog(TestLog).Entries.Cast(Of EventLogEntry).Where(Function(entry) entry.Source = source).ToList()
+            ' Newest first: severity (1 error, 2 information), source, time, message, id.
+            Assert.Contains(String.Format(",(((2,{0},{1},done ,3000),,(((1,{0},{2},bad%2C block ,1001),", source,
+                                          Settings.FormatTimeForEvvaLinServer(entries(1).TimeGenerated), Settings.FormatTimeForEvvaLinServer(entries(0).TimeGenerated)), rows)
+        Finally
+            Cleanup()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub AnEventMonitorTheSettingsKeepAlertsOnTheEntryItMatchesOnly()
+        ' Both monitors watch id 1001 of the source; only the first's type and pattern fit the entry.
+        For Each dataOut In {"disk|" & TestLog & ",1," & source & ",1001,bad\s+BLOCK", "quiet|" & TestLog & ",2," & source & ",1001"}
+            Dim monitor = NetMonitor.EventDef.CreateNewEventDef(dataOut.Split("|"c)(0), "", 0, 0, 0, "", dataOut.Split("|"c)(1), 1, 1)
+            Diagnostics2.Events(monitor.Name) = monitor
+        Next
+        Settings.SaveSettings()
+        Diagnostics2.Events.Clear()
+        EventLogs("StartEventLogging")
+        Try
+            EventLog.WriteEntry(source, "all is well", EventLogEntryType.Information, 3000)
+            EventLog.WriteEntry(source, "Disk 2: bad  block", EventLogEntryType.Error, 1001)
+            Dim deadline As Date = Now.AddSeconds(20)
+            While Not Requests().Contains("CMD=5")
+                Assert.True(Now < deadline, "no alert was posted")
+                Threading.Thread.Sleep(200)
+            End While
+            Dim alerts = Requests().Split({vbLf}, StringSplitOptions.None).Where(Function(line) line.Contains("CMD=5")).ToList()
+            Assert.Single(alerts)
+            Assert.Matches("an=disk&ao=1001%3A%20.+%20%20" & source & "-Disk%202%3A%20bad%20%20block&af=1&afc=0&ft=\d+&sa=0&CMD=5&ID=42$", alerts(0))
+        Finally
+            EventLogs("StopEventLogging")
+            CType(GetType(AgentService).Assembly.GetType("QUALAVEX.modEventLogs").GetField("EventIDs").GetValue(Nothing), Hashtable).Clear()
+            Cleanup()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub MonitorsMatchByTypeLogSourceAndPatternWithWildcards()
+        Dim monitor = NetMonitor.EventDef.CreateNewEventDef("m", "", 0, 0, 0, "", "Application,1,DemoApp,1001,bad\s+block", 1, 1)
+        Assert.True(EventLogs("CheckIfEventLogMatchesMonitor", monitor, 1, " application", "DEMOAPP ", "The BAD  Block"))
+        Assert.False(EventLogs("CheckIfEventLogMatchesMonitor", monitor, 2, "Application", "DemoApp", "bad block"))
+        Assert.False(EventLogs("CheckIfEventLogMatchesMonitor", monitor, 1, "System", "DemoApp", "bad block"))
+        Assert.False(EventLogs("CheckIfEventLogMatchesMonitor", monitor, 1, "Application", "Other", "bad block"))
+        Assert.False(EventLogs("CheckIfEventLogMatchesMonitor", monitor, 1, "Application", "DemoApp", "badblock"))
+        Dim any = NetMonitor.EventDef.CreateNewEventDef("any", "", 0, 0, 0, "", "*,0,*,0", 1, 1)
+        Assert.True(EventLogs("CheckIfEventLogMatchesMonitor", any, 16, "Security", "Audit", ""))
+    End Sub
+
+    Private Sub Cleanup()
+        server.Kill()
+        Registry.LocalMachine.DeleteSubKeyTree("SOFTWARE\" & Settings.MainRegkey, False)
+    End Sub
+End Class
