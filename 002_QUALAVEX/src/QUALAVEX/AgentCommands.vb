@@ -32,7 +32,9 @@ Namespace QUALAVEX
             {modEnums.QualaVexCommandIDs.KillTrays, Function(parameters)
                                                         EndAllTrayPrograms()
                                                         Return "OK"
-                                                    End Function}}
+                                                    End Function},
+            {modEnums.RemoteCommandIDs.getEvents, Function(parameters) Succeeded(modEventLogs.SendEventLogs())},
+            {modEnums.QualaVexCommandIDs.SendEvents, Function(parameters) Succeeded(modEventLogs.SendEventLogs())}}
 
         ''' <summary>
         ''' A routine that sets errorLevel to 0 when it succeeds and leaves it as the caller set it

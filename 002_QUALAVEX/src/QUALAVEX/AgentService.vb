@@ -25,11 +25,13 @@ Namespace QUALAVEX
             clsRemoteService.StartTrayChannel(CInt(Configuration.ConfigurationManager.AppSettings("TrayPort")))
             AgentCommands.StartCheckIns()
             InitCommunicationLibarary()
+            modEventLogs.StartEventLogging()
             LogEvent(LTServiceName & " started", False, False)
         End Sub
 
         Protected Overrides Sub OnStop()
             StopCommunicationLibrary(LTServiceName & " stopping")
+            modEventLogs.StopEventLogging()
             AgentCommands.StopCheckIns()
             clsRemoteService.StopTrayChannel()
             LogEvent(LTServiceName & " stopped", False, False)

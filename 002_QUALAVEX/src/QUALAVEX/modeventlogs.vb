@@ -39,6 +39,20 @@ Module modEventLogs
 
     Const ETLUpdateBuildNumber As Integer = 16299
     Friend InvRepo As Repositories.InventoryRepo.Interfaces.IInventoryRepository
+
+    ''' <summary>
+    ''' The legacy monitor table the classic matcher reads: an event id maps to the name of its one
+    ''' monitor, or to Nothing when several share it; key 0 counts the id-0 monitors.
+    ''' </summary>
+    Public EventIDs As New Hashtable
+    ''' <summary>
+    ''' Set, the event-log monitors go to the pilot engine over the event log subscription library
+    ''' instead of the legacy table.
+    ''' </summary>
+    Public IsUsingPilotEventLogMonitorEngine As Boolean
+    Public EventLogMonitorSubscriptionManager As IEventLogMonitorSubscriptionManager
+    Private SyncLockEventLogObject As New Object
+    Private ClassicEventLogs As New List(Of EventLog)
     
     Public Sub EventLogWatcherHandler(ByVal Sender As Object,
                                       ByVal e As System.Diagnostics.EntryWrittenEventArgs)
@@ -83,14 +97,14 @@ Module modEventLogs
             If Not IsUsingPilotEventLogMonitorEngine Then
                 'Test against monitors
                 If EventIDs IsNot Nothing AndAlso
-                    EventLogDefs IsNot Nothing Then
+                    Diagnostics2.Events IsNot Nothing Then
                     ' EventIDs maps an event id to one monitor key. An entry that is Nothing means
                     ' every definition with this id, or with id 0, has to be tried in turn.
                     If EventId <> 0 AndAlso EventIDs.ContainsKey(CInt(EventId)) Then
                         'id found in at least one monitor
                         If EventIDs.Item(CInt(EventId)) Is Nothing Then
                             LogError.LogAgentEvent(5, 3, "Nothing EventID")
-                            For Each ED In EventLogDefs.Values
+                            For Each ED In Diagnostics2.Events.Values
 
                                 LogError.LogAgentEvent(5, 3, "Event Log Pattern " & EventId & " " & ED.EventType.ToString & " " & ED.LogFile.ToLower.Trim & " " & _
                                     ED.Source.ToLower.Trim & " " & ED.MsgPattern & " ")
@@ -105,8 +119,8 @@ Module modEventLogs
                             Next
                         Else
                             ' Only one monitor is registered for this id, so its definition is
-                            ' read straight from EventLogDefs using the key stored in EventIDs.
-                            ED = DirectCast(EventLogDefs.Item(EventIDs.Item(CInt(EventId)).ToString), NetMonitor.EventDef)
+                            ' read straight from Diagnostics2.Events using the key stored in EventIDs.
+                            ED = DirectCast(Diagnostics2.Events.Item(EventIDs.Item(CInt(EventId)).ToString), NetMonitor.EventDef)
                             LogError.LogAgentEvent(5, 3, "Event Log Pattern " & EventId & " " & ED.EventType.ToString & " " & ED.LogFile.ToLower.Trim & " " & _
                                 ED.Source.ToLower.Trim & " " & ED.MsgPattern & " ")
                             'id matches specific monitor (the one that was found by the id above
@@ -122,7 +136,7 @@ Module modEventLogs
 
                         ' The event's id has no entry of its own, but id-0 monitors exist. Every
                         ' definition is tried, and the first one that matches wins.
-                        For Each ED In EventLogDefs.Values
+                        For Each ED In Diagnostics2.Events.Values
 
                             LogError.LogAgentEvent(5, 3, "Event Log Pattern " & EventId & " " & ED.EventType.ToString & " " & ED.LogFile.ToLower.Trim & " " & _
                                 ED.Source.ToLower.Trim & " " & ED.MsgPattern & " ")
@@ -905,7 +919,7 @@ Module modEventLogs
                                 If ObjPlugin IsNot Nothing Then
                                     ' Each override plugin receives the collection from the one
                                     ' before it and may replace it before it is sent.
-                                    For Each overridetest As EvvaLin.Interfaces.IInvOverride In ObjPlugin.InvOveridePlugin()
+                                    For Each overridetest As EvvaLin.Interfaces.IInvOverride In ObjPlugin.InvOveridePlugin
                                         eventDataBuff = overridetest.EventsOverRide(eventDataBuff)
                                     Next
                                 End If
@@ -921,7 +935,9 @@ Module modEventLogs
                     LogError.LogEvent("Event Update Scan " & ex.Message, False, False)
 
                 End Try
-            ElseIf ModCompatiblity.CompatOS(modEnums.Compatiblity.WinNT) Then
+            Else
+                ' The classic EventLog API: before Vista, and under Mono, where no Windows level is met and
+                ' EventLog is its local event log.
 
                 Dim myEventLogs As EventLog() = EventLog.GetEventLogs
 
@@ -1148,7 +1164,7 @@ Module modEventLogs
 
                             Try
                                 If ObjPlugin IsNot Nothing Then
-                                    For Each overridetest As EvvaLin.Interfaces.IInvOverride In ObjPlugin.InvOveridePlugin()
+                                    For Each overridetest As EvvaLin.Interfaces.IInvOverride In ObjPlugin.InvOveridePlugin
                                         eventDataBuff = overridetest.EventsOverRide(eventDataBuff)
                                     Next
                                 End If
@@ -1174,11 +1190,11 @@ Module modEventLogs
                 eventCount = 0
                 ' ProbeInstalled and the last scan time are logged first, so a skipped syslog
                 ' upload can be traced.
-                LogError.LogAgentEvent(1, 2, $"Checking if syslogs should be sent - probe installed: {Settings.GlobalSettings(Settings.GSettings.ProbeInstalled)}   Last Scan: {LastEventScan}")
+                LogError.LogAgentEvent(1, 2, $"Checking if syslogs should be sent - probe installed: {Settings.GlobalSettings(GSettings.ProbeInstalled)}   Last Scan: {LastEventScan}")
 
                 ' Syslog entries are sent only when ProbeInstalled is 1. They are read from
                 ' Syslog.txt in BasePath.
-                If CInt(Settings.GlobalSettings(Settings.GSettings.ProbeInstalled)) = 1 Then
+                If CInt(Settings.GlobalSettings(GSettings.ProbeInstalled)) = 1 Then
                     Dim syslogFilePath As String = ExpandEnvironment(BasePath & "\Syslog.txt")
                     If System.IO.File.Exists(syslogFilePath) Then
                         Dim fileContents As String = ""
@@ -1423,17 +1439,89 @@ Module modEventLogs
     End Sub
 
     ''' <summary>
+    ''' Starts the live event capture: the event-log monitors the settings saved are loaded into
+    ''' Diagnostics2.Events, take their culture's message pattern and go to the monitor manager the
+    ''' engine switch picks; then the channel subscriptions run on Vista and later, the classic
+    ''' EventLog watchers otherwise.
+    ''' </summary>
+    Public Sub StartEventLogging()
+        Try
+            LoadEventMonitors()
+            If IsUsingPilotEventLogMonitorEngine Then
+                EventLogMonitorSubscriptionManager = New PilotEventLogMonitorSubscriptionManager()
+            Else
+                EventLogMonitorSubscriptionManager = New StandardEventLogMonitorSubscriptionManager(EventIDs)
+            End If
+            Dim definitions As List(Of NetMonitor.EventDef) = Diagnostics2.Events.Values.Cast(Of NetMonitor.EventDef).ToList()
+            definitions.ForEach(AddressOf TestCultureAndSubstituteEventValues)
+            EventLogMonitorSubscriptionManager.AddMonitorSubscription(definitions)
+            LogError.LogAgentEvent(5, 2, "Event log monitors: " & definitions.Count)
+        Catch ex As Exception
+            LogError.LogAgentEvent(5, 1, "Error starting event log monitors:" & ex.Message)
+        End Try
+
+        If ModCompatiblity.CompatOS(modEnums.Compatiblity.VISTA) Then
+            StartVistaEventLogging()
+            LaunchFileSystemWatcher()
+        Else
+            Try
+                For Each log As EventLog In EventLog.GetEventLogs()
+                    AddHandler log.EntryWritten, AddressOf EventLogWatcherHandler
+                    log.EnableRaisingEvents = True
+                    ClassicEventLogs.Add(log)
+                Next
+            Catch ex As Exception
+                LogError.LogAgentEvent(4, 1, "Error starting event log watchers:" & ex.Message)
+            End Try
+        End If
+    End Sub
+
+    Public Sub StopEventLogging()
+        StopVistaEventLogging()
+        For Each log As EventLog In ClassicEventLogs
+            RemoveHandler log.EntryWritten, AddressOf EventLogWatcherHandler
+            log.Dispose()
+        Next
+        ClassicEventLogs.Clear()
+    End Sub
+
+    ''' <summary>
+    ''' SaveSettings keeps the event-log monitors under LTMonitorSetKeys beside the other monitors,
+    ''' with the same values less DataCollector, DeviceId and FailCount; the subkeys without
+    ''' DataCollector come back here, by name.
+    ''' </summary>
+    Private Sub LoadEventMonitors()
+        Using monitors As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(RegistryHelpers.DisplayTitle & Settings.LTMonitorSetKeys)
+            If monitors Is Nothing Then Exit Sub
+            For Each name As String In monitors.GetSubKeyNames()
+                Using monitor As Microsoft.Win32.RegistryKey = monitors.OpenSubKey(name)
+                    If monitor.GetValue(LTMonitorKeys.DataCollector) Is Nothing AndAlso Not Diagnostics2.Events.ContainsKey(name) Then
+                        Try
+                            Diagnostics2.Events(name) = New NetMonitor.EventDef(name, CStr(monitor.GetValue(LTMonitorKeys.Address, "")), CInt(monitor.GetValue(LTMonitorKeys.Port, 0)),
+                                CInt(monitor.GetValue(LTMonitorKeys.Action, 0)), CInt(monitor.GetValue(LTMonitorKeys.Interval, 0)), CStr(monitor.GetValue(LTMonitorKeys.OriginalDataIn, "")),
+                                CStr(monitor.GetValue(LTMonitorKeys.DataOut, "")), CInt(monitor.GetValue(LTMonitorKeys.AlertType, 0)), CInt(monitor.GetValue(LTMonitorKeys.LastCollection, -1)),
+                                CUInt(monitor.GetValue(LTMonitorKeys.Version, 0)))
+                        Catch ex As Exception
+                            LogError.LogAgentEvent(5, 1, "Error loading event log monitor " & name & ":" & ex.Message)
+                        End Try
+                    End If
+                End Using
+            Next
+        End Using
+    End Sub
+
+    ''' <summary>
     ''' An exact culture match wins. Otherwise the first override with the same language part is
     ''' used, so "de-AT" takes a "de-DE" pattern. With no match, MsgPattern is left unchanged.
     ''' </summary>
     Public Sub TestCultureAndSubstituteEventValues(ByVal ed As NetMonitor.EventDef)
-        For Each kv As KeyValuePair(Of String, String) In ed.LanguageOverrides()
+        For Each kv As KeyValuePair(Of String, String) In ed.LanguageOverrides
             If cultureCode = kv.Key Then
                 ed.MsgPattern = kv.Value
                 Exit Sub
             End If
         Next
-        For Each kv As KeyValuePair(Of String, String) In ed.LanguageOverrides()
+        For Each kv As KeyValuePair(Of String, String) In ed.LanguageOverrides
             If cultureCode.Split("-"c)(0) = kv.Key.Split("-"c)(0) Then
                 ed.MsgPattern = kv.Value
                 Exit For
