@@ -83,9 +83,3 @@ Friend Class HandledEventTracker
         End With
     End Sub
 End Class
-
-''' <summary>
-''' The base of the classes that keep a table of the event IDs the monitors handle.
-''' </summary>
-Friend MustInherit Class EventHandlerBase
-End Class
