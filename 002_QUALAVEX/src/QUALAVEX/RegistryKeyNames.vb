@@ -237,7 +237,7 @@ Namespace QUALAVEX
     End Class
 
     ''' <summary>
-    ''' Values of one monitor or event monitor. No loader reads them.
+    ''' Values of one monitor or event monitor; LoadMonitors reads the monitors' back.
     ''' </summary>
     Public NotInheritable Class LTMonitorKeys
         Public Const Address As String = "Address"

@@ -330,6 +330,46 @@ Namespace QUALAVEX
             End Try
         End Sub
 
+        ''' <summary>
+        ''' The monitors SaveSettings writes under LTMonitorSetKeys, one subkey each named by the
+        ''' monitor's Name, go into GlobalSettings(GSettings.Monitors) under that name, with the
+        ''' state and fail count they were saved with. The stored OriginalDataIn is the comparer
+        ''' code, a slash and the packed DataIn; MonitorDef takes it in the install form, the code, a
+        ''' comma and the encoded value. Subkeys without DataCollector are the event monitors, which
+        ''' SaveSettings writes without it. A monitor that does not read is logged and skipped, and so
+        ''' is one whose packed DataIn does not unpack, which would otherwise compare against the
+        ''' packed text.
+        ''' </summary>
+        Private Sub LoadMonitors(ByRef RegKey As Microsoft.Win32.RegistryKey)
+            Dim Monitors As Hashtable = Hashtable.Synchronized(New Hashtable)
+            Try
+                RegKey = Microsoft.Win32.Registry.LocalMachine.CreateSubKey(RegistryHelpers.DisplayTitle & LTMonitorSetKeys)
+                Using RegKey
+                    For Each name As String In RegKey.GetSubKeyNames()
+                        Using curMon As Microsoft.Win32.RegistryKey = RegKey.OpenSubKey(name)
+                            If curMon.GetValue(LTMonitorKeys.DataCollector) Is Nothing Then Continue For
+                            Try
+                                Dim stored() As String = Split(CStr(curMon.GetValue(LTMonitorKeys.OriginalDataIn, "")), "/", 2)
+                                Dim monitor As New NetMonitor.MonitorDef(name, CStr(curMon.GetValue(LTMonitorKeys.Address, "")), CInt(curMon.GetValue(LTMonitorKeys.Port, 0)),
+                                    CInt(curMon.GetValue(LTMonitorKeys.Action, 0)), CInt(curMon.GetValue(LTMonitorKeys.Interval, 0)), stored(0) & "," & StringUtilities.EvvaLinStringEncode(stored(1)),
+                                    CStr(curMon.GetValue(LTMonitorKeys.DataOut, "")), CInt(curMon.GetValue(LTMonitorKeys.AlertType, 0)), CInt(curMon.GetValue(LTMonitorKeys.LastCollection, -1)),
+                                    CBool(curMon.GetValue(LTMonitorKeys.DataCollector)), CUInt(curMon.GetValue(LTMonitorKeys.Version, 0)), CInt(curMon.GetValue(LTMonitorKeys.DeviceId, 0)),
+                                    CInt(curMon.GetValue(LTMonitorKeys.FailCount, 0)))
+                                If monitor.DataIn.StartsWith(StringConstants.NetMon_BASE64_Indicator) Then Throw New FormatException("its packed DataIn does not unpack")
+                                Monitors(name) = monitor
+                            Catch ex As Exception
+                                AgentMaintenance.LogTraced(4, 1, "Monitor " & name & " not loaded: " & ex.Message)
+                            End Try
+                        End Using
+                    Next
+                End Using
+                AgentMaintenance.LogTraced(5, 3, String.Format("Loaded {0} Monitors", Monitors.Count))
+            Catch ex As Exception
+                AgentMaintenance.LogTraced(4, 1, "Monitors Read: Error loading the registry. Error: " & ex.Message)
+            End Try
+            Settings.GlobalSettings(GSettings.Monitors) = Monitors
+        End Sub
+
 #End Region
 #Region "Files and Rules"
         Private Sub LoadIniSettings()

@@ -37,6 +37,7 @@ Namespace QUALAVEX
             LoadKnownDevices(reg)
             LoadDetectionTemplates(reg)
             LoadCollectionTemplates(reg)
+            LoadMonitors(reg)
             LoadIniSettings()
             CheckFileWriteAccess()
             ' SaveSettings writes these under the agent's key; texts default to "", numbers to 0.

@@ -14,9 +14,14 @@ Namespace QUALAVEX
         Public ReadOnly LTCheckItemSetKeys As String = StringTable.fmf(230840)
 
         ''' <summary>
-        ''' Subkeys under DisplayTitle that no loader reads.
+        ''' The subkey under DisplayTitle that SaveSettings writes the monitors to and LoadMonitors
+        ''' reads them from.
         ''' </summary>
         Public Const LTMonitorSetKeys As String = "LTMonitorSetKeys"
+
+        ''' <summary>
+        ''' Subkeys under DisplayTitle that no loader reads.
+        ''' </summary>
         Public Const LTChannelSetKeys As String = "LTChannelSetKeys"
         Public Const LTCredentialSetKeys As String = "LTCredentialSetKeys"
 
