@@ -63,9 +63,7 @@ Public Module NetMonitor
                             ' Whatever is buffered is read even if the threshold was never
                             ' reached; only an empty buffer counts as no reply.
                             If Socket.Available > 0 Then
-                                ' VB array bounds are inclusive, so this buffer holds Available +
-                                ' 1 bytes.
-                                Dim buffer() As Byte = New Byte(Socket.Available) {}
+                                Dim buffer() As Byte = New Byte(Socket.Available - 1) {}
                                 Socket.Receive(buffer)
                                 GetTCPString = StringUtilities2.EscapeUnprintable(System.Text.Encoding.GetEncoding(1252).GetString(buffer))
                             Else
@@ -122,7 +120,7 @@ Public Module NetMonitor
 
                     System.Threading.Thread.Sleep(5000)
                     If s.Available > 0 Then
-                        Dim buffer() As Byte = New Byte(s.Available) {}
+                        Dim buffer() As Byte = New Byte(s.Available - 1) {}
                         ' ReceiveFrom overwrites RemoteEP with the sender of the datagram read.
                         s.ReceiveFrom(buffer, RemoteEP)
                         GetUDPString = StringUtilities2.EncodeUnicodeEscapes(System.Text.Encoding.GetEncoding(1252).GetString(buffer))
