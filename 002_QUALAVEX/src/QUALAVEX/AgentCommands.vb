@@ -111,6 +111,18 @@ Namespace QUALAVEX
         End Function
 
         ''' <summary>
+        ''' Sends a monitor's alert as cmdAlert: its name, its state (1 failed, 0 normal again), its
+        ''' fail count, the text and the down flag; then runs the commands the reply holds. True when
+        ''' the server answered and did not fail it.
+        ''' </summary>
+        Public Shared Function SendAlert(ByVal monitor As NetMonitor.MonitorDef, ByVal text As String, ByVal down As Boolean) As Boolean
+            monitor.LastAlertTimestamp = Now
+            Return ProcessIncomingCommands(AgentCommunications.SendInfo(modEnums.AgentCommandIDs.cmdAlert, New NameValueCollection From {
+                {"Name", monitor.Name}, {"State", CStr(monitor.State.GetCurrentState())}, {"FailCount", CStr(monitor.FailCount)},
+                {"Result", AgentCommunications.FormatString(text)}, {"Down", CStr(down)}}, ""), Nothing)
+        End Function
+
+        ''' <summary>
         ''' Asks the server to run a script on this computer; the server answers with the id of
         ''' the command it queued, 0 when it queued none.
         ''' </summary>

@@ -24,10 +24,12 @@ Namespace QUALAVEX
             Net.ServicePointManager.CertificatePolicy = New CertificateProblemPolicy()
             AgentCommands.StartCheckIns()
             InitCommunicationLibarary()
+            MonitorRunner.StartMonitors()
             LogEvent(LTServiceName & " started", False, False)
         End Sub
 
         Protected Overrides Sub OnStop()
+            MonitorRunner.StopMonitors()
             StopCommunicationLibrary(LTServiceName & " stopping")
             AgentCommands.StopCheckIns()
             LogEvent(LTServiceName & " stopped", False, False)
