@@ -28,7 +28,16 @@ Namespace QUALAVEX
             {modEnums.RemoteCommandIDs.Reboot, ShutdownCommand(modEnums.RestartOptions.Reboot)},
             {modEnums.RemoteCommandIDs.Shutdown, ShutdownCommand(modEnums.RestartOptions.ShutDown)},
             {modEnums.RemoteCommandIDs.Hibernate, ShutdownCommand(modEnums.RestartOptions.Hibernate)},
-            {modEnums.RemoteCommandIDs.Suspend, ShutdownCommand(modEnums.RestartOptions.Suspend)}}
+            {modEnums.RemoteCommandIDs.Suspend, ShutdownCommand(modEnums.RestartOptions.Suspend)},
+            {modEnums.RemoteCommandIDs.Ping, Function(parameters) WithErrorLevel(MonitorRunner.PingCommand(10), parameters)},
+            {modEnums.RemoteCommandIDs.qPing, Function(parameters) WithErrorLevel(MonitorRunner.PingCommand(1), parameters)},
+            {modEnums.RemoteCommandIDs.GetPortString, AddressOf MonitorRunner.GetPortString},
+            {modEnums.RemoteCommandIDs.TestMonitor, AddressOf MonitorRunner.TestMonitor},
+            {modEnums.RemoteCommandIDs.LocalAgentMon, AddressOf MonitorRunner.InstallMonitor},
+            {modEnums.RemoteCommandIDs.LocalAgentMonRemove, AddressOf MonitorRunner.RemoveMonitor},
+            {modEnums.RemoteCommandIDs.SynchronizeMonitors, AddressOf MonitorRunner.SynchronizeMonitors},
+            {modEnums.RemoteCommandIDs.UploadMonitorTrendingData, AddressOf MonitorRunner.UploadTrendingData},
+            {modEnums.RemoteCommandIDs.ClearMonitorTrendingData, AddressOf MonitorRunner.ClearTrendingData}}
 
         ''' <summary>
         ''' A routine that sets errorLevel to 0 when it succeeds and leaves it as the caller set it
