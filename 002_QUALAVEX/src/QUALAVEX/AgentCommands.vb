@@ -121,8 +121,9 @@ Namespace QUALAVEX
 
         ''' <summary>
         ''' Sends a monitor's alert as cmdAlert: its name, its state (1 failed, 0 normal again), its
-        ''' fail count, the text and the down flag; then runs the commands the reply holds. True when
-        ''' the server answered and did not fail it.
+        ''' fail count, the text and whether the target is down (the pilot event-log engine queues
+        ''' its alerts with that flag as "sa", 0 for not down); then runs the commands the reply
+        ''' holds. True when the server answered and did not fail it.
         ''' </summary>
         Public Shared Function SendAlert(ByVal monitor As NetMonitor.MonitorDef, ByVal text As String, ByVal down As Boolean) As Boolean
             monitor.LastAlertTimestamp = Now
