@@ -34,7 +34,16 @@ Namespace QUALAVEX
                                                         Return "OK"
                                                     End Function},
             {modEnums.RemoteCommandIDs.getEvents, Function(parameters) Succeeded(modEventLogs.SendEventLogs())},
-            {modEnums.QualaVexCommandIDs.SendEvents, Function(parameters) Succeeded(modEventLogs.SendEventLogs())}}
+            {modEnums.QualaVexCommandIDs.SendEvents, Function(parameters) Succeeded(modEventLogs.SendEventLogs())},
+            {modEnums.RemoteCommandIDs.Ping, Function(parameters) WithErrorLevel(MonitorRunner.PingCommand(10), parameters)},
+            {modEnums.RemoteCommandIDs.qPing, Function(parameters) WithErrorLevel(MonitorRunner.PingCommand(1), parameters)},
+            {modEnums.RemoteCommandIDs.GetPortString, AddressOf MonitorRunner.GetPortString},
+            {modEnums.RemoteCommandIDs.TestMonitor, AddressOf MonitorRunner.TestMonitor},
+            {modEnums.RemoteCommandIDs.LocalAgentMon, AddressOf MonitorRunner.InstallMonitor},
+            {modEnums.RemoteCommandIDs.LocalAgentMonRemove, AddressOf MonitorRunner.RemoveMonitor},
+            {modEnums.RemoteCommandIDs.SynchronizeMonitors, AddressOf MonitorRunner.SynchronizeMonitors},
+            {modEnums.RemoteCommandIDs.UploadMonitorTrendingData, AddressOf MonitorRunner.UploadTrendingData},
+            {modEnums.RemoteCommandIDs.ClearMonitorTrendingData, AddressOf MonitorRunner.ClearTrendingData}}
 
         ''' <summary>
         ''' A routine that sets errorLevel to 0 when it succeeds and leaves it as the caller set it
@@ -115,6 +124,7 @@ Namespace QUALAVEX
         Public Shared Function SendStatus(ByVal full As Boolean, ByVal extra As String) As Boolean
             Return ProcessIncomingCommands(AgentCommunications.SendInfo(modEnums.AgentCommandIDs.cmdStatus, New NameValueCollection(), extra), Nothing)
         End Function
+
 
         ''' <summary>
         ''' Asks the server to run a script on this computer; the server answers with the id of

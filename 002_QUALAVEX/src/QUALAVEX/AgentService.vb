@@ -26,10 +26,12 @@ Namespace QUALAVEX
             AgentCommands.StartCheckIns()
             InitCommunicationLibarary()
             modEventLogs.StartEventLogging()
+            MonitorRunner.StartMonitors()
             LogEvent(LTServiceName & " started", False, False)
         End Sub
 
         Protected Overrides Sub OnStop()
+            MonitorRunner.StopMonitors()
             StopCommunicationLibrary(LTServiceName & " stopping")
             modEventLogs.StopEventLogging()
             AgentCommands.StopCheckIns()
