@@ -1,7 +1,7 @@
 Option Strict Off
 Option Explicit On
 
-Imports ScriptDeviceAbstractLayer.SoftwareDefinition.DefinitionBasics
+Imports QUALAVEX.SoftwareDefinition.DefinitionBasics
 Imports ScriptingEngineEnvironment
 Imports System.IO
 Imports System.Threading
@@ -319,7 +319,7 @@ Public Module PatchUtilities
 		End If
 
 		'Run preinstall if there is one.
-		If definitionBasics.PreInstruction.InstructionType <> AdvancedInstructionTypes.None Then
+		If definitionBasics.PreInstruction.InstructionType <> AdvancedInstructionTypes.DoNothing Then
 			If (RunAdvancedInstruction(definitionBasics.PreInstruction, patchingHost, spu, progressLog, varList) = False) Then
 				progressLog.AppendLine(String.Format("SDB:Preinstruction failed. Install will not continue it's not safe."))
 				Return False
@@ -357,7 +357,7 @@ Public Module PatchUtilities
 		End If
 
 		'Do post install.
-		If definitionBasics.PostInstruction.InstructionType <> AdvancedInstructionTypes.None Then
+		If definitionBasics.PostInstruction.InstructionType <> AdvancedInstructionTypes.DoNothing Then
 			' RuntimeVariables lives on the definition object. Clearing it keeps an install
 			' location from an earlier run from reaching this post instruction.
 			definitionBasics.PostInstruction.RuntimeVariables.Clear()

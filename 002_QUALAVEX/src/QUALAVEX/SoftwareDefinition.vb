@@ -43,6 +43,25 @@ Public Class SoftwareDefinition
    Public Const IS_OPERATING_SYSTEM_PATCH As String = "OsPatch"
    Public Const NO_CATALOG_GUID As String = "ecae95be-30a8-11e5-bd4e-3553010c3b01"
    Public Const DEFINITION_CVSS As String = "CVSS"
+   Public Const IMPORT_EXPORT_DEFINITION As String = "SoftwareDefinition"
+   Public Const DEFINITION_BASICS_NODE As String = "DownloadFiles"
+   Public Const DEFINITION_FILENODE As String = "DownloadFile"
+   Public Const DEFINITION_DOWNLOADURL As String = "DownloadUrl"
+   Public Const DEFINITION_FILELOCATION As String = "FileLocation"
+   Public Const DEFINITION_MD5HASH As String = "MD5Validation"
+   Public Const DEFINITION_ALIASNAME As String = "AliasName"
+   Public Const EXECUTION_COMMAND As String = "ExecutionCommand"
+   Public Const EXECUTION_PARAMETERS As String = "ExecutionParameters"
+   Public Const PRE_INSTRUCTION_TYPE As String = "PreInstructionType"
+   Public Const PRE_INSTRUCTION_SUPPORT As String = "PreInstructionSupport"
+   Public Const PRE_INSTRUCTION_NOTE As String = "PreInstructionNote"
+   Public Const POST_INSTRUCTION_TYPE As String = "PostInstructionType"
+   Public Const POST_INSTRUCTION_SUPPORT As String = "PostInstructionSupport"
+   Public Const POST_INSTRUCTION_NOTE As String = "PostInstructionNote"
+   ''' <summary>
+   ''' The catalog's public key: it checks CatalogValidation and seeds the cipher of the basics.
+   ''' </summary>
+   Public Const CATALOG_KEY As String = PatchUtilities.PATCHING_PUBLIC_KEY
 #End Region
 
 #Region "Fields"
@@ -638,6 +657,36 @@ Public Class SoftwareDefinition
       Public ExecutionParameters As String
       Public PreInstruction As AdvancedInstruction
       Public PostInstruction As AdvancedInstruction
+
+      ''' <summary>
+      ''' Bits of the ApplicableOperatingSystem* masks; the constructor's defaults (3, 3 and 63) allow
+      ''' every one of them.
+      ''' </summary>
+      Public Enum OperatingSystemSide
+         OS32Bit = 1
+         OS64Bit = 2
+      End Enum
+
+      Public Enum OperatingSystemType
+         DesktopWorkstation = 1
+         Server = 2
+      End Enum
+
+      Public Enum OperatingSystemClass
+         WindowsXPOrLower = 1
+         WindowsVista_2008Server = 2
+         Windows7Or2008ServerR2 = 4
+         Windows8_0Or2012Server = 8
+         Windows8_1Or2012ServerR2 = 16
+         Windows10 = 32
+      End Enum
+
+      ''' <summary>
+      ''' Variable names the patching code hands to the instructions' scripts.
+      ''' </summary>
+      Public Class CString
+         Public Const RunSearchSoftInstallLocation As String = PackedScript.IV_SOFTWARE_LOCATION
+      End Class
 
       Public Enum AdvancedInstructionTypes
          DoNothing = 0

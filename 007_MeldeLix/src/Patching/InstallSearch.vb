@@ -12,6 +12,9 @@ Public Class InstallSearch
         ComparisonNode
         AnyMeetsNode
         NotNode
+        DefinitelyNo
+        MayBe
+        DefinitelyYes
     End Enum
 
     ''' <summary>

@@ -23,5 +23,16 @@ Namespace Scripting
         ''' of only appending to it.
         ''' </summary>
         Sub DumpEventsToStringBuilder(ByRef sb As System.Text.StringBuilder)
+
+        Sub WriteTraceException(ByVal ex As Exception, ByVal msg As String, ByVal ParamArray args() As Object)
+
+        ''' <summary>
+        ''' The ids of the computer the host runs for, as the agent's settings hold them.
+        ''' </summary>
+        Property ClientId As Integer
+
+        Property ComputerId As Integer
+
+        Property LocationId As Integer
     End Interface
 End Namespace
