@@ -25,7 +25,7 @@ Public Class ScriptStepsTests
         Return ps
     End Function
 
-    Private Shared Sub RunToTheEnd(ps As PackedScript, ParamArray variables As Dictionary(Of String, String)())
+    Private Shared Function RunToTheEnd(ps As PackedScript, ParamArray variables As Dictionary(Of String, String)()) As List(Of ScriptInstance)
         Dim spu As New ScriptProcessingUnit(New UltimateHost())
         Try
             Dim instances As New List(Of ScriptInstance)
@@ -39,13 +39,11 @@ Public Class ScriptStepsTests
             While instances.Exists(Function(si) Not si.IsFinished) AndAlso Date.UtcNow < deadline
                 Threading.Thread.Sleep(50)
             End While
-            Finished = instances
+            Return instances
         Finally
             spu.ResetKeepRunningFlag()
         End Try
-    End Sub
-
-    Private Shared Finished As List(Of ScriptInstance)
+    End Function
 
     <Fact>
     Public Sub StepsActOnThisComputerAndABadParameterFailsTheScript()
@@ -71,9 +69,9 @@ Public Class ScriptStepsTests
             ({PackedScript.FunctionTypes.ElseSection, F.ScriptMath, "2+", "answer", "", ""}),
             ({PackedScript.FunctionTypes.ElseSection, F.ScriptLogMessage, "after the bad step", "", "", ""}))
         Try
-            RunToTheEnd(ps, New Dictionary(Of String, String) From {{"@marker@", folder & "/marker"}, {"@count@", "6"}},
-                            New Dictionary(Of String, String) From {{"@marker@", folder & "/none"}})
-            Dim found As ScriptInstance = Finished(0), missing As ScriptInstance = Finished(1)
+            Dim finished As List(Of ScriptInstance) = RunToTheEnd(ps, New Dictionary(Of String, String) From {{"@marker@", folder & "/marker"}, {"@count@", "6"}},
+                                                                      New Dictionary(Of String, String) From {{"@marker@", folder & "/none"}})
+            Dim found As ScriptInstance = finished(0), missing As ScriptInstance = finished(1)
 
             Assert.Equal(ScriptInstance.ScriptStates.FinishedSucceeded, found.CurrentScriptState)
             Assert.Equal("shell says then on 42", found.GetInternalVariableValue("%shellresult%"))
@@ -112,14 +110,14 @@ Public Class ScriptStepsTests
             ({ThenSection, F.ScriptNote, ":other", "", "", ""}),
             ({ThenSection, F.ScriptLogMessage, "step-other", "", "", ""}))
         ' The OS filter applies only to scripts run for a computer (@computerid@ set).
-        RunToTheEnd(ps, New Dictionary(Of String, String) From {{"@n@", "1"}, {"@computerid@", "42"}},
+        Dim finished As List(Of ScriptInstance) = RunToTheEnd(ps, New Dictionary(Of String, String) From {{"@n@", "1"}, {"@computerid@", "42"}},
                         New Dictionary(Of String, String) From {{"@n@", "1"}},
                         New Dictionary(Of String, String) From {{"@n@", "2"}},
                         New Dictionary(Of String, String) From {{"@n@", "3"}})
-        Dim logs As List(Of String) = Finished.ConvertAll(Function(si) String.Join(",", si.ScriptLog.Split({Environment.NewLine}, StringSplitOptions.None).Where(Function(l) l.StartsWith("step-"))))
+        Dim logs As List(Of String) = finished.ConvertAll(Function(si) String.Join(",", si.ScriptLog.Split({Environment.NewLine}, StringSplitOptions.None).Where(Function(l) l.StartsWith("step-"))))
         Assert.Equal({"step-linux", "step-mac,step-linux", "step-two", "step-other"}, logs)
-        Assert.Equal("FinishedFailed,FinishedFailed,FinishedSucceeded,FinishedSucceeded", String.Join(",", Finished.ConvertAll(Function(si) si.CurrentScriptState)))
-        Assert.Equal("Label not found: :missing", Finished(0).CurrentScriptStateMessage)
+        Assert.Equal("FinishedFailed,FinishedFailed,FinishedSucceeded,FinishedSucceeded", String.Join(",", finished.ConvertAll(Function(si) si.CurrentScriptState)))
+        Assert.Equal("Label not found: :missing", finished(0).CurrentScriptStateMessage)
     End Sub
 
 End Class
