@@ -56,7 +56,7 @@ Namespace QUALAVEX
             ' Any failure reading or converting the setting gives an empty string instead of an
             ' exception.
             Try
-                ret = CType(Settings.GlobalSettings.Item(GSettings.AgentPass), String)
+                ret = CType(Settings.GlobalSettings.Item(GSettings.Pass), String)
             Catch ex As Exception
                 ret = ""
             End Try
@@ -96,7 +96,7 @@ Namespace QUALAVEX
 
         Property ComputerId As Integer Implements MeldeLix.Scripting.IScriptProcessingUnitHost.ComputerId
             Get
-                Return CInt(Settings.GlobalSettings.Item(GSettings.ComputerId))
+                Return CInt(Settings.GlobalSettings.Item(GSettings.ID))
             End Get
             Set(value As Integer)
 
