@@ -2,7 +2,6 @@
 Namespace EvvaLin.Interfaces
 
     Public Enum GSettings
-        AgentPass
         assets_enabled
         CacheCollectionTemplatesIDs
         CacheDetectionTemplates
@@ -16,7 +15,6 @@ Namespace EvvaLin.Interfaces
         ClientId
         CollectionTemplates
         CommandTimeout
-        ComputerId
         CredentialMode
         Credentials
         DetectionTemplates
