@@ -78,6 +78,10 @@ Namespace EvvaLin.Interfaces
     Public Interface IParameterizedQuery
     End Interface
 
+    ''' <summary>
+    ''' The plugin interfaces the agent loads (IInventory, IInvOverride, IGather, ISvcCommand) start with
+    ''' Initialize, which hands the plugin its host, and end with Decommission.
+    ''' </summary>
     Public Interface IInventory
         Function NICInformation() As String
         Function DNSInformation() As String
@@ -89,6 +93,8 @@ Namespace EvvaLin.Interfaces
         Function EventLogInventroy() As NameValueCollection
         Function PrinterInventroy() As NameValueCollection
         Function SmartStatus(driveNumber As String) As String
+        Sub Initialize(host As IRemoteAgentHost)
+        Sub Decommission()
     End Interface
 
     Public Interface IInvOverride
@@ -99,6 +105,8 @@ Namespace EvvaLin.Interfaces
         Function ServiceOverRide(data As NameValueCollection) As NameValueCollection
         Function EventsOverRide(data As NameValueCollection) As NameValueCollection
         Function PrinterOverRide(data As NameValueCollection) As NameValueCollection
+        Sub Initialize(host As IRemoteAgentHost)
+        Sub Decommission()
     End Interface
 
     Public Interface IGather
@@ -106,11 +114,15 @@ Namespace EvvaLin.Interfaces
         ReadOnly Property InventorySection As Integer
         Function GatherData(data As NameValueCollection) As NameValueCollection
         Sub ProcessReturn(reply As String)
+        Sub Initialize(host As IRemoteAgentHost)
+        Sub Decommission()
     End Interface
 
     Public Interface ISvcCommand
         ReadOnly Property CommandNumber As Integer
         Function ExecuteCommand(parameters As String, ByRef errorLevel As Integer) As String
+        Sub Initialize(host As IRemoteAgentHost)
+        Sub Decommission()
     End Interface
 
     Public Interface IAlert
