@@ -76,6 +76,13 @@ Public Module Diagnostics2
     ''' When the next full refresh is due.
     ''' </summary>
     Public NextDeferredFullRefresh As New DueTime
+
+    ''' <summary>
+    ''' The service that Service_Start's self-test ("remcheck") names: the agent's monitor service.
+    ''' </summary>
+    Public RemChkSvc As String = LTServiceMonName
+
+    Public EvvaLinBase As ServiceTrace = Tracer
 End Module
 
 ''' <summary>

@@ -28,7 +28,10 @@ Namespace QUALAVEX
             {modEnums.RemoteCommandIDs.Reboot, ShutdownCommand(modEnums.RestartOptions.Reboot)},
             {modEnums.RemoteCommandIDs.Shutdown, ShutdownCommand(modEnums.RestartOptions.ShutDown)},
             {modEnums.RemoteCommandIDs.Hibernate, ShutdownCommand(modEnums.RestartOptions.Hibernate)},
-            {modEnums.RemoteCommandIDs.Suspend, ShutdownCommand(modEnums.RestartOptions.Suspend)}}
+            {modEnums.RemoteCommandIDs.Suspend, ShutdownCommand(modEnums.RestartOptions.Suspend)},
+            {modEnums.RemoteCommandIDs.getServices, Function(parameters) Succeeded(modServices.SendServices())},
+            {modEnums.QualaVexCommandIDs.SendServices, Function(parameters) Succeeded(modServices.SendServices())},
+            {modEnums.RemoteCommandIDs.UpdatePlugins, Function(parameters) CStr(Main.ObjPlugin.LoadPlugins())}}
 
         ''' <summary>
         ''' A routine that sets errorLevel to 0 when it succeeds and leaves it as the caller set it
@@ -77,7 +80,8 @@ Namespace QUALAVEX
         ''' command, the parameters in FormatString's encoding. Each command goes to its handler and
         ''' its result back to the server as cmdFinishCommand, a command with no handler as failed;
         ''' results are added to responses when it is given. True when the server answered and did
-        ''' not fail the request.
+        ''' not fail the request. A command of the command processor (RemoteCommandHost.CreateCommand)
+        ''' is queued there instead, and the processor reports it when it has run.
         ''' </summary>
         Public Shared Function ProcessIncomingCommands(ByVal reply As String, ByRef responses As List(Of String)) As Boolean
             If String.IsNullOrEmpty(reply) Then Return False
@@ -90,6 +94,11 @@ Namespace QUALAVEX
                 Dim result As String
                 Dim handler As Func(Of String, String) = Nothing
                 Try
+                    Dim queued As Interfaces.RemoteAgentCommands.IRemoteAgentCommand = RemoteCommandHost.CreateCommand(CInt(command(0)), CInt(command(1)), StringUtilities.EvvaLinStringDecode(command(2)))
+                    If queued IsNot Nothing Then
+                        RemoteCommandHost.Processor.AddCommand(queued)
+                        Continue For
+                    End If
                     If Not Handlers.TryGetValue(CInt(command(1)), handler) Then Throw New NotSupportedException("No handler for command " & command(1))
                     result = handler(StringUtilities.EvvaLinStringDecode(command(2)))
                 Catch ex As Exception

@@ -22,6 +22,8 @@ Namespace QUALAVEX
             LogEvent(String.Format("Settings loaded: computer {0}, server {1}, check-in interval {2} s, passwords decrypted: {3}", Settings.GlobalSettings(GSettings.ID), Settings.GlobalSettings(GSettings.Server),
                                    Settings.GlobalSettings(GSettings.CheckinInterval), CStr(Settings.GlobalSettings(GSettings.Pass)) <> "" AndAlso CStr(Settings.GlobalSettings(GSettings.SvrPass)) <> ""), False, False)
             Net.ServicePointManager.CertificatePolicy = New CertificateProblemPolicy()
+            Main.ObjPlugin.LoadPlugins()
+            RemoteCommandHost.StartTemplateUpdate()
             AgentCommands.StartCheckIns()
             InitCommunicationLibarary()
             LogEvent(LTServiceName & " started", False, False)
@@ -30,6 +32,7 @@ Namespace QUALAVEX
         Protected Overrides Sub OnStop()
             StopCommunicationLibrary(LTServiceName & " stopping")
             AgentCommands.StopCheckIns()
+            Main.ObjPlugin.UnloadPlugins()
             LogEvent(LTServiceName & " stopped", False, False)
         End Sub
     End Class

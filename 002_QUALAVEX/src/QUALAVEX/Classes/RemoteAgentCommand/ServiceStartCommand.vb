@@ -98,7 +98,7 @@ Public Class ServiceStartCommand
             ' Branches on whether the raw parameter string contains a space. Without one, the
             ' whole trimmed string is used as the service name below.
             If Parameters.IndexOf(" ") > -1 Then
-                If CompatibilityChecker.CompCheck(modEnums.Compatiblity.All) Then
+                If CompatibilityChecker.CheckCompatibility(modEnums.Compatiblity.BASIC) Then
                     ' Check mode matches "remcheck" or the diagnostics service name, ignoring
                     ' case. No service is started, and the result is "No Activity" with error
                     ' level 0.
@@ -127,32 +127,32 @@ Public Class ServiceStartCommand
 
                         End Using
                     Else
-                        If CompatibilityChecker.CompCheck(modEnums.Compatiblity.All) Then
+                        If CompatibilityChecker.CheckCompatibility(modEnums.Compatiblity.BASIC) Then
                             ' Double quotes are stripped so the name stays a single quoted
                             ' argument.
-                            result.ResultValue = ProcessRunner2.Shell("net", "[prefix] """ & Parameter(0).Replace("""", "") & """[suffix]", result.ErrorLevel, "", True, "", "", "", False)
+                            result.ResultValue = Processes.RunProcess("net", "[prefix] """ & Parameter(0).Replace("""", "") & """[suffix]", result.ErrorLevel, "", True, "", "", "", False)
                         Else
                             result.ResultValue = "Not Available"
                         End If
-                        If CompatibilityChecker.CompCheck(modEnums.Compatiblity.All) Then
+                        If CompatibilityChecker.CheckCompatibility(modEnums.Compatiblity.BASIC) Then
                             ' This call's output and error level replace those of the call above.
-                            result.ResultValue = ProcessRunner2.Shell("net", "start """ & Parameter(0).Replace("""", "") & """", result.ErrorLevel, "", True, "", "", "", False)
+                            result.ResultValue = Processes.RunProcess("net", "start """ & Parameter(0).Replace("""", "") & """", result.ErrorLevel, "", True, "", "", "", False)
                         Else
                             result.ResultValue = "Not Available"
                         End If
                     End If
-                ElseIf CompatibilityChecker.CompCheck(modEnums.Compatiblity.Sandy) Then
+                ElseIf CompatibilityChecker.CheckCompatibility(modEnums.Compatiblity.VISTA) Then
                     ' Reached only when the full compatibility check fails. Sandy is tried before
                     ' Xp.
-                    result.ResultValue = ProcessRunner2.Shell("[command]", """" & Parameter(0).Replace("""", "") & """ [suffix]", result.ErrorLevel, "", True, "", "", "", False)
-                ElseIf CompatibilityChecker.CompCheck(modEnums.Compatiblity.Xp) Then
-                    result.ResultValue = ProcessRunner2.Shell("[command]", """" & Parameter(0).Replace("""", "") & """ [suffix]", result.ErrorLevel, "", True, "", "", "", False)
+                    result.ResultValue = Processes.RunProcess("[command]", """" & Parameter(0).Replace("""", "") & """ [suffix]", result.ErrorLevel, "", True, "", "", "", False)
+                ElseIf CompatibilityChecker.CheckCompatibility(modEnums.Compatiblity.WinXP) Then
+                    result.ResultValue = Processes.RunProcess("[command]", """" & Parameter(0).Replace("""", "") & """ [suffix]", result.ErrorLevel, "", True, "", "", "", False)
                 Else
                     result.ResultValue = "Not Available"
                 End If
-            ElseIf CompatibilityChecker.CompCheck(modEnums.Compatiblity.All) Then
+            ElseIf CompatibilityChecker.CheckCompatibility(modEnums.Compatiblity.BASIC) Then
                 ' For example, the parameters "  Spooler " run: net start "Spooler".
-                result.ResultValue = ProcessRunner2.Shell("net", "start """ & Parameters.Trim().Replace("""", "") & """", result.ErrorLevel, "", True, "", "", "", False)
+                result.ResultValue = Processes.RunProcess("net", "start """ & Parameters.Trim().Replace("""", "") & """", result.ErrorLevel, "", True, "", "", "", False)
             Else
                 result.ResultValue = "Not Available"
             End If
@@ -173,7 +173,7 @@ Public Class ServiceStartCommand
             Diagnostics2.EvvaLinBase.WriteTraceException(ex2, "ExecuteCommand",
                                                           Me._commandId,
                                                           System.Enum.GetName(GetType(RemoteCommandIDs),
-                                                           RemoteCommandIDs.ServiceStart), Me._parameters,
+                                                           RemoteCommandIDs.Service_Start), Me._parameters,
                                                           result.ResultValue, result.ErrorLevel)
             ' Any earlier output is kept below the failure banner. Error level 1 makes the
             ' operation result Error.
@@ -184,7 +184,7 @@ Public Class ServiceStartCommand
             End If
         End Try
         ' Any nonzero error level, including one returned by the shell, maps to Error.
-        result.OperationResult = If(result.ErrorLevel = 0, RemoteAgentCommandOperationResult.Success, RemoteAgentCommandOperationResult.Error)
+        result.OperationResult = If(result.ErrorLevel = 0, RemoteAgentCommandOperationResult.Successful, RemoteAgentCommandOperationResult.Failed)
 
         Return result
     End Function

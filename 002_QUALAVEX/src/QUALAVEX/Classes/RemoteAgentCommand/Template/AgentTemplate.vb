@@ -28,6 +28,13 @@ Namespace QUALAVEX.Classes.RemoteAgentCommand.Template
                 Throw New ArgumentException("unexpected number of array elements in raw template data (incompetent failure check)")
             End If
 
+            ' The 101 fields before the menus: the system settings and the system schedules, as many
+            ' as the agent keeps of each (Settings.SystemSettings, Settings.SystemSchedule), then the
+            ' global settings.
+            systemSettings = rawTemplateDataArray.Take(Settings.SystemSettings.Length).ToArray()
+            systemSchedules = rawTemplateDataArray.Skip(systemSettings.Length).Take(Settings.SystemSchedule.Length).ToArray()
+            globalSettings = rawTemplateDataArray.Take(101).Skip(systemSettings.Length + systemSchedules.Length).ToArray()
+
             'Copy out the items from index 101 onward, which hold the tray menu data.
             Dim sanitizedTemplateDataArray(rawTemplateDataArray.Length - 72 - 30) As String
             ' Example: 120 elements give a buffer of 120 - 102 + 1 = 19 slots, filled from indices

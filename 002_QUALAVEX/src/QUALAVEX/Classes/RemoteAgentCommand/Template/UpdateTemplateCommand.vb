@@ -55,6 +55,7 @@ Namespace QUALAVEX.Classes.RemoteAgentCommand.Template
             ' Fewer than 102 incoming elements make AgentTemplate throw ArgumentException, which
             ' this method does not catch.
             aAgentTemplate = New AgentTemplate(aTemplateBuffer, TrayMenuRepo)
+            systemSettings.ApplyTemplateSettings(aAgentTemplate.GetSystemSettings(), aAgentTemplate.GetSystemSchedules())
 
             ' aAgentTemplate is set outside the lock; SaveToDisk reads it inside the lock.
             Return SaveToDisk()

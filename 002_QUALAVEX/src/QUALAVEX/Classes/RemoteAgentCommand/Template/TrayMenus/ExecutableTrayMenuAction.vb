@@ -10,7 +10,7 @@ Namespace QUALAVEX.Classes.RemoteAgentCommand.Template.TrayMenus
 Public Class ExecutableTrayMenuAction
     Implements ITrayMenuAction
 
-    Private Const TrayMenuActionType As modEnums.TrayMenuActionType = modEnums.TrayMenuActionType.Executable
+    Private Const TrayMenuActionType As modEnums.TrayMenuActionType = modEnums.TrayMenuActionType.EXE
 
     Public Property Executable As String
     Public Property Arguments As String
@@ -35,7 +35,7 @@ Public Class ExecutableTrayMenuAction
 #Region "Interface specific methods"
 
     Public Function GetActionType() As modEnums.TrayMenuActionType Implements ITrayMenuAction.GetActionType
-        Return TrayMenuActionType.Executable
+        Return TrayMenuActionType.EXE
     End Function
 
     ''' <summary>
@@ -43,7 +43,7 @@ Public Class ExecutableTrayMenuAction
     ''' </summary>
     Public Function GetPropertiesCollection() As IDictionary(Of String, String) Implements ITrayMenuAction.GetPropertiesCollection
         Return New Dictionary(Of String, String)() From {
-            {"Action", System.Enum.GetName(GetType(modEnums.TrayMenuActionType), modEnums.TrayMenuActionType.Executable)},
+            {"Action", System.Enum.GetName(GetType(modEnums.TrayMenuActionType), modEnums.TrayMenuActionType.EXE)},
             {"Executable", Me.Executable},
             {"Arguments", Me.Arguments}
         }

@@ -9,20 +9,20 @@ Namespace QUALAVEX.Classes.RemoteAgentCommand.Template.TrayMenus
 Public Class MenuTrayMenuAction
     Implements ITrayMenuAction
 
-    Private Const TrayMenuActionType As modEnums.TrayMenuActionType = modEnums.TrayMenuActionType.TrayMenu
+    Private Const TrayMenuActionType As modEnums.TrayMenuActionType = modEnums.TrayMenuActionType.MENU
 
 #Region "Interface specific methods"
 
     Public Function GetActionType() As modEnums.TrayMenuActionType Implements ITrayMenuAction.GetActionType
-        Return TrayMenuActionType.TrayMenu
+        Return TrayMenuActionType.MENU
     End Function
 
     ''' <summary>
-    ''' Emits only the "Action" key, named after the TrayMenu enum member.
+    ''' Emits only the "Action" key, named after the MENU enum member.
     ''' </summary>
     Public Function GetPropertiesCollection() As IDictionary(Of String, String) Implements ITrayMenuAction.GetPropertiesCollection
         Return New Dictionary(Of String, String)() From {
-            {"Action", System.Enum.GetName(GetType(modEnums.TrayMenuActionType), modEnums.TrayMenuActionType.TrayMenu)}
+            {"Action", System.Enum.GetName(GetType(modEnums.TrayMenuActionType), modEnums.TrayMenuActionType.MENU)}
         }
     End Function
 

@@ -5,7 +5,7 @@ Namespace QUALAVEX.Classes.RemoteAgentCommand.Template.TrayMenus
     Public Class ServiceTrayMenuAction
         Implements ITrayMenuAction
 
-        Private Const _type As TrayMenuActionType = TrayMenuActionType.Service
+        Private Const _type As TrayMenuActionType = TrayMenuActionType.SVCEXE
 
         Public Property Executable As String
         Public Property Arguments As String
@@ -31,7 +31,7 @@ Namespace QUALAVEX.Classes.RemoteAgentCommand.Template.TrayMenus
         Public Function GetPropertiesCollection() As IDictionary(Of String, String) Implements ITrayMenuAction.GetPropertiesCollection
             Dim result As New Dictionary(Of String, String)
 
-            ' The type entry holds the enum member name as text, here "Service", so readers of the
+            ' The type entry holds the enum member name as text, here "SVCEXE", so readers of the
             ' collection get the action kind without calling GetActionType.
             result.Add(ob.fui(11107), [Enum].GetName(GetType(TrayMenuActionType), _type))
             result.Add(ob.fui(11032), Executable)
