@@ -12,7 +12,8 @@ namespace StubServer
     /// StubServer.exe &lt;port&gt; &lt;data folder&gt;. Every request is appended to &lt;data&gt;/requests.log.
     /// GET /files/&lt;name&gt; serves &lt;data&gt;/files/&lt;name&gt;; GET /push?id=N[&amp;wait=ms] is held until
     /// POST /push?id=N pushes a check-in; any other request is the main channel: form field CMD=1 is
-    /// answered "1|" and the commands of &lt;data&gt;/queue.txt, everything else "1".
+    /// answered "1|" and the commands of &lt;data&gt;/queue.txt, another CMD=N with the text of
+    /// &lt;data&gt;/answers/N.txt when there is one, everything else "1".
     /// </summary>
     internal static class Program
     {
@@ -86,7 +87,7 @@ namespace StubServer
                 }
                 else
                 {
-                    answer = Value(form, "CMD") == "1" ? "1|" + TakeQueue() : "1";
+                    answer = Value(form, "CMD") == "1" ? "1|" + TakeQueue() : Answer(Value(form, "CMD"));
                 }
 
                 Console.WriteLine(line + " -> " + answer);
@@ -178,6 +179,17 @@ namespace StubServer
                 File.WriteAllText(queueFile, "");
             }
             return string.Join("|", commands);
+        }
+
+        /// <summary>
+        /// The text of &lt;data&gt;/answers/&lt;code&gt;.txt for request code &lt;code&gt;, as the operator wrote
+        /// it; "1" when there is no such file.
+        /// </summary>
+        private static string Answer(string code)
+        {
+            int number;
+            string file = Path.Combine(_dataFolder, "answers", code + ".txt");
+            return int.TryParse(code, out number) && File.Exists(file) ? File.ReadAllText(file) : "1";
         }
 
         /// <summary>Each of % | , = ; &amp; CR LF TAB becomes "%" and two uppercase hex digits.</summary>
