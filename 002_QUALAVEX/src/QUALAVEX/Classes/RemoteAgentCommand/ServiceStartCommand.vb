@@ -159,7 +159,7 @@ Public Class ServiceStartCommand
 
         Catch ex1 As Threading.ThreadAbortException
             ' Only commands with a positive id are reported as cancelled. Error level 0 makes the
-            ' cancellation count as Success. Other ids keep whatever result was already set.
+            ' cancellation count as Successful. Other ids keep whatever result was already set.
             If Me._commandId > 0 Then
                 result.ResultValue = "##### REMOTE COMMAND CANCELLED #####"
                 result.ErrorLevel = 0
@@ -176,14 +176,14 @@ Public Class ServiceStartCommand
                                                            RemoteCommandIDs.Service_Start), Me._parameters,
                                                           result.ResultValue, result.ErrorLevel)
             ' Any earlier output is kept below the failure banner. Error level 1 makes the
-            ' operation result Error.
+            ' operation result Failed.
             If Me.CommandId > 0 Then
                 result.ResultValue = String.Format("##### REMOTE COMMAND FAILED ({0}) #####" & vbCrLf & "{1}",
                                                     ex2.Message, result.ResultValue)
                 result.ErrorLevel = 1
             End If
         End Try
-        ' Any nonzero error level, including one returned by the shell, maps to Error.
+        ' Any nonzero error level, including one returned by the shell, maps to Failed.
         result.OperationResult = If(result.ErrorLevel = 0, RemoteAgentCommandOperationResult.Successful, RemoteAgentCommandOperationResult.Failed)
 
         Return result
