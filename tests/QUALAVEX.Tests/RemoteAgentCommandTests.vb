@@ -159,6 +159,7 @@ Public Class RemoteAgentCommandTests
         Dim free As New FakeCommand(12, 602, started)
         Dim namedByRunning As New FakeCommand(13, 603, started)
         processor.AddCommand(running)
+        WaitUntil(Function() started.Count = 1)
         For Each command As FakeCommand In {namesRunning, free, namedByRunning}
             command.Release.Set()
             processor.AddCommand(command)
