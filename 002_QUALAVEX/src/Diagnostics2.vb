@@ -88,6 +88,13 @@ Public Module Diagnostics2
     Friend Function UpdateTrayContext(ByRef userSid As String, ByVal connectedOnly As Boolean) As QUALAVEX.clsConsoles
         Return Main.FindRootConsole(userSid, connectedOnly)
     End Function
+
+    ''' <summary>
+    ''' The service that Service_Start's self-test ("remcheck") names: the agent's monitor service.
+    ''' </summary>
+    Public RemChkSvc As String = LTServiceMonName
+
+    Public EvvaLinBase As ServiceTrace = Tracer
 End Module
 
 ''' <summary>

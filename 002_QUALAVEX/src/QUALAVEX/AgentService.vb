@@ -23,6 +23,8 @@ Namespace QUALAVEX
                                    Settings.GlobalSettings(GSettings.CheckinInterval), CStr(Settings.GlobalSettings(GSettings.Pass)) <> "" AndAlso CStr(Settings.GlobalSettings(GSettings.SvrPass)) <> ""), False, False)
             Net.ServicePointManager.CertificatePolicy = New CertificateProblemPolicy()
             clsRemoteService.StartTrayChannel(CInt(Configuration.ConfigurationManager.AppSettings("TrayPort")))
+            Main.ObjPlugin.LoadPlugins()
+            RemoteCommandHost.StartTemplateUpdate()
             AgentCommands.StartCheckIns()
             InitCommunicationLibarary()
             modEventLogs.StartEventLogging()
@@ -36,6 +38,7 @@ Namespace QUALAVEX
             modEventLogs.StopEventLogging()
             AgentCommands.StopCheckIns()
             clsRemoteService.StopTrayChannel()
+            Main.ObjPlugin.UnloadPlugins()
             LogEvent(LTServiceName & " stopped", False, False)
         End Sub
     End Class
