@@ -340,7 +340,7 @@ Module modCache
 
             Using remoteCache As NetworkConnection = If(NetworkCache, New NetworkConnection(CachingPath, New NetworkCredential(CachingUsername, CachingPassword)), Nothing)
                 'Must add .cache to the cache file name when it is created
-                CreateLockFile(ExpandEnvironment(CachingPath) & CacheFilename & ".cache", RemoteFile)
+                CreateLockFile(Path.Combine(ExpandEnvironment(CachingPath), CacheFilename & ".cache"), RemoteFile)
             End Using
 
             ' This method has no Finally, so impersonation must be undone here on the success
@@ -796,6 +796,15 @@ Module modCache
         ' If an exception occurs, the name is returned as far as it got, which may still hold
         ' unconverted characters.
         Return CacheFilename
+    End Function
+
+    ''' <summary>
+    ''' The data of the registry value named "HKLM\key:value" as text; "" when the key is missing.
+    ''' dwType is left as it is.
+    ''' </summary>
+    Private Function RegRead(ByVal keyAndValue As String, ByRef dwType As Integer) As String
+        Dim parts() As String = keyAndValue.Split(":"c)
+        Return CStr(Microsoft.Win32.Registry.GetValue(parts(0).Replace("HKLM\", "HKEY_LOCAL_MACHINE\"), parts(1), ""))
     End Function
 
     Private Sub addLog(ByVal log As String)

@@ -25,7 +25,7 @@ Module modElevate
                 End If
                 Password = Nothing
             Catch ex As Exception
-                traceSvc.WriteTraceException(ex, "General error in modElevate - ElevateCommand(Params: ""{0}""; ExpectedParameterCount: {1})", ConvertArrayToString(Params, False, ", "), ExpectedParameterCount)
+                traceSvc.WriteTraceException(ex, "General error in modElevate - ElevateCommand(Params: ""{0}""; ExpectedParameterCount: {1})", ArgumentReader.JoinArray(Params, False, ", "), ExpectedParameterCount)
                 LogAgentEvent(4, 1, "Elevate Session error " & Command())
             End Try
         End If
