@@ -332,11 +332,11 @@ Partial Friend Module BitsJobHelper
             'Credentials
             Try
                 ' Values of one character or fewer count as unset, and no credentials are applied.
-                If QUALAVEX.Settings.SystemSettings.Item(58) IsNot Nothing AndAlso QUALAVEX.Settings.SystemSettings.Item(58).ToString.Length > 1 Then
-                    wjob.SetCredentials(CredentialTarget.Proxy, QUALAVEX.Settings.SystemSettings.Item(58).ToString, "")
+                If QUALAVEX.Settings.SystemSettings(58) IsNot Nothing AndAlso QUALAVEX.Settings.SystemSettings(58).ToString.Length > 1 Then
+                    wjob.SetCredentials(CredentialTarget.Proxy, QUALAVEX.Settings.SystemSettings(58).ToString, "")
                     ' Item 59 is not checked for Nothing. If it is Nothing, ToString throws and
                     ' the same Catch logs it, leaving only the proxy setting from the line above.
-                    If QUALAVEX.Settings.SystemSettings.Item(59).ToString.Length > 1 Then
+                    If QUALAVEX.Settings.SystemSettings(59).ToString.Length > 1 Then
                         ' This assignment is a cast to IJobExtended. If the job object doesn't
                         ' support it, InvalidCastException goes to the Catch below and is logged.
                         ' The job is still created, without the scheme-specific settings.
@@ -347,16 +347,16 @@ Partial Friend Module BitsJobHelper
                         ' either scheme.
                         credentials1.Scheme = AuthScheme.Basic
                         credentials1.Target = AuthTarget.Proxy
-                        credentials1.Credentials.Account.UserName = QUALAVEX.Settings.SystemSettings.Item(59).ToString
-                        credentials1.Credentials.Account.Password = QUALAVEX.Settings.SystemSettings.Item(60).ToString
+                        credentials1.Credentials.Account.UserName = QUALAVEX.Settings.SystemSettings(59).ToString
+                        credentials1.Credentials.Account.Password = QUALAVEX.Settings.SystemSettings(60).ToString
 
                         authJob.SetCredentialSetting(credentials1)
 
                         Dim credentials2 As New CredentialSetting
                         credentials2.Scheme = AuthScheme.Ntlm
                         credentials2.Target = AuthTarget.Proxy
-                        credentials2.Credentials.Account.UserName = QUALAVEX.Settings.SystemSettings.Item(59).ToString
-                        credentials2.Credentials.Account.Password = QUALAVEX.Settings.SystemSettings.Item(60).ToString
+                        credentials2.Credentials.Account.UserName = QUALAVEX.Settings.SystemSettings(59).ToString
+                        credentials2.Credentials.Account.Password = QUALAVEX.Settings.SystemSettings(60).ToString
 
                         authJob.SetCredentialSetting(credentials2)
                     End If
@@ -382,9 +382,9 @@ Partial Friend Module BitsJobHelper
             Return jobId.ToString
         Finally
             ' authJob is only ever assigned from wjob, so both refer to the same COM object.
-            If wjob IsNot Nothing Then Runtime.InteropServices.Marshal.ReleaseComObject(wjob)
-            If authJob IsNot Nothing Then Runtime.InteropServices.Marshal.ReleaseComObject(authJob)
-            If BitsManager IsNot Nothing Then Runtime.InteropServices.Marshal.ReleaseComObject(BitsManager)
+            If wjob IsNot Nothing Then ReleaseComObject(wjob)
+            If authJob IsNot Nothing Then ReleaseComObject(authJob)
+            If BitsManager IsNot Nothing Then ReleaseComObject(BitsManager)
         End Try
     End Function
     ''' <summary>
@@ -426,12 +426,12 @@ Partial Friend Module BitsJobHelper
 
                 ' Releasing here and clearing Job keeps the Finally from releasing it a second
                 ' time.
-                Runtime.InteropServices.Marshal.ReleaseComObject(Job)
+                ReleaseComObject(Job)
                 Job = Nothing
             End If
         Finally
-            If Job IsNot Nothing Then Runtime.InteropServices.Marshal.ReleaseComObject(Job)
-            If BitsManager IsNot Nothing Then Runtime.InteropServices.Marshal.ReleaseComObject(BitsManager)
+            If Job IsNot Nothing Then ReleaseComObject(Job)
+            If BitsManager IsNot Nothing Then ReleaseComObject(BitsManager)
         End Try
         Return RetValue
     End Function
@@ -532,15 +532,15 @@ Partial Friend Module BitsJobHelper
                                         ' GetJob reuses Job for the next record, so it is released
                                         ' and cleared each time. The Finally then only releases
                                         ' one still held after an exception.
-                                        Runtime.InteropServices.Marshal.ReleaseComObject(Job)
+                                        ReleaseComObject(Job)
                                         Job = Nothing
                                     End If
                                 End If
                             Next
                         End If
                     Finally
-                        If (Job IsNot Nothing) Then Runtime.InteropServices.Marshal.ReleaseComObject(Job)
-                        If bitsManager IsNot Nothing Then Runtime.InteropServices.Marshal.ReleaseComObject(bitsManager)
+                        If (Job IsNot Nothing) Then ReleaseComObject(Job)
+                        If bitsManager IsNot Nothing Then ReleaseComObject(bitsManager)
                     End Try
                     bitsJobs.Close()
                 End If
