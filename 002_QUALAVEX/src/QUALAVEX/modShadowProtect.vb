@@ -92,7 +92,7 @@ Module modShadowProtect
 							' destination by that Id.
 							dest.Save()
 							SPJob.Destination = dest.Id
-							System.Runtime.InteropServices.Marshal.ReleaseComObject(dest)
+							ReleaseComObject(dest)
 						Catch ex As Exception
 							Return "Shadow Protect Edit Destination Error: " & ex.Message
 						End Try
@@ -179,8 +179,8 @@ Module modShadowProtect
 						End Try
 					End If
 					ErrorLevel = 0
-					System.Runtime.InteropServices.Marshal.ReleaseComObject(SPJob)
-					System.Runtime.InteropServices.Marshal.ReleaseComObject(SPObj)
+					ReleaseComObject(SPJob)
+					ReleaseComObject(SPObj)
 					Return "Edited Existing Backup Job"
 				Else
 					Return "Existing Job Not Found"
@@ -212,8 +212,8 @@ Module modShadowProtect
 					Return "JobID Missing"
 				End If
 				SPJob.Enable(True)
-				System.Runtime.InteropServices.Marshal.ReleaseComObject(SPJob)
-				System.Runtime.InteropServices.Marshal.ReleaseComObject(SPObj)
+				ReleaseComObject(SPJob)
+				ReleaseComObject(SPObj)
 				SPJob = Nothing
 				SPObj = Nothing
 				ErrorLevel = 0
@@ -228,8 +228,8 @@ Module modShadowProtect
 					Return "JobID Missing"
 				End If
 				SPJob.Enable(False)
-				System.Runtime.InteropServices.Marshal.ReleaseComObject(SPJob)
-				System.Runtime.InteropServices.Marshal.ReleaseComObject(SPObj)
+				ReleaseComObject(SPJob)
+				ReleaseComObject(SPObj)
 				SPJob = Nothing
 				SPObj = Nothing
 				ErrorLevel = 0
@@ -240,7 +240,7 @@ Module modShadowProtect
 					Return "ShadowProtect Missing"
 				End If
 				SPObj.BackupHistory.Clear()
-				System.Runtime.InteropServices.Marshal.ReleaseComObject(SPObj)
+				ReleaseComObject(SPObj)
 				SPObj = Nothing
 				ErrorLevel = 0
 				Return "Logs Cleared"
@@ -251,7 +251,7 @@ Module modShadowProtect
 				End If
 				' RemoveJob is called without first looking the job up.
 				SPObj.RemoveJob(JobID)
-				System.Runtime.InteropServices.Marshal.ReleaseComObject(SPObj)
+				ReleaseComObject(SPObj)
 				SPObj = Nothing
 				ErrorLevel = 0
 				Return "Job Deleted"
@@ -265,8 +265,8 @@ Module modShadowProtect
 					Return "JobID Missing"
 				End If
 				SPJob.cancel()
-				System.Runtime.InteropServices.Marshal.ReleaseComObject(SPJob)
-				System.Runtime.InteropServices.Marshal.ReleaseComObject(SPObj)
+				ReleaseComObject(SPJob)
+				ReleaseComObject(SPObj)
 				SPJob = Nothing
 				SPObj = Nothing
 				ErrorLevel = 0
@@ -281,8 +281,8 @@ Module modShadowProtect
 					Return "JobID Missing"
 				End If
 				SPJob.Execute(RunType)
-				System.Runtime.InteropServices.Marshal.ReleaseComObject(SPJob)
-				System.Runtime.InteropServices.Marshal.ReleaseComObject(SPObj)
+				ReleaseComObject(SPJob)
+				ReleaseComObject(SPObj)
 				SPJob = Nothing
 				SPObj = Nothing
 				ErrorLevel = 0
@@ -299,7 +299,7 @@ Module modShadowProtect
 			If SPObj Is Nothing Then
 				Return False
 			Else
-				System.Runtime.InteropServices.Marshal.ReleaseComObject(SPObj)
+				ReleaseComObject(SPObj)
 				SPObj = Nothing
 				Return True
 			End If
@@ -563,10 +563,10 @@ Module modShadowProtect
 										LogError.LogAgentEvent(LogLevels.Warning, LogType.File_System, "Error getting SP command values: " & ex.Message)
 									Finally
 										If Not SnapObj Is Nothing Then
-											System.Runtime.InteropServices.Marshal.ReleaseComObject(SnapObj)
+											ReleaseComObject(SnapObj)
 										End If
 										If Not IOCC Is Nothing Then
-											System.Runtime.InteropServices.Marshal.ReleaseComObject(IOCC)
+											ReleaseComObject(IOCC)
 										End If
 										SnapObj = Nothing
 										IOCC = Nothing
@@ -702,7 +702,7 @@ Module modShadowProtect
 											Next
 										End If
 									End If
-									System.Runtime.InteropServices.Marshal.ReleaseComObject(Task)
+									ReleaseComObject(Task)
 									Task = Nothing
 									rebuild += AgentCommunications.CheckString(lName, "),")
 									LogError.LogAgentEvent(LogLevels.Warning, LogType.Backup, "Shadow Protect Adding Log Entry")
@@ -716,7 +716,7 @@ Module modShadowProtect
 						Catch ex As Exception
 							LogError.LogAgentEvent(LogLevels.Warning, LogType.File_System, "BAckup History Item: " & ex.Message)
 						End Try
-						System.Runtime.InteropServices.Marshal.ReleaseComObject(bh)
+						ReleaseComObject(bh)
 						bh = Nothing
 						If Vol > ns Then
 							Exit For
@@ -727,7 +727,7 @@ Module modShadowProtect
 				Catch ex As Exception
 					LogError.LogAgentEvent(LogLevels.Warning, LogType.File_System, "Backup History: " & ex.Message)
 				End Try
-				System.Runtime.InteropServices.Marshal.ReleaseComObject(SPObj)
+				ReleaseComObject(SPObj)
 				SPObj = Nothing
 			End If
 			WORes.Add("SCMD", "12")
