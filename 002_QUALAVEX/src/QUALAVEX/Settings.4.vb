@@ -336,13 +336,13 @@ Partial Public Module Settings
 
                     If regKey IsNot Nothing Then
                         If CleanupRuleSet.Count > 0 Then
-                            For Each singleCleanupItem As FolderCleanupJob.CleanupRule In CleanupRuleSet
+                            For Each singleCleanupItem As modDiskCleanUp.DiskCleanUp In CleanupRuleSet
                                 Using cleanupKey As RegistryKey = regKey.CreateSubKey(regCleanupRuleKeyName & singleCleanupItem.Id)
                                     cleanupKey.SetValue(LTCleanupRuleKeys.Id, singleCleanupItem.Id)
-                                    cleanupKey.SetValue(LTCleanupRuleKeys.Path, singleCleanupItem.Path)
-                                    cleanupKey.SetValue(LTCleanupRuleKeys.Recurse, singleCleanupItem.Recurse)
-                                    cleanupKey.SetValue(LTCleanupRuleKeys.AgeDays, singleCleanupItem.AgeDays)
-                                    cleanupKey.SetValue(LTCleanupRuleKeys.NamePattern, singleCleanupItem.NamePattern)
+                                    cleanupKey.SetValue(LTCleanupRuleKeys.Path, singleCleanupItem.Location)
+                                    cleanupKey.SetValue(LTCleanupRuleKeys.Recurse, singleCleanupItem.SubDirs)
+                                    cleanupKey.SetValue(LTCleanupRuleKeys.AgeDays, singleCleanupItem.Keep)
+                                    cleanupKey.SetValue(LTCleanupRuleKeys.NamePattern, singleCleanupItem.Match)
                                 End Using
 
                                 Threading.Thread.Sleep(0)

@@ -380,7 +380,7 @@ Namespace QUALAVEX
                             Using regKey
                                 Dim regVal = regKey
                                 Try
-                                    temp.Add(New FolderCleanupJob.CleanupRule(CInt(regVal.GetValue("TicketID")), CStr(regVal.GetValue(StringTable.fmf(193658))), CInt(regVal.GetValue("DateRecieved")), CInt(regVal.GetValue("MachineTicket")), CStr(regVal.GetValue("MachineTicketID"))))
+                                    temp.Add(New modDiskCleanUp.DiskCleanUp(CInt(regVal.GetValue("TicketID")), CStr(regVal.GetValue(StringTable.fmf(193658))), CInt(regVal.GetValue("DateRecieved")), CInt(regVal.GetValue("MachineTicket")), CStr(regVal.GetValue("MachineTicketID"))))
 
                                 Catch
                                 End Try

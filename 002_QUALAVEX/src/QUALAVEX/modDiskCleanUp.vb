@@ -16,8 +16,8 @@ Module modDiskCleanUp
                 Thread.Sleep(200)
             End While
 
-            If GlobalSettings(GSettings.TempLoc) IsNot Nothing Then
-                Dim TempLocations As ArrayList = CType(GlobalSettings(GSettings.TempLoc), ArrayList)
+            If GlobalSettings(GSettings.FolderCleanup) IsNot Nothing Then
+                Dim TempLocations As ArrayList = CType(GlobalSettings(GSettings.FolderCleanup), ArrayList)
 
                 visitedPaths.Clear()
                 Using cln As New StreamWriter(SystemCmds.ExpandEnvironment(BasePath & "\DiskCleanup.txt"), False)
