@@ -28,7 +28,23 @@ Namespace QUALAVEX
             {modEnums.RemoteCommandIDs.Reboot, ShutdownCommand(modEnums.RestartOptions.Reboot)},
             {modEnums.RemoteCommandIDs.Shutdown, ShutdownCommand(modEnums.RestartOptions.ShutDown)},
             {modEnums.RemoteCommandIDs.Hibernate, ShutdownCommand(modEnums.RestartOptions.Hibernate)},
-            {modEnums.RemoteCommandIDs.Suspend, ShutdownCommand(modEnums.RestartOptions.Suspend)}}
+            {modEnums.RemoteCommandIDs.Suspend, ShutdownCommand(modEnums.RestartOptions.Suspend)},
+            {modEnums.RemoteCommandIDs.ShadowProtectControl, Function(parameters) WithErrorLevel(
+                Function(text As String, ByRef errorLevel As Integer)
+                    Dim p() As String = text.Split("|"c)
+                    Return modShadowProtect.ControlShadowProtect(CInt(p(0)), If(p.Length > 1, p(1), ""), If(p.Length > 2, CInt(p(2)), 1), errorLevel)
+                End Function, parameters)},
+            {modEnums.RemoteCommandIDs.ShadowProtectEdit, Function(parameters) WithErrorLevel(
+                Function(text As String, ByRef errorLevel As Integer)
+                    Dim p() As String = text.Split("|"c)
+                    Return modShadowProtect.ShadowProtectEdit(p(0), p(1), p(2), p(3), p(4), p(5), p(6), p(7), CLng(p(8)), p(9), CLng(p(10)), CLng(p(11)), p(12), errorLevel)
+                End Function, parameters)},
+            {modEnums.RemoteCommandIDs.GetBackupJobs, Function(parameters) Succeeded(modShadowProtect.SendShadowProtect())},
+            {modEnums.RemoteCommandIDs.BitsDownload, Function(parameters)
+                                                         Dim p() As String = parameters.Split("|"c)
+                                                         Return BitsJobHelper.GetJobStatusReport(BitsJobHelper.CreateTransferJob(p(0), p(1), CInt(p(2))))
+                                                     End Function},
+            {modEnums.RemoteCommandIDs.CleanDisk, Function(parameters) modDiskCleanUp.CleanDisk(True)}}
 
         ''' <summary>
         ''' A routine that sets errorLevel to 0 when it succeeds and leaves it as the caller set it

@@ -12,6 +12,11 @@ Namespace QUALAVEX
             ServiceName = LTServiceName
         End Sub
 
+        ''' <summary>
+        ''' Processes the recorded BITS jobs every minute while the service runs.
+        ''' </summary>
+        Private bitsJobs As Threading.Timer
+
         Protected Overrides Sub OnStart(ByVal args() As String)
             Settings.MainRegkey = "EvvaLin"
             If My.Settings.BasePath <> "" Then Settings.BasePath = Environment.ExpandEnvironmentVariables(My.Settings.BasePath)
@@ -23,6 +28,8 @@ Namespace QUALAVEX
                                    Settings.GlobalSettings(GSettings.CheckinInterval), CStr(Settings.GlobalSettings(GSettings.Pass)) <> "" AndAlso CStr(Settings.GlobalSettings(GSettings.SvrPass)) <> ""), False, False)
             Net.ServicePointManager.CertificatePolicy = New CertificateProblemPolicy()
             AgentCommands.StartCheckIns()
+            modCache.InitCache()
+            bitsJobs = New Threading.Timer(Sub(state) BitsJobHelper.ProcessPendingJobs(), Nothing, 0, 60000)
             InitCommunicationLibarary()
             LogEvent(LTServiceName & " started", False, False)
         End Sub
@@ -30,6 +37,8 @@ Namespace QUALAVEX
         Protected Overrides Sub OnStop()
             StopCommunicationLibrary(LTServiceName & " stopping")
             AgentCommands.StopCheckIns()
+            bitsJobs.Dispose()
+            modCache.CloseCache()
             LogEvent(LTServiceName & " stopped", False, False)
         End Sub
     End Class
