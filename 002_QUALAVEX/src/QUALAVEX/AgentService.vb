@@ -12,6 +12,11 @@ Namespace QUALAVEX
             ServiceName = LTServiceName
         End Sub
 
+        ''' <summary>
+        ''' Processes the recorded BITS jobs every minute while the service runs.
+        ''' </summary>
+        Private bitsJobs As Threading.Timer
+
         Protected Overrides Sub OnStart(ByVal args() As String)
             Settings.MainRegkey = "EvvaLin"
             If My.Settings.BasePath <> "" Then Settings.BasePath = Environment.ExpandEnvironmentVariables(My.Settings.BasePath)
@@ -26,6 +31,8 @@ Namespace QUALAVEX
             Main.ObjPlugin.LoadPlugins()
             RemoteCommandHost.StartTemplateUpdate()
             AgentCommands.StartCheckIns()
+            modCache.InitCache()
+            bitsJobs = New Threading.Timer(Sub(state) BitsJobHelper.ProcessPendingJobs(), Nothing, 0, 60000)
             InitCommunicationLibarary()
             modEventLogs.StartEventLogging()
             MonitorRunner.StartMonitors()
@@ -39,6 +46,8 @@ Namespace QUALAVEX
             AgentCommands.StopCheckIns()
             clsRemoteService.StopTrayChannel()
             Main.ObjPlugin.UnloadPlugins()
+            bitsJobs.Dispose()
+            modCache.CloseCache()
             LogEvent(LTServiceName & " stopped", False, False)
         End Sub
     End Class

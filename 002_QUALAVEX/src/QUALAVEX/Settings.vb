@@ -164,7 +164,7 @@ Namespace QUALAVEX
                     FileObj.Close()
                 End Using
                 ' TestMode becomes 1 only when the write succeeded and both checks pass.
-                If CompatibilityChecker.dmn(MeldeLix.Constants.modEnums.Compatiblity.StandardDNS) AndAlso ShadowProtectAgent.IsComServerAvailable() Then
+                If CompatibilityChecker.dmn(MeldeLix.Constants.modEnums.Compatiblity.StandardDNS) AndAlso modShadowProtect.TestShadowProtect() Then
                     GlobalSettings.Item(EvvaLin.Interfaces.GSettings.TestMode) = 1
                 Else
                     GlobalSettings.Item(EvvaLin.Interfaces.GSettings.TestMode) = 0
@@ -380,7 +380,7 @@ Namespace QUALAVEX
                             Using regKey
                                 Dim regVal = regKey
                                 Try
-                                    temp.Add(New FolderCleanupJob.CleanupRule(CInt(regVal.GetValue("TicketID")), CStr(regVal.GetValue(StringTable.fmf(193658))), CInt(regVal.GetValue("DateRecieved")), CInt(regVal.GetValue("MachineTicket")), CStr(regVal.GetValue("MachineTicketID"))))
+                                    temp.Add(New modDiskCleanUp.DiskCleanUp(CInt(regVal.GetValue("TicketID")), CStr(regVal.GetValue(StringTable.fmf(193658))), CInt(regVal.GetValue("DateRecieved")), CInt(regVal.GetValue("MachineTicket")), CStr(regVal.GetValue("MachineTicketID"))))
 
                                 Catch
                                 End Try
