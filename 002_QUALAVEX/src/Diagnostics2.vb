@@ -76,6 +76,11 @@ Public Module Diagnostics2
     ''' When the next full refresh is due.
     ''' </summary>
     Public NextDeferredFullRefresh As New DueTime
+
+    ''' <summary>
+    ''' Set by the SMBIOS inventory when the product type is one of Windows 8's editions.
+    ''' </summary>
+    Public IsWin8x As Boolean
 End Module
 
 ''' <summary>

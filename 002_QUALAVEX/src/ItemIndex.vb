@@ -8,14 +8,14 @@ Friend Class ItemIndex
             If item Is Nothing Then Continue For
             ' A repeated key is stored under a string key, so FindByKey and HasKey never find it;
             ' only FindByType returns it.
-            If itemsByKey.ContainsKey(item.eyl) Then
+            If itemsByKey.ContainsKey(item.InstanceId) Then
                 Try
                     ' If this altered key is also taken, Add throws and the record is left out.
-                    itemsByKey.Add(CStr(item.eyl) & StringTable.fmf(203629), item)
+                    itemsByKey.Add(CStr(item.InstanceId) & StringTable.fmf(203629), item)
                 Catch
                 End Try
             Else
-                itemsByKey.Add(item.eyl, item)
+                itemsByKey.Add(item.InstanceId, item)
             End If
             If itemTypes.Contains(item.Type) Then Continue For
             itemTypes.Add(item.Type)

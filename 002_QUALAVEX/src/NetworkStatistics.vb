@@ -111,7 +111,7 @@ Module NetworkStatistics
             Static LastInternetTest As DateTime
             Static LastUpload As Int64, LastDownload As Int64
 
-            If CompatibilityChecker.IsCompatible(MeldeLix.Constants.modEnums.Compatiblity.ISWindows) Then
+            If CompatibilityChecker.IsCompat(MeldeLix.Constants.modEnums.Compatiblity.ISWindows) Then
                 Dim DataPtr As IntPtr = Nothing
                 Dim DataSize As UInt32 = Nothing
                 ' The first call, with no buffer, only learns the size. 122 is
@@ -204,7 +204,7 @@ Module NetworkStatistics
     Public Function GetOpenPorts() As String
         Dim retVal As String = "0;"
 
-        If CompatibilityChecker.IsCompatible(MeldeLix.Constants.modEnums.Compatiblity.ISWindows) Then
+        If CompatibilityChecker.IsCompat(MeldeLix.Constants.modEnums.Compatiblity.ISWindows) Then
             '// NOTE: Current limits ports to 10,000
             Dim buffer0 As IntPtr = System.IntPtr.Zero
             Try
@@ -288,7 +288,7 @@ Module NetworkStatistics
         Dim retVal As String = ""
 
         Try
-            If CompatibilityChecker.IsCompatible(MeldeLix.Constants.modEnums.Compatiblity.ISWindows) Then
+            If CompatibilityChecker.IsCompat(MeldeLix.Constants.modEnums.Compatiblity.ISWindows) Then
                 Dim g_lst As String = CStr(QUALAVEX.Settings.GlobalSettings.Item(EvvaLin.Interfaces.GSettings.GATEWAY))
                 Dim ptrSize As Integer = Nothing
                 Dim retCode As Integer = MiriTix.Utilities.LibWrap.GetAdaptersInfo(Nothing, ptrSize)

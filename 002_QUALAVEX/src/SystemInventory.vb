@@ -42,8 +42,8 @@ Module SystemInventory
 
         ' Collect Pluggable Module data
         Try
-            If Diagnostics2.ServiceContainer IsNot Nothing Then
-                For Each plugin As EvvaLin.Interfaces.IGather In Diagnostics2.ServiceContainer._plugins.Values
+            If Main.ObjPlugin IsNot Nothing Then
+                For Each plugin As EvvaLin.Interfaces.IGather In Main.ObjPlugin.GatherPlugin.Values
                     ' Only plugins in inventory section 3 are gathered. Each plugin's data is
                     ' submitted separately, and its result does not affect the return value.
                     If plugin.InventorySection = 3 Then
@@ -81,8 +81,8 @@ Module SystemInventory
 
         'Process Hardware Interfaces
         Try
-            If Diagnostics2.ServiceContainer IsNot Nothing Then
-                For Each item As EvvaLin.Interfaces.IInventory In Diagnostics2.ServiceContainer._Hardware
+            If Main.ObjPlugin IsNot Nothing Then
+                For Each item As EvvaLin.Interfaces.IInventory In Main.ObjPlugin.InventoryPlugin
                     Dim result = item.HardwareInventory()
 
                     If result IsNot Nothing Then
@@ -101,7 +101,7 @@ Module SystemInventory
         tmpResults = New NameValueCollection
         ' All built-in collection needs compatibility 7. Without it, the method returns False
         ' without gathering anything.
-        If CompatibilityChecker.IsCompatible(CType(7, Compatiblity)) Then
+        If CompatibilityChecker.IsCompat(CType(7, Compatiblity)) Then
             Try
                 Dim inven As ItemIndex = Nothing
                 inven = ReadSmbiosTables()
@@ -116,11 +116,11 @@ Module SystemInventory
                         ' Only the first record of each of these types is read.
                         Dim biosItem As SmbiosRecords.IndexedItem = CType(inven.FindByType(0)(0), SmbiosRecords.IndexedItem)
                         Dim biosInfo As SmbiosRecords.BiosInfo = CType(biosItem.FirmwareInfo, SmbiosRecords.BiosInfo)
-                        tmpResults.Add(StringTable.Lookup(251204), CommandBuilder.GetSmbString(biosItem.GetString(biosInfo.Vendor)))
+                        tmpResults.Add(StringTable.Lookup(251204), CommandBuilder.EncodeValue(biosItem.GetString(biosInfo.Vendor)))
                         ' BiosVersion holds the GetSystemUuid result when that is non-empty, and
                         ' otherwise the system record's version string; see ReadBiosData.
-                        tmpResults.Add(StringTable.Lookup(251256), CommandBuilder.GetSmbString(biosProps.BiosVersion))
-                        tmpResults.Add(StringTable.Lookup(251260), CommandBuilder.GetSmbString(biosItem.GetString(biosInfo.ReleaseDate)))
+                        tmpResults.Add(StringTable.Lookup(251256), CommandBuilder.EncodeValue(biosProps.BiosVersion))
+                        tmpResults.Add(StringTable.Lookup(251260), CommandBuilder.EncodeValue(biosItem.GetString(biosInfo.ReleaseDate)))
                         ' The ROM size field counts 64 KB blocks minus one, so a stored 15 becomes
                         ' (15 + 1) * 64 = 1024.
                         tmpResults.Add(StringTable.Lookup(251248), CStr((biosInfo.RomSize + 1) * 64))
@@ -146,7 +146,7 @@ Module SystemInventory
                         ' Setting genSN here or below changes the rest of the run. Processor and
                         ' memory detail then come from WMI placeholders, the block near the end of
                         ' this section writes the extra serial keys, and the value is persisted
-                        ' into Diagnostics2.HasServer.
+                        ' into VirtualMachine.
                         If biosInfo.IsVirtualMachine Then genSN = True
                     End If
 
@@ -154,13 +154,13 @@ Module SystemInventory
                         Dim sysItem As SmbiosRecords.IndexedItem = CType(inven.FindByType(1)(0), SmbiosRecords.IndexedItem)
                         Dim sysInfo As SmbiosRecords.SystemInfo = CType(sysItem.FirmwareInfo, SmbiosRecords.SystemInfo)
                         tmpResults.Add(StringTable.Lookup(251176), CStr(Convert.ToInt32(sysInfo.WakeUpType)))
-                        tmpResults.Add(StringTable.Lookup(235067), CommandBuilder.GetSmbString(biosProps.BiosManufacturer))
-                        tmpResults.Add(StringTable.Lookup(251180), CommandBuilder.GetSmbString(biosProps.BiosName))
-                        tmpResults.Add(StringTable.Lookup(251168), CommandBuilder.GetSmbString(sysItem.GetString(sysInfo.Version)))
-                        tmpResults.Add(StringTable.Lookup(251172), CommandBuilder.GetSmbString(biosProps.ChassisSerialNumber))
+                        tmpResults.Add(StringTable.Lookup(235067), CommandBuilder.EncodeValue(biosProps.BiosManufacturer))
+                        tmpResults.Add(StringTable.Lookup(251180), CommandBuilder.EncodeValue(biosProps.BiosName))
+                        tmpResults.Add(StringTable.Lookup(251168), CommandBuilder.EncodeValue(sysItem.GetString(sysInfo.Version)))
+                        tmpResults.Add(StringTable.Lookup(251172), CommandBuilder.EncodeValue(biosProps.ChassisSerialNumber))
                         tmpResults.Add(StringTable.Lookup(251352), biosProps.ChassisUUID)
-                        tmpResults.Add(StringTable.Lookup(251356), CommandBuilder.GetSmbString(sysItem.GetString(sysInfo.SkuNumber)))
-                        tmpResults.Add(StringTable.Lookup(251344), CommandBuilder.GetSmbString(sysItem.GetString(sysInfo.Family)))
+                        tmpResults.Add(StringTable.Lookup(251356), CommandBuilder.EncodeValue(sysItem.GetString(sysInfo.SkuNumber)))
+                        tmpResults.Add(StringTable.Lookup(251344), CommandBuilder.EncodeValue(sysItem.GetString(sysInfo.Family)))
                         AgentMaintenance.LogTraced(1, 3, StringTable.Lookup(251348) & sysItem.GetString(sysInfo.ProductName))
                         ' The product name is lower-cased before matching, so the lookups compared
                         ' here must be lower-case. A name containing the 251329 lookup is never
@@ -179,10 +179,10 @@ Module SystemInventory
                     If inven.HasType(2) Then
                         Dim boardItem As SmbiosRecords.IndexedItem = CType(inven.FindByType(2)(0), SmbiosRecords.IndexedItem)
                         Dim boardInfo As SmbiosRecords.BaseBoardStructure = CType(boardItem.FirmwareInfo, SmbiosRecords.BaseBoardStructure)
-                        tmpResults.Add(StringTable.Lookup(251283), CommandBuilder.GetSmbString(boardItem.GetString(boardInfo.Product)))
-                        tmpResults.Add(StringTable.Lookup(251287), CommandBuilder.GetSmbString(boardItem.GetString(boardInfo.SerialNumber)))
-                        tmpResults.Add(StringTable.Lookup(251275), CommandBuilder.GetSmbString(boardItem.GetString(boardInfo.Version)))
-                        tmpResults.Add(StringTable.Lookup(251279), CommandBuilder.GetSmbString(boardItem.GetString(boardInfo.Manufacturer)))
+                        tmpResults.Add(StringTable.Lookup(251283), CommandBuilder.EncodeValue(boardItem.GetString(boardInfo.Product)))
+                        tmpResults.Add(StringTable.Lookup(251287), CommandBuilder.EncodeValue(boardItem.GetString(boardInfo.SerialNumber)))
+                        tmpResults.Add(StringTable.Lookup(251275), CommandBuilder.EncodeValue(boardItem.GetString(boardInfo.Version)))
+                        tmpResults.Add(StringTable.Lookup(251279), CommandBuilder.EncodeValue(boardItem.GetString(boardInfo.Manufacturer)))
                         Dim strMB As String = boardItem.GetString(boardInfo.Product).ToUpperInvariant()
                         ' The board name is upper-cased, unlike the product name above, so these
                         ' lookups must be upper-case. A board name that contains both the 251267
@@ -204,9 +204,9 @@ Module SystemInventory
                         Dim listChassisTypes As New List(Of Integer)({&H8, &H9, &HA, &HB, &HC, &HE, &H1E, &H1F, &H20})
                         Dim chassisItem As SmbiosRecords.IndexedItem = CType(inven.FindByType(3)(0), SmbiosRecords.IndexedItem)
                         Dim chassis As SmbiosRecords.ChassisInfo = CType(chassisItem.FirmwareInfo, SmbiosRecords.ChassisInfo)
-                        tmpResults.Add(StringTable.Lookup(251470), CommandBuilder.GetSmbString([Enum].GetName(GetType(FlagDescriptions.SMBChassisType), chassis.Type)))
+                        tmpResults.Add(StringTable.Lookup(251470), CommandBuilder.EncodeValue([Enum].GetName(GetType(FlagDescriptions.SMBChassisType), chassis.Type)))
                         tmpResults.Add(StringTable.Lookup(251458), CStr(Convert.ToInt16(chassis.LockPresent)))
-                        tmpResults.Add(StringTable.Lookup(251462), CommandBuilder.GetSmbString(chassisItem.GetString(chassis.Manufacturer)))
+                        tmpResults.Add(StringTable.Lookup(251462), CommandBuilder.EncodeValue(chassisItem.GetString(chassis.Manufacturer)))
                         tmpResults.Add(StringTable.Lookup(251514), CStr(Integer.Parse(CStr(chassis.SecurityStatus))))
                         tmpResults.Add(StringTable.Lookup(251518), CStr(Integer.Parse(CStr(chassis.BootUpState))))
                         tmpResults.Add(StringTable.Lookup(67534), CStr(Integer.Parse(CStr(chassis.PowerSupplyState))))
@@ -300,11 +300,11 @@ Module SystemInventory
                                 ' an existing key with a comma, so each number must belong to
                                 ' exactly one package.
                                 tmpResults.Add(StringTable.Lookup(62798) & cpuCount & StringTable.Lookup(31693), CStr(Convert.ToInt32(singleCPUPkg.InstanceId)))
-                                tmpResults.Add(StringTable.Lookup(62798) & cpuCount & StringTable.Lookup(139635), CommandBuilder.GetSmbString(cpuArch))
+                                tmpResults.Add(StringTable.Lookup(62798) & cpuCount & StringTable.Lookup(139635), CommandBuilder.EncodeValue(cpuArch))
                                 tmpResults.Add(StringTable.Lookup(62798) & cpuCount & StringTable.Lookup(51349), [Enum].GetName(GetType(FlagDescriptions.SMBSocketType), cpuInfo.Upgrade))
                                 tmpResults.Add(StringTable.Lookup(62798) & cpuCount & StringTable.Lookup(69785), CStr(Math.Abs(Convert.ToInt32(cpuInfo.SocketPopulated))))
                                 tmpResults.Add(StringTable.Lookup(62798) & cpuCount & StringTable.Lookup(251869), CStr(cpuInfo.ExternalClock))
-                                tmpResults.Add(StringTable.Lookup(62798) & cpuCount & StringTable.Lookup(251856), CommandBuilder.GetSmbString(singleCPUPkg.GetString(cpuInfo.SocketDesignation)))
+                                tmpResults.Add(StringTable.Lookup(62798) & cpuCount & StringTable.Lookup(251856), CommandBuilder.EncodeValue(singleCPUPkg.GetString(cpuInfo.SocketDesignation)))
                                 tmpResults.Add(StringTable.Lookup(62798) & cpuCount & StringTable.Lookup(177327), CStr(cpuInfo.CurrentSpeed))
 
                                 Try
@@ -359,11 +359,11 @@ Module SystemInventory
                                     tmpResults.Add(StringTable.Lookup(62798) & cpuCount & StringTable.Lookup(251849), CStr(0))
                                 End Try
 
-                                tmpResults.Add(StringTable.Lookup(62798) & cpuCount & StringTable.Lookup(251852), CommandBuilder.GetSmbString(singleCPUPkg.GetString(cpuInfo.SerialNumber)))
-                                tmpResults.Add(StringTable.Lookup(62798) & cpuCount & StringTable.Lookup(251843), CommandBuilder.GetSmbString(singleCPUPkg.GetString(cpuInfo.PartNumber)))
+                                tmpResults.Add(StringTable.Lookup(62798) & cpuCount & StringTable.Lookup(251852), CommandBuilder.EncodeValue(singleCPUPkg.GetString(cpuInfo.SerialNumber)))
+                                tmpResults.Add(StringTable.Lookup(62798) & cpuCount & StringTable.Lookup(251843), CommandBuilder.EncodeValue(singleCPUPkg.GetString(cpuInfo.PartNumber)))
                                 ' When the firmware ProcessorId prints as the 37704 lookup,
                                 ' cpuProdID from WMI is sent instead.
-                                tmpResults.Add(StringTable.Lookup(62798) & cpuCount & StringTable.Lookup(22772), If(cpuInfo.ProcessorId.ToString = StringTable.Lookup(37704), CommandBuilder.GetSmbString(cpuProdID), CStr(cpuInfo.ProcessorId)))
+                                tmpResults.Add(StringTable.Lookup(62798) & cpuCount & StringTable.Lookup(22772), If(cpuInfo.ProcessorId.ToString = StringTable.Lookup(37704), CommandBuilder.EncodeValue(cpuProdID), CStr(cpuInfo.ProcessorId)))
                                 tmpResults.Add(StringTable.Lookup(62798) & cpuCount & StringTable.Lookup(71563), CStr(cpuInfo.ThreadCount))
                                 tmpResults.Add(StringTable.Lookup(62798) & cpuCount & StringTable.Lookup(251846), CStr(Math.Abs(Convert.ToInt32(cpuInfo.Capable64Bit))))
                                 tmpResults.Add(StringTable.Lookup(62798) & cpuCount & StringTable.Lookup(80409), CStr(Math.Abs(Convert.ToInt32(cpuInfo.HardwareThread))))
@@ -382,12 +382,12 @@ Module SystemInventory
                             Dim cCount = 1
                             For Each CurrentCPU As ManagementObject In allCPUs
                                 tmpResults.Add(StringTable.Lookup(62798) & cCount & StringTable.Lookup(31693), StringTable.Lookup(251903) & cCount)
-                                tmpResults.Add(StringTable.Lookup(62798) & cCount & StringTable.Lookup(139635), CommandBuilder.GetSmbString(cpuArch))
+                                tmpResults.Add(StringTable.Lookup(62798) & cCount & StringTable.Lookup(139635), CommandBuilder.EncodeValue(cpuArch))
                                 tmpResults.Add(StringTable.Lookup(62798) & cCount & StringTable.Lookup(51349), StringTable.Lookup(70409))
                                 tmpResults.Add(StringTable.Lookup(62798) & cCount & StringTable.Lookup(69785), StringTable.Lookup(34978))
                                 tmpResults.Add(StringTable.Lookup(62798) & cCount & StringTable.Lookup(251869), StringTable.Lookup(34978))
                                 tmpResults.Add(StringTable.Lookup(62798) & cCount & StringTable.Lookup(251856), StringTable.Lookup(251891))
-                                tmpResults.Add(StringTable.Lookup(62798) & cCount & StringTable.Lookup(177327), CommandBuilder.GetSmbString(cpuSpeed))
+                                tmpResults.Add(StringTable.Lookup(62798) & cCount & StringTable.Lookup(177327), CommandBuilder.EncodeValue(cpuSpeed))
                                 tmpResults.Add(StringTable.Lookup(62798) & cCount & StringTable.Lookup(251863), CStr(0))
                                 tmpResults.Add(StringTable.Lookup(62798) & cCount & StringTable.Lookup(251850), CStr(0))
                                 tmpResults.Add(StringTable.Lookup(62798) & cCount & StringTable.Lookup(251849), CStr(0))
@@ -418,18 +418,18 @@ Module SystemInventory
                         For Each singlePhysicalRAMPkg As SmbiosRecords.IndexedItem In memoryList
                             Dim memoryInfo As SmbiosRecords.MemoryDeviceInfo = CType(singlePhysicalRAMPkg.FirmwareInfo, SmbiosRecords.MemoryDeviceInfo)
                             tmpResults.Add(StringTable.Lookup(250525) & pCount & StringTable.Lookup(31693), CStr(Convert.ToInt32(singlePhysicalRAMPkg.InstanceId)))
-                            tmpResults.Add(StringTable.Lookup(250525) & pCount & StringTable.Lookup(51349), CommandBuilder.GetSmbString(singlePhysicalRAMPkg.GetString(memoryInfo.DeviceLocator)))
-                            tmpResults.Add(StringTable.Lookup(250525) & pCount & StringTable.Lookup(251803), CommandBuilder.GetSmbString(singlePhysicalRAMPkg.GetString(memoryInfo.BankLocator)))
+                            tmpResults.Add(StringTable.Lookup(250525) & pCount & StringTable.Lookup(51349), CommandBuilder.EncodeValue(singlePhysicalRAMPkg.GetString(memoryInfo.DeviceLocator)))
+                            tmpResults.Add(StringTable.Lookup(250525) & pCount & StringTable.Lookup(251803), CommandBuilder.EncodeValue(singlePhysicalRAMPkg.GetString(memoryInfo.BankLocator)))
                             tmpResults.Add(StringTable.Lookup(250525) & pCount & StringTable.Lookup(251806), CStr(Convert.ToInt32(memoryInfo.FormFactor)))
                             tmpResults.Add(StringTable.Lookup(250525) & pCount & StringTable.Lookup(251805), CStr(Convert.ToInt32(memoryInfo.TotalWidth)))
                             tmpResults.Add(StringTable.Lookup(250525) & pCount & StringTable.Lookup(251792), CStr(Convert.ToInt32(memoryInfo.DataWidth)))
                             tmpResults.Add(StringTable.Lookup(250525) & pCount & StringTable.Lookup(251799), CStr(Convert.ToInt64(memoryInfo.Size)))
                             tmpResults.Add(StringTable.Lookup(250525) & pCount & StringTable.Lookup(251786), CStr(Convert.ToInt32(memoryInfo.Type)))
                             tmpResults.Add(StringTable.Lookup(250525) & pCount & StringTable.Lookup(177327), CStr(Convert.ToInt32(memoryInfo.Speed)))
-                            tmpResults.Add(StringTable.Lookup(250525) & pCount & StringTable.Lookup(251856), CommandBuilder.GetSmbString(singlePhysicalRAMPkg.GetString(memoryInfo.Manufacturer)))
-                            tmpResults.Add(StringTable.Lookup(250525) & pCount & StringTable.Lookup(251852), CommandBuilder.GetSmbString(singlePhysicalRAMPkg.GetString(memoryInfo.SerialNumber)))
-                            tmpResults.Add(StringTable.Lookup(250525) & pCount & StringTable.Lookup(251843), CommandBuilder.GetSmbString(singlePhysicalRAMPkg.GetString(memoryInfo.PartNumber)))
-                            tmpResults.Add(StringTable.Lookup(250525) & pCount & StringTable.Lookup(117097), CommandBuilder.GetSmbString(singlePhysicalRAMPkg.GetString(memoryInfo.AssetTag)))
+                            tmpResults.Add(StringTable.Lookup(250525) & pCount & StringTable.Lookup(251856), CommandBuilder.EncodeValue(singlePhysicalRAMPkg.GetString(memoryInfo.Manufacturer)))
+                            tmpResults.Add(StringTable.Lookup(250525) & pCount & StringTable.Lookup(251852), CommandBuilder.EncodeValue(singlePhysicalRAMPkg.GetString(memoryInfo.SerialNumber)))
+                            tmpResults.Add(StringTable.Lookup(250525) & pCount & StringTable.Lookup(251843), CommandBuilder.EncodeValue(singlePhysicalRAMPkg.GetString(memoryInfo.PartNumber)))
+                            tmpResults.Add(StringTable.Lookup(250525) & pCount & StringTable.Lookup(117097), CommandBuilder.EncodeValue(singlePhysicalRAMPkg.GetString(memoryInfo.AssetTag)))
                             pCount += 1
                         Next
                     ElseIf Not genSN AndAlso inven.HasType(6) Then
@@ -438,7 +438,7 @@ Module SystemInventory
                         For Each singleCacheMemoryPkg As SmbiosRecords.IndexedItem In moduleList
                             Dim moduleInfo As SmbiosRecords.MemoryModuleInfo = CType(singleCacheMemoryPkg.FirmwareInfo, SmbiosRecords.MemoryModuleInfo)
                             tmpResults.Add(StringTable.Lookup(250525) & pCount & StringTable.Lookup(31693), CStr(Convert.ToInt32(singleCacheMemoryPkg.InstanceId)))
-                            tmpResults.Add(StringTable.Lookup(250525) & pCount & StringTable.Lookup(51349), CommandBuilder.GetSmbString(singleCacheMemoryPkg.GetString(moduleInfo.SocketDesignation)))
+                            tmpResults.Add(StringTable.Lookup(250525) & pCount & StringTable.Lookup(51349), CommandBuilder.EncodeValue(singleCacheMemoryPkg.GetString(moduleInfo.SocketDesignation)))
                             tmpResults.Add(StringTable.Lookup(250525) & pCount & StringTable.Lookup(251803), moduleInfo.BankConnections.ToString)
                             tmpResults.Add(StringTable.Lookup(250525) & pCount & StringTable.Lookup(251806), CStr(0))
                             ' Bits 0 to 6 give the size as a power of two and the high bit is
@@ -505,11 +505,11 @@ Module SystemInventory
                         tmpResults.Add(StringTable.Lookup(250525) & memoryIndex & StringTable.Lookup(51349), StringTable.Lookup(251891))
                         tmpResults.Add(StringTable.Lookup(250525) & memoryIndex & StringTable.Lookup(251803), StringTable.Lookup(251891))
                         tmpResults.Add(StringTable.Lookup(250525) & memoryIndex & StringTable.Lookup(251806), CStr(9))
-                        tmpResults.Add(StringTable.Lookup(250525) & memoryIndex & StringTable.Lookup(251799), CommandBuilder.GetSmbString(totalMemory))
+                        tmpResults.Add(StringTable.Lookup(250525) & memoryIndex & StringTable.Lookup(251799), CommandBuilder.EncodeValue(totalMemory))
                         tmpResults.Add(StringTable.Lookup(250525) & memoryIndex & StringTable.Lookup(251805), CStr(64))
                         tmpResults.Add(StringTable.Lookup(250525) & memoryIndex & StringTable.Lookup(251792), CStr(64))
                         tmpResults.Add(StringTable.Lookup(250525) & memoryIndex & StringTable.Lookup(251786), StringTable.Lookup(34978))
-                        tmpResults.Add(StringTable.Lookup(250525) & memoryIndex & StringTable.Lookup(177327), CommandBuilder.GetSmbString(memorySpeed))
+                        tmpResults.Add(StringTable.Lookup(250525) & memoryIndex & StringTable.Lookup(177327), CommandBuilder.EncodeValue(memorySpeed))
                         tmpResults.Add(StringTable.Lookup(250525) & memoryIndex & StringTable.Lookup(251856), StringTable.Lookup(247818))
                         tmpResults.Add(StringTable.Lookup(250525) & memoryIndex & StringTable.Lookup(251852), StringTable.Lookup(40955))
                         tmpResults.Add(StringTable.Lookup(250525) & memoryIndex & StringTable.Lookup(251843), StringTable.Lookup(40955))
@@ -522,11 +522,11 @@ Module SystemInventory
                         For Each slotItem As SmbiosRecords.IndexedItem In slotList
                             Dim slotInfo As SmbiosRecords.SlotStructure = CType(slotItem.FirmwareInfo, SmbiosRecords.SlotStructure)
                             tmpResults.Add(StringTable.Lookup(235978) & slotCount & StringTable.Lookup(31693), CStr(slotItem.InstanceId))
-                            tmpResults.Add(StringTable.Lookup(235978) & slotCount & StringTable.Lookup(139997), CommandBuilder.GetSmbString(slotItem.GetString(slotInfo.SlotDesignation)))
-                            tmpResults.Add(StringTable.Lookup(235978) & slotCount & StringTable.Lookup(247812), CommandBuilder.GetSmbString([Enum].GetName(GetType(FlagDescriptions.SMBSlotType), slotInfo.SlotType)))
-                            tmpResults.Add(StringTable.Lookup(235978) & slotCount & StringTable.Lookup(247867), CommandBuilder.GetSmbString([Enum].GetName(GetType(FlagDescriptions.SMBSlotBusWidth), slotInfo.BusWidth)))
-                            tmpResults.Add(StringTable.Lookup(235978) & slotCount & StringTable.Lookup(247870), CommandBuilder.GetSmbString([Enum].GetName(GetType(FlagDescriptions.SMBSlotUsage), slotInfo.Usage)))
-                            tmpResults.Add(StringTable.Lookup(235978) & slotCount & StringTable.Lookup(247869), CommandBuilder.GetSmbString([Enum].GetName(GetType(FlagDescriptions.SMBSlotLength), slotInfo.Length)))
+                            tmpResults.Add(StringTable.Lookup(235978) & slotCount & StringTable.Lookup(139997), CommandBuilder.EncodeValue(slotItem.GetString(slotInfo.SlotDesignation)))
+                            tmpResults.Add(StringTable.Lookup(235978) & slotCount & StringTable.Lookup(247812), CommandBuilder.EncodeValue([Enum].GetName(GetType(FlagDescriptions.SMBSlotType), slotInfo.SlotType)))
+                            tmpResults.Add(StringTable.Lookup(235978) & slotCount & StringTable.Lookup(247867), CommandBuilder.EncodeValue([Enum].GetName(GetType(FlagDescriptions.SMBSlotBusWidth), slotInfo.BusWidth)))
+                            tmpResults.Add(StringTable.Lookup(235978) & slotCount & StringTable.Lookup(247870), CommandBuilder.EncodeValue([Enum].GetName(GetType(FlagDescriptions.SMBSlotUsage), slotInfo.Usage)))
+                            tmpResults.Add(StringTable.Lookup(235978) & slotCount & StringTable.Lookup(247869), CommandBuilder.EncodeValue([Enum].GetName(GetType(FlagDescriptions.SMBSlotLength), slotInfo.Length)))
                             tmpResults.Add(StringTable.Lookup(235978) & slotCount & StringTable.Lookup(247856), CStr(CInt(slotInfo.SlotId)))
                             tmpResults.Add(StringTable.Lookup(235978) & slotCount & StringTable.Lookup(247863), CStr(CInt(slotInfo.Provides5Volts)))
                             tmpResults.Add(StringTable.Lookup(235978) & slotCount & StringTable.Lookup(247850), CStr(CInt(slotInfo.Provides33Volts)))
@@ -546,9 +546,9 @@ Module SystemInventory
                             ' Success is judged only from the output text. Output containing the
                             ' 32820 lookup counts as failure, and the placeholder is stored
                             ' instead.
-                            Dim chassisSerial = CommandRunner.Run(StringTable.Lookup(248029), posStart, runFailed)
+                            Dim chassisSerial = RegRead(StringTable.Lookup(248029), posStart)
                             If Not chassisSerial.Contains(StringTable.Lookup(32820)) Then
-                                tmpResults.Add(StringTable.Lookup(247941), CommandBuilder.GetSmbString(chassisSerial))
+                                tmpResults.Add(StringTable.Lookup(247941), CommandBuilder.EncodeValue(chassisSerial))
                             Else
                                 tmpResults.Add(StringTable.Lookup(247941), StringTable.Lookup(40955))
                             End If
@@ -557,9 +557,9 @@ Module SystemInventory
                             ' state as the first.
                             posStart = 0
                             runFailed = False
-                            Dim baseBSerial = CommandRunner.Run(StringTable.Lookup(247993), posStart, runFailed)
+                            Dim baseBSerial = RegRead(StringTable.Lookup(247993), posStart)
                             If Not baseBSerial.Contains(StringTable.Lookup(32820)) Then
-                                tmpResults.Add(StringTable.Lookup(248181), CommandBuilder.GetSmbString(baseBSerial))
+                                tmpResults.Add(StringTable.Lookup(248181), CommandBuilder.EncodeValue(baseBSerial))
                             Else
                                 ' A failed board serial is stored as an empty string, while a
                                 ' failed chassis serial above uses the 40955 lookup.
@@ -616,10 +616,10 @@ Module SystemInventory
                 Try
                     ' The whole adapter scan is skipped when the file under BasePath exists or the
                     ' program key is present.
-                    If Not System.IO.File.Exists(QUALAVEX.Settings.BasePath & StringTable.Lookup(248342)) AndAlso Not Diagnostics2.ProgramKey.SafeCheckKey(StringTable.Lookup(248333)) Then
+                    If Not System.IO.File.Exists(QUALAVEX.Settings.BasePath & StringTable.Lookup(248342)) AndAlso Not Main.ManagedDictionaryTemplateProperties.SafeCheckKey(StringTable.Lookup(248333)) Then
                         Dim NICCount = 1
                         Dim strPhysicalNICQuery = StringTable.Lookup(248382)
-                        If CompatibilityChecker.IsCompatible(CType(5, Compatiblity)) Then strPhysicalNICQuery = StringTable.Lookup(248536)
+                        If CompatibilityChecker.IsCompat(CType(5, Compatiblity)) Then strPhysicalNICQuery = StringTable.Lookup(248536)
                         Using NICINFO As New ManagementObjectSearcher(strPhysicalNICQuery)
                             ' With Rewindable off, the results can be enumerated only once.
                             NICINFO.Options.EnumerateDeep = False
@@ -654,17 +654,17 @@ Module SystemInventory
                                                                Not (objMac.SystemProperties.Item(StringTable.Lookup(248933)).Value.ToString = StringTable.Lookup(248861) OrElse objMac.SystemProperties.Item(StringTable.Lookup(248933)).Value.ToString = StringTable.Lookup(248837) OrElse objMac.SystemProperties.Item(StringTable.Lookup(248933)).Value.ToString = StringTable.Lookup(248883) OrElse
                                                                     objMac.SystemProperties.Item(StringTable.Lookup(248933)).Value.ToString = StringTable.Lookup(248866) OrElse objMac.SystemProperties.Item(StringTable.Lookup(248933)).Value.ToString = StringTable.Lookup(249055)) Then
                                                         addedNIC = True
-                                                        tmpResults.Add(StringTable.Lookup(35401) & NICCount & StringTable.Lookup(31693), CommandBuilder.GetSmbString(objAdapter(StringTable.Lookup(248728)).ToString))
+                                                        tmpResults.Add(StringTable.Lookup(35401) & NICCount & StringTable.Lookup(31693), CommandBuilder.EncodeValue(objAdapter(StringTable.Lookup(248728)).ToString))
                                                         If objAdapter(StringTable.Lookup(52692)).ToString = "" Then
-                                                            tmpResults.Add(StringTable.Lookup(35401) & NICCount & StringTable.Lookup(139635), CommandBuilder.GetSmbString(objAdapter(StringTable.Lookup(54907)).ToString))
+                                                            tmpResults.Add(StringTable.Lookup(35401) & NICCount & StringTable.Lookup(139635), CommandBuilder.EncodeValue(objAdapter(StringTable.Lookup(54907)).ToString))
                                                         Else
-                                                            tmpResults.Add(StringTable.Lookup(35401) & NICCount & StringTable.Lookup(139635), CommandBuilder.GetSmbString(objAdapter(StringTable.Lookup(52692)).ToString))
+                                                            tmpResults.Add(StringTable.Lookup(35401) & NICCount & StringTable.Lookup(139635), CommandBuilder.EncodeValue(objAdapter(StringTable.Lookup(52692)).ToString))
                                                         End If
-                                                        tmpResults.Add(StringTable.Lookup(35401) & NICCount & StringTable.Lookup(251856), CommandBuilder.GetSmbString(objAdapter(StringTable.Lookup(140773)).ToString))
+                                                        tmpResults.Add(StringTable.Lookup(35401) & NICCount & StringTable.Lookup(251856), CommandBuilder.EncodeValue(objAdapter(StringTable.Lookup(140773)).ToString))
                                                         ' Substring(6) drops the first six characters and
                                                         ' throws when the value is shorter. That exception
                                                         ' ends this adapter's entry in the outer catch.
-                                                        tmpResults.Add(StringTable.Lookup(35401) & NICCount & StringTable.Lookup(249024), CommandBuilder.GetSmbString(objMac.SystemProperties.Item(StringTable.Lookup(248933)).Value.ToString.Substring(6)))
+                                                        tmpResults.Add(StringTable.Lookup(35401) & NICCount & StringTable.Lookup(249024), CommandBuilder.EncodeValue(objMac.SystemProperties.Item(StringTable.Lookup(248933)).Value.ToString.Substring(6)))
                                                         Try
                                                             Dim InstancedPName = StringTable.Lookup(248757) & objAdapter(StringTable.Lookup(12482)).ToString.Replace(StringTable.Lookup(37746), StringTable.Lookup(34777)) & StringTable.Lookup(249031)
                                                             Using MacNumber As New ManagementObjectSearcher(InstancedPName)
@@ -673,8 +673,8 @@ Module SystemInventory
                                                                 Threading.Thread.Sleep(10)
                                                                 For Each objMacNumber As ManagementObject In MacNumber.Get
                                                                     ' Only the first instance returned is used.
-                                                                    tmpResults.Add(StringTable.Lookup(35401) & NICCount & StringTable.Lookup(248964), CommandBuilder.GetSmbString(objMacNumber(StringTable.Lookup(53369)).ToString))
-                                                                    tmpResults.Add(StringTable.Lookup(35401) & NICCount & StringTable.Lookup(249019), CommandBuilder.GetSmbString(objMacNumber(StringTable.Lookup(52582)).ToString))
+                                                                    tmpResults.Add(StringTable.Lookup(35401) & NICCount & StringTable.Lookup(248964), CommandBuilder.EncodeValue(objMacNumber(StringTable.Lookup(53369)).ToString))
+                                                                    tmpResults.Add(StringTable.Lookup(35401) & NICCount & StringTable.Lookup(249019), CommandBuilder.EncodeValue(objMacNumber(StringTable.Lookup(52582)).ToString))
                                                                     Exit For
                                                                 Next
                                                             End Using
@@ -686,15 +686,15 @@ Module SystemInventory
                                                         Try
                                                             ' Without compatibility 3, the two counter keys get
                                                             ' the 40955 placeholder instead of a queried value.
-                                                            If CompatibilityChecker.IsCompatible(CType(3, Compatiblity)) Then
+                                                            If CompatibilityChecker.IsCompat(CType(3, Compatiblity)) Then
                                                                 Dim MIBCntrQuery = StringTable.Lookup(248994) & objAdapter(StringTable.Lookup(12482)).ToString.Replace(StringTable.Lookup(37746), StringTable.Lookup(34777)) & StringTable.Lookup(38169)
                                                                 Using SpeedNumber As New ManagementObjectSearcher(MIBCntrQuery)
                                                                     SpeedNumber.Options.EnumerateDeep = False
                                                                     SpeedNumber.Options.Rewindable = False
                                                                     Threading.Thread.Sleep(10)
                                                                     For Each objSpeedNumber As ManagementObject In SpeedNumber.Get
-                                                                        tmpResults.Add(StringTable.Lookup(35401) & NICCount & StringTable.Lookup(249118), CommandBuilder.GetSmbString(objSpeedNumber(StringTable.Lookup(140786)).ToString))
-                                                                        tmpResults.Add(StringTable.Lookup(35401) & NICCount & StringTable.Lookup(249117), CommandBuilder.GetSmbString(objSpeedNumber(StringTable.Lookup(140743)).ToString))
+                                                                        tmpResults.Add(StringTable.Lookup(35401) & NICCount & StringTable.Lookup(249118), CommandBuilder.EncodeValue(objSpeedNumber(StringTable.Lookup(140786)).ToString))
+                                                                        tmpResults.Add(StringTable.Lookup(35401) & NICCount & StringTable.Lookup(249117), CommandBuilder.EncodeValue(objSpeedNumber(StringTable.Lookup(140743)).ToString))
                                                                         Exit For
                                                                     Next
                                                                 End Using
@@ -722,10 +722,10 @@ Module SystemInventory
                                     ' properties and the fixed 249133 value, every field is the
                                     ' 40955 placeholder.
                                     If Not addedNIC AndAlso objAdapter(StringTable.Lookup(248728)).ToString.StartsWith(StringTable.Lookup(249141)) Then
-                                        tmpResults.Add(StringTable.Lookup(35401) & NICCount & StringTable.Lookup(31693), CommandBuilder.GetSmbString(objAdapter(StringTable.Lookup(248728)).ToString))
-                                        tmpResults.Add(StringTable.Lookup(35401) & NICCount & StringTable.Lookup(139635), CommandBuilder.GetSmbString(objAdapter(StringTable.Lookup(52692)).ToString))
-                                        tmpResults.Add(StringTable.Lookup(35401) & NICCount & StringTable.Lookup(251856), CommandBuilder.GetSmbString(objAdapter(StringTable.Lookup(140773)).ToString))
-                                        tmpResults.Add(StringTable.Lookup(35401) & NICCount & StringTable.Lookup(249024), CommandBuilder.GetSmbString(StringTable.Lookup(249133)))
+                                        tmpResults.Add(StringTable.Lookup(35401) & NICCount & StringTable.Lookup(31693), CommandBuilder.EncodeValue(objAdapter(StringTable.Lookup(248728)).ToString))
+                                        tmpResults.Add(StringTable.Lookup(35401) & NICCount & StringTable.Lookup(139635), CommandBuilder.EncodeValue(objAdapter(StringTable.Lookup(52692)).ToString))
+                                        tmpResults.Add(StringTable.Lookup(35401) & NICCount & StringTable.Lookup(251856), CommandBuilder.EncodeValue(objAdapter(StringTable.Lookup(140773)).ToString))
+                                        tmpResults.Add(StringTable.Lookup(35401) & NICCount & StringTable.Lookup(249024), CommandBuilder.EncodeValue(StringTable.Lookup(249133)))
                                         tmpResults.Add(StringTable.Lookup(35401) & NICCount & StringTable.Lookup(248964), StringTable.Lookup(40955))
                                         tmpResults.Add(StringTable.Lookup(35401) & NICCount & StringTable.Lookup(249019), StringTable.Lookup(40955))
                                         tmpResults.Add(StringTable.Lookup(35401) & NICCount & StringTable.Lookup(249118), StringTable.Lookup(40955))
@@ -752,17 +752,17 @@ Module SystemInventory
                                 ' Each property has its own Try, so a missing or unconvertible
                                 ' value replaces only that one field.
                                 Try
-                                    tmpResults.Add(StringTable.Lookup(60783) & nCount & StringTable.Lookup(31693), CommandBuilder.GetSmbString(CurrentGPU(StringTable.Lookup(248728)).ToString))
+                                    tmpResults.Add(StringTable.Lookup(60783) & nCount & StringTable.Lookup(31693), CommandBuilder.EncodeValue(CurrentGPU(StringTable.Lookup(248728)).ToString))
                                 Catch ex As Exception
-                                    tmpResults.Add(StringTable.Lookup(60783) & nCount & StringTable.Lookup(31693), CommandBuilder.GetSmbString(CurrentGPU(StringTable.Lookup(12482)).ToString))
+                                    tmpResults.Add(StringTable.Lookup(60783) & nCount & StringTable.Lookup(31693), CommandBuilder.EncodeValue(CurrentGPU(StringTable.Lookup(12482)).ToString))
                                 End Try
                                 Try
-                                    tmpResults.Add(StringTable.Lookup(60783) & nCount & StringTable.Lookup(249217), CommandBuilder.GetSmbString(CurrentGPU(StringTable.Lookup(249220)).ToString.ToLower.Replace(StringTable.Lookup(33910), StringTable.Lookup(40955))))
+                                    tmpResults.Add(StringTable.Lookup(60783) & nCount & StringTable.Lookup(249217), CommandBuilder.EncodeValue(CurrentGPU(StringTable.Lookup(249220)).ToString.ToLower.Replace(StringTable.Lookup(33910), StringTable.Lookup(40955))))
                                 Catch ex As Exception
                                     tmpResults.Add(StringTable.Lookup(60783) & nCount & StringTable.Lookup(249217), StringTable.Lookup(40955))
                                 End Try
                                 Try
-                                    tmpResults.Add(StringTable.Lookup(60783) & nCount & StringTable.Lookup(251845), CommandBuilder.GetSmbString(CurrentGPU(StringTable.Lookup(249271)).ToString.ToLower.Replace(StringTable.Lookup(33910), StringTable.Lookup(40955))))
+                                    tmpResults.Add(StringTable.Lookup(60783) & nCount & StringTable.Lookup(251845), CommandBuilder.EncodeValue(CurrentGPU(StringTable.Lookup(249271)).ToString.ToLower.Replace(StringTable.Lookup(33910), StringTable.Lookup(40955))))
                                 Catch ex As Exception
                                     tmpResults.Add(StringTable.Lookup(60783) & nCount & StringTable.Lookup(251845), StringTable.Lookup(40955))
                                 End Try
@@ -770,27 +770,27 @@ Module SystemInventory
                                     ' The value is parsed as an Integer and divided by 1024 twice,
                                     ' so 1073741824 gives 1024. Values of 2147483648 or more don't
                                     ' fit an Integer; Parse throws and 0 is sent.
-                                    tmpResults.Add(StringTable.Lookup(60783) & nCount & StringTable.Lookup(249432), CommandBuilder.GetSmbString(CStr(Integer.Parse(CurrentGPU(StringTable.Lookup(249439)).ToString, NumberStyles.Integer) \ 1024 \ 1024)))
+                                    tmpResults.Add(StringTable.Lookup(60783) & nCount & StringTable.Lookup(249432), CommandBuilder.EncodeValue(CStr(Integer.Parse(CurrentGPU(StringTable.Lookup(249439)).ToString, NumberStyles.Integer) \ 1024 \ 1024)))
                                 Catch ex As Exception
                                     tmpResults.Add(StringTable.Lookup(60783) & nCount & StringTable.Lookup(249432), CStr(0))
                                 End Try
                                 Try
-                                    tmpResults.Add(StringTable.Lookup(60783) & nCount & StringTable.Lookup(249024), CommandBuilder.GetSmbString(CurrentGPU(StringTable.Lookup(249418)).ToString))
+                                    tmpResults.Add(StringTable.Lookup(60783) & nCount & StringTable.Lookup(249024), CommandBuilder.EncodeValue(CurrentGPU(StringTable.Lookup(249418)).ToString))
                                 Catch ex As Exception
                                     tmpResults.Add(StringTable.Lookup(60783) & nCount & StringTable.Lookup(249024), StringTable.Lookup(40955))
                                 End Try
                                 Try
-                                    tmpResults.Add(StringTable.Lookup(60783) & nCount & StringTable.Lookup(249413), CommandBuilder.GetSmbString(CurrentGPU(StringTable.Lookup(249464)).ToString))
+                                    tmpResults.Add(StringTable.Lookup(60783) & nCount & StringTable.Lookup(249413), CommandBuilder.EncodeValue(CurrentGPU(StringTable.Lookup(249464)).ToString))
                                 Catch ex As Exception
                                     tmpResults.Add(StringTable.Lookup(60783) & nCount & StringTable.Lookup(249413), StringTable.Lookup(40955))
                                 End Try
                                 Try
-                                    tmpResults.Add(StringTable.Lookup(60783) & nCount & StringTable.Lookup(249452), CommandBuilder.GetSmbString([Enum].GetName(GetType(FlagDescriptions.SMBVideoArchitecture), CInt(CurrentGPU(StringTable.Lookup(249443))))))
+                                    tmpResults.Add(StringTable.Lookup(60783) & nCount & StringTable.Lookup(249452), CommandBuilder.EncodeValue([Enum].GetName(GetType(FlagDescriptions.SMBVideoArchitecture), CInt(CurrentGPU(StringTable.Lookup(249443))))))
                                 Catch ex As Exception
                                     tmpResults.Add(StringTable.Lookup(60783) & nCount & StringTable.Lookup(249452), StringTable.Lookup(40955))
                                 End Try
                                 Try
-                                    tmpResults.Add(StringTable.Lookup(60783) & nCount & StringTable.Lookup(20874), CommandBuilder.GetSmbString([Enum].GetName(GetType(FlagDescriptions.SMBVideoMemoryType), CInt(CurrentGPU(StringTable.Lookup(249361))))))
+                                    tmpResults.Add(StringTable.Lookup(60783) & nCount & StringTable.Lookup(20874), CommandBuilder.EncodeValue([Enum].GetName(GetType(FlagDescriptions.SMBVideoMemoryType), CInt(CurrentGPU(StringTable.Lookup(249361))))))
                                 Catch ex As Exception
                                     tmpResults.Add(StringTable.Lookup(60783) & nCount & StringTable.Lookup(20874), StringTable.Lookup(40955))
                                 End Try
@@ -805,16 +805,16 @@ Module SystemInventory
                 AgentMaintenance.LogTraced(1, 3, StringTable.Lookup(249396))
                 AddNetworkAdapters(tmpResults)
                 AddOperatingSystemInfo(tmpResults)
-                tmpResults.Add(StringTable.Lookup(141689), CommandBuilder.GetSmbString(QUALAVEX.Settings.FormatTimeForEvvaLinServer(Now)))
+                tmpResults.Add(StringTable.Lookup(141689), CommandBuilder.EncodeValue(QUALAVEX.Settings.FormatTimeForEvvaLinServer(Now)))
                 ' The plugin payloads set this same key to the 39597 lookup instead.
                 tmpResults.Add(StringTable.Lookup(39642), StringTable.Lookup(185630))
 
                 Try
-                    If Diagnostics2.ServiceContainer IsNot Nothing Then
+                    If Main.ObjPlugin IsNot Nothing Then
                         ' Overrides run in order, and each one receives the collection returned by
                         ' the previous one. An exception from any override silently stops the rest
                         ' and keeps the last collection returned.
-                        For Each item As EvvaLin.Interfaces.IInvOverride In Diagnostics2.ServiceContainer._overrides
+                        For Each item As EvvaLin.Interfaces.IInvOverride In Main.ObjPlugin.InvOveridePlugin
                             tmpResults = item.HardwareOverRide(tmpResults)
                         Next
                     End If
@@ -833,10 +833,10 @@ Module SystemInventory
 
                 ' Settings are saved only when the stored value changes, so an unchanged genSN
                 ' costs no write.
-                If Diagnostics2.HasServer <> genSN Then
-                    Diagnostics2.HasServer = genSN
+                If VirtualMachine <> genSN Then
+                    VirtualMachine = genSN
                     QUALAVEX.Settings.SaveSettings()
-                    Diagnostics2.Tracer.WriteTrace(String.Format(StringTable.Lookup(249597), Diagnostics2.HasServer.ToString))
+                    Diagnostics2.Tracer.WriteTrace(String.Format(StringTable.Lookup(249597), VirtualMachine.ToString))
                 End If
 
                 ' hResults is assigned only on this path. An exception in the built-in collection,
@@ -856,18 +856,18 @@ Module SystemInventory
 
     Public Function ReadSmbiosTables() As ItemIndex
         Dim result As ItemIndex = Nothing
-        If CompatibilityChecker.IsCompatible(CType(4, Compatiblity)) Then
+        If CompatibilityChecker.IsCompat(CType(4, Compatiblity)) Then
             ' The first call passes no buffer and returns the number of bytes needed. The second
             ' call fills a buffer of exactly that size.
-            Dim tableSize As Integer = LibWrap.EnumSystemFirmwareTables(FirmwareTableReader.ToSignature(StringTable.Lookup(249797)), Nothing, 0)
+            Dim tableSize As Integer = LibWrap.EnumSystemFirmwareTables(ModFirmware.GetFirmProvider(StringTable.Lookup(249797)), Nothing, 0)
             Dim tableIds(tableSize - 1) As Byte
-            LibWrap.EnumSystemFirmwareTables(FirmwareTableReader.ToSignature(StringTable.Lookup(249797)), tableIds, tableSize)
+            LibWrap.EnumSystemFirmwareTables(ModFirmware.GetFirmProvider(StringTable.Lookup(249797)), tableIds, tableSize)
             ' Each table identifier is a four-byte integer, so a tableSize of 8 yields identifiers
             ' at offsets 0 and 4. result is rebuilt on every pass, so only the last table listed
             ' is returned. A size of 0 gives an empty array and no pass, which leaves result as
             ' Nothing.
             For i As Integer = 0 To tableSize - 1 Step 4
-                Dim table As Byte() = FirmwareTableReader.GetTable(FirmwareTableReader.ToSignature(StringTable.Lookup(249797)), BitConverter.ToInt32(tableIds, i))
+                Dim table As Byte() = ModFirmware.GetFirmware(ModFirmware.GetFirmProvider(StringTable.Lookup(249797)), BitConverter.ToInt32(tableIds, i))
                 Dim items As SmbiosRecords.IndexedItem() = SmbiosParser.ParseStrings(table, 8, 0)
                 result = New ItemIndex(items)
                 ' Bytes 1 and 2 of the table form the primary label as major and minor joined by
@@ -876,7 +876,7 @@ Module SystemInventory
                 result.PrimaryLabel = CStr(table(1)) & StringTable.Lookup(34036) & CStr(table(2))
                 result.SecondaryLabel = table(3).ToString
             Next
-        ElseIf CompatibilityChecker.IsCompatible(CType(7, Compatiblity)) Then
+        ElseIf CompatibilityChecker.IsCompat(CType(7, Compatiblity)) Then
             Dim smbiosClass As New ManagementClass(StringTable.Lookup(249854), StringTable.Lookup(249835), New ObjectGetOptions())
             Dim smbiosData As ManagementObjectCollection = smbiosClass.GetInstances
             For Each smbiosObject As ManagementObject In smbiosData
@@ -887,8 +887,8 @@ Module SystemInventory
                 result.PrimaryLabel = smbiosObject(StringTable.Lookup(249743)).ToString & StringTable.Lookup(34036) & smbiosObject(StringTable.Lookup(249778)).ToString
                 result.SecondaryLabel = smbiosObject(StringTable.Lookup(249761)).ToString
             Next
-        ElseIf CompatibilityChecker.IsCompatible(CType(10, Compatiblity)) Then
-        ElseIf CompatibilityChecker.IsCompatible(CType(11, Compatiblity)) Then
+        ElseIf CompatibilityChecker.IsCompat(CType(10, Compatiblity)) Then
+        ElseIf CompatibilityChecker.IsCompat(CType(11, Compatiblity)) Then
         End If
         If result Is Nothing Then
             Return Nothing
@@ -924,7 +924,7 @@ Module SystemInventory
                     Case Else
                         adaptType = adapter.NetworkInterfaceType.ToString
                 End Select
-                resHashtable.Add(StringTable.Lookup(75669) & intAdapt & StringTable.Lookup(117097), CommandBuilder.GetSmbString(adaptType))
+                resHashtable.Add(StringTable.Lookup(75669) & intAdapt & StringTable.Lookup(117097), CommandBuilder.EncodeValue(adaptType))
 
                 'Get the MAC address
                 Dim macAddr = adapter.GetPhysicalAddress().ToString
@@ -958,18 +958,18 @@ Module SystemInventory
                 Catch
                 End Try
 
-                resHashtable.Add(StringTable.Lookup(75669) & intAdapt & StringTable.Lookup(31693), CommandBuilder.GetSmbString(descr))
-                resHashtable.Add(StringTable.Lookup(75669) & intAdapt & StringTable.Lookup(177113), CommandBuilder.GetSmbString(macAddr))
+                resHashtable.Add(StringTable.Lookup(75669) & intAdapt & StringTable.Lookup(31693), CommandBuilder.EncodeValue(descr))
+                resHashtable.Add(StringTable.Lookup(75669) & intAdapt & StringTable.Lookup(177113), CommandBuilder.EncodeValue(macAddr))
 
                 ' Only the first IPv4 address is written, so the address keys are never
                 ' duplicated. An adapter with no IPv4 address gets neither key.
                 For Each IP As UnicastIPAddressInformation In adapter.GetIPProperties.UnicastAddresses
                     If IP.Address.AddressFamily = AddressFamily.InterNetwork Then
-                        resHashtable.Add(StringTable.Lookup(75669) & intAdapt & StringTable.Lookup(245992), CommandBuilder.GetSmbString(IP.Address.ToString))
+                        resHashtable.Add(StringTable.Lookup(75669) & intAdapt & StringTable.Lookup(245992), CommandBuilder.EncodeValue(IP.Address.ToString))
                         If IP.IPv4Mask IsNot Nothing Then
-                            resHashtable.Add(StringTable.Lookup(75669) & intAdapt & StringTable.Lookup(245999), CommandBuilder.GetSmbString(IP.IPv4Mask.ToString))
+                            resHashtable.Add(StringTable.Lookup(75669) & intAdapt & StringTable.Lookup(245999), CommandBuilder.EncodeValue(IP.IPv4Mask.ToString))
                         Else
-                            resHashtable.Add(StringTable.Lookup(75669) & intAdapt & StringTable.Lookup(245999), CommandBuilder.GetSmbString(StringTable.Lookup(33846)))
+                            resHashtable.Add(StringTable.Lookup(75669) & intAdapt & StringTable.Lookup(245999), CommandBuilder.EncodeValue(StringTable.Lookup(33846)))
                         End If
                         Exit For
                     Else
@@ -982,10 +982,10 @@ Module SystemInventory
                     If IP.Address.AddressFamily = AddressFamily.InterNetworkV6 Then
                         Try
                             'IPv6 address
-                            resHashtable.Add(StringTable.Lookup(75669) & intAdapt & StringTable.Lookup(245986), CommandBuilder.GetSmbString(IP.Address.ToString))
+                            resHashtable.Add(StringTable.Lookup(75669) & intAdapt & StringTable.Lookup(245986), CommandBuilder.EncodeValue(IP.Address.ToString))
                             Exit For
                         Catch ex As Exception
-                            resHashtable.Add(StringTable.Lookup(75669) & intAdapt & StringTable.Lookup(245986), CommandBuilder.GetSmbString(""))
+                            resHashtable.Add(StringTable.Lookup(75669) & intAdapt & StringTable.Lookup(245986), CommandBuilder.EncodeValue(""))
                             Exit For
                         End Try
                     Else
@@ -996,60 +996,60 @@ Module SystemInventory
                 ' GatewayAddresses holds gateways of both address families, and only the first one
                 ' listed is sent.
                 If adapter.GetIPProperties.GatewayAddresses.Count > 0 Then
-                    resHashtable.Add(StringTable.Lookup(75669) & intAdapt & StringTable.Lookup(245990), CommandBuilder.GetSmbString(adapter.GetIPProperties.GatewayAddresses.Item(0).Address.ToString))
+                    resHashtable.Add(StringTable.Lookup(75669) & intAdapt & StringTable.Lookup(245990), CommandBuilder.EncodeValue(adapter.GetIPProperties.GatewayAddresses.Item(0).Address.ToString))
                 Else
-                    resHashtable.Add(StringTable.Lookup(75669) & intAdapt & StringTable.Lookup(245990), CommandBuilder.GetSmbString(StringTable.Lookup(33846)))
+                    resHashtable.Add(StringTable.Lookup(75669) & intAdapt & StringTable.Lookup(245990), CommandBuilder.EncodeValue(StringTable.Lookup(33846)))
                 End If
 
 
                 Try
                     ' NetworkInterface.Speed is in bits per second.
-                    resHashtable.Add(StringTable.Lookup(75669) & intAdapt & StringTable.Lookup(177327), CommandBuilder.GetSmbString(CStr(adapter.Speed)))
+                    resHashtable.Add(StringTable.Lookup(75669) & intAdapt & StringTable.Lookup(177327), CommandBuilder.EncodeValue(CStr(adapter.Speed)))
                 Catch ex As Exception
-                    resHashtable.Add(StringTable.Lookup(75669) & intAdapt & StringTable.Lookup(177327), CommandBuilder.GetSmbString(StringTable.Lookup(34978)))
+                    resHashtable.Add(StringTable.Lookup(75669) & intAdapt & StringTable.Lookup(177327), CommandBuilder.EncodeValue(StringTable.Lookup(34978)))
                 End Try
 
                 Try
-                    resHashtable.Add(StringTable.Lookup(75669) & intAdapt & StringTable.Lookup(245989), CommandBuilder.GetSmbString(adapter.OperationalStatus.ToString))
+                    resHashtable.Add(StringTable.Lookup(75669) & intAdapt & StringTable.Lookup(245989), CommandBuilder.EncodeValue(adapter.OperationalStatus.ToString))
                 Catch ex As Exception
-                    resHashtable.Add(StringTable.Lookup(75669) & intAdapt & StringTable.Lookup(245989), CommandBuilder.GetSmbString(StringTable.Lookup(14988)))
+                    resHashtable.Add(StringTable.Lookup(75669) & intAdapt & StringTable.Lookup(245989), CommandBuilder.EncodeValue(StringTable.Lookup(14988)))
                 End Try
 
                 Try
-                    resHashtable.Add(StringTable.Lookup(75669) & intAdapt & StringTable.Lookup(245912), CommandBuilder.GetSmbString(adapter.Description.ToString))
+                    resHashtable.Add(StringTable.Lookup(75669) & intAdapt & StringTable.Lookup(245912), CommandBuilder.EncodeValue(adapter.Description.ToString))
                 Catch ex As Exception
-                    resHashtable.Add(StringTable.Lookup(75669) & intAdapt & StringTable.Lookup(245912), CommandBuilder.GetSmbString(""))
+                    resHashtable.Add(StringTable.Lookup(75669) & intAdapt & StringTable.Lookup(245912), CommandBuilder.EncodeValue(""))
                 End Try
 
                 Try
-                    resHashtable.Add(StringTable.Lookup(75669) & intAdapt & StringTable.Lookup(245919), CommandBuilder.GetSmbString(CStr(adapter.GetIPProperties.GetIPv4Properties.Mtu)))
+                    resHashtable.Add(StringTable.Lookup(75669) & intAdapt & StringTable.Lookup(245919), CommandBuilder.EncodeValue(CStr(adapter.GetIPProperties.GetIPv4Properties.Mtu)))
                 Catch ex As Exception
-                    resHashtable.Add(StringTable.Lookup(75669) & intAdapt & StringTable.Lookup(245919), CommandBuilder.GetSmbString(StringTable.Lookup(34978)))
+                    resHashtable.Add(StringTable.Lookup(75669) & intAdapt & StringTable.Lookup(245919), CommandBuilder.EncodeValue(StringTable.Lookup(34978)))
                 End Try
 
 
                 Try
                     ' CInt(True) is -1 in Visual Basic. Math.Abs turns it into 1, so the flag goes
                     ' out as 0 or 1.
-                    resHashtable.Add(StringTable.Lookup(75669) & intAdapt & StringTable.Lookup(245906), CommandBuilder.GetSmbString(CStr(Math.Abs(CInt(adapter.GetIPProperties.GetIPv4Properties.IsDhcpEnabled)))))
+                    resHashtable.Add(StringTable.Lookup(75669) & intAdapt & StringTable.Lookup(245906), CommandBuilder.EncodeValue(CStr(Math.Abs(CInt(adapter.GetIPProperties.GetIPv4Properties.IsDhcpEnabled)))))
                 Catch ex As Exception
-                    resHashtable.Add(StringTable.Lookup(75669) & intAdapt & StringTable.Lookup(245906), CommandBuilder.GetSmbString(StringTable.Lookup(37704)))
+                    resHashtable.Add(StringTable.Lookup(75669) & intAdapt & StringTable.Lookup(245906), CommandBuilder.EncodeValue(StringTable.Lookup(37704)))
                 End Try
 
                 Try
-                    resHashtable.Add(StringTable.Lookup(75669) & intAdapt & StringTable.Lookup(245905), CommandBuilder.GetSmbString(CStr(Math.Abs(CInt(adapter.GetIPProperties.GetIPv4Properties.IsForwardingEnabled)))))
+                    resHashtable.Add(StringTable.Lookup(75669) & intAdapt & StringTable.Lookup(245905), CommandBuilder.EncodeValue(CStr(Math.Abs(CInt(adapter.GetIPProperties.GetIPv4Properties.IsForwardingEnabled)))))
                 Catch ex As Exception
-                    resHashtable.Add(StringTable.Lookup(75669) & intAdapt & StringTable.Lookup(245905), CommandBuilder.GetSmbString(StringTable.Lookup(37704)))
+                    resHashtable.Add(StringTable.Lookup(75669) & intAdapt & StringTable.Lookup(245905), CommandBuilder.EncodeValue(StringTable.Lookup(37704)))
                 End Try
 
                 Try
-                    resHashtable.Add(StringTable.Lookup(75669) & intAdapt & StringTable.Lookup(245908), CommandBuilder.GetSmbString(adapter.GetIPv4Statistics.BytesReceived.ToString))
+                    resHashtable.Add(StringTable.Lookup(75669) & intAdapt & StringTable.Lookup(245908), CommandBuilder.EncodeValue(adapter.GetIPv4Statistics.BytesReceived.ToString))
                 Catch ex As Exception
                     resHashtable.Add(StringTable.Lookup(75669) & intAdapt & StringTable.Lookup(245908), StringTable.Lookup(37704))
                 End Try
 
                 Try
-                    resHashtable.Add(StringTable.Lookup(75669) & intAdapt & StringTable.Lookup(245899), CommandBuilder.GetSmbString(adapter.GetIPv4Statistics.BytesSent.ToString))
+                    resHashtable.Add(StringTable.Lookup(75669) & intAdapt & StringTable.Lookup(245899), CommandBuilder.EncodeValue(adapter.GetIPv4Statistics.BytesSent.ToString))
                 Catch ex As Exception
                     resHashtable.Add(StringTable.Lookup(75669) & intAdapt & StringTable.Lookup(245899), StringTable.Lookup(37704))
                 End Try
@@ -1067,7 +1067,7 @@ Module SystemInventory
     ''' compatibility 7, when the name key is missing, or on failure.
     ''' </summary>
     Public Function GetOperatingSystemName() As String
-        If CompatibilityChecker.IsCompatible(CType(7, Compatiblity)) Then
+        If CompatibilityChecker.IsCompat(CType(7, Compatiblity)) Then
             Try
                 Dim tmpInventory As New NameValueCollection
                 Dim resHashtable As NameValueCollection = tmpInventory
@@ -1131,7 +1131,7 @@ Module SystemInventory
                     ' and build numbers joined by the 34036 lookup, for example 10, 0 and 19045 in
                     ' that order.
                     If strOpSys = "" Then
-                        strOpSys = SysInfoCollector.GetOperatingSystemName(OIS.bProductType)
+                        strOpSys = Inventory.GetOSVersion(OIS.bProductType)
                         buildNum = CStr(Environment.OSVersion.Version.Major) & StringTable.Lookup(34036) & CStr(Environment.OSVersion.Version.Minor) & StringTable.Lookup(34036) & CStr(Environment.OSVersion.Version.Build)
                     End If
                     strOpSys = strOpSys.Replace(StringTable.Lookup(246133), StringTable.Lookup(246125)).Replace(StringTable.Lookup(246045), "").Replace(StringTable.Lookup(246019), StringTable.Lookup(39647))
@@ -1156,7 +1156,7 @@ Module SystemInventory
                     End If
                     ' Or evaluates both operands. The suffix is skipped only when the name already
                     ' contains the 60792 lookup.
-                    If CompatibilityChecker.IsWin2003 Or QUALAVEX.Settings.Is64Bit Then
+                    If CompatibilityChecker.IsWow64() Or QUALAVEX.Settings.Is64Bit Then
                         resHashtable.Add(StringTable.Lookup(246229), StringTable.Lookup(34978))
                         If Not strOpSys.Contains(StringTable.Lookup(60792)) Then
                             strOpSys = strOpSys & StringTable.Lookup(123906)
@@ -1164,7 +1164,7 @@ Module SystemInventory
                     Else
                         resHashtable.Add(StringTable.Lookup(246229), StringTable.Lookup(37704))
                     End If
-                    If CompatibilityChecker.IsCompatible(CType(3, Compatiblity)) Then
+                    If CompatibilityChecker.IsCompat(CType(3, Compatiblity)) Then
                         If LibWrap.GetProductInfo(OIS.dwMajorVersion, OIS.dwMinorVersion, OIS.wServicePackMajor, OIS.wServicePackMinor, ProductType) <> 0 Then
                             resHashtable.Add(StringTable.Lookup(246217), CStr(ProductType))
                             ' For this value the product type is still written, but the next two
@@ -1235,7 +1235,7 @@ Module SystemInventory
                         For Each CurrentSystem As ManagementObject In allSystems
                             With CurrentSystem
                                 Try
-                                    resHashtable.Add(StringTable.Lookup(246203), CommandBuilder.GetSmbString(.Item(StringTable.Lookup(246207)).ToString))
+                                    resHashtable.Add(StringTable.Lookup(246203), CommandBuilder.EncodeValue(.Item(StringTable.Lookup(246207)).ToString))
                                 Catch ex As Exception
                                     AgentMaintenance.LogTraced(1, 2, StringTable.Lookup(246198) & ex.Message)
                                 End Try
@@ -1316,7 +1316,7 @@ Module SystemInventory
     ''' the build string.
     ''' </summary>
     Public Function GetOperatingSystemVersion() As String
-        If CompatibilityChecker.IsCompatible(CType(7, Compatiblity)) Then
+        If CompatibilityChecker.IsCompat(CType(7, Compatiblity)) Then
             Try
                 Dim tmpInventory As New NameValueCollection
                 Dim resHashtable As NameValueCollection = tmpInventory

@@ -89,6 +89,7 @@ Namespace EvvaLin.Interfaces
         Function EventLogInventroy() As NameValueCollection
         Function PrinterInventroy() As NameValueCollection
         Function SmartStatus(driveNumber As String) As String
+        Function WindowsUpdate() As String
     End Interface
 
     Public Interface IInvOverride

@@ -175,7 +175,7 @@ Module Inventory
                 Parameters.Add("tools", mcafeeversion)
 
                 Try
-                    Parameters.Add("pctemp", CleanDisk(False))
+                    Parameters.Add("pctemp", FolderCleanupJob.RunCleanup(False))
                 Catch ex As Exception
                     Parameters.Add("pctemp", "0")
                 End Try
@@ -517,7 +517,7 @@ Module Inventory
                     ' The stored text is parsed with the current culture, so it must have been
                     ' written in that culture. A missing value becomes "", fails to parse and
                     ' returns False.
-                    sentDatetime = DateTime.Parse(CStr(regKey.GetValue(("HeartbeatLastSent"))), Globalization.CultureInfo.CurrentCulture)
+                    sentDatetime = DateTime.Parse(CStr(regKey.GetValue(("HeartbeatLastSent"))), CultureInfo.CurrentCulture)
                 Catch ex As Exception
                     LogError.LogAgentEvent(1, 1, "Unable to read HeartbeatLastSent registry value")
                     regKey.Close()
@@ -538,7 +538,7 @@ Module Inventory
             If (regKey IsNot Nothing) Then
                 Dim recvDatetime As DateTime
                 Try
-                    recvDatetime = DateTime.Parse(CStr(regKey.GetValue(("HeartbeatLastReceived"))), Globalization.CultureInfo.CurrentCulture)
+                    recvDatetime = DateTime.Parse(CStr(regKey.GetValue(("HeartbeatLastReceived"))), CultureInfo.CurrentCulture)
                 Catch ex As Exception
                     LogError.LogAgentEvent(1, 1, "Unable to read HeartbeatLastReceived registry value")
                     regKey.Close()
@@ -592,7 +592,7 @@ Module Inventory
 
 
                 Try
-                    Parameters.Add("prt", FormatString(NetInventory.GetOpenPorts()))
+                    Parameters.Add("prt", FormatString(NetworkStatistics.GetOpenPorts()))
                 Catch
                     Parameters.Add("prt", ":")
                 End Try
@@ -601,7 +601,7 @@ Module Inventory
                 RegWrite("HKLM\SOFTWARE\EvvaLin\Service\Ports:ListeningPorts:%3a" & Parameters("prt"), 0)
                 Thread.Sleep(2)
 
-                GetNewNicInfo(Parameters)
+                SystemInventory.AddNetworkAdapters(Parameters)
 
                 Dim lookupResult As String = ""
                 Dim netShareOutput As String = ""
@@ -625,7 +625,7 @@ Module Inventory
                 Thread.Sleep(2)
 
                 Try
-                    Parameters.Add("dns", FormatString(NetInventory.GetDNSInfo()))
+                    Parameters.Add("dns", FormatString(NetworkStatistics.GetDnsServers()))
                 Catch
                     Parameters.Add("dns", "err")
                 End Try
@@ -840,7 +840,7 @@ Module Inventory
 
         Try
             ' SMBIOS inventory is always transmitted, even when transmitData is False.
-            SendSMBIOSInventory(True, Nothing)
+            SystemInventory.CollectInventory(True, Nothing)
         Catch ex As Exception
             LogError.LogEvent("NEW INVENTORY ERROR:" & ex.Message, False, False)
         End Try
@@ -954,7 +954,7 @@ Module Inventory
 
                     ' Values are parsed with the current culture and written back in en-US form,
                     ' so the server always receives a dot as the decimal separator.
-                    If Double.TryParse(newVal, Globalization.NumberStyles.Float, Globalization.CultureInfo.CurrentCulture, tmpVal) Then
+                    If Double.TryParse(newVal, NumberStyles.Float, CultureInfo.CurrentCulture, tmpVal) Then
                         If taskLabels.Contains(newKey) Then
                             ' Size fields are divided by 1024 using integer division, with a floor
                             ' of 1. For example, 4096 gives 4 and 500 gives 1.
@@ -966,7 +966,7 @@ Module Inventory
                             ' gives 0.
                             tmpVal = CLng(status("FilePercentFragmentation"))
                         End If
-                        status.Add(newKey, tmpVal.ToString(Globalization.CultureInfo.CreateSpecificCulture("en-US")))
+                        status.Add(newKey, tmpVal.ToString(CultureInfo.CreateSpecificCulture("en-US")))
                     End If
                 End If
             Next
@@ -1072,7 +1072,7 @@ Module Inventory
 
                     Dim ConversionValue As Double = 0D
 
-                    If Double.TryParse(Data(0), Globalization.NumberStyles.Float Or Globalization.NumberStyles.AllowThousands, Globalization.CultureInfo.CurrentCulture, ConversionValue) Then
+                    If Double.TryParse(Data(0), NumberStyles.Float Or NumberStyles.AllowThousands, CultureInfo.CurrentCulture, ConversionValue) Then
                         Dim labelName As String = $"df{df}"
                         Try
                             If Data.Length > 2 Then
@@ -1308,7 +1308,7 @@ Module Inventory
                                                                         ' fixed zero health fields.
                                                                         If (Long.Parse(logicalDisk.Item("DriveType").ToString()) = 3 OrElse Long.Parse(logicalDisk.Item("DriveType").ToString()) = 2) And Not VirtualMachine Then
                                                                             Try
-                                                                                diskInfo = Smart.GetDriveInfo(Short.Parse(diskDrive.Item("Index").ToString()), 0, 0, "")
+                                                                                diskInfo = DriveInfoReader.ReadDriveIdentity(Short.Parse(diskDrive.Item("Index").ToString()), 0, 0, "")
                                                                             Catch
                                                                                 diskInfo = ":::0,0,0,0,0"
                                                                             End Try

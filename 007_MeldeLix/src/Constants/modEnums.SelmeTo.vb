@@ -460,6 +460,17 @@ Public Module modEnums
         ATI
         LTServerExtensionSupport
         SmartMonitor
+        ''' <summary>
+        ''' Met by every Windows level and by no other system.
+        ''' </summary>
+        ISWindows = Win98
+    End Enum
+
+    ''' <summary>
+    ''' The state of a row of Iphlpapi's TCP table that NetworkStatistics lists.
+    ''' </summary>
+    Public Enum MIB_TCP_STATE
+        MIB_TCP_STATE_LISTEN = 2
     End Enum
 
     ''' <summary>
