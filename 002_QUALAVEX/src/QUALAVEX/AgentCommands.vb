@@ -28,7 +28,21 @@ Namespace QUALAVEX
             {modEnums.RemoteCommandIDs.Reboot, ShutdownCommand(modEnums.RestartOptions.Reboot)},
             {modEnums.RemoteCommandIDs.Shutdown, ShutdownCommand(modEnums.RestartOptions.ShutDown)},
             {modEnums.RemoteCommandIDs.Hibernate, ShutdownCommand(modEnums.RestartOptions.Hibernate)},
-            {modEnums.RemoteCommandIDs.Suspend, ShutdownCommand(modEnums.RestartOptions.Suspend)}}
+            {modEnums.RemoteCommandIDs.Suspend, ShutdownCommand(modEnums.RestartOptions.Suspend)},
+            {modEnums.RemoteCommandIDs.SendSystemInfo, Function(parameters) Succeeded(Inventory.SendSystemInfo())},
+            {modEnums.RemoteCommandIDs.SendNetworkInventory, Function(parameters) Succeeded(Inventory.SendNetworkInventroy())},
+            {modEnums.RemoteCommandIDs.getHardware, Function(parameters) Succeeded(Inventory.SendHardware())},
+            {modEnums.RemoteCommandIDs.getDiskInfo, Function(parameters) Succeeded(Inventory.SendDisks())},
+            {modEnums.RemoteCommandIDs.Defrag, AddressOf DefragCommand}}
+
+        ''' <summary>
+        ''' Defrag: "drive|server drive id", the figures of one drive under the id SendDisks stored.
+        ''' </summary>
+        Private Shared Function DefragCommand(ByVal parameters As String) As String
+            Dim parts() As String = parameters.Split("|"c)
+            Inventory.SendDefragInfo(parts(0), If(parts.Length > 1, parts(1), "0"))
+            Return ""
+        End Function
 
         ''' <summary>
         ''' A routine that sets errorLevel to 0 when it succeeds and leaves it as the caller set it

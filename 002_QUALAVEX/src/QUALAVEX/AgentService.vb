@@ -24,12 +24,14 @@ Namespace QUALAVEX
             Net.ServicePointManager.CertificatePolicy = New CertificateProblemPolicy()
             AgentCommands.StartCheckIns()
             InitCommunicationLibarary()
+            modSensor.InitSensors()
             LogEvent(LTServiceName & " started", False, False)
         End Sub
 
         Protected Overrides Sub OnStop()
             StopCommunicationLibrary(LTServiceName & " stopping")
             AgentCommands.StopCheckIns()
+            modSensor.CloseSensors()
             LogEvent(LTServiceName & " stopped", False, False)
         End Sub
     End Class

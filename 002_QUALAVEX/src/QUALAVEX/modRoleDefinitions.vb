@@ -100,11 +100,15 @@ Module modRoleDefinitions
         ModCompatiblity.DisableWOW()
         Try
             Dim FoundRoles As New ArrayList
-            If Not Settings.GlobalSettings.ContainsKey(GSettings.RoleDefinitions) OrElse Settings.GlobalSettings.Item(GSettings.RoleDefinitions) Is Nothing Then
+            If Not Settings.GlobalSettings.ContainsKey(GSettings.RoleDefinitionPaths) OrElse Settings.GlobalSettings.Item(GSettings.RoleDefinitionPaths) Is Nothing Then
                 LogError.LogAgentEvent(LTErrorLoggingOptions.lnErrors1, LogType.NETWORK, "No Role Definitions found in settings")
                 Return New ArrayList
             End If
-            Dim GlobalRoles As ArrayList = DirectCast(Settings.GlobalSettings.Item(GSettings.RoleDefinitions), ArrayList)
+            ' The settings loaders keep the definitions as RoleDefinitionLoader's records.
+            Dim GlobalRoles As New ArrayList
+            For Each loaded As RoleDefinitionLoader.RoleDefinition In DirectCast(Settings.GlobalSettings.Item(GSettings.RoleDefinitionPaths), ArrayList)
+                GlobalRoles.Add(New RoleDefinition(loaded.Id, loaded.Name, loaded.FieldName, loaded.ComparisonText, loaded.Result, loaded.ValueTemplate, loaded.AlternateValue, loaded.MatchKey, loaded.ParentId, loaded.ElementKind))
+            Next
             FoundRoles.AddRange(FindRoles(GlobalRoles))
             ' Children of roles the server already found are checked even when the parent is not
             ' detected locally. A child can therefore be reported twice if the parent is also
