@@ -95,6 +95,11 @@ Public Module Diagnostics2
     Public RemChkSvc As String = LTServiceMonName
 
     Public EvvaLinBase As ServiceTrace = Tracer
+
+    ''' <summary>
+    ''' Set by the SMBIOS inventory when the product type is one of Windows 8's editions.
+    ''' </summary>
+    Public IsWin8x As Boolean
 End Module
 
 ''' <summary>

@@ -95,6 +95,7 @@ Namespace EvvaLin.Interfaces
         Function SmartStatus(driveNumber As String) As String
         Sub Initialize(host As IRemoteAgentHost)
         Sub Decommission()
+        Function WindowsUpdate() As String
     End Interface
 
     Public Interface IInvOverride

@@ -36,6 +36,7 @@ Namespace QUALAVEX
             InitCommunicationLibarary()
             modEventLogs.StartEventLogging()
             MonitorRunner.StartMonitors()
+            modSensor.InitSensors()
             LogEvent(LTServiceName & " started", False, False)
         End Sub
 
@@ -48,6 +49,7 @@ Namespace QUALAVEX
             Main.ObjPlugin.UnloadPlugins()
             bitsJobs.Dispose()
             modCache.CloseCache()
+            modSensor.CloseSensors()
             LogEvent(LTServiceName & " stopped", False, False)
         End Sub
     End Class
