@@ -6,7 +6,8 @@ Module SnmpQueries
     ''' </summary>
     ''' <param name="strOID">The OID to query.</param>
     ''' <param name="commString">The community string.</param>
-    ''' <param name="ver">The version text; leading dashes are trimmed before the query.</param>
+    ''' <param name="ver">The version prefix, then the host to query; leading dashes are trimmed
+    ''' off the host.</param>
     ''' <returns>The value returned by the SNMP service.</returns>
     Public Function RunSnmpQuery(ByVal strOID As String, ByVal commString As String, ByVal ver As String) As String
 
@@ -22,9 +23,9 @@ Module SnmpQueries
 
         End If
 
-        ' The prefix check sees the raw text, while the service gets it with leading dashes
+        ' The prefix check sees the raw text, while the service gets the host with leading dashes
         ' trimmed.
-        Return SnmpService.GetHostValue(New Utilities.SnmpAccess(verSnmp, commString), strOID, ver.TrimStart("-"c), idx)
+        Return SnmpService.GetHostValue(New SnmpAccess(verSnmp, commString), ver.TrimStart("-"c), strOID, idx)
 
     End Function
 

@@ -141,7 +141,7 @@ Friend Module SnmpService
     ' <param name="lt_access"></param>
     ' <param name="ip_address"></param>
     ' <returns></returns>
-    Private Function CreateSnmpManagerFromAccess(ByVal lt_access As MeldeLix.Utilities.SnmpAccess, ByVal ip_address As String) As nsoftware.IPWorksSSNMP.Snmpmgr
+    Private Function CreateSnmpManagerFromAccess(ByVal lt_access As SnmpAccess, ByVal ip_address As String) As nsoftware.IPWorksSSNMP.Snmpmgr
       ' Same setup as CreateSnmpManager, but the version comes from the exact value 3 or 2 rather
       ' than bit flags, and one community serves reads and writes. A v3 setting without a user
       ' name falls back to v1, not v2c. Nothing is returned when discovery fails.
@@ -574,7 +574,7 @@ Friend Module SnmpService
     ' <param name="snmpValues"></param>
     ' <param name="baseId"></param>
     ' <param name="nWalkLimit"></param>
-    Public Sub WalkHostOids(ByVal ipAddress As String, ByVal configuration As MeldeLix.Utilities.SnmpAccess, ByRef snmpValues As List(Of clsCollectedDataSnmp), Optional baseId As String = "1.3.6.1.2.1.1.1.", Optional nWalkLimit As Integer = 0)
+    Public Sub WalkHostOids(ByVal ipAddress As String, ByVal configuration As SnmpAccess, ByRef snmpValues As List(Of clsCollectedDataSnmp), Optional baseId As String = "1.3.6.1.2.1.1.1.", Optional nWalkLimit As Integer = 0)
       'Start a virtual device
       Dim device As New clsMonitoredDevice
       ' The temporary device takes its SNMP settings from configuration. No timeout is passed, so
@@ -592,7 +592,7 @@ Friend Module SnmpService
     ' <param name="ipAddress"></param>
     ' <param name="oidValue"></param>
     ' <param name="nErrorCode"></param>
-    Public Function GetHostValue(ByVal lt_access As MeldeLix.Utilities.SnmpAccess, ByVal ipAddress As String, ByVal oidValue As String, ByRef nErrorCode As Integer) As String
+    Public Function GetHostValue(ByVal lt_access As SnmpAccess, ByVal ipAddress As String, ByVal oidValue As String, ByRef nErrorCode As Integer) As String
       'Just a default value
       Dim nTm As Integer = -1
       ' Returns "" on every failure and also for a Null value on success, so only nErrorCode (0 on

@@ -8,6 +8,11 @@ Namespace QUALAVEX
 ''' </summary>
 Public Class SnmpAccess
 
+    ''' <summary>
+    ''' The community SNMP agents answer reads on when none is configured.
+    ''' </summary>
+    Public Const snmpDefaultCommunity As String = "public"
+
     Private m_intVersion As Integer = 1
     Private m_strCommunityName As String = snmpDefaultCommunity
     Private m_intEncryptMethod As Integer = 0

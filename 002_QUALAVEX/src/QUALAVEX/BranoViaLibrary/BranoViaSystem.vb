@@ -12,6 +12,11 @@ Namespace QUALAVEX.BranoViaLibrary
             Next
         End Sub
 
+        ''' <summary>
+        ''' Seconds an SNMP request to a device waits for its answer.
+        ''' </summary>
+        Public Property SnmpTimeout As Integer = 15
+
         Default Public Property Item(ByVal section As Integer) As Integer
             Get
                 Return logLevels(section)

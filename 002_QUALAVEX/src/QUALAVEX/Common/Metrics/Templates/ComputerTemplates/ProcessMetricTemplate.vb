@@ -113,7 +113,7 @@ Namespace QUALAVEX.Common.Metrics.Templates.ComputerTemplates
         Public Function GetCustomVirtualValues() As System.Collections.Generic.List(Of EvvaLin.Interfaces.Consumers.Metrics.IMetricVirtualValue) Implements EvvaLin.Interfaces.Consumers.Metrics.IMetricTemplate.GetCustomVirtualValues
             Dim returnValue As New List(Of IMetricVirtualValue)
 
-            returnValue.Add(New Classes.Metrics.MetricVirtualValue With {
+            returnValue.Add(New EvvaLin.Interfaces.Classes.Metrics.MetricVirtualValue With {
                 .ValueName = ProcessSuspended,
                 .ValueType = IMetricVirtualValue.ValueTypes.Boolean,
                 .ValueDescription = "Specifies if the process is Suspended",
@@ -123,7 +123,7 @@ Namespace QUALAVEX.Common.Metrics.Templates.ComputerTemplates
 
             ' Only ProcessName sets a ValueSize, and it is the only value that leaves IsArchived
             ' unset.
-            returnValue.Add(New Classes.Metrics.MetricVirtualValue With {
+            returnValue.Add(New EvvaLin.Interfaces.Classes.Metrics.MetricVirtualValue With {
                 .ValueName = ProcessName,
                 .ValueType = IMetricVirtualValue.ValueTypes.String,
                 .ValueSize = 100,
@@ -131,7 +131,7 @@ Namespace QUALAVEX.Common.Metrics.Templates.ComputerTemplates
                 .CondenseMethod = IMetricVirtualValue.CondenseMethods.MostCommonString
             })
 
-            returnValue.Add(New Classes.Metrics.MetricVirtualValue With {
+            returnValue.Add(New EvvaLin.Interfaces.Classes.Metrics.MetricVirtualValue With {
                 .ValueName = User,
                 .ValueType = IMetricVirtualValue.ValueTypes.String,
                 .ValueDescription = "User running the process",
@@ -139,7 +139,7 @@ Namespace QUALAVEX.Common.Metrics.Templates.ComputerTemplates
                 .IsArchived = True
             })
 
-            returnValue.Add(New Classes.Metrics.MetricVirtualValue With {
+            returnValue.Add(New EvvaLin.Interfaces.Classes.Metrics.MetricVirtualValue With {
                 .ValueName = Path,
                 .ValueType = IMetricVirtualValue.ValueTypes.String,
                 .ValueDescription = "The process binary path",
@@ -147,7 +147,7 @@ Namespace QUALAVEX.Common.Metrics.Templates.ComputerTemplates
                 .IsArchived = True
             })
 
-            returnValue.Add(New Classes.Metrics.MetricVirtualValue With {
+            returnValue.Add(New EvvaLin.Interfaces.Classes.Metrics.MetricVirtualValue With {
                 .ValueName = CommandLine,
                 .ValueType = IMetricVirtualValue.ValueTypes.String,
                 .ValueDescription = "The arguments as passed to the binary",
@@ -157,7 +157,7 @@ Namespace QUALAVEX.Common.Metrics.Templates.ComputerTemplates
 
             ' Uses a literal rather than a constant. It must match "Description" in
             ' ConvertCollectedDataToRecords and UpdateMetricObjectModelValues.
-            returnValue.Add(New Classes.Metrics.MetricVirtualValue With {
+            returnValue.Add(New EvvaLin.Interfaces.Classes.Metrics.MetricVirtualValue With {
                 .ValueName = "Description",
                 .ValueType = IMetricVirtualValue.ValueTypes.String,
                 .ValueDescription = "Description of the process",
@@ -165,7 +165,7 @@ Namespace QUALAVEX.Common.Metrics.Templates.ComputerTemplates
                 .IsArchived = True
             })
 
-            returnValue.Add(New Classes.Metrics.MetricVirtualValue With {
+            returnValue.Add(New EvvaLin.Interfaces.Classes.Metrics.MetricVirtualValue With {
                 .ValueName = ReadOperationCount,
                 .ValueType = IMetricVirtualValue.ValueTypes.Double,
                 .ValueDescription = "Read Operations Per Second",
@@ -173,7 +173,7 @@ Namespace QUALAVEX.Common.Metrics.Templates.ComputerTemplates
                 .IsArchived = True
             })
 
-            returnValue.Add(New Classes.Metrics.MetricVirtualValue With {
+            returnValue.Add(New EvvaLin.Interfaces.Classes.Metrics.MetricVirtualValue With {
                 .ValueName = WriteOperationCount,
                 .ValueType = IMetricVirtualValue.ValueTypes.Double,
                 .ValueDescription = "Write Operations Per Second",
@@ -181,7 +181,7 @@ Namespace QUALAVEX.Common.Metrics.Templates.ComputerTemplates
                 .IsArchived = True
             })
 
-            returnValue.Add(New Classes.Metrics.MetricVirtualValue With {
+            returnValue.Add(New EvvaLin.Interfaces.Classes.Metrics.MetricVirtualValue With {
                 .ValueName = ReadTransferCount,
                 .ValueType = IMetricVirtualValue.ValueTypes.Double,
                 .ValueDescription = "Read Bytes Transferred Per Second",
@@ -189,7 +189,7 @@ Namespace QUALAVEX.Common.Metrics.Templates.ComputerTemplates
                 .IsArchived = True
             })
 
-            returnValue.Add(New Classes.Metrics.MetricVirtualValue With {
+            returnValue.Add(New EvvaLin.Interfaces.Classes.Metrics.MetricVirtualValue With {
                 .ValueName = WriteTransferCount,
                 .ValueType = IMetricVirtualValue.ValueTypes.Double,
                 .ValueDescription = "Write Bytes Transferred Per Second",
@@ -197,7 +197,7 @@ Namespace QUALAVEX.Common.Metrics.Templates.ComputerTemplates
                 .IsArchived = True
             })
 
-            returnValue.Add(New Classes.Metrics.MetricVirtualValue With {
+            returnValue.Add(New EvvaLin.Interfaces.Classes.Metrics.MetricVirtualValue With {
                 .ValueName = TotalProcessorTime,
                 .ValueType = IMetricVirtualValue.ValueTypes.Boolean,
                 .ValueDescription = "Total processor time used by the process",
@@ -205,7 +205,7 @@ Namespace QUALAVEX.Common.Metrics.Templates.ComputerTemplates
                 .IsArchived = True
             })
 
-            returnValue.Add(New Classes.Metrics.MetricVirtualValue With {
+            returnValue.Add(New EvvaLin.Interfaces.Classes.Metrics.MetricVirtualValue With {
                 .ValueName = HandleCount,
                 .ValueType = IMetricVirtualValue.ValueTypes.Boolean,
                 .ValueDescription = "Number of handles opened by the process",
@@ -213,7 +213,7 @@ Namespace QUALAVEX.Common.Metrics.Templates.ComputerTemplates
                 .IsArchived = True
             })
 
-            returnValue.Add(New Classes.Metrics.MetricVirtualValue With {
+            returnValue.Add(New EvvaLin.Interfaces.Classes.Metrics.MetricVirtualValue With {
                 .ValueName = ThreadCount,
                 .ValueType = IMetricVirtualValue.ValueTypes.Boolean,
                 .ValueDescription = "Number of threads running in the process",
@@ -221,7 +221,7 @@ Namespace QUALAVEX.Common.Metrics.Templates.ComputerTemplates
                 .IsArchived = True
             })
 
-            returnValue.Add(New Classes.Metrics.MetricVirtualValue With {
+            returnValue.Add(New EvvaLin.Interfaces.Classes.Metrics.MetricVirtualValue With {
                 .ValueName = MemoryUsage,
                 .ValueType = IMetricVirtualValue.ValueTypes.Double,
                 .ValueDescription = "Physical Memory Usage in Bytes",
@@ -229,7 +229,7 @@ Namespace QUALAVEX.Common.Metrics.Templates.ComputerTemplates
                 .IsArchived = True
             })
 
-            returnValue.Add(New Classes.Metrics.MetricVirtualValue With {
+            returnValue.Add(New EvvaLin.Interfaces.Classes.Metrics.MetricVirtualValue With {
                 .ValueName = PeakMemoryUsage,
                 .ValueType = IMetricVirtualValue.ValueTypes.Double,
                 .ValueDescription = "Max Physical Memory Usage in Bytes",
@@ -237,7 +237,7 @@ Namespace QUALAVEX.Common.Metrics.Templates.ComputerTemplates
                 .IsArchived = True
             })
 
-            returnValue.Add(New Classes.Metrics.MetricVirtualValue With {
+            returnValue.Add(New EvvaLin.Interfaces.Classes.Metrics.MetricVirtualValue With {
                 .ValueName = PrivateMemorySize,
                 .ValueType = IMetricVirtualValue.ValueTypes.Double,
                 .ValueDescription = "Private Memory Size in Bytes",
@@ -245,7 +245,7 @@ Namespace QUALAVEX.Common.Metrics.Templates.ComputerTemplates
                 .IsArchived = True
             })
 
-            returnValue.Add(New Classes.Metrics.MetricVirtualValue With {
+            returnValue.Add(New EvvaLin.Interfaces.Classes.Metrics.MetricVirtualValue With {
                 .ValueName = VirtualMemoryUsage,
                 .ValueType = IMetricVirtualValue.ValueTypes.Double,
                 .ValueDescription = "Total virtual memory used by process in bytes",
@@ -253,7 +253,7 @@ Namespace QUALAVEX.Common.Metrics.Templates.ComputerTemplates
                 .IsArchived = True
             })
 
-            returnValue.Add(New Classes.Metrics.MetricVirtualValue With {
+            returnValue.Add(New EvvaLin.Interfaces.Classes.Metrics.MetricVirtualValue With {
                 .ValueName = PeakVirtualMemoryUsage,
                 .ValueType = IMetricVirtualValue.ValueTypes.Double,
                 .ValueDescription = "Total peak virtual memory used by process in bytes",
@@ -276,7 +276,7 @@ Namespace QUALAVEX.Common.Metrics.Templates.ComputerTemplates
             Dim returnValue As New List(Of IDataGatherInstruction)
             ' An empty ResultKey is used here. Target keys are then taken from whatever keys start
             ' with CollectionPath.
-            returnValue.Add(New Classes.Metrics.DataGatherInstruction With {
+            returnValue.Add(New EvvaLin.Interfaces.Classes.Metrics.DataGatherInstruction With {
                 .InstructionType = IDataGatherInstruction.InstructionTypes.GetProcesses,
                 .ResultKey = String.Empty
             })
@@ -309,7 +309,7 @@ Namespace QUALAVEX.Common.Metrics.Templates.ComputerTemplates
             Dim returnValue As New List(Of IDataGatherInstruction)
             ' ResultKey is targetKey. ConvertCollectedDataToRecords reads only keys whose first
             ' segment equals targetKey, so these two must agree.
-            returnValue.Add(New Classes.Metrics.DataGatherInstruction With {
+            returnValue.Add(New EvvaLin.Interfaces.Classes.Metrics.DataGatherInstruction With {
                 .InstructionType = IDataGatherInstruction.InstructionTypes.GetProcesses,
                 .ResultKey = targetKey
             })
@@ -319,13 +319,13 @@ Namespace QUALAVEX.Common.Metrics.Templates.ComputerTemplates
         Public Function ConvertCollectedDataToRecords(ByVal targetKey As String, ByVal collectedData As System.Collections.Generic.Dictionary(Of String, Object), ByVal dataStore As EvvaLin.Interfaces.Consumers.Metrics.IMetricDataStore) As System.Collections.Generic.List(Of EvvaLin.Interfaces.Consumers.Metrics.IMetricVirtualRecord) Implements EvvaLin.Interfaces.Consumers.Metrics.IMetricTemplate.ConvertCollectedDataToRecords
             Dim returnValue As New List(Of IMetricVirtualRecord)
 
-            Dim newRecord As Classes.Metrics.MetricVirtualRecord
+            Dim newRecord As EvvaLin.Interfaces.Classes.Metrics.MetricVirtualRecord
 
             Dim idList As New List(Of Integer)
             ' Any exception in this block ends the conversion. returnValue keeps only the records
             ' that were completed before the failure.
             Try
-                newRecord = New Classes.Metrics.MetricVirtualRecord
+                newRecord = New EvvaLin.Interfaces.Classes.Metrics.MetricVirtualRecord
                 Dim processNamePrefix As String = String.Format("{0}.ProcessName", targetKey)
                 Dim isSuspededPrefix As String = String.Format("{0}.IsProcessSuspended", targetKey)
                 Dim userPrefix As String = String.Format("{0}.User", targetKey)
@@ -350,9 +350,9 @@ Namespace QUALAVEX.Common.Metrics.Templates.ComputerTemplates
                     ' A key needs at least three dot-separated parts. Its first part must equal
                     ' targetKey ignoring case. A two-part key such as "Process.7" is skipped.
                     If splitKey.Length > 2 AndAlso splitKey(0).ToLower = targetKey.ToLower Then
-                        ' CInt throws InvalidCastException on non-numeric text. The Catch below
-                        ' then ends the whole conversion, and no records are returned.
-                        Dim currentPid As Integer = CInt(splitKey(1))
+                        ' The PID is the third part, as in "Process.ProcessName.412". CInt throws
+                        ' on non-numeric text, and the Catch below then ends the whole conversion.
+                        Dim currentPid As Integer = CInt(splitKey(2))
                         ' Every PID has many keys, one per value. The Contains check keeps each
                         ' PID once, so exactly one record is built per process.
                         If Not idList.Contains(currentPid) Then idList.Add(currentPid)
@@ -365,7 +365,7 @@ Namespace QUALAVEX.Common.Metrics.Templates.ComputerTemplates
                 ' processed.
                 For Each pid As Integer In idList
 
-                    newRecord = New Classes.Metrics.MetricVirtualRecord
+                    newRecord = New EvvaLin.Interfaces.Classes.Metrics.MetricVirtualRecord
                     ' Values are read from keys of the form "target.Field.pid". For example,
                     ' targetKey "Process" and PID 412 read "Process.IsProcessSuspended.412". A
                     ' missing key makes Item throw KeyNotFoundException.
@@ -423,94 +423,94 @@ Namespace QUALAVEX.Common.Metrics.Templates.ComputerTemplates
                 ' The format string is "Process.{0}.{1}". For record key "Process.PID.412" this
                 ' gives "Process.ProcessName.Process.PID.412", so each process gets its own key
                 ' per value.
-                dataStore.UpdateObjectModelValue(New Classes.Metrics.MetricObjectModelValue With {
+                dataStore.UpdateObjectModelValue(New EvvaLin.Interfaces.Classes.Metrics.MetricObjectModelValue With {
                     .ObjectModelKey = String.Format(ProcessMetricTemplate.CollectionPath & ".{0}.{1}", ProcessMetricTemplate.ProcessName, singleVirtualRecord.RecordKey),
                     .ValueType = IMetricObjectModelValue.ValueTypes.String,
                     .Value = singleVirtualRecord.DataValues.Item(ProcessMetricTemplate.ProcessName)
                 })
-                dataStore.UpdateObjectModelValue(New Classes.Metrics.MetricObjectModelValue With {
+                dataStore.UpdateObjectModelValue(New EvvaLin.Interfaces.Classes.Metrics.MetricObjectModelValue With {
                     .ObjectModelKey = String.Format(ProcessMetricTemplate.CollectionPath & ".{0}.{1}", ProcessMetricTemplate.ProcessSuspended, singleVirtualRecord.RecordKey),
                     .ValueType = IMetricObjectModelValue.ValueTypes.Boolean,
                     .Value = singleVirtualRecord.DataValues.Item(ProcessMetricTemplate.ProcessSuspended)
                 })
-                dataStore.UpdateObjectModelValue(New Classes.Metrics.MetricObjectModelValue With {
+                dataStore.UpdateObjectModelValue(New EvvaLin.Interfaces.Classes.Metrics.MetricObjectModelValue With {
                     .ObjectModelKey = String.Format(ProcessMetricTemplate.CollectionPath & ".{0}.{1}", ProcessMetricTemplate.User, singleVirtualRecord.RecordKey),
                     .ValueType = IMetricObjectModelValue.ValueTypes.Double,
                     .Value = singleVirtualRecord.DataValues.Item(ProcessMetricTemplate.User)
                 })
-                dataStore.UpdateObjectModelValue(New Classes.Metrics.MetricObjectModelValue With {
+                dataStore.UpdateObjectModelValue(New EvvaLin.Interfaces.Classes.Metrics.MetricObjectModelValue With {
                     .ObjectModelKey = String.Format(ProcessMetricTemplate.CollectionPath & ".{0}.{1}", ProcessMetricTemplate.Path, singleVirtualRecord.RecordKey),
                     .ValueType = IMetricObjectModelValue.ValueTypes.String,
                     .Value = singleVirtualRecord.DataValues.Item(ProcessMetricTemplate.Path)
                 })
-                dataStore.UpdateObjectModelValue(New Classes.Metrics.MetricObjectModelValue With {
+                dataStore.UpdateObjectModelValue(New EvvaLin.Interfaces.Classes.Metrics.MetricObjectModelValue With {
                     .ObjectModelKey = String.Format(ProcessMetricTemplate.CollectionPath & ".{0}.{1}", ProcessMetricTemplate.CommandLine, singleVirtualRecord.RecordKey),
                     .ValueType = IMetricObjectModelValue.ValueTypes.String,
                     .Value = singleVirtualRecord.DataValues.Item(ProcessMetricTemplate.CommandLine)
                 })
-                dataStore.UpdateObjectModelValue(New Classes.Metrics.MetricObjectModelValue With {
+                dataStore.UpdateObjectModelValue(New EvvaLin.Interfaces.Classes.Metrics.MetricObjectModelValue With {
                     .ObjectModelKey = String.Format(ProcessMetricTemplate.CollectionPath & ".{0}.{1}", "Description", singleVirtualRecord.RecordKey),
                     .ValueType = IMetricObjectModelValue.ValueTypes.String,
                     .Value = singleVirtualRecord.DataValues.Item("Description")
                 })
-                dataStore.UpdateObjectModelValue(New Classes.Metrics.MetricObjectModelValue With {
+                dataStore.UpdateObjectModelValue(New EvvaLin.Interfaces.Classes.Metrics.MetricObjectModelValue With {
                     .ObjectModelKey = String.Format(ProcessMetricTemplate.CollectionPath & ".{0}.{1}", ProcessMetricTemplate.ReadOperationCount, singleVirtualRecord.RecordKey),
                     .ValueType = IMetricObjectModelValue.ValueTypes.Double,
                     .Value = singleVirtualRecord.DataValues.Item(ProcessMetricTemplate.ReadOperationCount)
                 })
-                dataStore.UpdateObjectModelValue(New Classes.Metrics.MetricObjectModelValue With {
+                dataStore.UpdateObjectModelValue(New EvvaLin.Interfaces.Classes.Metrics.MetricObjectModelValue With {
                     .ObjectModelKey = String.Format(ProcessMetricTemplate.CollectionPath & ".{0}.{1}", ProcessMetricTemplate.WriteOperationCount, singleVirtualRecord.RecordKey),
                     .ValueType = IMetricObjectModelValue.ValueTypes.Double,
                     .Value = singleVirtualRecord.DataValues.Item(ProcessMetricTemplate.WriteOperationCount)
                 })
-                dataStore.UpdateObjectModelValue(New Classes.Metrics.MetricObjectModelValue With {
+                dataStore.UpdateObjectModelValue(New EvvaLin.Interfaces.Classes.Metrics.MetricObjectModelValue With {
                     .ObjectModelKey = String.Format(ProcessMetricTemplate.CollectionPath & ".{0}.{1}", ProcessMetricTemplate.ReadTransferCount, singleVirtualRecord.RecordKey),
                     .ValueType = IMetricObjectModelValue.ValueTypes.Double,
                     .Value = singleVirtualRecord.DataValues.Item(ProcessMetricTemplate.ReadTransferCount)
                 })
-                dataStore.UpdateObjectModelValue(New Classes.Metrics.MetricObjectModelValue With {
+                dataStore.UpdateObjectModelValue(New EvvaLin.Interfaces.Classes.Metrics.MetricObjectModelValue With {
                     .ObjectModelKey = String.Format(ProcessMetricTemplate.CollectionPath & ".{0}.{1}", ProcessMetricTemplate.WriteTransferCount, singleVirtualRecord.RecordKey),
                     .ValueType = IMetricObjectModelValue.ValueTypes.Double,
                     .Value = singleVirtualRecord.DataValues.Item(ProcessMetricTemplate.WriteTransferCount)
                 })
                 ' This value is the TimeSpan that ConvertCollectedDataToRecords obtained with
                 ' DirectCast.
-                dataStore.UpdateObjectModelValue(New Classes.Metrics.MetricObjectModelValue With {
+                dataStore.UpdateObjectModelValue(New EvvaLin.Interfaces.Classes.Metrics.MetricObjectModelValue With {
                     .ObjectModelKey = String.Format(ProcessMetricTemplate.CollectionPath & ".{0}.{1}", ProcessMetricTemplate.TotalProcessorTime, singleVirtualRecord.RecordKey),
                     .ValueType = IMetricObjectModelValue.ValueTypes.TimeSpan,
                     .Value = singleVirtualRecord.DataValues.Item(ProcessMetricTemplate.TotalProcessorTime)
                 })
-                dataStore.UpdateObjectModelValue(New Classes.Metrics.MetricObjectModelValue With {
+                dataStore.UpdateObjectModelValue(New EvvaLin.Interfaces.Classes.Metrics.MetricObjectModelValue With {
                     .ObjectModelKey = String.Format(ProcessMetricTemplate.CollectionPath & ".{0}.{1}", ProcessMetricTemplate.HandleCount, singleVirtualRecord.RecordKey),
                     .ValueType = IMetricObjectModelValue.ValueTypes.Boolean,
                     .Value = singleVirtualRecord.DataValues.Item(ProcessMetricTemplate.HandleCount)
                 })
-                dataStore.UpdateObjectModelValue(New Classes.Metrics.MetricObjectModelValue With {
+                dataStore.UpdateObjectModelValue(New EvvaLin.Interfaces.Classes.Metrics.MetricObjectModelValue With {
                     .ObjectModelKey = String.Format(ProcessMetricTemplate.CollectionPath & ".{0}.{1}", ProcessMetricTemplate.ThreadCount, singleVirtualRecord.RecordKey),
                     .ValueType = IMetricObjectModelValue.ValueTypes.Boolean,
                     .Value = singleVirtualRecord.DataValues.Item(ProcessMetricTemplate.ThreadCount)
                 })
-                dataStore.UpdateObjectModelValue(New Classes.Metrics.MetricObjectModelValue With {
+                dataStore.UpdateObjectModelValue(New EvvaLin.Interfaces.Classes.Metrics.MetricObjectModelValue With {
                     .ObjectModelKey = String.Format(ProcessMetricTemplate.CollectionPath & ".{0}.{1}", ProcessMetricTemplate.MemoryUsage, singleVirtualRecord.RecordKey),
                     .ValueType = IMetricObjectModelValue.ValueTypes.Double,
                     .Value = singleVirtualRecord.DataValues.Item(ProcessMetricTemplate.MemoryUsage)
                 })
-                dataStore.UpdateObjectModelValue(New Classes.Metrics.MetricObjectModelValue With {
+                dataStore.UpdateObjectModelValue(New EvvaLin.Interfaces.Classes.Metrics.MetricObjectModelValue With {
                     .ObjectModelKey = String.Format(ProcessMetricTemplate.CollectionPath & ".{0}.{1}", ProcessMetricTemplate.PeakMemoryUsage, singleVirtualRecord.RecordKey),
                     .ValueType = IMetricObjectModelValue.ValueTypes.Double,
                     .Value = singleVirtualRecord.DataValues.Item(ProcessMetricTemplate.PeakMemoryUsage)
                 })
-                dataStore.UpdateObjectModelValue(New Classes.Metrics.MetricObjectModelValue With {
+                dataStore.UpdateObjectModelValue(New EvvaLin.Interfaces.Classes.Metrics.MetricObjectModelValue With {
                     .ObjectModelKey = String.Format(ProcessMetricTemplate.CollectionPath & ".{0}.{1}", ProcessMetricTemplate.PrivateMemorySize, singleVirtualRecord.RecordKey),
                     .ValueType = IMetricObjectModelValue.ValueTypes.Boolean,
                     .Value = singleVirtualRecord.DataValues.Item(ProcessMetricTemplate.PrivateMemorySize)
                 })
-                dataStore.UpdateObjectModelValue(New Classes.Metrics.MetricObjectModelValue With {
+                dataStore.UpdateObjectModelValue(New EvvaLin.Interfaces.Classes.Metrics.MetricObjectModelValue With {
                     .ObjectModelKey = String.Format(ProcessMetricTemplate.CollectionPath & ".{0}.{1}", ProcessMetricTemplate.VirtualMemoryUsage, singleVirtualRecord.RecordKey),
                     .ValueType = IMetricObjectModelValue.ValueTypes.Boolean,
                     .Value = singleVirtualRecord.DataValues.Item(ProcessMetricTemplate.VirtualMemoryUsage)
                 })
-                dataStore.UpdateObjectModelValue(New Classes.Metrics.MetricObjectModelValue With {
+                dataStore.UpdateObjectModelValue(New EvvaLin.Interfaces.Classes.Metrics.MetricObjectModelValue With {
                     .ObjectModelKey = String.Format(ProcessMetricTemplate.CollectionPath & ".{0}.{1}", ProcessMetricTemplate.PeakVirtualMemoryUsage, singleVirtualRecord.RecordKey),
                     .ValueType = IMetricObjectModelValue.ValueTypes.Boolean,
                     .Value = singleVirtualRecord.DataValues.Item(ProcessMetricTemplate.PeakVirtualMemoryUsage)
@@ -532,7 +532,7 @@ Namespace QUALAVEX.Common.Metrics.Templates.ComputerTemplates
         End Function
 
         Public Function GetChartInformation(ByVal chartKey As String, ByVal dataStore As EvvaLin.Interfaces.Consumers.Metrics.IMetricDataStore, ByVal startDate As System.DateTime, ByVal endDate As System.DateTime) As EvvaLin.Interfaces.Consumers.Metrics.IMetricChartInformation Implements EvvaLin.Interfaces.Consumers.Metrics.IMetricTemplate.GetChartInformation
-            Return New Classes.Metrics.MetricChartInformation
+            Return New EvvaLin.Interfaces.Classes.Metrics.MetricChartInformation
         End Function
     End Class
 End Namespace

@@ -39,6 +39,10 @@ Public Class StandardPrinterInkLevels
     Private Const CHART_RESOURCE_COUNT As String = "ResourceCount"
     Private Const CHART_HAS_COLOR As String = "HasColor"
     Private Const CHART_SUPPLY_LEVEL_CHART As String = "SupplyLevelsChart"
+    ''' <summary>
+    ''' The category of the charts that only this template offers.
+    ''' </summary>
+    Private Const CHART_CATEGORY_SPECIFIC As String = "Specific"
 
 #End Region
 

@@ -34,11 +34,20 @@ Namespace QUALAVEX.Common.Metrics.Templates.StandardSNMP
             End Get
         End Property
 
-        Public ReadOnly Property ShortName As String Implements IMetricTemplate.ShortName
+        Public ReadOnly Property ShortName As String Implements IMetricTemplate.TemplateShortName
             Get
                 ' ShortName is substituted into every object model key in
                 ' UpdateMetricObjectModelValues.
                 Return "snmpUPS"
+            End Get
+        End Property
+
+        ''' <summary>
+        ''' Records are stored under the short name.
+        ''' </summary>
+        Public ReadOnly Property StorageTableName As String Implements IMetricTemplate.StorageTableName
+            Get
+                Return ShortName
             End Get
         End Property
 
@@ -71,6 +80,53 @@ Namespace QUALAVEX.Common.Metrics.Templates.StandardSNMP
                 Return String.Empty
             End Get
         End Property
+
+#Region "Constants"
+        ''' <summary>
+        ''' The OIDs read, each at instance ".0": the UPS-MIB (RFC 1628, 1.3.6.1.2.1.33) where it
+        ''' has the value as a scalar, the APC PowerNet MIB (1.3.6.1.4.1.318.1.1.1) for the
+        ''' "upsBasicIdent" name, the serial number, the firmware and the output load.
+        ''' </summary>
+        Private Const upsIdentModel As String = "1.3.6.1.2.1.33.1.1.2"
+        Private Const upsBasicIdentName As String = "1.3.6.1.4.1.318.1.1.1.1.1.2"
+        Private Const upsBasicIdentAttachedDevices As String = "1.3.6.1.2.1.33.1.1.6"
+        Private Const upsFirmwareRevision As String = "1.3.6.1.4.1.318.1.1.1.1.2.1"
+        Private Const upsBasicIdentSerialNumber As String = "1.3.6.1.4.1.318.1.1.1.1.2.3"
+        Private Const upsBasicIdentUPSSoftwareVersion As String = "1.3.6.1.2.1.33.1.1.3"
+        Private Const upsBatteryStatus As String = "1.3.6.1.2.1.33.1.2.1"
+        Private Const upsEstimatedChargeRemaining As String = "1.3.6.1.2.1.33.1.2.4"
+        Private Const upsBatteryVoltage As String = "1.3.6.1.2.1.33.1.2.5"
+        Private Const upsOutputPercentLoad As String = "1.3.6.1.4.1.318.1.1.1.4.2.3"
+        Private Const upsBatteryCurrent As String = "1.3.6.1.2.1.33.1.2.6"
+        Private Const upsBatteryTemperature As String = "1.3.6.1.2.1.33.1.2.7"
+        Private Const upsOutputSource As String = "1.3.6.1.2.1.33.1.4.1"
+
+        ' The value names of a record.
+        Private Const _upsBasicIdentSerialNumber As String = "upsBasicIdentSerialNumber"
+        Private Const _upsBasicIdentUPSSoftwareVersion As String = "upsBasicIdentUPSSoftwareVersion"
+        Private Const _upsBatteryStatus As String = "upsBatteryStatus"
+        Private Const _upsEstimatedChargeRemaining As String = "upsEstimatedChargeRemaining"
+        Private Const _upsBatteryVoltage As String = "upsBatteryVoltage"
+        Private Const _upsOutputPercentLoad As String = "upsOutputPercentLoad"
+        Private Const _upsBatteryCurrent As String = "upsBatteryCurrent"
+        Private Const _upsBatteryTemperature As String = "upsBatteryTemperature"
+        Private Const _upsOutputSource As String = "upsOutputSource"
+
+        ' Object model keys; {0} is the short name.
+        Private Const _ObjectModelValue_upsIdentModel As String = "{0}.upsIdentModel"
+        Private Const _ObjectModelValue_upsIdentName As String = "{0}.upsIdentName"
+        Private Const _ObjectModelValue_upsIdentManufacturer As String = "{0}.upsIdentManufacturer"
+        Private Const _ObjectModelValue_FirmwareRevision As String = "{0}.FirmwareRevision"
+        Private Const _ObjectModelValue_upsBasicIdentSerialNumber As String = "{0}." & _upsBasicIdentSerialNumber
+        Private Const _ObjectModelValue_upsBasicIdentUPSSoftwareVersion As String = "{0}." & _upsBasicIdentUPSSoftwareVersion
+        Private Const _ObjectModelValue_upsBatteryStatus As String = "{0}." & _upsBatteryStatus
+        Private Const _ObjectModelValue_upsEstimatedChargeRemaining As String = "{0}." & _upsEstimatedChargeRemaining
+        Private Const _ObjectModelValue_upsBatteryVoltage As String = "{0}." & _upsBatteryVoltage
+        Private Const _ObjectModelValue_upsOutputPercentLoad As String = "{0}." & _upsOutputPercentLoad
+        Private Const _ObjectModelValue_upsBatteryCurrent As String = "{0}." & _upsBatteryCurrent
+        Private Const _ObjectModelValue_upsBatteryTemperature As String = "{0}." & _upsBatteryTemperature
+        Private Const _ObjectModelValue_upsOutputSource As String = "{0}." & _upsOutputSource
+#End Region
 
         ''' <summary>
         ''' Members map the raw battery status codes 1 to 3. Their names are the published text, so

@@ -39,6 +39,22 @@ Namespace QUALAVEX.Common.Metrics.Templates.StandardSNMP
         Private Const ServicesOID As String = "1.3.6.1.2.1.1.7"
 
         Private Const ComputerSystemUptimeKey As String = "SystemUptime"
+
+        ''' <summary>
+        ''' The record is kept under the target key the engine gives this template, so that
+        ''' UpdateMetricObjectModelValues finds it under that key.
+        ''' </summary>
+        Private Const RecordKeyMain As String = QUALAVEX.Common.Tokens.Common.SystemComputerTargetKey
+
+        ''' <summary>
+        ''' Object model keys; {0} is the short name.
+        ''' </summary>
+        Private Const ScriptPanelDescriptionKey As String = "{0}.Description"
+        Private Const ScriptPanelNameKey As String = "{0}.Name"
+        Private Const ScriptPanelUptimeKey As String = "{0}.Uptime"
+        Private Const ScriptPanelContactKey As String = "{0}.Contact"
+        Private Const ScriptPanelObjectIdentifierKey As String = "{0}.ObjectIdentifier"
+        Private Const ScriptPanelLocationKey As String = "{0}.Location"
 #End Region
 
 #Region " Template Constants "
