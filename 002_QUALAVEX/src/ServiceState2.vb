@@ -65,12 +65,12 @@ Friend Module ServiceState2
 
     Public LastMessage As String = ""
     ''' <summary>
-    ''' Date.Parse runs once, when this module is first touched, and uses the current culture. If
-    ''' the text fails to parse, the FormatException surfaces as a type-initialization failure, and
-    ''' every later access to this module fails too.
+    ''' The text is parsed once, when this module is first touched, in the current culture. A text
+    ''' that is no date leaves zero ticks (the hidden-string stand-ins give no dates); a failing
+    ''' initializer would make every access to this module fail.
     ''' </summary>
-    Public NextCheckIn As Date = Date.Parse(StringTable.GetString(17469))
-    Public LastCheckIn As Date = Date.Parse(StringTable.GetString(17469))
+    Public NextCheckIn As Date = ParseDate(StringTable.GetString(17469))
+    Public LastCheckIn As Date = ParseDate(StringTable.GetString(17469))
     Public VersionText As String = ""
 
     Public IsUpdating As Boolean = False
@@ -91,5 +91,11 @@ Friend Module ServiceState2
     Public TempPath As String = StringTable.GetString(129345)
     Public DataPath As String = StringTable.GetString(129396)
     Public InstallPath As String = StringTable.GetString(129382)
+
+    Private Function ParseDate(ByVal text As String) As Date
+        Dim value As Date
+        Date.TryParse(text, value)
+        Return value
+    End Function
 
 End Module
