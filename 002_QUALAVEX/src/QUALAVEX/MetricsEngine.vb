@@ -832,8 +832,6 @@ Public Class MetricsEngine
 
 			template.ConvertCollectedDataToRecords(computerPolicy.TargetKey, allValues, dataStore)
 			EngineHost.SaveNetworkDeviceCollectedData(deviceId, computerPolicy, dataStore, template)
-
-			EngineHost.SaveNetworkDeviceCollectedData(deviceId, computerPolicy, dataStore, template)
 			template.UpdateMetricObjectModelValues(computerPolicy.TargetKey, computerPolicy.ConfigurationMetdata, dataStore)
 		Next
 
