@@ -28,7 +28,11 @@ Namespace QUALAVEX
             {modEnums.RemoteCommandIDs.Reboot, ShutdownCommand(modEnums.RestartOptions.Reboot)},
             {modEnums.RemoteCommandIDs.Shutdown, ShutdownCommand(modEnums.RestartOptions.ShutDown)},
             {modEnums.RemoteCommandIDs.Hibernate, ShutdownCommand(modEnums.RestartOptions.Hibernate)},
-            {modEnums.RemoteCommandIDs.Suspend, ShutdownCommand(modEnums.RestartOptions.Suspend)}}
+            {modEnums.RemoteCommandIDs.Suspend, ShutdownCommand(modEnums.RestartOptions.Suspend)},
+            {modEnums.RemoteCommandIDs.SNMPString, AddressOf SnmpQueries.StringCommand},
+            {modEnums.RemoteCommandIDs.SNMPWalk, AddressOf SnmpQueries.WalkCommand},
+            {modEnums.RemoteCommandIDs.NetGetSNMPOID, Function(parameters) WithErrorLevel(AddressOf SnmpQueries.GetCommand, parameters)},
+            {modEnums.RemoteCommandIDs.NetSetSNMPOID, Function(parameters) WithErrorLevel(AddressOf SnmpQueries.SetCommand, parameters)}}
 
         ''' <summary>
         ''' A routine that sets errorLevel to 0 when it succeeds and leaves it as the caller set it

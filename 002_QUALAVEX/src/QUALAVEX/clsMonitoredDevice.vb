@@ -30,10 +30,12 @@ Namespace QUALAVEX
         End Sub
 
         ''' <summary>
-        ''' Writes the event to the probe's log (when the probe logs at that level).
+        ''' What happened with the device, oldest first.
         ''' </summary>
+        Public ReadOnly Property Events As New List(Of clsBranoViaEvent)
+
         Public Sub AddEvent(ByVal probeEvent As clsBranoViaEvent)
-            LogService.LogIfEnabled(0, 3, IPAddress & ": " & probeEvent.EventText)
+            Events.Add(probeEvent)
         End Sub
     End Class
 End Namespace
