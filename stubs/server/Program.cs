@@ -2,6 +2,7 @@
 using System;
 using System.Collections.Generic;
 using System.IO;
+using System.Linq;
 using System.Net;
 using System.Text;
 using System.Threading;
@@ -12,7 +13,8 @@ namespace StubServer
     /// StubServer.exe &lt;port&gt; &lt;data folder&gt;. Every request is appended to &lt;data&gt;/requests.log.
     /// GET /files/&lt;name&gt; serves &lt;data&gt;/files/&lt;name&gt;; GET /push?id=N[&amp;wait=ms] is held until
     /// POST /push?id=N pushes a check-in; any other request is the main channel: form field CMD=1 is
-    /// answered "1|" and the commands of &lt;data&gt;/queue.txt, everything else "1".
+    /// answered "1|" and the commands of &lt;data&gt;/queue.txt, CMD=44 as MetricsAnswer says,
+    /// everything else "1".
     /// </summary>
     internal static class Program
     {
@@ -23,6 +25,7 @@ namespace StubServer
         private static readonly object QueueLock = new object();
         private static readonly object PushLock = new object();
         private static readonly HashSet<string> PushedIds = new HashSet<string>();
+        private static readonly Dictionary<string, int> MetricIds = new Dictionary<string, int>();
 
         private static int Main(string[] args)
         {
@@ -83,6 +86,10 @@ namespace StubServer
                 {
                     Console.WriteLine(line + " -> " + ServeFile(Uri.UnescapeDataString(path.Substring("/files/".Length)), response));
                     return;
+                }
+                else if (Value(form, "CMD") == "44")
+                {
+                    answer = MetricsAnswer(form);
                 }
                 else
                 {
@@ -191,6 +198,38 @@ namespace StubServer
                 else sb.Append(c);
             }
             return sb.ToString();
+        }
+
+        /// <summary>
+        /// The metrics engine's requests (CMD=44). Request=Policies is answered "1|" and the
+        /// contents of metricpolicies.xml (nothing after "1|" when it is missing); Request=Register
+        /// "1|" and an id for each "|"-terminated record of the Metrics field, the same id again for
+        /// a record whose first four fields (template, target type, target id, target key) were
+        /// registered before; anything else (the collected data) "1".
+        /// </summary>
+        private static string MetricsAnswer(List<KeyValuePair<string, string>> form)
+        {
+            switch (Value(form, "Request"))
+            {
+                case "Policies":
+                    string file = Path.Combine(_dataFolder, "metricpolicies.xml");
+                    return "1|" + (File.Exists(file) ? File.ReadAllText(file) : "");
+                case "Register":
+                    var ids = new List<string>();
+                    lock (MetricIds)
+                    {
+                        foreach (string metric in (Value(form, "Metrics") ?? "").Split(new[] { '|' }, StringSplitOptions.RemoveEmptyEntries))
+                        {
+                            string identity = string.Join(",", metric.Split(',').Take(4));
+                            int id;
+                            if (!MetricIds.TryGetValue(identity, out id)) MetricIds[identity] = id = MetricIds.Count + 1;
+                            ids.Add(id.ToString());
+                        }
+                    }
+                    return "1|" + string.Join("|", ids);
+                default:
+                    return "1";
+            }
         }
 
         private static void Push(string id)

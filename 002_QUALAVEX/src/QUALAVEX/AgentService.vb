@@ -24,11 +24,13 @@ Namespace QUALAVEX
             Net.ServicePointManager.CertificatePolicy = New CertificateProblemPolicy()
             AgentCommands.StartCheckIns()
             InitCommunicationLibarary()
+            MetricsHost.Start()
             LogEvent(LTServiceName & " started", False, False)
         End Sub
 
         Protected Overrides Sub OnStop()
             StopCommunicationLibrary(LTServiceName & " stopping")
+            MetricsHost.Stop()
             AgentCommands.StopCheckIns()
             LogEvent(LTServiceName & " stopped", False, False)
         End Sub
