@@ -1,0 +1,149 @@
+Imports System.IO
+Imports System.Net
+Imports System.Net.Sockets
+Imports MeldeLix.Constants.modEnums
+Imports MeldeLix.Metrics
+Imports MeldeLix.Utilities
+Imports QUALAVEX
+Imports Xunit
+
+' The SNMP commands and the metrics engine against Debian's snmpd, which .ci/run starts on
+' 127.0.0.1:19061 (community public read-only, private read-write), and the stand-in server.
+<Collection("Server channel")>
+Public Class MetricsTests
+
+    Private Const Snmpd As String = "127.0.0.1:19061"
+    Private Shared ReadOnly SystemInformationGuid As New Guid("7c43390a-6b07-4ae2-87c8-715f4870b63a")
+
+    Private Shared Function Run(command As RemoteCommandIDs, parameters As String) As String
+        Return AgentCommands.Handlers(command)(parameters)
+    End Function
+
+    Private Shared Function Access(version As Integer, community As String) As String
+        Return New SnmpAccess(version, community).GetEncodedAccessString()
+    End Function
+
+    ''' <summary>
+    ''' Starts the stand-in server with the policy list and points the agent at it; data is its
+    ''' folder.
+    ''' </summary>
+    Private Shared Function StartServer(policies As String, ByRef data As String) As Process
+        data = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
+        Directory.CreateDirectory(data)
+        File.WriteAllText(Path.Combine(data, "metricpolicies.xml"), "<MetricPolicies>" & policies & "</MetricPolicies>")
+        Dim probe As New TcpListener(IPAddress.Loopback, 0)
+        probe.Start()
+        Dim port As Integer = CType(probe.LocalEndpoint, IPEndPoint).Port
+        probe.Stop()
+        Dim server As Process = Process.Start(New ProcessStartInfo("mono", String.Format("""{0}"" {1} ""{2}""", Reflection.Assembly.Load("StubServer").Location, port, data)) With {.UseShellExecute = False})
+        Settings.GlobalSettings = Hashtable.Synchronized(New Hashtable)
+        Settings.GlobalSettings(EvvaLin.Interfaces.GSettings.ID) = 42
+        Settings.SystemSettings(16) = "http://127.0.0.1:" & port
+        Dim deadline As Date = Now.AddSeconds(20)
+        While AgentCommunications.SendInfo(0, New Specialized.NameValueCollection(), "") = ""
+            Assert.True(Now < deadline, "the stand-in server did not answer")
+            Threading.Thread.Sleep(200)
+        End While
+        Return server
+    End Function
+
+    Private Shared Function Policy(template As Guid, targetType As Integer, targetId As Integer, targetKey As String, seconds As Integer, Optional configuration As String = "") As String
+        Return String.Format("<MetricPolicy><TargetType>{0}</TargetType><TargetId>{1}</TargetId><TemplateGuid>{2}</TemplateGuid><TargetKey>{3}</TargetKey>" &
+                             "<SampleIntervalInSeconds>{4}</SampleIntervalInSeconds><ConfigurationMetdata>{5}</ConfigurationMetdata></MetricPolicy>", targetType, targetId, template, targetKey, seconds, configuration)
+    End Function
+
+    Private Shared Function Uploads(data As String, table As String) As String()
+        Return File.ReadAllLines(Path.Combine(data, "requests.log")).Where(Function(l) l.Contains("Request=Data") AndAlso l.Contains("Table=" & table & "&")).ToArray()
+    End Function
+
+    <Fact>
+    Public Sub SnmpCommandsWalkGetAndSetOnSnmpd()
+        Settings.BasePath = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
+        Dim walked As Dictionary(Of String, String) = Run(RemoteCommandIDs.SNMPWalk, Snmpd & "|" & Access(2, "public") & "|1.3.6.1.2.1.1").Split({"|"c}, StringSplitOptions.RemoveEmptyEntries).
+            ToDictionary(Function(r) r.Split(","c)(0), Function(r) StringUtilities.EvvaLinStringDecode(r.Split(","c)(1)))
+        Assert.All(walked.Keys, Sub(oid) Assert.StartsWith("1.3.6.1.2.1.1.", oid))
+        Assert.StartsWith("Linux " & Environment.MachineName & " ", walked("1.3.6.1.2.1.1.1.0"))
+        Assert.Equal(Environment.MachineName, walked("1.3.6.1.2.1.1.5.0"))
+        Assert.True(CLng(walked("1.3.6.1.2.1.1.3.0")) > 0)
+
+        Assert.Equal(Environment.MachineName, Run(RemoteCommandIDs.NetGetSNMPOID, Snmpd & "|" & Access(2, "public") & "|1.3.6.1.2.1.1.5.0"))
+        Assert.Equal(Environment.MachineName, Run(RemoteCommandIDs.SNMPString, "1.3.6.1.2.1.1.5.0|public|" & Snmpd))
+        ' A missing object fails the get in v1 (noSuchName) and v2c (noSuchObject); a community
+        ' the agent doesn't know gets no answer at all.
+        Assert.Throws(Of CommandFailedException)(Function() Run(RemoteCommandIDs.NetGetSNMPOID, Snmpd & "|" & Access(1, "public") & "|1.3.6.1.2.1.1.99.0"))
+        Assert.Throws(Of CommandFailedException)(Function() Run(RemoteCommandIDs.NetGetSNMPOID, Snmpd & "|" & Access(2, "public") & "|1.3.6.1.2.1.1.99.0"))
+        Assert.Throws(Of CommandFailedException)(Function() Run(RemoteCommandIDs.NetGetSNMPOID, Snmpd & "|" & Access(2, "wrong") & "|1.3.6.1.2.1.1.5.0"))
+
+        Dim contact As String = "ops " & Guid.NewGuid().ToString()
+        Assert.Equal("0", Run(RemoteCommandIDs.NetSetSNMPOID, Snmpd & "|" & Access(2, "private") & "|1.3.6.1.2.1.1.4.0|" & contact))
+        Assert.Equal(contact, Run(RemoteCommandIDs.NetGetSNMPOID, Snmpd & "|" & Access(2, "public") & "|1.3.6.1.2.1.1.4.0"))
+        ' The read-only community may not set: the agent's noAccess (6).
+        Assert.Equal("6", Assert.Throws(Of CommandFailedException)(Function() Run(RemoteCommandIDs.NetSetSNMPOID, Snmpd & "|" & Access(2, "public") & "|1.3.6.1.2.1.1.4.0|x")).Message)
+    End Sub
+
+    <Fact>
+    Public Sub EngineCollectsTheComputerAndDevicePoliciesAndUploadsThem()
+        Dim data As String = Nothing
+        Dim server As Process = StartServer(
+            Policy(Common.Metrics.Templates.ComputerTemplates.ProcessMetricTemplate.MyGuid, 1, 42, "Process", 60) &
+            Policy(Common.Metrics.Templates.ComputerTemplates.PingMetricTemplate.MyGuid, 1, 42, "loopback", 60, "Remote Destination|127.0.0.1") &
+            Policy(SystemInformationGuid, 5, 7, "", 60), data)
+        Dim devices As List(Of clsMonitoredDevice) = CType(GetType(AgentCommands).Assembly.GetType("ServiceState2").GetField("MonitoredDevices").GetValue(Nothing), List(Of clsMonitoredDevice))
+        Dim device As New clsMonitoredDevice With {.UniqueIdentifier = 7, .IPAddress = Snmpd, .SnmpVersionFlags = 2, .SnmpReadCommunityName = "public"}
+        devices.Add(device)
+        Try
+            Dim engine As New MetricsEngine With {.EngineHost = New MetricsHost()}
+            engine.InitializeMetricsEngine()
+            engine.DoMetricEngineProcessing()
+
+            Dim self As Process = Process.GetCurrentProcess()
+            Dim processes As String = Assert.Single(Uploads(data, "Process"))
+            Assert.Contains("Process.PID." & self.Id, processes)
+            Assert.Contains(self.ProcessName, processes)
+            Assert.Contains("PingOneMilliseconds", Assert.Single(Uploads(data, "Ping")))
+            Assert.Single(Uploads(data, "StandardSystem"))
+
+            Dim model As Dictionary(Of String, Object) = engine.GetNetworkDataStore(7, SystemInformationGuid).GetAllObjectModels().ToDictionary(Function(m) m.ObjectModelKey, Function(m) m.Value)
+            Assert.Equal(Environment.MachineName, model("SystemInformation.Name"))
+            Assert.True(CLng(model("SystemInformation.Uptime")) > 0)
+        Finally
+            devices.Remove(device)
+            server.Kill()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub PoliciesOfOneMetricMergeAndCollectAtTheirInterval()
+        Dim ping As Guid = Common.Metrics.Templates.ComputerTemplates.PingMetricTemplate.MyGuid
+        Dim data As String = Nothing
+        Dim server As Process = StartServer(Policy(ping, 1, 42, "loopback", 60, "Remote Destination|127.0.0.1") & Policy(ping, 1, 42, "loopback", 2, "Remote Destination|127.0.0.1"), data)
+        Try
+            Dim engine As New MetricsEngine With {.EngineHost = New MetricsHost()}
+            engine.InitializeMetricsEngine()
+            engine.DoMetricEngineProcessing()
+            Dim merged As EffectiveMetricPolicy = Assert.Single(engine.GetComputerEffectiveMetricClone())
+            Assert.Equal(2, merged.SampleIntervalInSeconds)
+            Assert.True(merged.IsSynchronized)
+
+            ' Collected when queued, then not again until the interval has passed.
+            engine.DoMetricEngineProcessing()
+            Assert.Single(Uploads(data, "Ping"))
+            Threading.Thread.Sleep(2100)
+            engine.DoMetricEngineProcessing()
+            Assert.Equal(2, Uploads(data, "Ping").Length)
+
+            ' A changed policy keeps the metric and its id; it is registered again.
+            File.WriteAllText(Path.Combine(data, "metricpolicies.xml"), "<MetricPolicies>" & Policy(ping, 1, 42, "loopback", 5, "Remote Destination|127.0.0.1") & "</MetricPolicies>")
+            Dim id As Integer = merged.EffectiveMetricId
+            engine.CalculateComputerMetricPolicies()
+            Assert.Same(merged, Assert.Single(engine.GetComputerEffectiveMetricClone()))
+            Assert.Equal(5, merged.SampleIntervalInSeconds)
+            Assert.Equal(id, merged.EffectiveMetricId)
+            Assert.True(merged.IsSynchronized)
+            Assert.Equal(2, File.ReadAllLines(Path.Combine(data, "requests.log")).Count(Function(l) l.Contains("Request=Register")))
+        Finally
+            server.Kill()
+        End Try
+    End Sub
+
+End Class
