@@ -67,7 +67,11 @@ Namespace QUALAVEX
             {modEnums.RemoteCommandIDs.SendNetworkInventory, Function(parameters) Succeeded(Inventory.SendNetworkInventroy())},
             {modEnums.RemoteCommandIDs.getHardware, Function(parameters) Succeeded(Inventory.SendHardware())},
             {modEnums.RemoteCommandIDs.getDiskInfo, Function(parameters) Succeeded(Inventory.SendDisks())},
-            {modEnums.RemoteCommandIDs.Defrag, AddressOf DefragCommand}}
+            {modEnums.RemoteCommandIDs.Defrag, AddressOf DefragCommand},
+            {modEnums.RemoteCommandIDs.SNMPString, AddressOf SnmpQueries.StringCommand},
+            {modEnums.RemoteCommandIDs.SNMPWalk, AddressOf SnmpQueries.WalkCommand},
+            {modEnums.RemoteCommandIDs.NetGetSNMPOID, Function(parameters) WithErrorLevel(AddressOf SnmpQueries.GetCommand, parameters)},
+            {modEnums.RemoteCommandIDs.NetSetSNMPOID, Function(parameters) WithErrorLevel(AddressOf SnmpQueries.SetCommand, parameters)}}
 
         ''' <summary>
         ''' Defrag: "drive|server drive id", the figures of one drive under the id SendDisks stored.

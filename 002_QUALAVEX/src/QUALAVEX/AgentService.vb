@@ -37,6 +37,7 @@ Namespace QUALAVEX
             modEventLogs.StartEventLogging()
             MonitorRunner.StartMonitors()
             modSensor.InitSensors()
+            MetricsHost.Start()
             LogEvent(LTServiceName & " started", False, False)
         End Sub
 
@@ -44,6 +45,7 @@ Namespace QUALAVEX
             MonitorRunner.StopMonitors()
             StopCommunicationLibrary(LTServiceName & " stopping")
             modEventLogs.StopEventLogging()
+            MetricsHost.Stop()
             AgentCommands.StopCheckIns()
             clsRemoteService.StopTrayChannel()
             Main.ObjPlugin.UnloadPlugins()
