@@ -10,6 +10,8 @@ Imports Xunit
 ' server; they share the settings tables with the server channel's tests.
 <Collection("Server channel")>
 Public Class EventLogsTests
+    Implements IDisposable
+
     Private Const TestLog As String = "QualavexTests"
     Private server As Process
     Private data As String
@@ -52,22 +54,18 @@ Public Class EventLogsTests
     Public Sub GetEventsPostsTheEntriesOfEachLogAsCompressedRows()
         EventLog.WriteEntry(source, "bad, block", EventLogEntryType.Error, 1001)
         EventLog.WriteEntry(source, "done", EventLogEntryType.Information, 3000)
-        Try
-            Assert.Equal("True", AgentCommands.Handlers(MeldeLix.Constants.modEnums.RemoteCommandIDs.getEvents)(""))
-            Dim fields As String = Requests().Split({vbLf}, StringSplitOptions.None).Single(Function(line) line.Contains("LG=" & TestLog & "&"))
-            Assert.Contains("&SCMD=6&EventLogV2=1&CMD=3&ID=42", fields)
-            Dim packed As String = Uri.UnescapeDataString(fields.Split("&"c).Single(Function(field) field.StartsWith("cevtdata=")).Substring(9))
-            Dim rows As String
-            Using unzip As New StreamReader(New GZipStream(New MemoryStream(Convert.FromBase64String(packed.Substring(packed.IndexOf("-"c) + 1))), CompressionMode.Decompress))
-                rows = unzip.ReadToEnd()
-            End Using
-            Dim entries = New EventLog(TestLog).Entries.Cast(Of EventLogEntry).Where(Function(entry) entry.Source = source).ToList()
-            ' Newest first: severity (1 error, 2 information), source, time, message, id.
-            Assert.Contains(String.Format(",(((2,{0},{1},done ,3000),,(((1,{0},{2},bad%2C block ,1001),", source,
-                                          Settings.FormatTimeForEvvaLinServer(entries(1).TimeGenerated), Settings.FormatTimeForEvvaLinServer(entries(0).TimeGenerated)), rows)
-        Finally
-            Cleanup()
-        End Try
+        Assert.Equal("True", AgentCommands.Handlers(MeldeLix.Constants.modEnums.RemoteCommandIDs.getEvents)(""))
+        Dim fields As String = Requests().Split({vbLf}, StringSplitOptions.None).Single(Function(line) line.Contains("LG=" & TestLog & "&"))
+        Assert.Contains("&SCMD=6&EventLogV2=1&CMD=3&ID=42", fields)
+        Dim packed As String = Uri.UnescapeDataString(fields.Split("&"c).Single(Function(field) field.StartsWith("cevtdata=")).Substring(9))
+        Dim rows As String
+        Using unzip As New StreamReader(New GZipStream(New MemoryStream(Convert.FromBase64String(packed.Substring(packed.IndexOf("-"c) + 1))), CompressionMode.Decompress))
+            rows = unzip.ReadToEnd()
+        End Using
+        Dim entries = New EventLog(TestLog).Entries.Cast(Of EventLogEntry).Where(Function(entry) entry.Source = source).ToList()
+        ' Newest first: severity (1 error, 2 information), source, time, message, id.
+        Assert.Contains(String.Format(",(((2,{0},{1},done ,3000),,(((1,{0},{2},bad%2C block ,1001),", source,
+                                      Settings.FormatTimeForEvvaLinServer(entries(1).TimeGenerated), Settings.FormatTimeForEvvaLinServer(entries(0).TimeGenerated)), rows)
     End Sub
 
     <Fact>
@@ -94,7 +92,6 @@ Public Class EventLogsTests
         Finally
             EventLogs("StopEventLogging")
             CType(GetType(AgentService).Assembly.GetType("QUALAVEX.modEventLogs").GetField("EventIDs").GetValue(Nothing), Hashtable).Clear()
-            Cleanup()
         End Try
     End Sub
 
@@ -110,7 +107,7 @@ Public Class EventLogsTests
         Assert.True(EventLogs("CheckIfEventLogMatchesMonitor", any, 16, "Security", "Audit", ""))
     End Sub
 
-    Private Sub Cleanup()
+    Public Sub Dispose() Implements IDisposable.Dispose
         server.Kill()
         Registry.LocalMachine.DeleteSubKeyTree("SOFTWARE\" & Settings.MainRegkey, False)
     End Sub
