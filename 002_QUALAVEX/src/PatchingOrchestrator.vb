@@ -22,7 +22,7 @@ Friend Module PatchingOrchestrator
         PatchingSystem.PatchStats = Current
         Dim Current2 As New PatchingStats()
         Current2.WSUSEnabled = Convert.ToInt32(IsRebootSuppressed())
-        Current2.WUAVersion = VersionProvider.GetWindowsUpdateVersion()
+        Current2.WUAVersion = modWindowsUpdate.GetWindowsUpdateAgentVersion()
 
         ' Only fields whose fresh value differs from the stored one are sent. Nothing is sent when
         ' all of them match.
@@ -43,7 +43,7 @@ Friend Module PatchingOrchestrator
 
     Public Function PromptForReboot() As Boolean
         Dim rebootMessage As String = ""
-        Dim Tray As ConsoleEntry = Diagnostics2.FindTrayConnection(rebootMessage, True)
+        Dim Tray As clsConsoles = Main.FindRootConsole(rebootMessage, True)
         If Tray Is Nothing Then
             AgentMaintenance.AppendRotatingLog(StringTable.GetString(68093))
             ' With no tray connected, a background thread keeps looking for one until the reboot
@@ -51,7 +51,7 @@ Friend Module PatchingOrchestrator
             Dim countdownThread As New Thread(Sub() RebootCountdownWorker()) With {.IsBackground = True}
             countdownThread.Start()
         Else
-            ShowRebootPrompt(CType(Tray.RemoteTray, IRemoteTray), PatchingSystem.SoftwarePolicy.RebootDeadline)
+            ShowRebootPrompt(CType(Tray.Tray, IRemoteTray), PatchingSystem.SoftwarePolicy.RebootDeadline)
         End If
     End Function
 
@@ -91,10 +91,12 @@ Friend Module PatchingOrchestrator
             For Each patch As SoftwareDefinition In PatchingSystem.PendingRemoveThirdPartyPatches
                 Dim properties As New Dictionary(Of String, String)()
                 Dim installedSoftware As IInstalledSoftware = PatchUtilities.FindSoftwareThatMatchesSearch(patchingHost.GetInstalledSoftware(), patch.InstallSearchCheck, patchingHost)
+                ' Software no longer installed has nothing to remove.
+                If installedSoftware Is Nothing Then Continue For
                 properties.Add(StringTable.GetString(68219), installedSoftware.InstallLocation)
                 If PatchUtilities.RunSoftwareDefinitionBasics(patch.RemovalBasics, patchingHost, ultimateHost, transcript, properties, Nothing) Then
                     softwareDefinitionKey = patch.EvvaLinProductKey
-                    PatchResultRecorder.RecordRemoval(softwareDefinitionKey.ToString())
+                    modHotfix.RecordUninstalledPatch(softwareDefinitionKey.ToString())
                     AgentMaintenance.AppendRotatingLog(String.Format(StringTable.GetString(68199), patch.DefinitionName))
                 Else
                     AgentMaintenance.AppendRotatingLog(String.Format(StringTable.GetString(68155), patch.DefinitionName, transcript.ToString()))
@@ -110,9 +112,9 @@ Friend Module PatchingOrchestrator
                 Else
                     basics = patch.InstallBasics
                 End If
-                If PatchUtilities.RunSoftwareDefinitionBasics(basics, patchingHost, ultimateHost, transcript, PatchResultRecorder.InstallProperties, patch.InstallSearchCheck) Then
+                If PatchUtilities.RunSoftwareDefinitionBasics(basics, patchingHost, ultimateHost, transcript, modHotfix.ScriptVarList, patch.InstallSearchCheck) Then
                     softwareDefinitionKey = patch.EvvaLinProductKey
-                    PatchResultRecorder.RecordInstall(softwareDefinitionKey.ToString(), True, False)
+                    modHotfix.RecordSuccessPatch(softwareDefinitionKey.ToString(), True, False)
                     AgentMaintenance.AppendRotatingLog(String.Format(StringTable.GetString(68296), patch.DefinitionName))
                 Else
                     AgentMaintenance.AppendRotatingLog(String.Format(StringTable.GetString(68332), patch.DefinitionName, transcript.ToString()))
@@ -122,9 +124,9 @@ Friend Module PatchingOrchestrator
             SetJobsRunning(False)
 
             Dim trayMessage As String = ""
-            Dim Tray As ConsoleEntry = Diagnostics2.FindTrayConnection(trayMessage, True)
+            Dim Tray As clsConsoles = Main.FindRootConsole(trayMessage, True)
             If Tray IsNot Nothing Then
-                ShowUpdateNotice(CType(Tray.RemoteTray, IRemoteTray))
+                ShowUpdateNotice(CType(Tray.Tray, IRemoteTray))
             Else
                 AgentMaintenance.AppendRotatingLog(StringTable.GetString(68285))
                 Dim notifyThread As New Thread(Sub() TrayNotifyWorker()) With {.IsBackground = True}
@@ -156,7 +158,7 @@ Friend Module PatchingOrchestrator
             ' With option bit 4 set, uptime must be strictly above the policy's Uptime hours. 24
             ' hours of uptime against Uptime 24 is not enough.
             Dim promptUserToRunOutsideOfWindow As Boolean = modEnums.CheckBit(4, PatchingSystem.SoftwarePolicy.Options)
-            Dim currentUptimeHours As Long = SystemClock.GetUptimeHours()
+            Dim currentUptimeHours As Long = InventorySupport.Uptime() \ 3600
             Dim uptimeMet As Boolean = currentUptimeHours > PatchingSystem.SoftwarePolicy.Uptime
             If promptUserToRunOutsideOfWindow AndAlso Not uptimeMet Then
                 AgentMaintenance.AppendRotatingLog(String.Format(StringTable.GetString(68411), currentUptimeHours, PatchingSystem.SoftwarePolicy.Uptime))
@@ -288,6 +290,7 @@ Friend Module PatchingOrchestrator
             ' the software policy alone.
             modRepositories.PatchingRepo.UpdateInstallWindowStartTime(PatchingSystem.SoftwarePolicy.NextWindowStartTime, False, 1)
             ScheduleNextInstallWindow(Now, False, True, False, False)
+            Return True
         Catch ex As Exception
             AgentMaintenance.AppendRotatingLog(StringTable.GetString(69303) & ex.Message)
         End Try
@@ -334,12 +337,12 @@ Friend Module PatchingOrchestrator
         Dim startTime As Date = Now
         While Now - startTime < deadline
             Dim trayMessage As String = ""
-            Dim Tray As ConsoleEntry = Diagnostics2.FindTrayConnection(trayMessage, True)
+            Dim Tray As clsConsoles = Main.FindRootConsole(trayMessage, True)
             If Tray IsNot Nothing Then
                 ' This is whole hours left. With a 4-hour deadline and 1 h 30 min elapsed, the
-                ' result is 4 − 1 = 3.
-                Dim remainingHours As Integer = deadline.Hours - (Now - startTime).Hours
-                ShowRebootPrompt(CType(Tray.RemoteTray, IRemoteTray), remainingHours)
+                ' result is 4 − 1 = 3; with 48 hours and 25 elapsed, 23.
+                Dim remainingHours As Integer = CInt(deadline.TotalHours) - CInt(Math.Floor((Now - startTime).TotalHours))
+                ShowRebootPrompt(CType(Tray.Tray, IRemoteTray), remainingHours)
                 Return
             End If
             ' Polls every 10 seconds. If no tray appears before the deadline, the patches run
@@ -354,14 +357,14 @@ Friend Module PatchingOrchestrator
         Dim timeout As New TimeSpan(2, 0, 0)
         Dim startTime As Date = Now
         Dim trayMessage As String = ""
-        Dim Tray As ConsoleEntry = Diagnostics2.FindTrayConnection(trayMessage, True)
+        Dim Tray As clsConsoles = Main.FindRootConsole(trayMessage, True)
         While Tray Is Nothing AndAlso Now - startTime < timeout
             Thread.Sleep(10000)
             trayMessage = ""
-            Tray = Diagnostics2.FindTrayConnection(trayMessage, True)
+            Tray = Main.FindRootConsole(trayMessage, True)
         End While
         If Tray IsNot Nothing Then
-            ShowUpdateNotice(CType(Tray.RemoteTray, IRemoteTray))
+            ShowUpdateNotice(CType(Tray.Tray, IRemoteTray))
         End If
     End Sub
 
@@ -377,10 +380,10 @@ Friend Module PatchingOrchestrator
                 End If
 
                 Select Case CurrentPolicy.Day
-                    Case modEnums.DayOptions.NoWindow
+                    Case modEnums.DayOptions.None
                         ' MinValue marks "no window". It is still saved below.
                         CurrentPolicy.NextWindowStartTime = Date.MinValue
-                    Case modEnums.DayOptions.CustomDays
+                    Case modEnums.DayOptions.Custom
                         If CurrentPolicy.CustomAction = 0 Then
                             ComputeMonthlyWindow(CurrentPolicy, CurrentDate, FromWindowDialog)
                         ElseIf CurrentPolicy.CustomAction = 1 Then
@@ -783,7 +786,7 @@ Friend Module PatchingOrchestrator
         ' started, or Policy is Nothing, the enum's zero value is returned.
         If Date.Compare(Policy.NextWindowStartTime, New Date(2000, 1, 1)) > 0 AndAlso Now >= Policy.NextWindowStartTime Then
             If Now >= Policy.NextWindowEndTime Then
-                Return modEnums.ScheduleWindowResult.OutWindow
+                Return modEnums.ScheduleWindowResult.AfterWindow
             End If
             Return modEnums.ScheduleWindowResult.InWindow
         End If
@@ -799,12 +802,12 @@ Friend Module PatchingOrchestrator
         End If
 
         Select Case Policy.Day
-            Case modEnums.DayOptions.NoWindow
+            Case modEnums.DayOptions.None
                 If Not Policy.IsThirdParty Then
                     ConstructedString = String.Format(StringTable.GetString(66131), ConstructedString)
                     Return ConstructedString
                 End If
-            Case modEnums.DayOptions.CustomDays
+            Case modEnums.DayOptions.Custom
                 ' 127, 65 and 62 are the WeekdayFlags sums for every day, for Sunday plus
                 ' Saturday, and for Monday through Friday. Any other set lists each day
                 ' separately.
@@ -950,10 +953,10 @@ Friend Module PatchingOrchestrator
                 Dim BuildString As New List(Of String)
 
                 Select Case Policy.Day
-                    Case modEnums.DayOptions.NoWindow
+                    Case modEnums.DayOptions.None
                         ConstructedString = StringTable.GetString(67027)
                         Return ConstructedString
-                    Case modEnums.DayOptions.CustomDays
+                    Case modEnums.DayOptions.Custom
                         If Policy.CustomDays = 127 Then
                             BuildString.Add(StringTable.GetString(66105))
                         ElseIf Policy.CustomDays = 65 Then
@@ -1089,10 +1092,10 @@ Friend Module PatchingOrchestrator
     Public Function RunAndLogScript(ByVal PatchJobGUID As Guid, ByVal Script As String) As Boolean
         Dim ServerCommand As Integer = AgentCommands.RunScriptOnMe(Script, String.Empty, 15)
         Dim Completed As Boolean = WaitForScriptCompletion(ServerCommand)
-        If Not Completed Then LogScriptFailure(PatchJob.PatchJobScriptType.PreInstallation, Script)
+        If Not Completed Then LogScriptFailure(PatchJob.PatchJobScriptType.PrePatch, Script)
         ' The result is sent whether or not the script completed, and it is always tagged
         ' PreInstallation.
-        SendScriptResult(PatchJobGUID, PatchJob.PatchJobScriptType.PreInstallation, ServerCommand)
+        SendScriptResult(PatchJobGUID, PatchJob.PatchJobScriptType.PrePatch, ServerCommand)
         Return Completed
     End Function
 
@@ -1110,7 +1113,7 @@ Friend Module PatchingOrchestrator
             Dim ServerCommand As Integer = AgentCommands.RunScriptOnMe(BeforeScript, String.Empty, 15)
 
             If Not WaitForScriptCompletion(ServerCommand) Then
-                LogScriptFailure(PatchJob.PatchJobScriptType.BeforeReboot, BeforeScript)
+                LogScriptFailure(PatchJob.PatchJobScriptType.PreReboot, BeforeScript)
                 ReportScriptExitCode(ServerCommand, BeforeScript)
                 If modEnums.CheckBit(4, PatchingSystem.RebootPolicy.Options) Then
                     ConstructedString = LogMessage(StringTable.GetString(67522))
@@ -1118,17 +1121,17 @@ Friend Module PatchingOrchestrator
                     If Not String.IsNullOrEmpty(AfterScript) Then
                         Dim afterScriptServerCommand As Integer = AgentCommands.RunScriptOnMe(AfterScript, String.Empty, 15)
                         If Not WaitForScriptCompletion(afterScriptServerCommand) Then
-                            LogScriptFailure(PatchJob.PatchJobScriptType.AfterPatching, AfterScript)
+                            LogScriptFailure(PatchJob.PatchJobScriptType.PostReboot, AfterScript)
                             ReportScriptExitCode(afterScriptServerCommand, AfterScript)
                         End If
-                        SendScriptResult(PatchJobGUID, PatchJob.PatchJobScriptType.AfterPatching, afterScriptServerCommand)
+                        SendScriptResult(PatchJobGUID, PatchJob.PatchJobScriptType.PostReboot, afterScriptServerCommand)
                     End If
 
                     Return ConstructedString
                 End If
             End If
 
-            SendScriptResult(PatchJobGUID, PatchJob.PatchJobScriptType.BeforeReboot, ServerCommand)
+            SendScriptResult(PatchJobGUID, PatchJob.PatchJobScriptType.PreReboot, ServerCommand)
         End If
 
         Return ConstructedString
@@ -1156,7 +1159,7 @@ Friend Module PatchingOrchestrator
         Dim ServerCommand As Integer = AgentCommands.RunScriptOnMe(Script, String.Empty, 5)
 
         If Not WaitForScriptCompletion(ServerCommand) Then
-            LogScriptFailure(PatchJob.PatchJobScriptType.AfterPatching, Script)
+            LogScriptFailure(PatchJob.PatchJobScriptType.PostReboot, Script)
         End If
 
         For Each reboot As PatchJobReboot In modRepositories.PatchingRepo.GetAllPatchJobReboots()
@@ -1164,7 +1167,7 @@ Friend Module PatchingOrchestrator
                 If reboot.PostRebootScript <> Script Then
                     AgentMaintenance.AppendRotatingLog(String.Format(StringTable.GetString(79939), reboot.PatchJobGUID, reboot.PostRebootScript, Script))
                 End If
-                SendScriptResult(reboot.PatchJobGUID, PatchJob.PatchJobScriptType.AfterPatching, ServerCommand)
+                SendScriptResult(reboot.PatchJobGUID, PatchJob.PatchJobScriptType.PostReboot, ServerCommand)
             End If
         Next
     End Function
@@ -1184,7 +1187,7 @@ Friend Module PatchingOrchestrator
             Dim currentKeyPath As String = String.Format(StringTable.GetString(80208), RegistryHelpers.DisplayTitle)
             Dim valueType As Integer = 0
             Dim ownerShip As Boolean = False
-            If CommandRunner.ReadRegistryValue(currentKeyPath, valueType, ownerShip) <> StringTable.GetString(34978) Then
+            If RegRead(currentKeyPath, valueType) <> StringTable.GetString(34978) Then
                 Return False
             End If
 
@@ -1259,7 +1262,7 @@ Friend Module PatchingOrchestrator
         Dim keyPath As String = String.Format(StringTable.GetString(80412), RegistryHelpers.DisplayTitle)
         Dim valueType As Integer = 0
         Dim ownerShip As Boolean = False
-        If CommandRunner.ReadRegistryValue(keyPath, valueType, ownerShip) <> StringTable.GetString(34978) Then
+        If RegRead(keyPath, valueType) <> StringTable.GetString(34978) Then
             Return False
         End If
         Return True
@@ -1269,7 +1272,7 @@ Friend Module PatchingOrchestrator
         Dim keyPath As String = String.Format(StringTable.GetString(80434), RegistryHelpers.DisplayTitle)
         Dim valueType As Integer = 0
         Dim ownerShip As Boolean = False
-        If CommandRunner.ReadRegistryValue(keyPath, valueType, ownerShip) <> StringTable.GetString(34978) Then
+        If RegRead(keyPath, valueType) <> StringTable.GetString(34978) Then
             Return False
         End If
         Return True
@@ -1467,7 +1470,7 @@ Friend Module PatchingOrchestrator
                     result = StringTable.GetString(80847)
                 End If
             End Using
-            result = CommandBuilder.EscapeValue(result)
+            result = CommandBuilder.dgx(result)
         Catch ex As Exception
             result = StringTable.GetString(80847)
         End Try
@@ -1477,8 +1480,8 @@ Friend Module PatchingOrchestrator
     Public Function GetWindowsUpdateStatus() As String
         Dim result As String = String.Empty
         Try
-            If Diagnostics2.TrayInterface IsNot Nothing Then
-                For Each i As IInventory In Diagnostics2.TrayInterface.Inventory
+            If Main.ObjPlugin IsNot Nothing Then
+                For Each i As IInventory In Main.ObjPlugin.InventoryPlugin
                     ' The first inventory with a non-empty status wins. Any error gives an empty
                     ' string.
                     If Not String.IsNullOrEmpty(i.WindowsUpdate()) Then
@@ -1492,7 +1495,7 @@ Friend Module PatchingOrchestrator
     End Function
 
     Public Sub QueueRebootCommand(ByVal PatchJobGUID As Guid)
-        AgentServiceRegistry.CommandService.QueueCommand(AgentServiceRegistry.CommandFactory.CreateInternalCommand(68, String.Format(StringTable.GetString(80883), Convert.ToInt32(5), PatchJobGUID)))
+        ThreadPool.QueueUserWorkItem(Sub(state) AgentCommands.Handlers(68)(String.Format(StringTable.GetString(80883), Convert.ToInt32(5), PatchJobGUID)))
     End Sub
 
     Public Function ParseLastBootTimestamp() As Date
@@ -1506,7 +1509,7 @@ Friend Module PatchingOrchestrator
         Dim ownerShip As Boolean = False
         ' The registry value is a list of comma-separated hex bytes, least significant first. Byte
         ' n is multiplied by 2^(8n), so "10,27" gives 0x10 + 0x27 × 256 = 10000.
-        Dim fileValues() As String = CommandRunner.ReadRegistryValue(keyPath, valueType, ownerShip).Split(New Char() {","c})
+        Dim fileValues() As String = RegRead(keyPath, valueType).Split(New Char() {","c})
         Dim shift As Integer = 0
         Dim total As Long = Integer.Parse(fileValues(0), NumberStyles.HexNumber)
         valueType = fileValues.Length - 1

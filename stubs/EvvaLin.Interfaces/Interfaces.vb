@@ -96,6 +96,7 @@ Namespace EvvaLin.Interfaces
         Sub Initialize(host As IRemoteAgentHost)
         Sub Decommission()
         Function WindowsUpdate() As String
+        Function HotFixInventroy() As NameValueCollection
     End Interface
 
     Public Interface IInvOverride
@@ -106,6 +107,7 @@ Namespace EvvaLin.Interfaces
         Function ServiceOverRide(data As NameValueCollection) As NameValueCollection
         Function EventsOverRide(data As NameValueCollection) As NameValueCollection
         Function PrinterOverRide(data As NameValueCollection) As NameValueCollection
+        Function HotFixOverRide(data As NameValueCollection) As NameValueCollection
         Sub Initialize(host As IRemoteAgentHost)
         Sub Decommission()
     End Interface

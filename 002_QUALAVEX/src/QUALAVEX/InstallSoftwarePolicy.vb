@@ -3,8 +3,8 @@ Imports System.Xml
 Namespace QUALAVEX
 ''' <summary>
 ''' Update-installation schedule for one managed computer. Day, StartTime, Duration, CustomAction,
-''' Dates, MonthlyOccurrence, LastDay, Occurrence, CustomDays, DaysAfter and ROOT_NODE are inherited
-''' from SchedulePolicyBase, but they are saved, read and compared here together with this class's
+''' Dates, MonthlyOccurrence, LastDay, Occurrence, CustomDays and DaysAfter are inherited from
+''' SchedulePolicyBase, but they are saved, read and compared here together with this class's
 ''' own fields.
 ''' </summary>
 Public Class InstallSoftwarePolicy
@@ -15,6 +15,7 @@ Public Class InstallSoftwarePolicy
     ''' These short codes are the XML element names. Saved schedules are read back by matching these
     ''' exact names, so renaming one makes that value unreadable in XML already stored.
     ''' </summary>
+    Public Const ROOT_NODE As String = "InstallSoftwarePolicy"
     Public Const UPDATE_MODE As String = "c1"
     Public Const POLICY_DAY As String = "c2"
     Public Const START_TIME As String = "c3"

@@ -37,6 +37,19 @@ Public Class PatchJobPatch
         ' DB value = 2
     End Enum
 
+    ''' <summary>
+    ''' ResultCode's numbers: 0 to 5 are the Windows Update Agent's OperationResultCode values, which
+    ''' the Microsoft patches report as they are; the others follow them.
+    ''' </summary>
+    Public Enum ResultCodeTypes
+        InProgress = 1
+        Success = 2
+        Fail = 4
+        SuccessRebootRequired = 6
+        NotApplicable = 7
+        NotUninstallable = 8
+    End Enum
+
     Public Sub New(pjGuid As Guid)
         Me.PatchJobGUID = pjGuid
     End Sub

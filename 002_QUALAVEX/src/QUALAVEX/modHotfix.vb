@@ -201,7 +201,7 @@ Friend Module modHotfix
                     If ultHost Is Nothing Then ultHost = New UltimateHost
                     If installedSoftwareList Is Nothing Then installedSoftwareList = localHost.GetInstalledSoftware
 
-                    Dim jobPatch As New PatchJobPatch(patchJobGuid, definitionId, PatchJobPatch.OperationTypes.Uninstall, 0, 0, 2)
+                    Dim jobPatch As New PatchJobPatch(patchJobGuid, definitionId, PatchJob.PatchJobOperationType.Uninstallation, 0, 0, 2)
 
                     If PatchUtilities.ValidateApplicableOperatingSystems(sd, localHost, logDetails) Then
                         Dim installedSoftware As IInstalledSoftware = PatchUtilities.FindSoftwareThatMatchesSearch(installedSoftwareList, sd.InstallSearchCheck, localHost)
@@ -291,7 +291,7 @@ Friend Module modHotfix
 
                             ' Sent only when the status could be read. The wusa.exe fallback sends
                             ' its own job patch.
-                            SendPatchJobPatch(New PatchJobPatch(patchJobGuid, updateInstaller.Updates.Item(i).Identity.UpdateID, PatchJobPatch.OperationTypes.Uninstall, updateResult.ResultCode, updateResult.HResult, PatchJobPatch.PatchTypes.Microsoft))
+                            SendPatchJobPatch(New PatchJobPatch(patchJobGuid, updateInstaller.Updates.Item(i).Identity.UpdateID, PatchJob.PatchJobOperationType.Uninstallation, updateResult.ResultCode, updateResult.HResult, PatchJobPatch.PatchType.Microsoft))
 
                             updateResult = Nothing
                         Catch ex As Exception
@@ -372,7 +372,7 @@ Friend Module modHotfix
                 ' Results are filtered again against the requested IDs before anything is
                 ' reported.
                 If uninstallList.Contains(update.Identity.UpdateID) Then
-                    Dim jobPatch As New PatchJobPatch(patchJobGuid, update.Identity.UpdateID, PatchJobPatch.OperationTypes.Uninstall, 0, 0, PatchJobPatch.PatchTypes.Microsoft)
+                    Dim jobPatch As New PatchJobPatch(patchJobGuid, update.Identity.UpdateID, PatchJob.PatchJobOperationType.Uninstallation, 0, 0, PatchJobPatch.PatchType.Microsoft)
 
                     If Not update.IsUninstallable Then
                         logDetails.AppendLine(update.Title & " cannot be uninstalled.")
@@ -519,10 +519,10 @@ Friend Module modHotfix
 
             Dim jobPatch As New PatchJobPatch(patchJobGuid) With {
                 .PatchId = update.Identity.UpdateID,
-                .Operation = PatchJobPatch.OperationTypes.Uninstall,
+                .Operation = PatchJob.PatchJobOperationType.Uninstallation,
                 .ResultCode = resultCode,
                 .HResult = ExitCode,
-                .Type = PatchJobPatch.PatchTypes.Microsoft
+                .Type = PatchJobPatch.PatchType.Microsoft
             }
             SendPatchJobPatch(jobPatch)
 
@@ -662,7 +662,7 @@ Friend Module modHotfix
 
                     If hasThirdPartyPatches Then
                         If PatchingSystem.SoftwarePolicy Is Nothing Then
-                            logDetails.AppendLine(LogPatchAndReturnMessage("Third Party Policy not found. Cannot Install Third Party Patches"))
+                            logDetails.AppendLine(PatchingOrchestrator.LogMessage("Third Party Policy not found. Cannot Install Third Party Patches"))
                             errorLevel = 1
                         Else
                             Dim localHost As PatchingHost = Nothing
@@ -684,14 +684,14 @@ Friend Module modHotfix
                                         ' The job running flag is raised once, on the first
                                         ' install attempt, whether third-party or Windows Update.
                                         If Not startedInstall Then
-                                            SetJobRunningFlag(True)
+                                            PatchingOrchestrator.SetJobsRunning(True)
                                         End If
                                         startedInstall = True
                                         Dim installedSoftware As IInstalledSoftware = PatchUtilities.FindSoftwareThatMatchesSearch(installedSoftwareList, sd.InstallSearchCheck, localHost)
                                         'Is the software installed already
                                         If installedSoftware IsNot Nothing AndAlso New SuperVersion(installedSoftware.Version) >= sd.SoftwareVersion Then
                                             RecordSuccessPatch(sd.EvvalinProductKey.ToString, True)
-                                            SendPatchJobPatch(New PatchJobPatch(patchJobGUID, sd.EvvalinProductKey.ToString, PatchJobPatch.OperationTypes.Install, PatchJobPatch.ResultCodeTypes.Success, 0, PatchJobPatch.PatchTypes.Manual))
+                                            SendPatchJobPatch(New PatchJobPatch(patchJobGUID, sd.EvvalinProductKey.ToString, PatchJob.PatchJobOperationType.Installation, PatchJobPatch.ResultCodeTypes.Success, 0, PatchJobPatch.PatchType.ThirdParty))
                                             Continue For
                                         End If
                                         thirdPartyUpdates = True
@@ -719,7 +719,7 @@ Friend Module modHotfix
                                         hadError = True
                                         resultCode = PatchJobPatch.ResultCodeTypes.Fail
                                     End If
-                                    SendPatchJobPatch(New PatchJobPatch(patchJobGUID, sd.EvvalinProductKey.ToString, PatchJobPatch.OperationTypes.Install, resultCode, 0, PatchJobPatch.PatchTypes.Manual))
+                                    SendPatchJobPatch(New PatchJobPatch(patchJobGUID, sd.EvvalinProductKey.ToString, PatchJob.PatchJobOperationType.Installation, resultCode, 0, PatchJobPatch.PatchType.ThirdParty))
                                 End If
                             Next
                         End If
@@ -808,8 +808,7 @@ Friend Module modHotfix
                                             Catch
                                             End Try
                                         Next
-                                        ' notDownloadable holds titles, not IDs.
-                                        notDownloadable.Add(u.Title)
+                                        notDownloadable.Add(u)
                                         updates.Add(u)
                                     End If
                                 Else
@@ -905,7 +904,7 @@ Friend Module modHotfix
                                                 RecordErroredPatch(u.Identity.UpdateID, False)
                                             End If
                                             Dim uResult As WUApiLib.IUpdateDownloadResult = downloadResult.GetUpdateResult(index)
-                                            SendPatchJobPatch(New PatchJobPatch(patchJobGUID, u.Identity.UpdateID, PatchJobPatch.OperationTypes.Install, uResult.ResultCode, uResult.HResult, PatchJobPatch.PatchTypes.Microsoft))
+                                            SendPatchJobPatch(New PatchJobPatch(patchJobGUID, u.Identity.UpdateID, PatchJob.PatchJobOperationType.Installation, uResult.ResultCode, uResult.HResult, PatchJobPatch.PatchType.Microsoft))
                                         End If
                                         index = index + 1
                                     Next
@@ -916,7 +915,7 @@ Friend Module modHotfix
                                             UnlockUpdateCache(du.Identity.UpdateID)
                                         Next
                                         Dim uResult As WUApiLib.IUpdateDownloadResult = downloadResult.GetUpdateResult(updateIndex)
-                                        SendPatchJobPatch(New PatchJobPatch(patchJobGUID, u.Identity.UpdateID, PatchJobPatch.OperationTypes.Install, uResult.ResultCode, uResult.HResult, PatchJobPatch.PatchTypes.Microsoft))
+                                        SendPatchJobPatch(New PatchJobPatch(patchJobGUID, u.Identity.UpdateID, PatchJob.PatchJobOperationType.Installation, uResult.ResultCode, uResult.HResult, PatchJobPatch.PatchType.Microsoft))
                                         updateIndex = updateIndex + 1
                                     Next
                                     LogError.LogEvent("Install Hotfixes - Windows Update Downloader Failed: " & downloadResult.ResultCode, True, False)
@@ -950,7 +949,7 @@ Friend Module modHotfix
 
                             If Not startedInstall Then
                                 startedInstall = True
-                                SetJobRunningFlag(True)
+                                PatchingOrchestrator.SetJobsRunning(True)
                             End If
                             Dim instal As WUApiLib.UpdateInstaller
                             instal = oSession.CreateUpdateInstaller()
@@ -1035,7 +1034,7 @@ Friend Module modHotfix
                                                 RecordSavedPatch(instal.Updates.Item(i).Identity.UpdateID, True)
                                             End If
 
-                                            SendPatchJobPatch(New PatchJobPatch(patchJobGUID, instal.Updates.Item(i).Identity.UpdateID, PatchJobPatch.OperationTypes.Install, uRes.ResultCode, uRes.HResult, PatchJobPatch.PatchTypes.Microsoft))
+                                            SendPatchJobPatch(New PatchJobPatch(patchJobGUID, instal.Updates.Item(i).Identity.UpdateID, PatchJob.PatchJobOperationType.Installation, uRes.ResultCode, uRes.HResult, PatchJobPatch.PatchType.Microsoft))
 
                                             uRes = Nothing
                                         Catch ex As Exception
@@ -1075,12 +1074,12 @@ Friend Module modHotfix
                             End If
                         Else
 
-                            ' Reached when no update was cached or downloaded. Every queued title
+                            ' Reached when no update was cached or downloaded. Every queued update
                             ' is logged and marked Errored for retry.
-                            For Each npatch As String In notDownloadable
-                                logDetails.AppendLine(npatch & " could not be downloaded, but will be reattempted.")
-                                RecordErroredPatch(npatch, False)
-                                LogCommandAgentEvent(String.Format("Install Hotfixes - {0} could not be downloaded, but will be reattempted.", npatch))
+                            For Each npatch As WUApiLib.IUpdate2 In notDownloadable
+                                logDetails.AppendLine(npatch.Title & " could not be downloaded, but will be reattempted.")
+                                RecordErroredPatch(npatch.Identity.UpdateID, False)
+                                LogCommandAgentEvent(String.Format("Install Hotfixes - {0} could not be downloaded, but will be reattempted.", npatch.Title))
                             Next
                         End If
 
@@ -1101,7 +1100,7 @@ Friend Module modHotfix
                                         patchJobPercompleteStatus = PatchJobPatch.ResultCodeTypes.Success
                                     End If
                                 End If
-                                SendPatchJobPatch(New PatchJobPatch(patchJobGUID, patch, PatchJobPatch.OperationTypes.Install, PatchJobPatch.ResultCodeTypes.Success, 0, patchJobPercompleteStatus))
+                                SendPatchJobPatch(New PatchJobPatch(patchJobGUID, patch, PatchJob.PatchJobOperationType.Installation, PatchJobPatch.ResultCodeTypes.Success, 0, patchJobPercompleteStatus))
                             Next
                         End If
 
@@ -1133,7 +1132,7 @@ Friend Module modHotfix
         Finally
             ' Runs on every exit path, including Exit Try and the error return.
             If PatchingSystem.PatchStats.DaytimePatching = 1 Then
-                SetDaytimePatchingFlag(False)
+                PatchingOrchestrator.SetDaytimePatching(False)
             End If
             CleanFolders()
             errorLevel = Convert.ToInt32(hadError)
@@ -1160,7 +1159,7 @@ Friend Module modHotfix
             If System.IO.File.Exists(ExpandEnvironment(BasePath & "\enableuserpatching")) OrElse Main.ManagedDictionaryTemplateProperties.SafeCheckKey("lt_enableuserpatching") Then
                 LogError.LogEvent("UserPatching1 " & userPatches, False, False)
                 Dim rSID As String = "0"
-                Dim rootConsole As clsConsoles = FindRootConsole(rSID, True)
+                Dim rootConsole As clsConsoles = Main.FindRootConsole(rSID, True)
                 ' Without a tray console, every patch fails at once with no retry.
                 If rootConsole IsNot Nothing Then
                     For Each UP As String In UpList
@@ -1233,7 +1232,7 @@ Friend Module modHotfix
                 Else
                     For Each action As String In regs.GetValueNames
                         If Not String.IsNullOrEmpty(action.Trim) Then
-                            If Not StartupScanner.IsGuid(action) Then
+                            If Not Guid.TryParse(action, New Guid()) Then
                                 regs.DeleteValue(action)
                             Else
                                 errorPatches.Add(action)
@@ -1663,7 +1662,7 @@ Friend Module modHotfix
                             If localHost.GetOperatingSystemBitSize <> 32 OrElse (sd.ApplicableOperatingSystemBits And 1) <> 0 Then
                                 remTemplates.Add(sd.EvvalinProductKey.ToString)
                                 'Verify the software is installed
-                                Dim installedSoftware As IInstalledSoftware = PatchingModule.FindSoftwareThatMatchesSearchRegardlessOfVersion(installedSoftwareList, sd, localHost)
+                                Dim installedSoftware As IInstalledSoftware = PatchingOrchestrator.FindMatchingInstalledSoftware(installedSoftwareList, sd, localHost)
                                 If installedSoftware IsNot Nothing Then
                                     Dim cv As New SuperVersion(installedSoftware.Version)
                                     dataOut.Append(String.Format("({0},{1},{2}),", lid, CheckString(sd.EvvalinProductKey.ToString, ""), CheckString(cv.ToStandardizedString, "")))
@@ -1888,6 +1887,28 @@ Friend Module modHotfix
         End If
         Dim retVal As Integer
         Return RegWrite(String.Format("{0}:{1}:{2}", setting.FullRegistryPath, setting.ValueName, setting.DataToSet), retVal) = "OK"
+    End Function
+
+    ''' <summary>
+    ''' Creates the key of a "HIVE\key" path (HKLM, HKCU, HKU) when it is missing; False when that
+    ''' fails.
+    ''' </summary>
+    Public Function TryCreatingRegistryKey(ByVal fullRegistryPath As String) As Boolean
+        Try
+            Dim split As Integer = fullRegistryPath.IndexOf("\"c)
+            Dim root As RegistryKey = Nothing
+            Select Case fullRegistryPath.Substring(0, split).ToUpperInvariant()
+                Case "HKLM", "HKEY_LOCAL_MACHINE" : root = Registry.LocalMachine
+                Case "HKCU", "HKEY_CURRENT_USER" : root = Registry.CurrentUser
+                Case "HKU", "HKEY_USERS" : root = Registry.Users
+            End Select
+            Using key As RegistryKey = root.CreateSubKey(fullRegistryPath.Substring(split + 1))
+                Return key IsNot Nothing
+            End Using
+        Catch ex As Exception
+            traceSvc.WriteTraceException(ex, "Error creating registry key in modHotfix - TryCreatingRegistryKey")
+            Return False
+        End Try
     End Function
 
 #End Region

@@ -34,6 +34,13 @@ Module modWindowsUpdate
     ''' </summary>
     Private ServiceStateWaitTime As New TimeSpan(0, 0, 30)
 
+    ''' <summary>
+    ''' The kinds of Windows that shlwapi's IsOS tells apart.
+    ''' </summary>
+    Private Enum OSTYPE As UInteger
+        WIN_ALL_VER_SERVER = 29
+    End Enum
+
 #End Region
     ''' <summary>
     ''' Applies one policy action chosen by FunctionID: 1 restore defaults, 2 WSUS server or
@@ -798,7 +805,7 @@ Module modWindowsUpdate
                     'Remove it from the database since we just applied it.
                     PatchingRepo.DeleteRegistrySetting(l)
                 Else
-                    LogAgentEvent(AgentEventLog.PatchingCategory, EventLogEntryType.Error, $"Unable to set registry setting back after Feature Update. Update Config should set these values back. Manual update may be required. FullRegistryPath:'{l.FullRegistryPath}', ValueName: '{l.ValueName}', DataToSet:'{l.DataToSet}'")
+                    LogAgentEvent(AgentConstants.LogSection.Commands, EventLogEntryType.Error, $"Unable to set registry setting back after Feature Update. Update Config should set these values back. Manual update may be required. FullRegistryPath:'{l.FullRegistryPath}', ValueName: '{l.ValueName}', DataToSet:'{l.DataToSet}'")
                     TryApplyingFeatureUpdateRegistrySettings = False
                 End If
             Next
@@ -809,7 +816,7 @@ Module modWindowsUpdate
                 StartWindowsUpdateService()
             End If
         Catch ex As Exception
-            LogAgentEvent(AgentEventLog.PatchingCategory, EventLogEntryType.Error, $"Setting Post-Feature Update Registry Settings {ex.Message}")
+            LogAgentEvent(AgentConstants.LogSection.Commands, EventLogEntryType.Error, $"Setting Post-Feature Update Registry Settings {ex.Message}")
             Return False
         End Try
     End Function
@@ -945,4 +952,22 @@ Module modWindowsUpdate
     End Sub
 
 End Module
+
+''' <summary>
+''' Checks that the Windows Update Agent is at least the version the patching code needs for full
+''' functionality.
+''' </summary>
+Public Class MinimumWUAInstaller
+    Public Shared ReadOnly MinimumVersion As New Version("7.2.6001.788")
+
+    ''' <summary>
+    ''' The agent's version when it is the minimum or newer; text starting "Error" when it is older
+    ''' or missing, as the agent has no installer of its own to run.
+    ''' </summary>
+    Public Function InstallMinimumWUA() As String
+        Dim installed As Version = GetWindowsUpdateAgentVersion()
+        If installed >= MinimumVersion Then Return String.Format("Windows Update Agent {0} is installed.", installed)
+        Return String.Format("Error: Windows Update Agent {0} is older than {1}.", installed, MinimumVersion)
+    End Function
+End Class
 End Namespace
