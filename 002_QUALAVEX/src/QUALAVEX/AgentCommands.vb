@@ -71,7 +71,25 @@ Namespace QUALAVEX
             {modEnums.RemoteCommandIDs.SNMPString, AddressOf SnmpQueries.StringCommand},
             {modEnums.RemoteCommandIDs.SNMPWalk, AddressOf SnmpQueries.WalkCommand},
             {modEnums.RemoteCommandIDs.NetGetSNMPOID, Function(parameters) WithErrorLevel(AddressOf SnmpQueries.GetCommand, parameters)},
-            {modEnums.RemoteCommandIDs.NetSetSNMPOID, Function(parameters) WithErrorLevel(AddressOf SnmpQueries.SetCommand, parameters)}}
+            {modEnums.RemoteCommandIDs.NetSetSNMPOID, Function(parameters) WithErrorLevel(AddressOf SnmpQueries.SetCommand, parameters)},
+            {modEnums.RemoteCommandIDs.ScanForHotFixes, Function(parameters) Succeeded(modHotfix.SendHotFixes3())},
+            {modEnums.RemoteCommandIDs.InstallHotFix, Function(parameters) WithErrorLevel(
+                Function(text As String, ByRef errorLevel As Integer)
+                    Dim p() As String = text.Split("|"c)
+                    Return modHotfix.InstallHotFixes(New ArrayList(p(0).Split(","c)), False, errorLevel, If(p.Length > 1, New Guid(p(1)), Guid.Empty))
+                End Function, parameters)},
+            {modEnums.RemoteCommandIDs.WindowsUpdate, Function(parameters) WithErrorLevel(
+                Function(text As String, ByRef errorLevel As Integer)
+                    Dim p() As String = text.Split(New Char() {"|"c}, 2)
+                    Return modWindowsUpdate.SetWindowsUpdate(CInt(p(0)), If(p.Length > 1, p(1), ""), errorLevel)
+                End Function, parameters)},
+            {modEnums.QualaVexCommandIDs.SendPatchReboot, ShutdownCommand(modEnums.RestartOptions.PatchReboot)},
+            {modEnums.QualaVexCommandIDs.RunAppCareUpdate, Function(parameters)
+                                                               PatchingOrchestrator.RunPendingThirdPartyPatches()
+                                                               Return ""
+                                                           End Function},
+            {modEnums.QualaVexCommandIDs.StartAppCareDaytimePatching, Function(parameters) Succeeded(PatchingOrchestrator.TryRunPatchingCycle())},
+            {modEnums.RemoteCommandIDs.ClearDaytimePatching, Function(parameters) Succeeded(PatchingOrchestrator.SetDaytimePatching(False))}}
 
         ''' <summary>
         ''' Defrag: "drive|server drive id", the figures of one drive under the id SendDisks stored.

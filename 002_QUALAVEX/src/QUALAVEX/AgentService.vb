@@ -38,6 +38,7 @@ Namespace QUALAVEX
             MonitorRunner.StartMonitors()
             modSensor.InitSensors()
             MetricsHost.Start()
+            PatchingSystem.StartPatchWindows()
             LogEvent(LTServiceName & " started", False, False)
         End Sub
 
@@ -46,6 +47,7 @@ Namespace QUALAVEX
             StopCommunicationLibrary(LTServiceName & " stopping")
             modEventLogs.StopEventLogging()
             MetricsHost.Stop()
+            PatchingSystem.StopPatchWindows()
             AgentCommands.StopCheckIns()
             clsRemoteService.StopTrayChannel()
             Main.ObjPlugin.UnloadPlugins()

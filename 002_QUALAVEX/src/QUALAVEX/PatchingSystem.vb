@@ -28,6 +28,38 @@ Public Module PatchingSystem
         SlowRing = 2
     End Enum
 
+    Private windowTimer As Threading.Timer
+    Private lastSoftwareWindow As Date
+
+    ''' <summary>
+    ''' Starts patching with the service: loads the software definitions, syncs the stats and works
+    ''' out the next window of each stored policy; then every minute runs the third-party patching
+    ''' cycle once in each window of the software policy.
+    ''' </summary>
+    Public Sub StartPatchWindows()
+        LoadSoftwareDefinitions(IO.Path.Combine(SystemTasks.ExpandEvvaLinPath(Settings.BasePath), DEFINITIONS_FOLDER))
+        Try
+            PatchingOrchestrator.SyncPatchingStats()
+        Catch ex As Exception
+            LogPatch("Patching stats not synchronized: " & ex.Message)
+        End Try
+        PatchingOrchestrator.ScheduleNextInstallWindow(Now, True, True, True)
+        windowTimer = New Threading.Timer(Sub(state) CheckSoftwareWindow(), Nothing, 60000, 60000)
+    End Sub
+
+    Public Sub StopPatchWindows()
+        If windowTimer IsNot Nothing Then windowTimer.Dispose()
+        windowTimer = Nothing
+    End Sub
+
+    Private Sub CheckSoftwareWindow()
+        If SoftwarePolicy Is Nothing OrElse SoftwarePolicy.NextWindowStartTime = lastSoftwareWindow Then Return
+        If PatchingOrchestrator.GetScheduleWindowResult(SoftwarePolicy) = modEnums.ScheduleWindowResult.InWindow Then
+            lastSoftwareWindow = SoftwarePolicy.NextWindowStartTime
+            PatchingOrchestrator.TryRunPatchingCycle()
+        End If
+    End Sub
+
     ''' <summary>
     ''' The operating system's name and version.
     ''' </summary>

@@ -4,8 +4,9 @@ Imports MiriTix.Utilities
 Namespace SelmeTo
 ''' <summary>
 ''' What the service calls in the user's session. MessageFromService sets the default printer
-''' (-103); the tray holds no routine for the other codes the service sends (-8, -45, -102, -106,
-''' -107) and answers "", which their callers take as nothing done. GetUserPrinters answers "" for
+''' (-103) and installs the Windows updates whose ids it is given, comma-separated, as the user
+''' (-45); the tray holds no routine for the other codes the service sends (-8, -102, -106, -107)
+''' and answers "", which their callers take as nothing done. GetUserPrinters answers "" for
 ''' the same reason, which the printer scan takes as no user printers.
 ''' </summary>
 Public Class clsRemoteTray
@@ -27,6 +28,9 @@ Public Class clsRemoteTray
         Select Case command
             Case -103
                 Return CStr(LibWrap.SetDefaultPrinter(CStr(parameter)))
+            Case -45
+                Dim reboot As Boolean
+                Return modHotFix.InstallHotFixes(New Collections.ArrayList(CStr(parameter).Split(","c)), reboot)
             Case Else
                 Return ""
         End Select
