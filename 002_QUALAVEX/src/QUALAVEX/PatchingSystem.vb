@@ -41,7 +41,7 @@ Public Module PatchingSystem
         Try
             PatchingOrchestrator.SyncPatchingStats()
         Catch ex As Exception
-            LogPatch("Patching stats not synchronized: " & ex.Message)
+            LogEvent("Patching stats not synchronized: " & ex.Message, False, False)
         End Try
         PatchingOrchestrator.ScheduleNextInstallWindow(Now, True, True, True)
         windowTimer = New Threading.Timer(Sub(state) CheckSoftwareWindow(), Nothing, 60000, 60000)
@@ -89,10 +89,10 @@ Public Module PatchingSystem
                     If definition.VerifyLegitimateDefinition() Then
                         loaded.Add(definition)
                     Else
-                        LogPatch(String.Format("Software definition {0} refused: its catalog signature does not verify", file))
+                        LogEvent(String.Format("Software definition {0} refused: its catalog signature does not verify", file), False, False)
                     End If
                 Catch ex As Exception
-                    LogPatch(String.Format("Software definition {0} refused: {1}", file, ex.Message))
+                    LogEvent(String.Format("Software definition {0} refused: {1}", file, ex.Message), False, False)
                 End Try
             Next
         End If
