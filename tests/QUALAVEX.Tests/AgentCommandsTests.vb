@@ -4,8 +4,10 @@ Imports System.Net.Sockets
 Imports QUALAVEX
 Imports Xunit
 
-' The server channel's commands share AgentCommands.Handlers and the settings tables, so they run
-' one at a time.
+' The agent's parts share AgentCommands.Handlers, the settings tables and the registry, so the
+' tests of this assembly run one at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 <Collection("Server channel")>
 Public Class AgentCommandsTests
 
