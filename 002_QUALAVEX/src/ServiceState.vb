@@ -1,7 +1,9 @@
 ''' <summary>
 ''' Each helper here takes the lock on the ServiceState2 collection it reads or changes, so callers
 ''' need not hold those locks themselves. Objects handed back are the live entries, and callers keep
-''' using them after the lock is released.
+''' using them after the lock is released. The syncs find a node's child elements by name
+''' (XmlNode.Item, GetElementsByTagName) rather than by XPath, which would read a name that is a
+''' number (as the hidden texts are here) as a number.
 ''' </summary>
 Module ServiceState
     Public Function FindDeviceById(ByVal deviceId As Integer) As QUALAVEX.clsMonitoredDevice
@@ -38,7 +40,7 @@ Module ServiceState
     ''' Returns the first non-paused ManagedThread in ThreadList order that accepts the filter, or
     ''' Nothing. Entries of other thread types are skipped.
     ''' </summary>
-    Public Function FindThreadMatching(ByVal filter As ManagedThread.ThreadFilter) As ManagedThread
+    Public Function FindFreeWorkerThread(ByVal filter As ManagedThread.PermissionFlags) As ManagedThread
         SyncLock ServiceState2.ThreadList
             For Each thd As QUALAVEX.clsThreadBase In ServiceState2.ThreadList
                 If TypeOf (thd) Is ManagedThread Then
@@ -53,7 +55,7 @@ Module ServiceState
             Return Nothing
         End SyncLock
     End Function
-    Public Function CountActiveThreads() As Integer
+    Public Function GetFreeWorkerThreadCount() As Integer
         SyncLock ServiceState2.ThreadList
             Dim count As Integer = 0
             For Each thd As QUALAVEX.clsThreadBase In ServiceState2.ThreadList
@@ -68,7 +70,7 @@ Module ServiceState
     ''' <summary>
     ''' Only paused workers are counted, and only those whose State equals the argument.
     ''' </summary>
-    Public Function CountThreadsWithState(ByVal state As ManagedThread.ThreadState) As Integer
+    Public Function GetBusyWorkerThreadCount(ByVal state As ManagedThread.WorkerTask) As Integer
         SyncLock ServiceState2.ThreadList
             Dim tdp As ManagedThread
             Dim count As Integer = 0
@@ -85,7 +87,7 @@ Module ServiceState
             Return count
         End SyncLock
     End Function
-    Public Function HasPausedWorker() As Boolean
+    Public Function AnyWorkerThreadsActive() As Boolean
         SyncLock ServiceState2.ThreadList
             For Each thd As QUALAVEX.clsThreadBase In ServiceState2.ThreadList
                 If TypeOf (thd) Is ManagedThread Then
@@ -98,7 +100,7 @@ Module ServiceState
     ''' <summary>
     ''' Counts every ManagedThread, paused or not, and ignores other thread types.
     ''' </summary>
-    Public Function CountWorkers() As Integer
+    Public Function GetTotalWorkerCount() As Integer
         SyncLock ServiceState2.ThreadList
             Dim count As Integer = 0
             For Each thd As QUALAVEX.clsThreadBase In ServiceState2.ThreadList
@@ -110,9 +112,9 @@ Module ServiceState
         End SyncLock
     End Function
     ''' <summary>
-    ''' Unlike FindThreadMatching, paused workers are counted too.
+    ''' Unlike FindFreeWorkerThread, paused workers are counted too.
     ''' </summary>
-    Public Function CountThreadsAccepting(ByVal filter As ManagedThread.ThreadFilter) As Integer
+    Public Function GetTotalWorkerCount(ByVal filter As ManagedThread.PermissionFlags) As Integer
         SyncLock ServiceState2.ThreadList
             Dim count As Integer = 0
             For Each thd As QUALAVEX.clsThreadBase In ServiceState2.ThreadList
@@ -127,7 +129,7 @@ Module ServiceState
     ''' The maximum starts at 0. An empty list, or one where every priority is 0 or negative,
     ''' returns 0.
     ''' </summary>
-    Public Function GetMaxPriority() As Integer
+    Public Function FindHighestWorkerThreadNumber() As Integer
         SyncLock ServiceState2.ThreadList
             Dim maxPriority As Integer = 0
             Dim td As QUALAVEX.clsThreadBase
@@ -136,8 +138,8 @@ Module ServiceState
                 tdp = TryCast(td, ManagedThread)
                 If tdp IsNot Nothing Then
                     tdp = DirectCast(td, ManagedThread)
-                    If tdp.Priority > maxPriority Then
-                        maxPriority = tdp.Priority
+                    If tdp.ThreadID > maxPriority Then
+                        maxPriority = tdp.ThreadID
                     Else
                         Continue For
                     End If
@@ -146,7 +148,7 @@ Module ServiceState
             Return maxPriority
         End SyncLock
     End Function
-    Public Function GetDefaultLimit() As Integer
+    Public Function GetDesiredNumberScanOnlyThreads() As Integer
         Dim limit As Integer = 10
         If limit > 25.0# Then
             limit = 25
@@ -309,7 +311,7 @@ Module ServiceState
                 If deviceNodes IsNot Nothing Then
                     For Each n In deviceNodes
                         node = DirectCast(n, Xml.XmlNode)
-                        n1 = node.SelectSingleNode(StringTable.GetString(12482))
+                        n1 = node.Item(StringTable.GetString(12482))
                         If n1 Is Nothing Then Continue For
                         If Integer.TryParse(n1.InnerText, uid) Then
                             dev = Nothing
@@ -452,7 +454,7 @@ Module ServiceState
             Try
                 For Each n As Xml.XmlNode In deviceNodes
                     node = DirectCast(n, Xml.XmlNode)
-                    n1 = node.SelectSingleNode(StringTable.GetString(119989))
+                    n1 = node.Item(StringTable.GetString(119989))
                     If n1 Is Nothing Then Continue For
                     uid = CInt(n1.InnerText)
                     dev = Nothing
@@ -570,7 +572,7 @@ Module ServiceState
                 Next
                 For Each n As Xml.XmlNode In templateNodes
                     node = DirectCast(n, Xml.XmlNode)
-                    n1 = node.SelectSingleNode(StringTable.GetString(119989))
+                    n1 = node.Item(StringTable.GetString(119989))
                     If n1 IsNot Nothing Then
                         uid = CInt(n1.InnerText)
                         dtp = DirectCast(ServiceState2.DeviceMap.FindObject(uid), QUALAVEX.clsDetectionTemplate)
@@ -603,7 +605,7 @@ Module ServiceState
                                 ' present. Without it, the template keeps its existing
                                 ' requirements.
                                 Case StringTable.GetString(120261)
-                                    Dim nodeList As Xml.XmlNodeList = n1.SelectNodes(StringTable.GetString(14033))
+                                    Dim nodeList As Xml.XmlNodeList = DirectCast(n1, Xml.XmlElement).GetElementsByTagName(StringTable.GetString(14033))
                                     If (nodeList IsNot Nothing) Then
                                         Dim newList As New List(Of QUALAVEX.clsDetectionTemplateRequirement)
                                         For Each req As Xml.XmlNode In nodeList
@@ -689,7 +691,7 @@ Module ServiceState
                 Next
                 For Each n As Xml.XmlNode In templateNodes
                     node = DirectCast(n, Xml.XmlNode)
-                    n1 = node.SelectSingleNode(StringTable.GetString(119989))
+                    n1 = node.Item(StringTable.GetString(119989))
                     If n1 IsNot Nothing Then
                         uid = CInt(n1.InnerText)
                         ctp = DirectCast(ServiceState2.SessionMap.FindObject(uid), QUALAVEX.clsCollectionTemplate)
@@ -721,7 +723,7 @@ Module ServiceState
                                 Case StringTable.GetString(120326)
                                     ctp.RetrieveMethod = CInt(n1.InnerText)
                                 Case StringTable.GetString(120374)
-                                    Dim nodeList As Xml.XmlNodeList = n1.SelectNodes(StringTable.GetString(14033))
+                                    Dim nodeList As Xml.XmlNodeList = DirectCast(n1, Xml.XmlElement).GetElementsByTagName(StringTable.GetString(14033))
                                     If (nodeList IsNot Nothing) Then
                                         Dim newList As New List(Of QUALAVEX.clsCollectionTemplateRule)
                                         For Each req As Xml.XmlNode In nodeList
@@ -1012,7 +1014,7 @@ Module ServiceState
     ''' While anything is already queued and allowQueue is True, a new call joins the queue instead
     ''' of sending, and the caller gets Nothing.
     ''' </summary>
-    Public Function SendTransmission(ByVal commandCode As Integer, ByVal values As System.Collections.Specialized.NameValueCollection, Optional ByVal allowQueue As Boolean = True) As QUALAVEX.clsXmlTransmissionDocument
+    Public Function SendToServerViaXml(ByVal commandCode As Integer, ByVal values As System.Collections.Specialized.NameValueCollection, Optional ByVal allowQueue As Boolean = True) As QUALAVEX.clsXmlTransmissionDocument
         Dim response As QUALAVEX.clsXmlTransmissionDocument = Nothing
         Dim queued As Boolean = False
         If (allowQueue) Then
@@ -1044,16 +1046,16 @@ Module ServiceState
         End If
         Try
             Dim request As New QUALAVEX.clsXmlTransmissionDocument
-            Dim enc As New MeldeLix.Utilities.EvvaLinSecurity(CStr(QUALAVEX.Settings.GlobalSettings(EvvaLin.Interfaces.GSettings.GS_GUID)))
+            Dim enc As New MeldeLix.Utilities.EvvaLinSecurity(CStr(QUALAVEX.Settings.GlobalSettings(EvvaLin.Interfaces.GSettings.SvrPass)))
             Dim timestamp As String
             Dim counter As Integer = 0
             Dim rawResponse As String
             Dim readableResponse As String
             request.CreateRequestNodes()
-            request.SetMetaDataComputerId(CType(DirectCast(QUALAVEX.Settings.GlobalSettings(EvvaLin.Interfaces.GSettings.GS_ComputerID), Object), String))
+            request.SetMetaDataComputerId(CType(DirectCast(QUALAVEX.Settings.GlobalSettings(EvvaLin.Interfaces.GSettings.ID), Object), String))
             request.SetMetaDataVersion(CommandBuilder.EncodeValue(System.Reflection.Assembly.GetExecutingAssembly().GetName().Version.Major & StringTable.GetString(34036) & System.Reflection.Assembly.GetExecutingAssembly().GetName().Version.Minor))
-            request.SetMetaDataClientId(CType(DirectCast(QUALAVEX.Settings.GlobalSettings(EvvaLin.Interfaces.GSettings.GS_ClientID), Object), String))
-            request.SetMetaDataLocationId(CType(DirectCast(QUALAVEX.Settings.GlobalSettings(EvvaLin.Interfaces.GSettings.GS_LocationID), Object), String))
+            request.SetMetaDataClientId(CType(DirectCast(QUALAVEX.Settings.GlobalSettings(EvvaLin.Interfaces.GSettings.ClientId), Object), String))
+            request.SetMetaDataLocationId(CType(DirectCast(QUALAVEX.Settings.GlobalSettings(EvvaLin.Interfaces.GSettings.LocationId), Object), String))
             request.SetMetaDataCommandCode(commandCode.ToString())
             ' Whole seconds since the Unix epoch, rounded by Convert.ToInt64. The same string is
             ' hashed into the password and posted in clear below, so both must come from this
@@ -1093,7 +1095,7 @@ Module ServiceState
             x.Set(StringTable.GetString(116978), timestamp)
             x.Add(StringTable.GetString(116972), request.ConvertToEncodedString())
             ' The request path ends with the length of the encoded payload.
-            rawResponse = CommandBuilder.SendRequest(x, StringTable.GetString(98358) + CType(DirectCast(QUALAVEX.Settings.GlobalSettings(EvvaLin.Interfaces.GSettings.GS_ComputerID), Object), String) & StringTable.GetString(62798) & x(StringTable.GetString(116972)).Length)
+            rawResponse = CommandBuilder.SendRequest(x, StringTable.GetString(98358) + CType(DirectCast(QUALAVEX.Settings.GlobalSettings(EvvaLin.Interfaces.GSettings.ID), Object), String) & StringTable.GetString(62798) & x(StringTable.GetString(116972)).Length)
             ' A response of two characters or fewer is treated as no answer, and the request is
             ' queued for a later attempt.
             If rawResponse.Length > 2 Then
@@ -1154,8 +1156,7 @@ Module ServiceState
         Return response
     End Function
     ''' <summary>
-    ''' Only the pause branch records LastUpdate. The other branch returns before reaching it and
-    ''' leaves IsPaused as it was.
+    ''' Only the pause branch records LastUpdate. The other branch returns before reaching it.
     ''' </summary>
     Public Sub SetServiceFlags(ByVal pause As Boolean)
         Select Case pause
@@ -1165,6 +1166,7 @@ Module ServiceState
                 Exit Select
             Case Else
                 ServiceState2.IsElevated = True
+                ServiceState2.IsPaused = False
                 Exit Sub
         End Select
 
@@ -1196,7 +1198,7 @@ Module ServiceState
     ''' The event is logged at once and also queued. SendTransmission forwards queued events ten at
     ''' a time.
     ''' </summary>
-    Public Sub LogProbeEvent(ByVal eventText As String, ByVal level As QUALAVEX.clsBranoViaEvent.ProbeEventLevel)
+    Public Sub AddSystemEvent(ByVal eventText As String, ByVal level As QUALAVEX.clsBranoViaEvent.ProbeEventLevel)
         Dim e As New QUALAVEX.clsBranoViaEvent(eventText, level)
         LogService.LogIfEnabled(0, level, eventText)
         SyncLock ServiceState2.ProbeEvents
@@ -1209,11 +1211,11 @@ Module ServiceState
         'and -2 = no computer id entry
         If QUALAVEX.Settings.GlobalSettings Is Nothing Then
             Return -1
-        ElseIf Not QUALAVEX.Settings.GlobalSettings.ContainsKey(EvvaLin.Interfaces.GSettings.GS_ComputerID) Then
+        ElseIf Not QUALAVEX.Settings.GlobalSettings.ContainsKey(EvvaLin.Interfaces.GSettings.ID) Then
             Return -2
         Else
             ' CInt throws if the stored value is not numeric.
-            Return CInt(QUALAVEX.Settings.GlobalSettings(EvvaLin.Interfaces.GSettings.GS_ComputerID))
+            Return CInt(QUALAVEX.Settings.GlobalSettings(EvvaLin.Interfaces.GSettings.ID))
         End If
     End Function
 

@@ -17,19 +17,21 @@ Friend Module ServiceState2
     Public StartTime As Date = New Date(0)
     ''' <summary>
     ''' List(Of T) has no locking of its own, so threads that share these lists must synchronize
-    ''' outside them.
+    ''' outside them. The probe's lists are those of modProbeVariables, which the probe's threads
+    ''' use under their other names: threads, devices, known devices, detection and collection
+    ''' templates, the upload cache, the commands to run and the events to send.
     ''' </summary>
-    Public ThreadList As New List(Of clsThreadBase)
-    Public MonitoredDevices As New List(Of clsMonitoredDevice)
-    Public KnownDevices As New List(Of clsKnownDevice)
+    Public ThreadList As List(Of clsThreadBase) = modProbeVariables.listThreads
+    Public MonitoredDevices As List(Of clsMonitoredDevice) = modProbeVariables.listFoundDevices
+    Public KnownDevices As List(Of clsKnownDevice) = modProbeVariables.listKnownDevices
 
-    Public DeviceMap As New clsSafeSortedList
-    Public SessionMap As New clsSafeSortedList
+    Public DeviceMap As clsSafeSortedList = modProbeVariables.listDetectionTemplates
+    Public SessionMap As clsSafeSortedList = modProbeVariables.listCollectionTemplates
 
-    Public ProbeEntries As New List(Of ProbeEntry)
-    Public ProbeCommands As New List(Of clsProbeCommand)
+    Public ProbeEntries As List(Of clsCollectedDataGroup) = modProbeVariables.listCachedUploadData
+    Public ProbeCommands As List(Of clsProbeCommand) = modProbeVariables.listPendingCommands
     Public PendingCommands As New List(Of clsProbeCommand)
-    Public ProbeEvents As New List(Of clsBranoViaEvent)
+    Public ProbeEvents As List(Of clsBranoViaEvent) = modProbeVariables.listSystemEvents
 
     Public JobQueue As New List(Of SnmpModels.SnmpVarBind)
     Public CheckRecords As New List(Of ChannelRecord)

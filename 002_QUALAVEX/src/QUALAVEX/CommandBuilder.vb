@@ -26,13 +26,14 @@ Namespace QUALAVEX
 
         ''' <summary>
         ''' Posts the fields to the path under the first server address and returns the reply, or
-        ''' "" when the server can't be reached.
+        ''' "" when the server can't be reached. A path that does not start with "/" (the probe
+        ''' channel's, made of hidden texts) is joined to the address with one.
         ''' </summary>
         Public Shared Function SendRequest(ByVal values As NameValueCollection, ByVal path As String) As String
             Try
                 Using client As New Net.WebClient()
                     client.Proxy = dhh()
-                    Return Text.Encoding.UTF8.GetString(client.UploadValues(AgentCommunications.FirstServer() & path, values))
+                    Return Text.Encoding.UTF8.GetString(client.UploadValues(AgentCommunications.FirstServer() & If(path = "" OrElse path.StartsWith("/"), "", "/") & path, values))
                 End Using
             Catch ex As Net.WebException
                 LogAgentEvent(AgentConstants.LogSection.Communication, AgentConstants.LogLevel.Errors, "SendRequest " & path & ": " & ex.Message)

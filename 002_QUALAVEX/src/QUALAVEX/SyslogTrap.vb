@@ -5,7 +5,7 @@ Class SyslogTrap
     Public Address As String
     Public Facility As Integer
     Public Severity As Integer
-    Public Comparor As QUALAVEX.modEnums.Comparors
+    Public Comparor As MeldeLix.Constants.modEnums.Comparors
     Public Result As String
     Public EvaluationOrder As Integer
 

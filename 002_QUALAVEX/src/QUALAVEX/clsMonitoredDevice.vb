@@ -30,6 +30,69 @@ Namespace QUALAVEX
         End Sub
 
         ''' <summary>
+        ''' What the server's device list says of the device beyond its address and SNMP settings;
+        ''' DoesExist marks the devices the last list named.
+        ''' </summary>
+        Public Property MacAddress As String = ""
+        Public Property MacAddressMethod As Integer
+        Public Property DisplayName As String = ""
+        Public Property SystemDescription As String = ""
+        Public Property SnmpDetectionTree As String = ""
+        Public Property Alert As Integer
+        Public Property CollectionTemplate As Integer
+        Public Property AccessName As String = ""
+        Public Property AccessPasswordEncrypted As String = ""
+        Public Property AssociatedIPAddresses As String()
+        Public Property DoesExist As Boolean
+
+        ''' <summary>
+        ''' Set to have a worker push an agent to the device; the push clears it.
+        ''' </summary>
+        Public Property TryPushRightNow As Boolean
+        ''' <summary>
+        ''' When the last detection, collection and background (online status) scan started.
+        ''' </summary>
+        Public Property LastDetectionScan As Date = modProbeVariables.dtOldTimeIndicator
+        Public Property LastCollectionScan As Date = modProbeVariables.dtOldTimeIndicator
+        Public Property LastNetworkInformationScan As Date = modProbeVariables.dtOldTimeIndicator
+
+        ''' <summary>
+        ''' Detection is due when the last one is intMaxHoursBeforeResync hours old.
+        ''' </summary>
+        Public ReadOnly Property IsDetectionScanWarranted As Boolean
+            Get
+                Return (Date.Now - LastDetectionScan).TotalHours >= modProbeVariables.intMaxHoursBeforeResync
+            End Get
+        End Property
+
+        ''' <summary>
+        ''' Collection is due when the device has a collection template and the shortest check
+        ''' interval (seconds) of its active rules has passed.
+        ''' </summary>
+        Public ReadOnly Property IsCollectionScanWarranted As Boolean
+            Get
+                Dim template As clsCollectionTemplate = ServiceState.FindCollectionTemplateById(True, CollectionTemplate)
+                If template Is Nothing Then Return False
+                Dim intervals = template.CreateCloneRuleList().Where(Function(r) r.IsActive AndAlso r.CheckInterval > 0).Select(Function(r) r.CheckInterval)
+                Return intervals.Any() AndAlso (Date.Now - LastCollectionScan).TotalSeconds >= intervals.Min()
+            End Get
+        End Property
+
+        ''' <summary>
+        ''' A background scan is due every StatusScanFrequencyMinutes of the probe's settings.
+        ''' </summary>
+        Public ReadOnly Property IsBackgroundScanWarranted As Boolean
+            Get
+                Dim minutes As Integer = modProbeVariables.refProbeSystem.GenerationTwoSettings.StatusScanFrequencyMinutes
+                Return minutes > 0 AndAlso (Date.Now - LastNetworkInformationScan).TotalMinutes >= minutes
+            End Get
+        End Property
+
+        Public Sub OnBackgroundScanStarted()
+            LastNetworkInformationScan = Date.Now
+        End Sub
+
+        ''' <summary>
         ''' What happened with the device, oldest first.
         ''' </summary>
         Public ReadOnly Property Events As New List(Of clsBranoViaEvent)

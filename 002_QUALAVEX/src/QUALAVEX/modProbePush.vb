@@ -23,8 +23,8 @@ Module modProbePush
     Friend Function InstallEvvalin_VersionTwo(PCName As String, User As String, Pass As String, ByRef errorlevel As Integer, ByVal agentInstaller As IAgentInstaller) As String
         ' DirectCast needs the stored values to be exactly a String() and a boxed Integer; any
         ' other type throws InvalidCastException.
-        Dim accounts As String() = DirectCast(Settings.GlobalSettings(Settings.GSettings.PushAccounts), String())
-        Dim locID As Integer = DirectCast(Settings.GlobalSettings(Settings.GSettings.LocID), Integer)
+        Dim accounts As String() = DirectCast(Settings.GlobalSettings(GSettings.PushAccounts), String())
+        Dim locID As Integer = DirectCast(Settings.GlobalSettings(GSettings.LocID), Integer)
 
         Return agentInstaller.InstallEvvalin(PCName, User, Pass, errorlevel, accounts, locID, Settings.BasePath, Settings.DefaultTempPath, modProbeVariables.listFoundDevices, modProbeVariables.refProbeSystem)
     End Function

@@ -768,10 +768,10 @@ Namespace QUALAVEX.BranoViaLibrary
                 Else
                     'Something wrong happens if we use the first subnet
                     'Therefore, we are going to get the local machine's Ip.
-                    Dim netmask As String = NetInventory.GetNetMask() 'gets the first valid netmask
+                    Dim netmask As String = NetworkStatistics.GetGatewaySubnetMask() 'gets the first valid netmask
                     Dim strScanIPAddress As String
-                    If Settings.GlobalSettings IsNot Nothing AndAlso Settings.GlobalSettings(Settings.GSettings.LocalIP) IsNot Nothing Then
-                        strScanIPAddress = Settings.GlobalSettings(Settings.GSettings.LocalIP).ToString
+                    If Settings.GlobalSettings IsNot Nothing AndAlso Settings.GlobalSettings(GSettings.LocalIP) IsNot Nothing Then
+                        strScanIPAddress = Settings.GlobalSettings(GSettings.LocalIP).ToString
                     Else
                         ' Without a configured local IP, the network range is derived from
                         ' 127.0.0.1.
