@@ -71,7 +71,9 @@ Namespace QUALAVEX
             {modEnums.RemoteCommandIDs.SNMPString, AddressOf SnmpQueries.StringCommand},
             {modEnums.RemoteCommandIDs.SNMPWalk, AddressOf SnmpQueries.WalkCommand},
             {modEnums.RemoteCommandIDs.NetGetSNMPOID, Function(parameters) WithErrorLevel(AddressOf SnmpQueries.GetCommand, parameters)},
-            {modEnums.RemoteCommandIDs.NetSetSNMPOID, Function(parameters) WithErrorLevel(AddressOf SnmpQueries.SetCommand, parameters)}}
+            {modEnums.RemoteCommandIDs.NetSetSNMPOID, Function(parameters) WithErrorLevel(AddressOf SnmpQueries.SetCommand, parameters)},
+            {modEnums.RemoteCommandIDs.ToggleProbe, Function(parameters) Succeeded(BranoViaLibrary.BranoViaSystem.ToggleProbe(parameters))},
+            {modEnums.RemoteCommandIDs.ProbeControl, Function(parameters) Succeeded(BranoViaLibrary.BranoViaSystem.ControlProbe(parameters))}}
 
         ''' <summary>
         ''' Defrag: "drive|server drive id", the figures of one drive under the id SendDisks stored.

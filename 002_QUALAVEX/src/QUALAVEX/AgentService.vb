@@ -38,6 +38,7 @@ Namespace QUALAVEX
             MonitorRunner.StartMonitors()
             modSensor.InitSensors()
             MetricsHost.Start()
+            If CInt(Settings.GlobalSettings(GSettings.ProbeInstalled)) = 1 Then BranoViaLibrary.BranoViaSystem.StartProbe()
             LogEvent(LTServiceName & " started", False, False)
         End Sub
 
@@ -46,6 +47,7 @@ Namespace QUALAVEX
             StopCommunicationLibrary(LTServiceName & " stopping")
             modEventLogs.StopEventLogging()
             MetricsHost.Stop()
+            BranoViaLibrary.BranoViaSystem.StopProbe()
             AgentCommands.StopCheckIns()
             clsRemoteService.StopTrayChannel()
             Main.ObjPlugin.UnloadPlugins()

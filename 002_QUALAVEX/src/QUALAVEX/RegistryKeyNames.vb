@@ -63,6 +63,10 @@ Namespace QUALAVEX
         Public Const SavedMAC As String = "SavedMAC"
         Public Const HeartbeatInterval As String = "HeartbeatInterval"
         Public Const CheckinInterval As String = "CheckinInterval"
+        ''' <summary>
+        ''' 1 when the agent is a network probe (ToggleProbe).
+        ''' </summary>
+        Public Const ProbeInstalled As String = "ProbeInstalled"
         Public Const CheckinControlChannel As String = "CheckinControlChannel"
         Public Const EvvaLinDriverChannel As String = "EvvaLinDriverChannel"
         Public Const EvvaLinChannel As String = "EvvaLinChannel"

@@ -75,6 +75,7 @@ Partial Public Module Settings
                         regKey.SetValue(LTSettingsKeys.Deployment, AgentConfig.Deployment)
                         regKey.SetValue(LTServiceKeys.HeartbeatInterval, CInt(GlobalSettings(GSettings.HeartbeatInterval)))
                         regKey.SetValue(LTServiceKeys.CheckinInterval, CInt(GlobalSettings(GSettings.CheckinInterval)))
+                        regKey.SetValue(LTServiceKeys.ProbeInstalled, CInt(GlobalSettings(GSettings.ProbeInstalled)))
 
 
                         regKey.SetValue(LTServiceKeys.CheckinControlChannel, Diagnostics2.CheckinControlChannelUp)

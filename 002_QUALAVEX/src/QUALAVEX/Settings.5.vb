@@ -48,7 +48,8 @@ Namespace QUALAVEX
                 Next
                 For Each entry In {(GSettings.CheckinControlChannelPort, LTServiceKeys.CheckinControlChannelPort), (GSettings.CommandTimeout, LTServiceKeys.CommandTimeout),
                                    (GSettings.Logging, LTServiceKeys.Debuging), (GSettings.MaxServerCount, LTServiceKeys.MaxServerCount),
-                                   (GSettings.HeartbeatInterval, LTServiceKeys.HeartbeatInterval), (GSettings.CheckinInterval, LTServiceKeys.CheckinInterval)}
+                                   (GSettings.HeartbeatInterval, LTServiceKeys.HeartbeatInterval), (GSettings.CheckinInterval, LTServiceKeys.CheckinInterval),
+                                   (GSettings.ProbeInstalled, LTServiceKeys.ProbeInstalled)}
                     GlobalSettings(entry.Item1) = CInt(agentKey.GetValue(entry.Item2, 0))
                 Next
                 GlobalSettings(GSettings.UsingProxy) = CBool(agentKey.GetValue(LTServiceKeys.UsingProxy, False))
