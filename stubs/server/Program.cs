@@ -5,7 +5,9 @@ using System.IO;
 using System.Linq;
 using System.Net;
 using System.Text;
+using System.Text.RegularExpressions;
 using System.Threading;
+using System.Xml;
 
 namespace StubServer
 {
@@ -15,7 +17,8 @@ namespace StubServer
     /// POST /push?id=N pushes a check-in; any other request is the main channel: form field CMD=1 is
     /// answered "1|" and the commands of &lt;data&gt;/queue.txt, CMD=44 as MetricsAnswer says,
     /// another CMD=N with the text of &lt;data&gt;/answers/N.txt when there is one, everything
-    /// else "1".
+    /// else "1". A request with the form field 116972 is the probe channel, answered as
+    /// ProbeAnswer says.
     /// </summary>
     internal static class Program
     {
@@ -24,6 +27,7 @@ namespace StubServer
         private static string _dataFolder;
         private static readonly object LogLock = new object();
         private static readonly object QueueLock = new object();
+        private const string ProbePayloadField = "116972";
         private static readonly object PushLock = new object();
         private static readonly HashSet<string> PushedIds = new HashSet<string>();
         private static readonly Dictionary<string, int> MetricIds = new Dictionary<string, int>();
@@ -59,8 +63,14 @@ namespace StubServer
             try
             {
                 List<KeyValuePair<string, string>> form = ReadForm(request);
+                string probePayload = Value(form, ProbePayloadField);
                 string line = DateTime.Now.ToString("yyyy-MM-ddTHH:mm:ss") + " " + request.HttpMethod + " " + request.RawUrl;
-                if (form.Count > 0) line += " " + JoinFields(form);
+                if (probePayload != null)
+                {
+                    form.RemoveAll(field => field.Key == ProbePayloadField);
+                    line += " " + JoinFields(form) + "&" + ProbePayloadField + "=" + Encoding.UTF8.GetString(Convert.FromBase64String(probePayload));
+                }
+                else if (form.Count > 0) line += " " + JoinFields(form);
                 lock (LogLock)
                 {
                     File.AppendAllText(Path.Combine(_dataFolder, "requests.log"), line + "\n");
@@ -87,6 +97,10 @@ namespace StubServer
                 {
                     Console.WriteLine(line + " -> " + ServeFile(Uri.UnescapeDataString(path.Substring("/files/".Length)), response));
                     return;
+                }
+                else if (probePayload != null)
+                {
+                    answer = ProbeAnswer(probePayload);
                 }
                 else if (Value(form, "CMD") == "44")
                 {
@@ -242,6 +256,41 @@ namespace StubServer
                 default:
                     return "1";
             }
+        }
+
+        /// <summary>
+        /// The probe channel: the request is a transmission's XML in Base64 (written to
+        /// requests.log decoded, in place of the field). The reply, in Base64 too, is a
+        /// &lt;Transmission&gt; whose &lt;Commands&gt; holds the commands of probequeue.txt (a line
+        /// "id,code,parameters" each, the queue then emptied) and whose &lt;Data&gt; holds the text
+        /// of probe/&lt;CommandCode&gt;.xml. Element names that start with a digit (the agent's
+        /// hidden-string ids) are escaped as XML writes such names: 12482 becomes _x0031_2482.
+        /// </summary>
+        private static string ProbeAnswer(string payload)
+        {
+            var transmission = new XmlDocument();
+            transmission.LoadXml(Encoding.UTF8.GetString(Convert.FromBase64String(payload)));
+            XmlNode code = transmission.SelectSingleNode("/Transmission/MetaData/CommandCode");
+            string dataFile = Path.Combine(_dataFolder, "probe", (code == null ? "" : code.InnerText) + ".xml");
+            var reply = new StringBuilder("<Transmission><Commands>");
+            lock (QueueLock)
+            {
+                string queueFile = Path.Combine(_dataFolder, "probequeue.txt");
+                if (File.Exists(queueFile))
+                {
+                    foreach (string command in File.ReadAllLines(queueFile))
+                    {
+                        string[] parts = command.Split(new[] { ',' }, 3);
+                        if (parts.Length < 2) continue;
+                        reply.Append("<Command><58461>" + parts[0] + "</58461><58455>" + parts[1] + "</58455><58447>" +
+                                     System.Security.SecurityElement.Escape(parts.Length > 2 ? parts[2] : "") + "</58447></Command>");
+                    }
+                    File.WriteAllText(queueFile, "");
+                }
+            }
+            reply.Append("</Commands><Data>" + (File.Exists(dataFile) ? File.ReadAllText(dataFile) : "") + "</Data></Transmission>");
+            string escaped = Regex.Replace(reply.ToString(), "<(/?)([0-9])", m => "<" + m.Groups[1].Value + "_x003" + m.Groups[2].Value + "_");
+            return Convert.ToBase64String(Encoding.UTF8.GetBytes(escaped));
         }
 
         private static void Push(string id)
