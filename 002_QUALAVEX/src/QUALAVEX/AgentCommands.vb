@@ -89,7 +89,9 @@ Namespace QUALAVEX
                                                                Return ""
                                                            End Function},
             {modEnums.QualaVexCommandIDs.StartAppCareDaytimePatching, Function(parameters) Succeeded(PatchingOrchestrator.TryRunPatchingCycle())},
-            {modEnums.RemoteCommandIDs.ClearDaytimePatching, Function(parameters) Succeeded(PatchingOrchestrator.SetDaytimePatching(False))}}
+            {modEnums.RemoteCommandIDs.ClearDaytimePatching, Function(parameters) Succeeded(PatchingOrchestrator.SetDaytimePatching(False))},
+            {modEnums.RemoteCommandIDs.ToggleProbe, Function(parameters) Succeeded(BranoViaLibrary.BranoViaSystem.ToggleProbe(parameters))},
+            {modEnums.RemoteCommandIDs.ProbeControl, Function(parameters) Succeeded(BranoViaLibrary.BranoViaSystem.ControlProbe(parameters))}}
 
         ''' <summary>
         ''' Defrag: "drive|server drive id", the figures of one drive under the id SendDisks stored.

@@ -39,6 +39,7 @@ Namespace QUALAVEX
             modSensor.InitSensors()
             MetricsHost.Start()
             PatchingSystem.StartPatchWindows()
+            If CInt(Settings.GlobalSettings(GSettings.ProbeInstalled)) = 1 Then BranoViaLibrary.BranoViaSystem.StartProbe()
             LogEvent(LTServiceName & " started", False, False)
         End Sub
 
@@ -48,6 +49,7 @@ Namespace QUALAVEX
             modEventLogs.StopEventLogging()
             MetricsHost.Stop()
             PatchingSystem.StopPatchWindows()
+            BranoViaLibrary.BranoViaSystem.StopProbe()
             AgentCommands.StopCheckIns()
             clsRemoteService.StopTrayChannel()
             Main.ObjPlugin.UnloadPlugins()
