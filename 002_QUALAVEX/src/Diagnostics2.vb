@@ -100,6 +100,13 @@ Public Module Diagnostics2
     ''' Set by the SMBIOS inventory when the product type is one of Windows 8's editions.
     ''' </summary>
     Public IsWin8x As Boolean
+
+    ''' <summary>
+    ''' The container the program's components (the TFTP client) are made in.
+    ''' </summary>
+    Public NotInheritable Class ComponentHost
+        Public Shared ReadOnly Property Container As New System.ComponentModel.Container
+    End Class
 End Module
 
 ''' <summary>

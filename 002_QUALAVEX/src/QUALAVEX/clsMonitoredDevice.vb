@@ -93,12 +93,61 @@ Namespace QUALAVEX
         End Sub
 
         ''' <summary>
-        ''' What happened with the device, oldest first.
+        ''' The NetFlow collector sums the device's flows over windows of this many minutes (0
+        ''' tracks none), keyed also by the fields of the flag bits: 1 source address, 2 source port,
+        ''' 4 protocol, 8 destination address, 16 destination port.
+        ''' </summary>
+        Public Property NetFlowTrackingPeriod As Integer
+        Public Property NetFlowTrackingFlags As Integer
+
+        ''' <summary>
+        ''' What happened with the device, oldest first; the device queue keeps the last QueueSize.
         ''' </summary>
         Public ReadOnly Property Events As New List(Of clsBranoViaEvent)
+        Public Property QueueSize As Integer = 50
 
         Public Sub AddEvent(ByVal probeEvent As clsBranoViaEvent)
-            Events.Add(probeEvent)
+            SyncLock Events
+                Events.Add(probeEvent)
+                If Events.Count > QueueSize Then Events.RemoveRange(0, Events.Count - QueueSize)
+            End SyncLock
         End Sub
+
+        Public Sub DumpEventsToStringBuilder(ByVal sb As Text.StringBuilder)
+            SyncLock Events
+                For Each e As clsBranoViaEvent In Events
+                    sb.AppendLine(e.EventDate.ToString() & " " & e.EventText)
+                Next
+            End SyncLock
+        End Sub
+
+        ''' <summary>
+        ''' Every setting of the device, one "name: value" a line.
+        ''' </summary>
+        Public Sub DumpInternalsToStringBuilder(ByVal sb As Text.StringBuilder)
+            For Each member As Reflection.PropertyInfo In Me.GetType().GetProperties()
+                If member.CanWrite Then sb.AppendLine(member.Name & ": " & Convert.ToString(member.GetValue(Me, Nothing)))
+            Next
+        End Sub
+
+        ''' <summary>
+        ''' Detection runs again as soon as a worker is free.
+        ''' </summary>
+        Public Sub ResetDetection()
+            SnmpDetectionTree = ""
+            LastDetectionScan = modProbeVariables.dtOldTimeIndicator
+        End Sub
+
+        Public Sub ResetCollectionTracking()
+            LastCollectionScan = modProbeVariables.dtOldTimeIndicator
+        End Sub
+
+        ''' <summary>
+        ''' Runs the detection a worker runs (the SNMP system group, then the detection templates)
+        ''' and gives what it found; each step goes to progress.
+        ''' </summary>
+        Public Function RunDetectionAlgorithms(ByVal progress As clsProgressTracker) As Specialized.NameValueCollection
+            Return BranoViaLibrary.clsWorkerThread.DetectDevice(Me, progress)
+        End Function
     End Class
 End Namespace

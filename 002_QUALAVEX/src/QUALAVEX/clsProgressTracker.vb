@@ -4,5 +4,16 @@ Namespace QUALAVEX
     ''' </summary>
     Public Class clsProgressTracker
         Public progress_list As New List(Of String)
+
+        Public Sub AddProgressText(ByVal text As String)
+            progress_list.Add(text)
+        End Sub
+
+        ''' <summary>
+        ''' The steps, one a line.
+        ''' </summary>
+        Public Overrides Function ToString() As String
+            Return String.Join(Environment.NewLine, progress_list)
+        End Function
     End Class
 End Namespace

@@ -712,7 +712,7 @@ Public Class clsSimpleWebServer
         Try
             Integer.TryParse(request.QueryString.Item("id"), id)
             If id > 0 Then
-                d = modGlobalFunctions.FindDeviceById(id)
+                d = FindDeviceById(id)
             End If
         Catch ex As Exception
 
@@ -756,7 +756,7 @@ Public Class clsSimpleWebServer
         Try
             Integer.TryParse(request.QueryString.Item("id"), id)
             If id > 0 Then
-                d = modGlobalFunctions.FindDeviceById(id)
+                d = FindDeviceById(id)
             End If
         Catch ex As Exception
 
@@ -793,7 +793,7 @@ Public Class clsSimpleWebServer
         Try
             Integer.TryParse(request.QueryString.Item("id"), id)
             If id > 0 Then
-                d = modGlobalFunctions.FindDeviceById(id)
+                d = FindDeviceById(id)
             End If
         Catch ex As Exception
 
@@ -831,7 +831,7 @@ Public Class clsSimpleWebServer
         Try
             Integer.TryParse(request.QueryString.Item("id"), id)
             If id > 0 Then
-                d = modGlobalFunctions.FindDeviceById(id)
+                d = FindDeviceById(id)
             End If
         Catch ex As Exception
 
@@ -868,7 +868,7 @@ Public Class clsSimpleWebServer
         Try
             Integer.TryParse(request.QueryString.Item("id"), id)
             If id > 0 Then
-                d = modGlobalFunctions.FindDeviceById(id)
+                d = FindDeviceById(id)
             End If
         Catch ex As Exception
 
@@ -906,7 +906,7 @@ Public Class clsSimpleWebServer
         Try
             Integer.TryParse(request.QueryString.Item("id"), id)
             If id > 0 Then
-                d = modGlobalFunctions.FindDeviceById(id)
+                d = FindDeviceById(id)
             End If
         Catch ex As Exception
 
@@ -944,7 +944,7 @@ Public Class clsSimpleWebServer
         Try
             Integer.TryParse(request.QueryString.Item("id"), id)
             If id > 0 Then
-                d = modGlobalFunctions.FindDeviceById(id)
+                d = FindDeviceById(id)
             End If
         Catch ex As Exception
 

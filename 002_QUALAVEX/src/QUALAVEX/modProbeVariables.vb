@@ -100,6 +100,14 @@ Module modProbeVariables
     Public boolDisableFastTalk As Boolean = False
 
     ''' <summary>
+    ''' Turns FasTalk on (noting when) or off.
+    ''' </summary>
+    Public Sub SetFastTalkState(ByVal active As Boolean)
+        boolFastTalkActive = active
+        If active Then dateFastTalkActivationTime = Date.Now
+    End Sub
+
+    ''' <summary>
     ''' Initializing from a constant declared further down is allowed, because constants are
     ''' resolved at compile time rather than in declaration order.
     ''' </summary>

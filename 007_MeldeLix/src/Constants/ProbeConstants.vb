@@ -105,6 +105,12 @@ Namespace Constants
             NormalActivity = 3
         End Enum
 
+        ''' <summary>
+        ''' The probe log levels of the web server's entries.
+        ''' </summary>
+        Public Const ProbeEventTypeNormalActivity As Integer = ProbeLogLevel.NormalActivity
+        Public Const ProbeEventTypeError As Integer = ProbeLogLevel.Errors
+
         Public Enum ProbeLogSection
             Generic = 0
             Supervisor = 1

@@ -57,6 +57,18 @@ Namespace QUALAVEX.BranoViaLibrary
         Public Property AdditionalResources As Integer
         Public Property ProbeState As ProbeState = ProbeState.Running
         Public Property AgentInstaller As IAgentInstaller = New AgentInstaller()
+        ''' <summary>
+        ''' The UDP port the NetFlow collector listens on; 0 listens on none.
+        ''' </summary>
+        Public Property NetflowInPort As Integer
+        Public Property TftpAllowUpload As Boolean
+        Public Property PortScanTimeout As Integer = 1000
+        Public Property SnmpWalkLimit As Integer = 100000
+        Public Property SSDPPort As Integer = 1900
+        ''' <summary>
+        ''' While False the probe log takes nothing, whatever the sections' levels.
+        ''' </summary>
+        Public Property DoErrorLogging As Boolean = True
         Public ReadOnly Property GenerationTwoSettings As New GenerationTwoConfiguration
 
         ''' <summary>
@@ -95,6 +107,27 @@ Namespace QUALAVEX.BranoViaLibrary
             Public ReadOnly Property Credentials As New List(Of GenerationTwoCredential)
             Public ReadOnly Property Subnets As New List(Of GenerationTwoSubnet)
             Public ReadOnly Property ExlusionIPAddresses As New List(Of String)
+            Public Property EnableComputerArpTableUsage As Boolean
+            Public Property ConcurrentThreadCount As Integer
+            ''' <summary>
+            ''' The UDP ports of the trap and syslog receivers; 0 receives nothing.
+            ''' </summary>
+            Public Property SnmpTrapServerListeningPort As Integer
+            Public Property SyslogServerListeningPort As Integer
+            ''' <summary>
+            ''' The addresses (comma-separated) the syslog receiver and the TFTP server take
+            ''' messages and requests from; empty takes them from every address.
+            ''' </summary>
+            Public Property SyslogServerIpFilter As String = ""
+            Public Property TftpServerIpFilter As String = ""
+            Public Property AllowTftpUploads As Boolean
+            Public Property CommunityStringGetList As String = ""
+            Public Property SnmpTimeoutInSeconds As Integer
+            Public Property SnmpV3Username As String = ""
+            Public Property AuthenticationSecret As String = ""
+            Public Property AuthenticationHashMethod As Integer
+            Public Property EncryptionMethodId As Integer
+            Public Property EncryptionPassword As String = ""
         End Class
 
         Default Public Property Item(ByVal section As Integer) As Integer
@@ -110,8 +143,39 @@ Namespace QUALAVEX.BranoViaLibrary
         ''' True when level is within the level set for the section.
         ''' </summary>
         Public Function ShouldLog(ByVal section As Integer, ByVal level As Integer) As Boolean
-            Return level <= Item(section)
+            Return DoErrorLogging AndAlso level <= Item(section)
         End Function
+
+        ''' <summary>
+        ''' The addresses discovery treats as sensitive: the second generation's exclusions.
+        ''' </summary>
+        Public Function CloneGlobalSensitiveIPAddresses() As List(Of String)
+            Return New List(Of String)(GenerationTwoSettings.ExlusionIPAddresses)
+        End Function
+
+        ''' <summary>
+        ''' Makes the sync-and-scan thread sync at its next pass.
+        ''' </summary>
+        Public Sub RequestImmediateSync()
+            boolSyncImmediately = True
+        End Sub
+
+        ''' <summary>
+        ''' Writes every probe thread's state, its own information and its last events to
+        ''' ProbeTraceDump.txt in the base folder.
+        ''' </summary>
+        Public Sub PerformTraceDump()
+            Dim sb As New Text.StringBuilder
+            sb.AppendLine("Trace dump " & Date.Now.ToString())
+            SyncLock listThreads
+                For Each thread As clsThreadBase In listThreads
+                    sb.AppendLine(String.Format("{0} | {1} | {2} | {3}", thread.ThreadName, thread.ThreadTask, thread.ThreadSubTask, thread.ToString()))
+                    thread.DumpCustomInformationToStringBuilder(sb)
+                    thread.DumpEventsToStringBuilder(sb)
+                Next
+            End SyncLock
+            IO.File.WriteAllText(SystemCmds.ExpandEnvironment(Settings.BasePath & "\ProbeTraceDump.txt"), sb.ToString())
+        End Sub
 
         Public Function IsFeatureDisabled(ByVal feature As Integer) As Boolean
             Return (DisabledFeatures And feature) <> 0

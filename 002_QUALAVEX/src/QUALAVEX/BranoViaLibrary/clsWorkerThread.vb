@@ -193,15 +193,25 @@ Namespace QUALAVEX.BranoViaLibrary
         ''' device type while one's requirements hold, and sends what it found (cmdUpdateNetworkDevice).
         ''' </summary>
         Private Sub Detect(ByVal device As clsMonitoredDevice)
+            SendToServerViaXml(ProbeConstants.cmdUpdateNetworkDevice, device.RunDetectionAlgorithms(New clsProgressTracker))
+        End Sub
+
+        ''' <summary>
+        ''' The detection of Detect, for the device's RunDetectionAlgorithms; each step goes to
+        ''' progress.
+        ''' </summary>
+        Friend Shared Function DetectDevice(ByVal device As clsMonitoredDevice, ByVal progress As clsProgressTracker) As NameValueCollection
             Dim values As New List(Of clsCollectedData)(SystemGroupOids.Select(Function(oid) New clsCollectedDataSnmp With {.OidValue = oid}))
             Dim report As New NameValueCollection From {{"DeviceId", device.UniqueIdentifier.ToString()}, {"IPAddress", device.IPAddress}}
             If Not SnmpService.CollectSnmpValues(device, values, 0) Then
                 report.Add("Status", "No SNMP answer")
+                progress.AddProgressText("No SNMP answer")
             Else
                 For Each value As clsCollectedDataSnmp In values
                     report.Add(value.OidValue, value.ToString())
                 Next
                 device.SystemDescription = values(0).ToString()
+                progress.AddProgressText("System description: " & device.SystemDescription)
                 Dim deviceGuid As String = BASE_DEVICE_LIBRARY_DEVICE_GUID
                 For depth As Integer = 1 To 10
                     Dim template As clsDetectionTemplate = GetDetectionTemplates(True, DETECTION_TYPE_SNMP, deviceGuid).FirstOrDefault(Function(t) t.CreateCloneTemplateList().All(Function(r) MeetsRequirement(device, r)))
@@ -210,13 +220,14 @@ Namespace QUALAVEX.BranoViaLibrary
                     report("Template") = template.TemplateName
                     report("Manufacturer") = template.NewManufacturer
                     report("Model") = template.NewModel
+                    progress.AddProgressText("Template matched: " & template.TemplateName)
                 Next
                 report.Add("DeviceGuid", deviceGuid)
             End If
-            SendToServerViaXml(ProbeConstants.cmdUpdateNetworkDevice, report)
-        End Sub
+            Return report
+        End Function
 
-        Private Function MeetsRequirement(ByVal device As clsMonitoredDevice, ByVal requirement As clsDetectionTemplateRequirement) As Boolean
+        Private Shared Function MeetsRequirement(ByVal device As clsMonitoredDevice, ByVal requirement As clsDetectionTemplateRequirement) As Boolean
             Dim value As String = ""
             Dim answered As Boolean = SnmpService.TryGetOidValue(device, requirement.RuleArg1, value)
             Select Case requirement.RuleCode
