@@ -390,6 +390,10 @@ Module ServiceState
                                     Case StringTable.GetString(119845)
                                     Case StringTable.GetString(120010)
                                         Integer.TryParse(n1.InnerText, dev.CollectionTemplate)
+                                    Case "netflowtrackingperiod"
+                                        Integer.TryParse(n1.InnerText, dev.NetFlowTrackingPeriod)
+                                    Case "netflowtrackingflags"
+                                        Integer.TryParse(n1.InnerText, dev.NetFlowTrackingFlags)
                                     Case StringTable.GetString(120057)
                                         Integer.TryParse(n1.InnerText, dev.SnmpVersionFlags)
                                     Case StringTable.GetString(99927)

@@ -9,6 +9,10 @@ Friend Class clsNetFlowCollector
 
     Private intUdpPort As Integer = -1
     Private refUdpServer As Net.Sockets.UdpClient = Nothing
+    ''' <summary>
+    ''' The first record stored under a key becomes its running total.
+    ''' </summary>
+    Private ReadOnly aggregation_dictionary As New Dictionary(Of String, clsCollectedDataNetflow)
 
     Public Sub New()
         MyBase.New("Netflow listener thread")
@@ -140,9 +144,6 @@ Friend Class clsNetFlowCollector
     ''' </summary>
     Private Sub GetUDPData()
         Dim collection_list As New List(Of clsCollectedDataNetflow)
-        ' The first record stored under a key becomes its running total. The dictionary lives only
-        ' as long as this thread.
-        Dim aggregation_dictionary As New Dictionary(Of String, clsCollectedDataNetflow)
 
         Dim str_unique_key As String
         Dim md As clsMonitoredDevice
@@ -170,6 +171,7 @@ Friend Class clsNetFlowCollector
                     collection_list.Clear()
                     ParseNetflowResponse(md, recvBytes, collection_list)
                     ' We now have a list of parsed netflow entries
+                    SyncLock aggregation_dictionary
                     For Each collected_item As clsCollectedDataNetflow In collection_list
                         str_unique_key = collected_item.CreateVersionFiveKeyString(md)
                         If aggregation_dictionary.ContainsKey(str_unique_key) Then
@@ -184,6 +186,7 @@ Friend Class clsNetFlowCollector
                             aggregation_dictionary.Add(str_unique_key, collected_item)
                         End If
                     Next
+                    End SyncLock
                 End If
 
                 Thread.Sleep(0)
@@ -251,6 +254,19 @@ Friend Class clsNetFlowCollector
             End If
         End If
     End Sub
+
+    ''' <summary>
+    ''' The port and each key's packet and byte totals, as the thread list shows them.
+    ''' </summary>
+    Public Overrides Function ToString() As String
+        Dim sb As New Text.StringBuilder("Port:" & intUdpPort.ToString)
+        SyncLock aggregation_dictionary
+            For Each total As KeyValuePair(Of String, clsCollectedDataNetflow) In aggregation_dictionary
+                sb.AppendFormat(", {0}: {1} packets, {2} bytes", total.Key, total.Value.PacketCount, total.Value.ByteCount)
+            Next
+        End SyncLock
+        Return sb.ToString
+    End Function
 
     Public Overrides Sub AttemptToStopThread()
         ' Kill the receiving client

@@ -1,6 +1,3 @@
-Imports System.Net
-Imports System.Net.Sockets
-
 Namespace QUALAVEX
 ''' <summary>
 ''' The probe's TFTP server, which the supervisor starts on the configured port: it reads and
@@ -21,7 +18,7 @@ Public Class clsTFTPServer
     ''' </summary>
     Public Shared IPAdd As New List(Of String)
 
-    Private ReadOnly listener As UdpClient
+    Private ReadOnly listener As Net.Sockets.UdpClient
 
     Public ReadOnly Property TftpListeningPort As Integer
 
@@ -29,7 +26,7 @@ Public Class clsTFTPServer
         MyBase.New(name)
         boolAutoRemove = True
         TftpListeningPort = port
-        listener = New UdpClient(port)
+        listener = New Net.Sockets.UdpClient(port)
         threadRunningThread = New Threading.Thread(AddressOf ServerLoop)
         threadRunningThread.IsBackground = True
         threadRunningThread.Start()
@@ -39,7 +36,7 @@ Public Class clsTFTPServer
         ThreadTask = "Listening on port " & TftpListeningPort
         Do While KeeepRunning
             Try
-                Dim remote As New IPEndPoint(IPAddress.Any, 0)
+                Dim remote As New Net.IPEndPoint(Net.IPAddress.Any, 0)
                 Dim request() As Byte = listener.Receive(remote)
                 ResetWatchdog()
                 HandleRequest(request, remote)
@@ -55,14 +52,12 @@ Public Class clsTFTPServer
 
     ''' <summary>
     ''' Starts the transfer a request asks for, or answers with a TFTP error. A request from a
-    ''' client whose transfer still runs is a retransmission and is dropped.
+    ''' client whose transfer still runs is a retransmission and is dropped, and so is any packet
+    ''' that is no request.
     ''' </summary>
-    Friend Sub HandleRequest(ByVal request() As Byte, ByVal remote As IPEndPoint)
+    Friend Sub HandleRequest(ByVal request() As Byte, ByVal remote As Net.IPEndPoint)
         Dim opcode As Integer = If(request.Length > 1, request(1), 0)
-        If request.Length < 4 OrElse request(0) <> 0 OrElse (opcode <> 1 AndAlso opcode <> 2) Then
-            SendError(remote, 4, "Illegal TFTP operation")
-            Return
-        End If
+        If request.Length < 4 OrElse request(0) <> 0 OrElse (opcode <> 1 AndAlso opcode <> 2) Then Return
         Dim fields() As String = Text.Encoding.ASCII.GetString(request, 2, request.Length - 2).Split(ChrW(0))
         Dim fileName As String = IO.Path.GetFileName(fields(0).Replace("\", "/"))
         Dim client As String = remote.Address.ToString
@@ -97,7 +92,7 @@ Public Class clsTFTPServer
         End If
     End Sub
 
-    Private Sub SendError(ByVal remote As IPEndPoint, ByVal code As Integer, ByVal message As String)
+    Private Sub SendError(ByVal remote As Net.IPEndPoint, ByVal code As Integer, ByVal message As String)
         LogProbeEvent(ProbeConstants.ProbeLogSection.Generic, ProbeConstants.ProbeLogLevel.SignificantActivity, String.Format("TFTP refused {0}: {1}", remote, message))
         Dim packet As New List(Of Byte) From {0, 5, 0, CByte(code)}
         packet.AddRange(Text.Encoding.ASCII.GetBytes(message))
@@ -127,13 +122,13 @@ End Class
 ''' socket's receive timeout and gives an empty packet when nothing came.
 ''' </summary>
 Public Class clsUDPClient
-    Private ReadOnly client As UdpClient
+    Private ReadOnly client As Net.Sockets.UdpClient
 
     Public Sub New(ByVal port As Integer)
-        client = New UdpClient(port)
+        client = New Net.Sockets.UdpClient(port)
     End Sub
 
-    Public ReadOnly Property GenSocket As Socket
+    Public ReadOnly Property GenSocket As Net.Sockets.Socket
         Get
             Return client.Client
         End Get
@@ -145,14 +140,14 @@ Public Class clsUDPClient
         End Get
     End Property
 
-    Public Sub Send(ByVal data() As Byte, ByVal length As Integer, ByVal destination As IPEndPoint)
+    Public Sub Send(ByVal data() As Byte, ByVal length As Integer, ByVal destination As Net.IPEndPoint)
         client.Send(data, length, destination)
     End Sub
 
-    Public Function Receive(ByRef remote As IPEndPoint) As Byte()
+    Public Function Receive(ByRef remote As Net.IPEndPoint) As Byte()
         Try
             Return client.Receive(remote)
-        Catch ex As SocketException When ex.SocketErrorCode = SocketError.TimedOut
+        Catch ex As Net.Sockets.SocketException When ex.SocketErrorCode = Net.Sockets.SocketError.TimedOut
             Return New Byte() {}
         End Try
     End Function

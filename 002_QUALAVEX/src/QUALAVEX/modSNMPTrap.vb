@@ -53,6 +53,27 @@ Module modSNMPTrap
             SpecificResult = argSpecificResult
             EvaluationOrder = argEvaluationOrder
         End Sub
+
+        ''' <summary>
+        ''' The trap counterpart of SyslogTrap.IsAlertableLogMessage. Filters are checked in the
+        ''' order sender address, OID (the trap's OID or one below it; empty takes any), generic
+        ''' and specific numbers, then the variables' text; a comparor of zero or less skips its
+        ''' test, and the first test that fails returns False.
+        ''' </summary>
+        Public Function IsAlertableTrap(trapAddress As String, trapOid As String, trapGeneric As Integer, trapSpecific As Integer, trapValues As String) As Boolean
+            LogProbeEvent(ProbeConstants.ProbeLogSection.SnmpTraps, LogLevels.ALL_MSG, "Testing incoming trap against filter " & ID.ToString())
+
+            Dim filterStr As String = Address
+            If IpAddressRangeRegexConverter.IsIpAddressRange(filterStr) Then filterStr = IpAddressRangeRegexConverter.IpAddressesToRegex(filterStr)
+            If filterStr <> "" AndAlso filterStr <> "0\.0\.0\.0" AndAlso Not Text.RegularExpressions.Regex.IsMatch(trapAddress, filterStr) Then Return False
+
+            If OID <> "" AndAlso trapOid <> OID AndAlso Not trapOid.StartsWith(OID & ".") Then Return False
+            If GenericCompare > 0 AndAlso Not modTrackers.CompareResults(GenericCompare, GenericResult, trapGeneric.ToString()) Then Return False
+            If SpecificCompare > 0 AndAlso Not modTrackers.CompareResults(SpecificCompare, SpecificResult, trapSpecific.ToString()) Then Return False
+            If ComparorCode > 0 AndAlso Not modTrackers.CompareResults(ComparorCode, Result, trapValues) Then Return False
+
+            Return True
+        End Function
     End Class
 End Module
 End Namespace

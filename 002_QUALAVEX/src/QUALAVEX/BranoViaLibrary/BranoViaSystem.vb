@@ -18,9 +18,9 @@ Namespace QUALAVEX.BranoViaLibrary
     ''' <summary>
     ''' The network probe's state. Item holds the log level of each ProbeLogSection; a section with
     ''' no level set logs errors only. StartProbe makes the probe (ServiceState2.ProbeSystem, also
-    ''' refProbeSystem) and its supervisor, sync-and-scan and LTNet threads; the sync-and-scan
-    ''' thread calls PeformSynchonization, which fetches the configuration, the devices, the known
-    ''' devices and the templates over the probe channel and runs the commands that came with them.
+    ''' refProbeSystem) and its threads; the sync-and-scan thread calls PeformSynchonization, which
+    ''' fetches the configuration, the devices, the known devices, the templates and the syslog and
+    ''' trap filters over the probe channel and runs the commands that came with them.
     ''' </summary>
     Public Class BranoViaSystem
         Private ReadOnly logLevels(ProbeConstants.ProbeLogSection.Count - 1) As Integer
@@ -211,8 +211,8 @@ Namespace QUALAVEX.BranoViaLibrary
 
         ''' <summary>
         ''' Fetches the configuration, then the network devices, known devices, detection and
-        ''' collection templates, each as the Data of the server's reply, and runs the commands the
-        ''' replies brought. When the server does not answer the configuration request, everything
+        ''' collection templates and syslog and trap filters, each as the Data of the server's reply,
+        ''' moves the listeners to the configured ports and runs the commands the replies brought. When the server does not answer the configuration request, everything
         ''' stays as it was.
         ''' </summary>
         Public Sub PeformSynchonization(ByVal thread As clsThreadBase)
@@ -234,6 +234,11 @@ Namespace QUALAVEX.BranoViaLibrary
                 If reply?.DataNode IsNot Nothing Then SyncDetectionTemplates(reply.DataNode.ChildNodes)
                 reply = SendToServerViaXml(ProbeConstants.cmdGetCollectionTemplates, New NameValueCollection, False)
                 If reply?.DataNode IsNot Nothing Then SyncCollectionTemplates(reply.DataNode.ChildNodes)
+                reply = SendToServerViaXml(ProbeConstants.cmdGetSyslogTrapFilters, New NameValueCollection, False)
+                If reply?.DataNode IsNot Nothing Then clsSyslogReceiver.SyncFilters(reply.DataNode.ChildNodes)
+                reply = SendToServerViaXml(ProbeConstants.cmdGetSnmpTrapFilters, New NameValueCollection, False)
+                If reply?.DataNode IsNot Nothing Then clsSnmpTrapReceiver.SyncFilters(reply.DataNode.ChildNodes)
+                UpdateListeningPorts()
                 AddSystemEvent(String.Format("Synchronized: {0} devices, {1} known devices, {2} detection and {3} collection templates",
                                              listFoundDevices.Count, listKnownDevices.Count, listDetectionTemplates.Count, listCollectionTemplates.Count), clsBranoViaEvent.ProbeEventLevel.EventLevelNormal)
                 RunCommands()
@@ -284,6 +289,22 @@ Namespace QUALAVEX.BranoViaLibrary
                             LogProbeEvent(ProbeConstants.ProbeLogSection.Generic, ProbeConstants.ProbeLogLevel.SignificantActivity, "Unknown configuration element " & node.Name)
                         End If
                 End Select
+            Next
+        End Sub
+
+        ''' <summary>
+        ''' Moves the NetFlow collector and the syslog and trap receivers to the ports the
+        ''' configuration names.
+        ''' </summary>
+        Private Sub UpdateListeningPorts()
+            Dim threads As List(Of clsThreadBase)
+            SyncLock listThreads
+                threads = New List(Of clsThreadBase)(listThreads)
+            End SyncLock
+            For Each thread As clsThreadBase In threads
+                If TypeOf thread Is clsNetFlowCollector Then DirectCast(thread, clsNetFlowCollector).UpdateNetFlowListeningPort(NetflowInPort)
+                If TypeOf thread Is clsSyslogReceiver Then DirectCast(thread, clsSyslogReceiver).UpdateListeningPort(GenerationTwoSettings.SyslogServerListeningPort)
+                If TypeOf thread Is clsSnmpTrapReceiver Then DirectCast(thread, clsSnmpTrapReceiver).UpdateListeningPort(GenerationTwoSettings.SnmpTrapServerListeningPort)
             Next
         End Sub
 
@@ -343,17 +364,22 @@ Namespace QUALAVEX.BranoViaLibrary
 #Region "Start and stop"
 
         ''' <summary>
-        ''' Starts the probe when none runs: the probe system, then its supervisor, sync-and-scan and
-        ''' LTNet threads.
+        ''' Starts the probe when none runs: the probe system, then its web server (before the
+        ''' supervisor, which gives it its port), supervisor, sync-and-scan and LTNet threads, and
+        ''' the NetFlow collector and syslog and trap receivers, which each sync moves to their ports.
         ''' </summary>
         Public Shared Sub StartProbe()
             If ServiceState2.ProbeSystem IsNot Nothing AndAlso ServiceState2.ProbeSystem.ProbeState <> ProbeState.Stopped Then Return
             Dim probe As New BranoViaSystem
             ServiceState2.ProbeSystem = probe
             refProbeSystem = probe
+            Dim webServer As New clsSimpleWebServer()
             Dim supervisor As New clsSupervisorThread()
             Dim syncAndScan As New clsSyncAndScanThread()
             Dim discovery As New LTNetActivationThread()
+            Dim netFlow As New clsNetFlowCollector()
+            Dim syslog As New clsSyslogReceiver()
+            Dim traps As New clsSnmpTrapReceiver()
             AddSystemEvent("Probe started", clsBranoViaEvent.ProbeEventLevel.EventLevelSignificant)
             LogService.WriteLogEntry("Network probe started")
         End Sub
