@@ -91,7 +91,17 @@ Namespace QUALAVEX
             {modEnums.QualaVexCommandIDs.StartAppCareDaytimePatching, Function(parameters) Succeeded(PatchingOrchestrator.TryRunPatchingCycle())},
             {modEnums.RemoteCommandIDs.ClearDaytimePatching, Function(parameters) Succeeded(PatchingOrchestrator.SetDaytimePatching(False))},
             {modEnums.RemoteCommandIDs.ToggleProbe, Function(parameters) Succeeded(BranoViaLibrary.BranoViaSystem.ToggleProbe(parameters))},
-            {modEnums.RemoteCommandIDs.ProbeControl, Function(parameters) Succeeded(BranoViaLibrary.BranoViaSystem.ControlProbe(parameters))}}
+            {modEnums.RemoteCommandIDs.ProbeControl, Function(parameters) Succeeded(BranoViaLibrary.BranoViaSystem.ControlProbe(parameters))},
+            {modEnums.RemoteCommandIDs.TFTPSend_Obsolete, Function(parameters) TftpSendCommand(parameters)}}
+
+        ''' <summary>
+        ''' TFTPSend: "file|server", the file of the base folder sent to the TFTP server (whose host
+        ''' may carry a port) under its name.
+        ''' </summary>
+        Private Shared Function TftpSendCommand(ByVal parameters As String) As String
+            Dim parts() As String = parameters.Split("|"c)
+            Return Succeeded(TftpUploader.UploadFile(parts(0), If(parts.Length > 1, parts(1), "")))
+        End Function
 
         ''' <summary>
         ''' Defrag: "drive|server drive id", the figures of one drive under the id SendDisks stored.
