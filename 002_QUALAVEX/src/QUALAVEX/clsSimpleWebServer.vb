@@ -142,6 +142,8 @@ Public Class clsSimpleWebServer
                         Loop
                     Loop
 
+                    REM the port changed: free the old one before listening on the new
+                    Me.activeHttpListener.Close()
                 End If
 
                 REM Call logout function
@@ -461,7 +463,7 @@ Public Class clsSimpleWebServer
         If add_events Then
             sb.AppendLine("      <th>Events</th>")
         End If
-        sb.AppendLine("   <tr>")
+        sb.AppendLine("   </tr>")
 
         For Each probeThread As clsThreadBase In listThreads
             sb.AppendLine("   <tr>")
@@ -520,7 +522,7 @@ Public Class clsSimpleWebServer
         sb.AppendLine("      <th>Location</th>")
         sb.AppendLine("      <th>Receive Time</th>")
         sb.AppendLine("      <th>In Message</th>")
-        sb.AppendLine("   <tr>")
+        sb.AppendLine("   </tr>")
 
         Dim ssdpFinder As clsSSDPFinder = Nothing
         SyncLock listThreads
@@ -572,7 +574,7 @@ Public Class clsSimpleWebServer
         sb.AppendLine("      <th>Snmp Read Name</th>")
         sb.AppendLine("      <th>Snmp Write Name</th>")
         sb.AppendLine("      <th>Detection Tree</th>")
-        sb.AppendLine("   <tr>")
+        sb.AppendLine("   </tr>")
 
         Try
             SyncLock listFoundDevices
@@ -610,7 +612,7 @@ Public Class clsSimpleWebServer
         sb.AppendLine("      <th>Id</th>")
         sb.AppendLine("      <th>Name</th>")
         sb.AppendLine("      <th>Guid</th>")
-        sb.AppendLine("   <tr>")
+        sb.AppendLine("   </tr>")
 
         Try
             SyncLock listKnownDevices
@@ -1025,16 +1027,16 @@ Public Class clsSimpleWebServer
             sb.AppendLine("Check log for details....")
             sb.AppendLine("</p>")
 
+            REM --Start new thread for push attempt
+            Dim pushWrapper As New modProbePush.clsProbePushWrapper
+            pushWrapper.pcname = computerName
+            pushWrapper.user = username
+            pushWrapper.password = password
+            pushWrapper.agentInstaller = refProbeSystem.AgentInstaller
+            Dim pushThread As New System.Threading.Thread(AddressOf pushWrapper.DoPush)
+            pushThread.IsBackground = True
+            pushThread.Start()
         End If
-
-        REM --Start new thread for push attempt
-        Dim pushWrapper As New modProbePush.clsProbePushWrapper
-        pushWrapper.pcname = computerName
-        pushWrapper.user = username
-        pushWrapper.password = password
-        Dim pushThread As New System.Threading.Thread(AddressOf pushWrapper.DoPush)
-        pushThread.IsBackground = True
-        pushThread.Start()
 
         If includeHeaderFooter Then
             AddFooter(sb)
@@ -1357,10 +1359,10 @@ Public Class clsSimpleWebServer
         End If
 
         If newState Then
-            GlobalSettings("NoDebug") = True
+            GlobalSettings(GSettings.NoDebug) = True
             sb.AppendLine("<p>Verbose logging has been turned on.</p>")
         Else
-            GlobalSettings("NoDebug") = False
+            GlobalSettings(GSettings.NoDebug) = False
             sb.AppendLine("<p>Verbose logging has been turned off.</p>")
         End If
 
