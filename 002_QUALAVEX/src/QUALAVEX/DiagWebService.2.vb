@@ -419,7 +419,7 @@ Partial Public Class DiagWebService
             ' A failed trace dump is reported on the page with the exception message instead of
             ' propagating. The page is still closed by cjw.
             Try
-                dl.ceh.PerformTraceDump()
+                refProbeSystem.PerformTraceDump()
                 builder.AppendLine(ckd(ob.fvh(119768), False))
             Catch e As Exception
                 builder.AppendLine(ckd(String.Format(ob.fvh(119718), e.Message), False))
@@ -466,8 +466,8 @@ Partial Public Class DiagWebService
         zipListing.AddRange(cir)
         zipListing.AddRange(cis)
 
-        Dim fileListing As List(Of String) = Directory.GetFiles(kf.ewl(jn.eqp), ob.fvh(113804)).ToList()
-        Dim exeFileListing As List(Of String) = Directory.GetFiles(kf.ewl(jn.eqp), ob.fvh(114550)).ToList()
+        Dim fileListing As List(Of String) = Directory.GetFiles(SystemCmds.ExpandEnvironment(Settings.BasePath), ob.fvh(113804)).ToList()
+        Dim exeFileListing As List(Of String) = Directory.GetFiles(SystemCmds.ExpandEnvironment(Settings.BasePath), ob.fvh(114550)).ToList()
 
         Dim fullListing As List(Of String) = New List(Of String)
         For Each file In fileListing
@@ -494,14 +494,14 @@ Partial Public Class DiagWebService
 
                 For Each f In zipListing
                     'remove quotes if path has spaces
-                    f = kf.ewl(f.Trim(""""c))
+                    f = SystemCmds.ExpandEnvironment(f.Trim(""""c))
 
                     'check if file exists
                     If Not File.Exists(f) Then
-                        ' If the name does not resolve as given, it is retried against jn.eqp.
+                        ' If the name does not resolve as given, it is retried against Settings.BasePath.
                         ' Entries that resolve neither way are skipped silently, so one missing
                         ' file does not stop the archive.
-                        Dim combinedPath As String = kf.ewl(String.Format(ob.fvh(4352), jn.eqp, f))
+                        Dim combinedPath As String = SystemCmds.ExpandEnvironment(String.Format(ob.fvh(4352), Settings.BasePath, f))
                         If Not File.Exists(combinedPath) Then
                             Continue For
                         End If
@@ -545,7 +545,7 @@ Partial Public Class DiagWebService
         Dim collection As NameValueCollection = New NameValueCollection()
 
         ' dzx fills the collection. When it returns False, only an error block is rendered.
-        If Not hw.dzx(False, collection) Then
+        If Not InventoryStore.GetSettingsReportData(False, collection) Then
             builder.AppendLine(ckd(ob.fvh(120314), True))
         Else
             builder.AppendLine(ob.fvh(99783))
@@ -689,7 +689,7 @@ Partial Public Class DiagWebService
     Private Function cmg(Optional isJson As Boolean = False) As String
         Dim resultsString As StringBuilder = New StringBuilder
 
-        Dim repo As PrintersRepository = New PrintersRepository(hz.eef)
+        Dim repo As PrintersRepository = New PrintersRepository(DataFiles.PrintersFile)
         Dim printers = repo.GetPrinters()
 
         If printers IsNot Nothing AndAlso printers.Any() Then
@@ -700,7 +700,7 @@ Partial Public Class DiagWebService
                 ' With isJson, the serializer output passes through hk.dve before HTML encoding.
                 ' Otherwise the raw JSON is encoded. Encoding keeps any markup in printer data
                 ' from being rendered as HTML.
-                resultsString.AppendLine(ckb(ob.fvh(120252), System.Web.HttpUtility.HtmlEncode(hk.dve(serializer.GetJson(printers))), True, True))
+                resultsString.AppendLine(ckb(ob.fvh(120252), System.Web.HttpUtility.HtmlEncode(Utilities.StringCipher.Encrypt(serializer.GetJson(printers))), True, True))
             Else
                 resultsString.AppendLine(ckb(ob.fvh(120218), System.Web.HttpUtility.HtmlEncode(serializer.GetJson(printers)), True, True))
             End If

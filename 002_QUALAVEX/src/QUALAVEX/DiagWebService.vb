@@ -295,7 +295,7 @@ Partial Public Class DiagWebService
 
         ' The network device policy table appears only when this setting equals 1. CInt throws if
         ' the stored value is not numeric, and nothing in this method catches it.
-        If CInt(AgentSettings.Values(CType(35, GSettings))) = 1 Then
+        If CInt(GlobalSettings(CType(35, GSettings))) = 1 Then
             sb.AppendLine(PageStub("", 3))
             policies = MetricsHost.Engine.GetNetworkDeviceMetricPolicyListClone()
             If policies IsNot Nothing AndAlso policies.Count > 0 Then

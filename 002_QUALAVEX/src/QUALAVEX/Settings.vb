@@ -113,7 +113,7 @@ Namespace QUALAVEX
                             End Using
 
                             Using regNew As RegistryKey = Registry.LocalMachine.CreateSubKey(RegistryHelpers.DisplayTitle)
-                                Utilities.RegistryUtilities.CopyKey(regKey, regNew)
+                                MiriTix.Utilities.RegistryUtilities.CopyKey(regKey, regNew)
                                 ' RemoveKey is set only after CopyKey returns without throwing, so
                                 ' a failed copy never leads to the source being deleted.
                                 RemoveKey = True
