@@ -115,7 +115,7 @@ Public Class clsSyslogReceiver
         If match Is Nothing Then Return
         LogProbeEvent(ProbeConstants.ProbeLogSection.Syslogs, ProbeConstants.ProbeLogLevel.SignificantActivity, String.Format("Syslog from {0} matches filter {1}", sender, match.ID))
         SendToServerViaXml(ProbeConstants.cmdProcessSyslogTrapData, New Specialized.NameValueCollection From {
-                           {"FilterId", match.ID.ToString}, {"Net.IPAddress", sender}, {"Facility", (priority \ 8).ToString},
+                           {"FilterId", match.ID.ToString}, {"IPAddress", sender}, {"Facility", (priority \ 8).ToString},
                            {"Severity", (priority Mod 8).ToString}, {"Message", message}})
     End Sub
 
@@ -155,7 +155,7 @@ Public Class clsSnmpTrapReceiver
         If match Is Nothing Then Return
         LogProbeEvent(ProbeConstants.ProbeLogSection.SnmpTraps, ProbeConstants.ProbeLogLevel.SignificantActivity, String.Format("Trap {0} from {1} matches filter {2}", trap.Oid, sender, match.ID))
         SendToServerViaXml(ProbeConstants.cmdProcessSnmpTrapData, New Specialized.NameValueCollection From {
-                           {"FilterId", match.ID.ToString}, {"Net.IPAddress", sender}, {"OID", trap.Oid}, {"Generic", trap.Generic.ToString},
+                           {"FilterId", match.ID.ToString}, {"IPAddress", sender}, {"OID", trap.Oid}, {"Generic", trap.Generic.ToString},
                            {"Specific", trap.Specific.ToString}, {"Values", trap.Values}, {"AlertActionId", match.AlertActionId.ToString}, {"AlertMessage", match.AlertMessage}})
     End Sub
 
@@ -174,8 +174,8 @@ End Class
 
 ''' <summary>
 ''' An SNMP v1 or v2c trap as the filters test it: its OID (v1 the enterprise, v2c snmpTrapOID.0),
-''' its generic and specific numbers (for v2c as RFC 3584 maps them) and its variables, one
-''' "OID=value" a line.
+''' its generic and specific numbers (for v2c as RFC 3584 maps them) and its variables, an
+''' "OID=value" each, joined by "; ".
 ''' </summary>
 Public Class SnmpTrapMessage
     Public Oid As String = ""
@@ -223,7 +223,7 @@ Public Class SnmpTrapMessage
                 If pduTag = &HA7 AndAlso name = "1.3.6.1.6.3.1.1.4.1.0" Then trap.Oid = value
                 lines.Add(name & "=" & value)
             End While
-            trap.Values = String.Join(Environment.NewLine, lines)
+            trap.Values = String.Join("; ", lines)
             If pduTag = &HA7 Then
                 Dim last As Integer = CInt(trap.Oid.Substring(trap.Oid.LastIndexOf("."c) + 1))
                 If trap.Oid.StartsWith("1.3.6.1.6.3.1.1.5.") Then
