@@ -1,7 +1,7 @@
 ' Stand-in for the backup product's automation server (ProgId ShadowStor.ShadowProtect), a host
 ' program that is not in the repository: its jobs, destinations, volumes and backup history with
-' the members the agent calls. It keeps them in ShadowProtect.xml beside this assembly, read at
-' first use and written whenever a server object is released. A backup it is told to run is
+' the members the agent calls. It keeps them in ShadowProtect.xml beside this assembly, read when
+' a server object is created and written whenever one is released. A backup it is told to run is
 ' recorded in the history at once; nothing is copied.
 Imports System.IO
 Imports System.Runtime.InteropServices
@@ -10,15 +10,28 @@ Imports System.Xml.Serialization
 Namespace ShadowStor
 
     ''' <summary>
-    ''' The server object that CreateObject("ShadowStor.ShadowProtect") gives; every instance works
-    ''' on the same configuration, which is saved when one is released (disposed).
+    ''' The server object that CreateObject("ShadowStor.ShadowProtect") gives; it reads the
+    ''' configuration when it is created and saves it when it is released (disposed).
     ''' </summary>
     <ComVisible(True), ProgId("ShadowStor.ShadowProtect"), Guid("AB081EFC-F62E-405A-A15B-7D5A5EF69624")>
     Public Class ShadowProtect
         Implements IDisposable
 
-        Public ReadOnly Property Jobs As JobList = Configuration.Current.Jobs
-        Public ReadOnly Property BackupHistory As List(Of HistoryEntry) = Configuration.Current.BackupHistory
+        Public Sub New()
+            Configuration.Current = Configuration.Load()
+        End Sub
+
+        Public ReadOnly Property Jobs As JobList
+            Get
+                Return Configuration.Current.Jobs
+            End Get
+        End Property
+
+        Public ReadOnly Property BackupHistory As List(Of HistoryEntry)
+            Get
+                Return Configuration.Current.BackupHistory
+            End Get
+        End Property
 
         ''' <summary>
         ''' A destination of the type (1 local, 4 network), kept once it is saved.
@@ -66,9 +79,9 @@ Namespace ShadowStor
         Public BackupHistory As New List(Of HistoryEntry)
 
         Friend Shared ReadOnly File As String = Path.Combine(Path.GetDirectoryName(New Uri(GetType(Configuration).Assembly.CodeBase).LocalPath), "ShadowProtect.xml")
-        Public Shared ReadOnly Property Current As Configuration = Load()
+        Public Shared Property Current As Configuration = Load()
 
-        Private Shared Function Load() As Configuration
+        Friend Shared Function Load() As Configuration
             If Not IO.File.Exists(File) Then Return New Configuration
             Using reader As New StreamReader(File)
                 Return CType(New XmlSerializer(GetType(Configuration)).Deserialize(reader), Configuration)
