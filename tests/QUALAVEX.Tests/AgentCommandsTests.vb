@@ -1,6 +1,4 @@
 Imports System.IO
-Imports System.Net
-Imports System.Net.Sockets
 Imports QUALAVEX
 Imports Xunit
 
@@ -40,28 +38,15 @@ Public Class AgentCommandsTests
 
     <Fact>
     Public Sub CheckInRunsTheQueuedCommandsAndReportsEach()
-        Dim data As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
-        Directory.CreateDirectory(data)
-        File.WriteAllText(Path.Combine(data, "queue.txt"), "7,136," & vbLf & "8,999,x" & vbLf)
-        Dim probe As New TcpListener(IPAddress.Loopback, 0)
-        probe.Start()
-        Dim port As Integer = CType(probe.LocalEndpoint, IPEndPoint).Port
-        probe.Stop()
-        Dim server As Process = Process.Start(New ProcessStartInfo("mono", String.Format("""{0}"" {1} ""{2}""", Reflection.Assembly.Load("StubServer").Location, port, data)) With {.UseShellExecute = False})
-        Try
-            UseServer("http://127.0.0.1:" & port)
-            Dim deadline As Date = Now.AddSeconds(20)
-            While Not AgentCommands.SendStatus(False, "")
-                Assert.True(Now < deadline, "the stand-in server did not answer")
-                Threading.Thread.Sleep(200)
-            End While
-            Dim log As String = File.ReadAllText(Path.Combine(data, "requests.log"))
+        Using server As New StubServerProcess()
+            File.WriteAllText(Path.Combine(server.Data, "queue.txt"), "7,136," & vbLf & "8,999,x" & vbLf)
+            UseServer(server.Address)
+            server.WaitUntilAnswered(Function() AgentCommands.SendStatus(False, ""))
+            Dim log As String = server.Requests()
             Assert.Contains("CMD=1&ID=42", log)
             Assert.Contains("CommandID=7&Status=3", log)
             Assert.Contains("CommandID=8&Status=4", log)
-        Finally
-            server.Kill()
-        End Try
+        End Using
     End Sub
 
 End Class

@@ -1,6 +1,4 @@
 Imports System.IO
-Imports System.Net
-Imports System.Net.Sockets
 Imports System.Reflection
 Imports MeldeLix.Constants.modEnums
 Imports Microsoft.Win32
@@ -27,33 +25,6 @@ Public Class CacheTransfersBackupCleanupTests
         Dim folder As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
         Directory.CreateDirectory(folder)
         Return folder
-    End Function
-
-    ''' <summary>
-    ''' Starts the stand-in server on a free port with its data in data; the agent's server setting
-    ''' points at it.
-    ''' </summary>
-    Private Shared Function StartServer(data As String) As Process
-        Dim probe As New TcpListener(IPAddress.Loopback, 0)
-        probe.Start()
-        Dim port As Integer = CType(probe.LocalEndpoint, IPEndPoint).Port
-        probe.Stop()
-        Dim server As Process = Process.Start(New ProcessStartInfo("mono", String.Format("""{0}"" {1} ""{2}""", Assembly.Load("StubServer").Location, port, data)) With {.UseShellExecute = False})
-        Settings.GlobalSettings = Hashtable.Synchronized(New Hashtable)
-        Settings.GlobalSettings(EvvaLin.Interfaces.GSettings.ID) = 42
-        Settings.SystemSettings(16) = "http://127.0.0.1:" & port
-        Dim deadline As Date = Now.AddSeconds(20)
-        Do Until File.Exists(Path.Combine(data, "requests.log"))
-            Assert.True(Now < deadline, "the stand-in server did not answer")
-            Threading.Thread.Sleep(200)
-            Try
-                Using client As New WebClient()
-                    client.DownloadString(Settings.SystemSettings(16).ToString() & "/files/")
-                End Using
-            Catch
-            End Try
-        Loop
-        Return server
     End Function
 
     <Fact>
@@ -94,33 +65,35 @@ Public Class CacheTransfersBackupCleanupTests
     <Fact>
     Public Sub BitsDownloadGivesTheStatusLineAndItsScriptRunsOnceProcessed()
         Settings.MainRegkey = "EvvaLinTest" & Path.GetRandomFileName().Replace(".", "")
-        Dim data As String = NewFolder()
-        Directory.CreateDirectory(Path.Combine(data, "files"))
-        File.WriteAllText(Path.Combine(data, "files", "hello.txt"), "hello" & vbLf)
-        Dim server As Process = StartServer(data)
-        Try
-            Dim files As String = Settings.SystemSettings(16).ToString() & "/files/"
-            Dim target As String = Path.Combine(data, "hello.txt")
-            Dim line() As String = Run(RemoteCommandIDs.BitsDownload, files & "hello.txt|" & target & "|77").Split("|"c)
-            Assert.Equal({"6", "6", "1", "1"}, line.Take(4))
-            Assert.Equal("BG_JOB_STATE_TRANSFERRED", line(5))
-            Assert.Equal("hello" & vbLf, File.ReadAllText(target))
-            Dim failed() As String = Run(RemoteCommandIDs.BitsDownload, files & "none.txt|" & Path.Combine(data, "none.txt") & "|78").Split("|"c)
-            Assert.Equal({"0", "0", "0", "1"}, failed.Take(4))
-            Assert.Equal("BG_JOB_STATE_ERROR", failed(5))
+        Using server As New StubServerProcess()
+            Dim data As String = server.Data
+            Directory.CreateDirectory(Path.Combine(data, "files"))
+            File.WriteAllText(Path.Combine(data, "files", "hello.txt"), "hello" & vbLf)
+            server.PointAgentHere()
+            server.WaitUntilAnswered()
+            Try
+                Dim files As String = Settings.SystemSettings(16).ToString() & "/files/"
+                Dim target As String = Path.Combine(data, "hello.txt")
+                Dim line() As String = Run(RemoteCommandIDs.BitsDownload, files & "hello.txt|" & target & "|77").Split("|"c)
+                Assert.Equal({"6", "6", "1", "1"}, line.Take(4))
+                Assert.Equal("BG_JOB_STATE_TRANSFERRED", line(5))
+                Assert.Equal("hello" & vbLf, File.ReadAllText(target))
+                Dim failed() As String = Run(RemoteCommandIDs.BitsDownload, files & "none.txt|" & Path.Combine(data, "none.txt") & "|78").Split("|"c)
+                Assert.Equal({"0", "0", "0", "1"}, failed.Take(4))
+                Assert.Equal("BG_JOB_STATE_ERROR", failed(5))
 
-            ' The transferred job runs its script with the $BITS variables; the failed one none.
-            CallModule("BitsJobHelper", "ProcessPendingJobs")
-            ' The log encodes the form fields again over the agent's own encoding of the parameters.
-            Dim log As String = Uri.UnescapeDataString(Uri.UnescapeDataString(File.ReadAllText(Path.Combine(data, "requests.log"))))
-            Assert.Contains("ScriptID=77&Parameters=$BITSBYTESTOTAL=6$BITSBYTESTRANSFERRED=6$", log)
-            Assert.Contains("$BITSJOBSTATE=BG_JOB_STATE_TRANSFERRED$", log)
-            Assert.DoesNotContain("ScriptID=78", log)
-            Assert.Equal(0, Registry.LocalMachine.OpenSubKey(RegistryHelpers.DisplayTitle & "\Bits").ValueCount)
-        Finally
-            server.Kill()
-            Registry.LocalMachine.DeleteSubKeyTree("SOFTWARE\" & Settings.MainRegkey, False)
-        End Try
+                ' The transferred job runs its script with the $BITS variables; the failed one none.
+                CallModule("BitsJobHelper", "ProcessPendingJobs")
+                ' The log encodes the form fields again over the agent's own encoding of the parameters.
+                Dim log As String = Uri.UnescapeDataString(Uri.UnescapeDataString(server.Requests()))
+                Assert.Contains("ScriptID=77&Parameters=$BITSBYTESTOTAL=6$BITSBYTESTRANSFERRED=6$", log)
+                Assert.Contains("$BITSJOBSTATE=BG_JOB_STATE_TRANSFERRED$", log)
+                Assert.DoesNotContain("ScriptID=78", log)
+                Assert.Equal(0, Registry.LocalMachine.OpenSubKey(RegistryHelpers.DisplayTitle & "\Bits").ValueCount)
+            Finally
+                Registry.LocalMachine.DeleteSubKeyTree("SOFTWARE\" & Settings.MainRegkey, False)
+            End Try
+        End Using
     End Sub
 
     <Fact>

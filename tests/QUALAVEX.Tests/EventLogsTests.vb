@@ -1,7 +1,5 @@
 Imports System.IO
 Imports System.IO.Compression
-Imports System.Net
-Imports System.Net.Sockets
 Imports Microsoft.Win32
 Imports QUALAVEX
 Imports Xunit
@@ -13,8 +11,7 @@ Public Class EventLogsTests
     Implements IDisposable
 
     Private Const TestLog As String = "QualavexTests"
-    Private server As Process
-    Private data As String
+    Private server As StubServerProcess
     Private source As String = "Qv" & Path.GetRandomFileName().Replace(".", "")
 
     Public Sub New()
@@ -22,23 +19,13 @@ Public Class EventLogsTests
             Environment.SetEnvironmentVariable("MONO_EVENTLOG_TYPE", "local:" & Path.Combine(Path.GetTempPath(), "qualavex-tests-eventlog"))
         End If
         EventLog.CreateEventSource(source, TestLog)
-        data = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
-        Directory.CreateDirectory(data)
-        Dim probe As New TcpListener(IPAddress.Loopback, 0)
-        probe.Start()
-        Dim port As Integer = CType(probe.LocalEndpoint, IPEndPoint).Port
-        probe.Stop()
-        server = Process.Start(New ProcessStartInfo("mono", String.Format("""{0}"" {1} ""{2}""", Reflection.Assembly.Load("StubServer").Location, port, data)) With {.UseShellExecute = False})
+        server = New StubServerProcess()
         Settings.MainRegkey = "EvvaLinTest" & Path.GetRandomFileName().Replace(".", "")
-        Settings.BasePath = data
+        Settings.BasePath = server.Data
         Settings.ReadSettings(String.Empty)
         Settings.GlobalSettings(EvvaLin.Interfaces.GSettings.ID) = 42
-        Settings.SystemSettings(16) = "http://127.0.0.1:" & port
-        Dim deadline As Date = Now.AddSeconds(20)
-        While Not AgentCommands.SendStatus(False, "")
-            Assert.True(Now < deadline, "the stand-in server did not answer")
-            Threading.Thread.Sleep(200)
-        End While
+        Settings.SystemSettings(16) = server.Address
+        server.WaitUntilAnswered(Function() AgentCommands.SendStatus(False, ""))
     End Sub
 
     ' modEventLogs is a Friend module of the agent.
@@ -46,16 +33,12 @@ Public Class EventLogsTests
         Return GetType(AgentService).Assembly.GetType("QUALAVEX.modEventLogs").GetMethod(name).Invoke(Nothing, args)
     End Function
 
-    Private Function Requests() As String
-        Return File.ReadAllText(Path.Combine(data, "requests.log"))
-    End Function
-
     <Fact>
     Public Sub GetEventsPostsTheEntriesOfEachLogAsCompressedRows()
         EventLog.WriteEntry(source, "bad, block", EventLogEntryType.Error, 1001)
         EventLog.WriteEntry(source, "done", EventLogEntryType.Information, 3000)
         Assert.Equal("True", AgentCommands.Handlers(MeldeLix.Constants.modEnums.RemoteCommandIDs.getEvents)(""))
-        Dim fields As String = Requests().Split({vbLf}, StringSplitOptions.None).Single(Function(line) line.Contains("LG=" & TestLog & "&"))
+        Dim fields As String = server.Requests().Split({vbLf}, StringSplitOptions.None).Single(Function(line) line.Contains("LG=" & TestLog & "&"))
         Assert.Contains("&SCMD=6&EventLogV2=1&CMD=3&ID=42", fields)
         Dim packed As String = Uri.UnescapeDataString(fields.Split("&"c).Single(Function(field) field.StartsWith("cevtdata=")).Substring(9))
         Dim rows As String
@@ -82,11 +65,11 @@ Public Class EventLogsTests
             EventLog.WriteEntry(source, "all is well", EventLogEntryType.Information, 3000)
             EventLog.WriteEntry(source, "Disk 2: bad  block", EventLogEntryType.Error, 1001)
             Dim deadline As Date = Now.AddSeconds(20)
-            While Not Requests().Contains("CMD=5")
+            While Not server.Requests().Contains("CMD=5")
                 Assert.True(Now < deadline, "no alert was posted")
                 Threading.Thread.Sleep(200)
             End While
-            Dim alerts = Requests().Split({vbLf}, StringSplitOptions.None).Where(Function(line) line.Contains("CMD=5")).ToList()
+            Dim alerts = server.Requests().Split({vbLf}, StringSplitOptions.None).Where(Function(line) line.Contains("CMD=5")).ToList()
             Assert.Single(alerts)
             Assert.Matches("an=disk&ao=1001%3A%20.+%20%20" & source & "-Disk%202%3A%20bad%20%20block&af=1&afc=0&ft=\d+&sa=0&CMD=5&ID=42$", alerts(0))
         Finally
@@ -108,7 +91,7 @@ Public Class EventLogsTests
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        server.Kill()
+        server.Dispose()
         Registry.LocalMachine.DeleteSubKeyTree("SOFTWARE\" & Settings.MainRegkey, False)
     End Sub
 End Class

@@ -1,6 +1,4 @@
 Imports System.IO
-Imports System.Net
-Imports System.Net.Sockets
 Imports MeldeLix.Constants.modEnums
 Imports MeldeLix.Metrics
 Imports MeldeLix.Utilities
@@ -24,26 +22,13 @@ Public Class MetricsTests
     End Function
 
     ''' <summary>
-    ''' Starts the stand-in server with the policy list and points the agent at it; data is its
-    ''' folder.
+    ''' Starts the stand-in server with the policy list and points the agent at it.
     ''' </summary>
-    Private Shared Function StartServer(policies As String, ByRef data As String) As Process
-        data = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
-        Directory.CreateDirectory(data)
-        File.WriteAllText(Path.Combine(data, "metricpolicies.xml"), "<MetricPolicies>" & policies & "</MetricPolicies>")
-        Dim probe As New TcpListener(IPAddress.Loopback, 0)
-        probe.Start()
-        Dim port As Integer = CType(probe.LocalEndpoint, IPEndPoint).Port
-        probe.Stop()
-        Dim server As Process = Process.Start(New ProcessStartInfo("mono", String.Format("""{0}"" {1} ""{2}""", Reflection.Assembly.Load("StubServer").Location, port, data)) With {.UseShellExecute = False})
-        Settings.GlobalSettings = Hashtable.Synchronized(New Hashtable)
-        Settings.GlobalSettings(EvvaLin.Interfaces.GSettings.ID) = 42
-        Settings.SystemSettings(16) = "http://127.0.0.1:" & port
-        Dim deadline As Date = Now.AddSeconds(20)
-        While AgentCommunications.SendInfo(0, New Specialized.NameValueCollection(), "") = ""
-            Assert.True(Now < deadline, "the stand-in server did not answer")
-            Threading.Thread.Sleep(200)
-        End While
+    Private Shared Function StartServer(policies As String) As StubServerProcess
+        Dim server As New StubServerProcess()
+        File.WriteAllText(Path.Combine(server.Data, "metricpolicies.xml"), "<MetricPolicies>" & policies & "</MetricPolicies>")
+        server.PointAgentHere()
+        server.WaitUntilAnswered(Function() AgentCommunications.SendInfo(0, New Specialized.NameValueCollection(), "") <> "")
         Return server
     End Function
 
@@ -52,8 +37,8 @@ Public Class MetricsTests
                              "<SampleIntervalInSeconds>{4}</SampleIntervalInSeconds><ConfigurationMetdata>{5}</ConfigurationMetdata></MetricPolicy>", targetType, targetId, template, targetKey, seconds, configuration)
     End Function
 
-    Private Shared Function Uploads(data As String, table As String) As String()
-        Return File.ReadAllLines(Path.Combine(data, "requests.log")).Where(Function(l) l.Contains("Request=Data") AndAlso l.Contains("Table=" & table & "&")).ToArray()
+    Private Shared Function Uploads(server As StubServerProcess, table As String) As String()
+        Return server.RequestLines().Where(Function(l) l.Contains("Request=Data") AndAlso l.Contains("Table=" & table & "&")).ToArray()
     End Function
 
     <Fact>
@@ -83,41 +68,38 @@ Public Class MetricsTests
 
     <Fact>
     Public Sub EngineCollectsTheComputerAndDevicePoliciesAndUploadsThem()
-        Dim data As String = Nothing
-        Dim server As Process = StartServer(
+        Using server As StubServerProcess = StartServer(
             Policy(Common.Metrics.Templates.ComputerTemplates.ProcessMetricTemplate.MyGuid, 1, 42, "Process", 60) &
             Policy(Common.Metrics.Templates.ComputerTemplates.PingMetricTemplate.MyGuid, 1, 42, "loopback", 60, "Remote Destination|127.0.0.1") &
-            Policy(SystemInformationGuid, 5, 7, "", 60), data)
-        Dim devices As List(Of clsMonitoredDevice) = CType(GetType(AgentCommands).Assembly.GetType("ServiceState2").GetField("MonitoredDevices").GetValue(Nothing), List(Of clsMonitoredDevice))
-        Dim device As New clsMonitoredDevice With {.UniqueIdentifier = 7, .IPAddress = Snmpd, .SnmpVersionFlags = 2, .SnmpReadCommunityName = "public"}
-        devices.Add(device)
-        Try
-            Dim engine As New MetricsEngine With {.EngineHost = New MetricsHost()}
-            engine.InitializeMetricsEngine()
-            engine.DoMetricEngineProcessing()
+            Policy(SystemInformationGuid, 5, 7, "", 60))
+            Dim devices As List(Of clsMonitoredDevice) = CType(GetType(AgentCommands).Assembly.GetType("ServiceState2").GetField("MonitoredDevices").GetValue(Nothing), List(Of clsMonitoredDevice))
+            Dim device As New clsMonitoredDevice With {.UniqueIdentifier = 7, .IPAddress = Snmpd, .SnmpVersionFlags = 2, .SnmpReadCommunityName = "public"}
+            devices.Add(device)
+            Try
+                Dim engine As New MetricsEngine With {.EngineHost = New MetricsHost()}
+                engine.InitializeMetricsEngine()
+                engine.DoMetricEngineProcessing()
 
-            Dim self As Process = Process.GetCurrentProcess()
-            Dim processes As String = Assert.Single(Uploads(data, "Process"))
-            Assert.Contains("Process.PID." & self.Id, processes)
-            Assert.Contains(self.ProcessName, processes)
-            Assert.Contains("PingOneMilliseconds", Assert.Single(Uploads(data, "Ping")))
-            Assert.Single(Uploads(data, "StandardSystem"))
+                Dim self As Process = Process.GetCurrentProcess()
+                Dim processes As String = Assert.Single(Uploads(server, "Process"))
+                Assert.Contains("Process.PID." & self.Id, processes)
+                Assert.Contains(self.ProcessName, processes)
+                Assert.Contains("PingOneMilliseconds", Assert.Single(Uploads(server, "Ping")))
+                Assert.Single(Uploads(server, "StandardSystem"))
 
-            Dim model As Dictionary(Of String, Object) = engine.GetNetworkDataStore(7, SystemInformationGuid).GetAllObjectModels().ToDictionary(Function(m) m.ObjectModelKey, Function(m) m.Value)
-            Assert.Equal(Environment.MachineName, model("SystemInformation.Name"))
-            Assert.True(CLng(model("SystemInformation.Uptime")) > 0)
-        Finally
-            devices.Remove(device)
-            server.Kill()
-        End Try
+                Dim model As Dictionary(Of String, Object) = engine.GetNetworkDataStore(7, SystemInformationGuid).GetAllObjectModels().ToDictionary(Function(m) m.ObjectModelKey, Function(m) m.Value)
+                Assert.Equal(Environment.MachineName, model("SystemInformation.Name"))
+                Assert.True(CLng(model("SystemInformation.Uptime")) > 0)
+            Finally
+                devices.Remove(device)
+            End Try
+        End Using
     End Sub
 
     <Fact>
     Public Sub PoliciesOfOneMetricMergeAndCollectAtTheirInterval()
         Dim ping As Guid = Common.Metrics.Templates.ComputerTemplates.PingMetricTemplate.MyGuid
-        Dim data As String = Nothing
-        Dim server As Process = StartServer(Policy(ping, 1, 42, "loopback", 60, "Remote Destination|127.0.0.1") & Policy(ping, 1, 42, "loopback", 2, "Remote Destination|127.0.0.1"), data)
-        Try
+        Using server As StubServerProcess = StartServer(Policy(ping, 1, 42, "loopback", 60, "Remote Destination|127.0.0.1") & Policy(ping, 1, 42, "loopback", 2, "Remote Destination|127.0.0.1"))
             Dim engine As New MetricsEngine With {.EngineHost = New MetricsHost()}
             engine.InitializeMetricsEngine()
             engine.DoMetricEngineProcessing()
@@ -127,23 +109,21 @@ Public Class MetricsTests
 
             ' Collected when queued, then not again until the interval has passed.
             engine.DoMetricEngineProcessing()
-            Assert.Single(Uploads(data, "Ping"))
+            Assert.Single(Uploads(server, "Ping"))
             Threading.Thread.Sleep(2100)
             engine.DoMetricEngineProcessing()
-            Assert.Equal(2, Uploads(data, "Ping").Length)
+            Assert.Equal(2, Uploads(server, "Ping").Length)
 
             ' A changed policy keeps the metric and its id; it is registered again.
-            File.WriteAllText(Path.Combine(data, "metricpolicies.xml"), "<MetricPolicies>" & Policy(ping, 1, 42, "loopback", 5, "Remote Destination|127.0.0.1") & "</MetricPolicies>")
+            File.WriteAllText(Path.Combine(server.Data, "metricpolicies.xml"), "<MetricPolicies>" & Policy(ping, 1, 42, "loopback", 5, "Remote Destination|127.0.0.1") & "</MetricPolicies>")
             Dim id As Integer = merged.EffectiveMetricId
             engine.CalculateComputerMetricPolicies()
             Assert.Same(merged, Assert.Single(engine.GetComputerEffectiveMetricClone()))
             Assert.Equal(5, merged.SampleIntervalInSeconds)
             Assert.Equal(id, merged.EffectiveMetricId)
             Assert.True(merged.IsSynchronized)
-            Assert.Equal(2, File.ReadAllLines(Path.Combine(data, "requests.log")).Count(Function(l) l.Contains("Request=Register")))
-        Finally
-            server.Kill()
-        End Try
+            Assert.Equal(2, server.RequestLines().Count(Function(l) l.Contains("Request=Register")))
+        End Using
     End Sub
 
 End Class

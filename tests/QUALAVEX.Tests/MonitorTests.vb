@@ -34,13 +34,6 @@ Public Class MonitorTests
         Return MonitorDef.CreateNewMonitorDef(name, "127.0.0.1", 0, Actions.TCP, 60, dataIn, "", alertType, False, 1UI)
     End Function
 
-    Private Shared Function FreePort() As Integer
-        Dim probe As New TcpListener(IPAddress.Loopback, 0)
-        probe.Start()
-        FreePort = CType(probe.LocalEndpoint, IPEndPoint).Port
-        probe.Stop()
-    End Function
-
     <Fact>
     Public Sub CompareResultTakesTheComparerCodesMonitorsUse()
         UseSettings("http://127.0.0.1:9")
@@ -93,45 +86,38 @@ Public Class MonitorTests
 
     <Fact>
     Public Sub InstalledMonitorsRunAndAlertTheServerOnChangesOnly()
-        Dim data As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
-        Directory.CreateDirectory(data)
-        Dim serverPort As Integer = FreePort()
-        Dim server As Process = Process.Start(New ProcessStartInfo("mono", String.Format("""{0}"" {1} ""{2}""", Reflection.Assembly.Load("StubServer").Location, serverPort, data)) With {.UseShellExecute = False})
-        Dim port As Integer = FreePort()
-        Dim listener As New TcpListener(IPAddress.Loopback, port)
-        listener.Server.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.ReuseAddress, True)
-        listener.Start()
-        Try
-            UseSettings("http://127.0.0.1:" & serverPort, True)
-            Dim deadline As Date = Now.AddSeconds(20)
-            While Not AgentCommands.SendStatus(False, "")
-                Assert.True(Now < deadline, "the stand-in server did not answer")
-                Threading.Thread.Sleep(200)
-            End While
-            Dim hash As String = Run(RemoteCommandIDs.LocalAgentMon, "7|127.0.0.1|" & port & "|2|60|at,||1|False|0|3")
-            Dim monitor As MonitorDef = CType(CType(Settings.GlobalSettings(EvvaLin.Interfaces.GSettings.Monitors), Hashtable)("7"), MonitorDef)
-            Assert.Equal(MonitorDefState.Action.SendSuccess, MonitorRunner.RunMonitor(monitor))
-            listener.Stop()
-            Assert.Equal({MonitorDefState.Action.SendFail, MonitorDefState.Action.None, MonitorDefState.Action.None},
-                         {MonitorRunner.RunMonitor(monitor), MonitorRunner.RunMonitor(monitor), MonitorRunner.RunMonitor(monitor)})
+        Using server As New StubServerProcess()
+            Dim port As Integer = StubServerProcess.FreePort()
+            Dim listener As New TcpListener(IPAddress.Loopback, port)
+            listener.Server.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.ReuseAddress, True)
             listener.Start()
-            Assert.Equal(MonitorDefState.Action.SendSuccess, MonitorRunner.RunMonitor(monitor))
-            Dim alerts() As String = File.ReadAllLines(Path.Combine(data, "requests.log")).Where(Function(line) line.Contains("&CMD=5&")).ToArray()
-            Assert.Equal(3, alerts.Length)
-            Assert.Contains("an=7&ao=Closed&af=1&afc=1", alerts(1))
-            Assert.Contains("an=7&ao=", alerts(2))
-            Assert.Contains("&af=0&", alerts(2))
-            ' The server's hash being the agent's, nothing is asked; another asks for the differences.
-            Assert.Equal(hash, Run(RemoteCommandIDs.SynchronizeMonitors, hash))
-            Assert.Equal(hash, Run(RemoteCommandIDs.SynchronizeMonitors, ""))
-            Assert.Contains("Monitors=7%3A%3A3&CMD=42", File.ReadAllText(Path.Combine(data, "requests.log")))
-            Assert.NotEqual(hash, Run(RemoteCommandIDs.LocalAgentMonRemove, "7"))
-            Assert.Empty(CType(Settings.GlobalSettings(EvvaLin.Interfaces.GSettings.Monitors), Hashtable))
-        Finally
-            listener.Stop()
-            server.Kill()
-            Registry.LocalMachine.DeleteSubKeyTree("SOFTWARE\" & Settings.MainRegkey, False)
-        End Try
+            Try
+                UseSettings(server.Address, True)
+                server.WaitUntilAnswered(Function() AgentCommands.SendStatus(False, ""))
+                Dim hash As String = Run(RemoteCommandIDs.LocalAgentMon, "7|127.0.0.1|" & port & "|2|60|at,||1|False|0|3")
+                Dim monitor As MonitorDef = CType(CType(Settings.GlobalSettings(EvvaLin.Interfaces.GSettings.Monitors), Hashtable)("7"), MonitorDef)
+                Assert.Equal(MonitorDefState.Action.SendSuccess, MonitorRunner.RunMonitor(monitor))
+                listener.Stop()
+                Assert.Equal({MonitorDefState.Action.SendFail, MonitorDefState.Action.None, MonitorDefState.Action.None},
+                             {MonitorRunner.RunMonitor(monitor), MonitorRunner.RunMonitor(monitor), MonitorRunner.RunMonitor(monitor)})
+                listener.Start()
+                Assert.Equal(MonitorDefState.Action.SendSuccess, MonitorRunner.RunMonitor(monitor))
+                Dim alerts() As String = server.RequestLines().Where(Function(line) line.Contains("&CMD=5&")).ToArray()
+                Assert.Equal(3, alerts.Length)
+                Assert.Contains("an=7&ao=Closed&af=1&afc=1", alerts(1))
+                Assert.Contains("an=7&ao=", alerts(2))
+                Assert.Contains("&af=0&", alerts(2))
+                ' The server's hash being the agent's, nothing is asked; another asks for the differences.
+                Assert.Equal(hash, Run(RemoteCommandIDs.SynchronizeMonitors, hash))
+                Assert.Equal(hash, Run(RemoteCommandIDs.SynchronizeMonitors, ""))
+                Assert.Contains("Monitors=7%3A%3A3&CMD=42", server.Requests())
+                Assert.NotEqual(hash, Run(RemoteCommandIDs.LocalAgentMonRemove, "7"))
+                Assert.Empty(CType(Settings.GlobalSettings(EvvaLin.Interfaces.GSettings.Monitors), Hashtable))
+            Finally
+                listener.Stop()
+                Registry.LocalMachine.DeleteSubKeyTree("SOFTWARE\" & Settings.MainRegkey, False)
+            End Try
+        End Using
     End Sub
 
     <Fact>
@@ -206,7 +192,7 @@ Public Class MonitorTests
                 End Try
             End Sub) With {.IsBackground = True}
         answering.Start()
-        Dim closed As Integer = FreePort()
+        Dim closed As Integer = StubServerProcess.FreePort()
         Try
             Assert.Equal("HELLO", Run(RemoteCommandIDs.GetPortString, "127.0.0.1|" & port & "||1"))
             Assert.Equal(LibStrings.Closed, Run(RemoteCommandIDs.GetPortString, "127.0.0.1|" & closed & "||1"))

@@ -1,7 +1,4 @@
 Imports System.IO
-Imports System.Net
-Imports System.Net.Sockets
-Imports System.Reflection
 Imports System.Xml
 Imports MeldeLix.Constants.modEnums
 Imports MeldeLix.Utilities
@@ -126,19 +123,18 @@ Public Class PatchingTests
 
     <Fact>
     Public Sub ErroredPatchIsReportedOnceAndClearedOnlyByItsOwnMark()
-        Dim data As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
-        Directory.CreateDirectory(data)
-        Dim server As Process = StartServer(data)
-        WithAgentKey(
-            Sub()
-                Try
+        Using server As New StubServerProcess()
+            server.PointAgentHere()
+            server.WaitUntilAnswered()
+            WithAgentKey(
+                Sub()
                     Dim id As String = "6b6c8a47-0d1c-4a5e-9f1e-3c2b1a000002"
                     modHotfix.RecordErroredPatch(id, False)
                     modHotfix.RecordErroredPatch(id, False)
                     Assert.Equal("1", Mark("Errored", id))
                     ' Saved is told to the server as hs=-1, errored as hf=-1, each once.
                     modHotfix.RecordSavedPatch(id, False)
-                    Dim posts() As String = File.ReadAllLines(Path.Combine(data, "requests.log")).Where(Function(line) line.Contains("CMD=29")).ToArray()
+                    Dim posts() As String = server.RequestLines().Where(Function(line) line.Contains("CMD=29")).ToArray()
                     Assert.Equal(2, posts.Length)
                     Assert.EndsWith("hf=-1&hs=0&hf1=" & id & "&CMD=29&ID=42", posts(0))
                     Assert.EndsWith("hf=0&hs=-1&hf1=" & id & "&CMD=29&ID=42", posts(1))
@@ -150,10 +146,8 @@ Public Class PatchingTests
                     modHotfix.RecordErroredPatch(id, True)
                     Assert.Equal("2", Mark("Saved", id))
                     Assert.Null(Mark("Errored", id))
-                Finally
-                    server.Kill()
-                End Try
-            End Sub)
+                End Sub)
+        End Using
     End Sub
 
     ''' <summary>
@@ -163,33 +157,5 @@ Public Class PatchingTests
         Using key As RegistryKey = Registry.LocalMachine.CreateSubKey(EvvaLinSvcBaseRegKey & "Patches\" & kind & "\")
             Return key.GetValue(id)
         End Using
-    End Function
-
-    ''' <summary>
-    ''' Starts the stand-in server on a free port with its data in data; the agent's server setting
-    ''' points at it.
-    ''' </summary>
-    Private Shared Function StartServer(data As String) As Process
-        Dim probe As New TcpListener(IPAddress.Loopback, 0)
-        probe.Start()
-        Dim port As Integer = CType(probe.LocalEndpoint, IPEndPoint).Port
-        probe.Stop()
-        Dim server As Process = Process.Start(New ProcessStartInfo("mono", String.Format("""{0}"" {1} ""{2}""", Assembly.Load("StubServer").Location, port, data)) With {.UseShellExecute = False})
-        Settings.GlobalSettings = Hashtable.Synchronized(New Hashtable)
-        Settings.GlobalSettings(EvvaLin.Interfaces.GSettings.ID) = 42
-        Settings.SystemSettings(16) = "http://127.0.0.1:" & port
-        Dim deadline As Date = Now.AddSeconds(20)
-        Do Until File.Exists(Path.Combine(data, "requests.log"))
-            If Now > deadline Then server.Kill()
-            Assert.True(Now < deadline, "the stand-in server did not answer")
-            Threading.Thread.Sleep(200)
-            Try
-                Using client As New WebClient()
-                    client.DownloadString(Settings.SystemSettings(16).ToString() & "/files/")
-                End Using
-            Catch
-            End Try
-        Loop
-        Return server
     End Function
 End Class

@@ -1,7 +1,5 @@
 Imports System.Collections.Specialized
 Imports System.IO
-Imports System.Net
-Imports System.Net.Sockets
 Imports MeldeLix.Constants
 Imports QUALAVEX
 Imports QUALAVEX.BranoViaLibrary
@@ -32,10 +30,9 @@ Public Class ProbeTests
 
     ''' <summary>
     ''' A new base folder, computer 42 at location 1, no cached uploads or commands, and the server
-    ''' address: the stand-in server started on a free port when data is given a folder, else a
-    ''' closed port.
+    ''' address: the stand-in server's, once it answers, when one is given, else a closed port.
     ''' </summary>
-    Private Shared Function Prepare(Optional data As String = Nothing) As Process
+    Private Shared Sub Prepare(Optional server As StubServerProcess = Nothing)
         modProbeVariables.listCachedUploadData.Clear()
         ServiceState2.ProbeCommands.Clear()
         Settings.BasePath = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
@@ -44,26 +41,9 @@ Public Class ProbeTests
         Settings.GlobalSettings(EvvaLin.Interfaces.GSettings.ID) = 42
         Settings.GlobalSettings(EvvaLin.Interfaces.GSettings.SvrPass) = "server-secret"
         Settings.GlobalSettings(EvvaLin.Interfaces.GSettings.LocID) = 1
-        Dim listener As New TcpListener(IPAddress.Loopback, 0)
-        listener.Start()
-        Dim port As Integer = CType(listener.LocalEndpoint, IPEndPoint).Port
-        listener.Stop()
-        Settings.SystemSettings(16) = "http://127.0.0.1:" & port
-        If data Is Nothing Then Return Nothing
-        Dim server As Process = Process.Start(New ProcessStartInfo("mono", String.Format("""{0}"" {1} ""{2}""", Reflection.Assembly.Load("StubServer").Location, port, data)) With {.UseShellExecute = False})
-        Dim deadline As Date = Now.AddSeconds(20)
-        While AgentCommunications.SendInfo(0, New NameValueCollection(), "") = ""
-            Assert.True(Now < deadline, "the stand-in server did not answer")
-            Threading.Thread.Sleep(200)
-        End While
-        Return server
-    End Function
-
-    Private Shared Function NewDataFolder() As String
-        Dim data As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
-        Directory.CreateDirectory(Path.Combine(data, "probe"))
-        Return data
-    End Function
+        Settings.SystemSettings(16) = If(server Is Nothing, "http://127.0.0.1:" & StubServerProcess.FreePort(), server.Address)
+        If server IsNot Nothing Then server.WaitUntilAnswered(Function() AgentCommunications.SendInfo(0, New NameValueCollection(), "") <> "")
+    End Sub
 
     Private Shared Sub WaitFor(condition As Func(Of Boolean), what As String, Optional seconds As Integer = 20)
         Dim deadline As Date = Now.AddSeconds(seconds)
@@ -75,29 +55,30 @@ Public Class ProbeTests
 
     <Fact>
     Public Sub TransmissionReachesTheServerAndItsReplyBringsCommandsAndDevices()
-        Dim data As String = NewDataFolder()
-        File.WriteAllText(Path.Combine(data, "probe", "102.xml"), "<Device><12482>7</12482><119603>127.0.0.1:19061</119603><119593>public</119593></Device>")
-        File.WriteAllText(Path.Combine(data, "probequeue.txt"), "5,7,127.0.0.9|a%7Cb & <c>" & vbLf)
-        Dim server As Process = Prepare(data)
-        Try
-            Dim reply As clsXmlTransmissionDocument = ServiceState.SendToServerViaXml(ProbeConstants.cmdGetNetworkDevices, New NameValueCollection From {{"Note", "a & <b>"}}, False)
+        Using server As New StubServerProcess()
+            Directory.CreateDirectory(Path.Combine(server.Data, "probe"))
+            File.WriteAllText(Path.Combine(server.Data, "probe", "102.xml"), "<Device><12482>7</12482><119603>127.0.0.1:19061</119603><119593>public</119593></Device>")
+            File.WriteAllText(Path.Combine(server.Data, "probequeue.txt"), "5,7,127.0.0.9|a%7Cb & <c>" & vbLf)
+            Prepare(server)
+            Try
+                Dim reply As clsXmlTransmissionDocument = ServiceState.SendToServerViaXml(ProbeConstants.cmdGetNetworkDevices, New NameValueCollection From {{"Note", "a & <b>"}}, False)
 
-            Dim sent As String = Assert.Single(File.ReadAllLines(Path.Combine(data, "requests.log")).Where(Function(l) l.Contains("<CommandCode>102</CommandCode>")))
-            Assert.Contains("<ComputerId>42</ComputerId>", sent)
-            Assert.Contains("<Item Name=""Note"">a &amp; &lt;b&gt;</Item>", sent)
-            Dim command As clsProbeCommand = Assert.Single(ServiceState2.ProbeCommands)
-            Assert.Equal({5, 7}, {command.CommandId, command.CommandCode})
-            Assert.Equal({"127.0.0.9", "a|b & <c>"}, command.Parameters)
+                Dim sent As String = Assert.Single(server.RequestLines().Where(Function(l) l.Contains("<CommandCode>102</CommandCode>")))
+                Assert.Contains("<ComputerId>42</ComputerId>", sent)
+                Assert.Contains("<Item Name=""Note"">a &amp; &lt;b&gt;</Item>", sent)
+                Dim command As clsProbeCommand = Assert.Single(ServiceState2.ProbeCommands)
+                Assert.Equal({5, 7}, {command.CommandId, command.CommandCode})
+                Assert.Equal({"127.0.0.9", "a|b & <c>"}, command.Parameters)
 
-            ServiceState.SyncMonitoredDevices(reply.DataNode.ChildNodes)
-            Dim device As clsMonitoredDevice = Assert.Single(modProbeVariables.listFoundDevices)
-            Assert.Equal({"7", "127.0.0.1:19061", "public"}, {device.UniqueIdentifier.ToString(), device.IPAddress, device.SnmpReadCommunityName})
-            Assert.Equal("7,127.0.0.1:19061,", File.ReadAllText(Path.Combine(Settings.BasePath, "NetworkDevices.ltc")).Trim())
-        Finally
-            server.Kill()
-            ServiceState2.ProbeCommands.Clear()
-            modProbeVariables.listFoundDevices.Clear()
-        End Try
+                ServiceState.SyncMonitoredDevices(reply.DataNode.ChildNodes)
+                Dim device As clsMonitoredDevice = Assert.Single(modProbeVariables.listFoundDevices)
+                Assert.Equal({"7", "127.0.0.1:19061", "public"}, {device.UniqueIdentifier.ToString(), device.IPAddress, device.SnmpReadCommunityName})
+                Assert.Equal("7,127.0.0.1:19061,", File.ReadAllText(Path.Combine(Settings.BasePath, "NetworkDevices.ltc")).Trim())
+            Finally
+                ServiceState2.ProbeCommands.Clear()
+                modProbeVariables.listFoundDevices.Clear()
+            End Try
+        End Using
     End Sub
 
     <Fact>
@@ -164,28 +145,27 @@ Public Class ProbeTests
 
     <Fact>
     Public Sub DetectionSendsTheSystemGroupAndTheTemplateWhoseRequirementsHold()
-        Dim data As String = NewDataFolder()
-        Dim server As Process = Prepare(data)
-        modProbeVariables.refProbeSystem = New BranoViaSystem
-        Dim template As New clsDetectionTemplate(5) With {.ProtocolType = modProbeVariables.DETECTION_TYPE_SNMP, .AppliesToGuid = modProbeVariables.BASE_DEVICE_LIBRARY_DEVICE_GUID,
-                                                          .ResultsInGuid = "netsnmp", .NewManufacturer = "Net-SNMP"}
-        template.ListRequirements.Add(New clsDetectionTemplateRequirement(1) With {.RuleCode = ProbeConstants.DRRC_REG_EX, .RuleArg1 = "1.3.6.1.2.1.1.2.0", .RuleArg2 = "^1\.3\.6\.1\.4\.1\.8072\."})
-        modProbeVariables.listDetectionTemplates.AddObject(template, 5)
-        Dim worker As New clsWorkerThread(1, Nothing, clsWorkerThread.PermissionFlags.TaskDetection)
-        Try
-            Assert.True(worker.DoDetection(New clsMonitoredDevice With {.UniqueIdentifier = 7, .IPAddress = "127.0.0.1:19061", .SnmpVersionFlags = 2, .SnmpReadCommunityName = "public"}))
-            Dim requests As String = Path.Combine(data, "requests.log")
-            WaitFor(Function() File.ReadAllText(requests).Contains("<CommandCode>108</CommandCode>"), "no device update was sent")
-            Dim sent As String = File.ReadAllText(requests)
-            Assert.Contains("<Item Name=""1.3.6.1.2.1.1.5.0"">" & Environment.MachineName & "</Item>", sent)
-            Assert.Contains("<Item Name=""Manufacturer"">Net-SNMP</Item>", sent)
-            Assert.Contains("<Item Name=""DeviceGuid"">netsnmp</Item>", sent)
-        Finally
-            server.Kill()
-            modProbeVariables.listDetectionTemplates.RemoveObject(5)
-            worker.DoCloseThread()
-            WaitFor(Function() modProbeVariables.listThreads.Count = 0, "the worker did not end")
-        End Try
+        Using server As New StubServerProcess()
+            Prepare(server)
+            modProbeVariables.refProbeSystem = New BranoViaSystem
+            Dim template As New clsDetectionTemplate(5) With {.ProtocolType = modProbeVariables.DETECTION_TYPE_SNMP, .AppliesToGuid = modProbeVariables.BASE_DEVICE_LIBRARY_DEVICE_GUID,
+                                                              .ResultsInGuid = "netsnmp", .NewManufacturer = "Net-SNMP"}
+            template.ListRequirements.Add(New clsDetectionTemplateRequirement(1) With {.RuleCode = ProbeConstants.DRRC_REG_EX, .RuleArg1 = "1.3.6.1.2.1.1.2.0", .RuleArg2 = "^1\.3\.6\.1\.4\.1\.8072\."})
+            modProbeVariables.listDetectionTemplates.AddObject(template, 5)
+            Dim worker As New clsWorkerThread(1, Nothing, clsWorkerThread.PermissionFlags.TaskDetection)
+            Try
+                Assert.True(worker.DoDetection(New clsMonitoredDevice With {.UniqueIdentifier = 7, .IPAddress = "127.0.0.1:19061", .SnmpVersionFlags = 2, .SnmpReadCommunityName = "public"}))
+                WaitFor(Function() server.Requests().Contains("<CommandCode>108</CommandCode>"), "no device update was sent")
+                Dim sent As String = server.Requests()
+                Assert.Contains("<Item Name=""1.3.6.1.2.1.1.5.0"">" & Environment.MachineName & "</Item>", sent)
+                Assert.Contains("<Item Name=""Manufacturer"">Net-SNMP</Item>", sent)
+                Assert.Contains("<Item Name=""DeviceGuid"">netsnmp</Item>", sent)
+            Finally
+                modProbeVariables.listDetectionTemplates.RemoveObject(5)
+                worker.DoCloseThread()
+                WaitFor(Function() modProbeVariables.listThreads.Count = 0, "the worker did not end")
+            End Try
+        End Using
     End Sub
 
     <Fact>

@@ -1,6 +1,4 @@
 Imports System.IO
-Imports System.Net
-Imports System.Net.Sockets
 Imports EvvaLin.Interfaces
 Imports GALRIZO.System.Wrappers.Win32
 Imports Microsoft.Win32
@@ -245,27 +243,18 @@ Public Class RemoteAgentCommandTests
     Public Sub ServiceStartAndPluginCommandsRunThroughTheProcessorAndAreReported()
         NewPluginFolder()
         Main.ObjPlugin.LoadPlugins()
-        Dim data As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
-        Directory.CreateDirectory(data)
-        File.WriteAllText(Path.Combine(data, "queue.txt"), "7,58,nosuchservice" & vbLf & "8,9100,10" & vbLf)
-        Dim probe As New TcpListener(IPAddress.Loopback, 0)
-        probe.Start()
-        Dim port As Integer = CType(probe.LocalEndpoint, IPEndPoint).Port
-        probe.Stop()
-        Dim server As Process = Process.Start(New ProcessStartInfo("mono", String.Format("""{0}"" {1} ""{2}""", Reflection.Assembly.Load("StubServer").Location, port, data)) With {.UseShellExecute = False})
-        Try
-            Settings.GlobalSettings = Hashtable.Synchronized(New Hashtable)
-            Settings.GlobalSettings(GSettings.ID) = 42
-            Settings.SystemSettings(16) = "http://127.0.0.1:" & port
-            WaitUntil(Function() AgentCommands.SendStatus(False, ""))
-            Dim log As String = Path.Combine(data, "requests.log")
-            WaitUntil(Function() File.ReadAllText(log).Contains("CommandID=7&") AndAlso File.ReadAllText(log).Contains("CommandID=8&"))
-            Assert.Contains("CommandID=7&Status=4&Result=", File.ReadAllText(log))
-            Assert.Contains("CommandID=8&Status=3&Result=initialised%20", File.ReadAllText(log))
-        Finally
-            server.Kill()
-            Main.ObjPlugin.UnloadPlugins()
-        End Try
+        Using server As New StubServerProcess()
+            File.WriteAllText(Path.Combine(server.Data, "queue.txt"), "7,58,nosuchservice" & vbLf & "8,9100,10" & vbLf)
+            Try
+                server.PointAgentHere()
+                WaitUntil(Function() AgentCommands.SendStatus(False, ""))
+                WaitUntil(Function() server.Requests().Contains("CommandID=7&") AndAlso server.Requests().Contains("CommandID=8&"))
+                Assert.Contains("CommandID=7&Status=4&Result=", server.Requests())
+                Assert.Contains("CommandID=8&Status=3&Result=initialised%20", server.Requests())
+            Finally
+                Main.ObjPlugin.UnloadPlugins()
+            End Try
+        End Using
     End Sub
 
 End Class
