@@ -236,17 +236,17 @@ Public Class ProbeListenersTests
     <Fact>
     Public Sub ReceiversSendAnAlertForWhatTheSyncedFiltersMatchOnly()
         Prepare()
-        Dim data As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
+        Dim server As New StubServerProcess()
+        Dim data As String = server.Data
         Directory.CreateDirectory(Path.Combine(data, "probe"))
         File.WriteAllText(Path.Combine(data, "probe", "101.xml"), "<SyslogServerListeningPort>19853</SyslogServerListeningPort><SnmpTrapServerListeningPort>19854</SnmpTrapServerListeningPort><SyslogServerIpFilter>127.0.0.1</SyslogServerIpFilter>")
         File.WriteAllText(Path.Combine(data, "probe", "115.xml"), "<Filter><ID>1</ID><Comparor>Contains</Comparor><Result>disk failure</Result></Filter>")
         File.WriteAllText(Path.Combine(data, "probe", "114.xml"), "<Filter><ID>2</ID><OID>1.3.6.1.6.3.1.1.5.3</OID><AlertMessage>link down</AlertMessage></Filter>")
-        Settings.SystemSettings(16) = "http://127.0.0.1:19855"
-        Dim server As Process = Process.Start(New ProcessStartInfo("mono", String.Format("""{0}"" 19855 ""{1}""", Reflection.Assembly.Load("StubServer").Location, data)) With {.UseShellExecute = False})
+        Settings.SystemSettings(16) = server.Address
         Dim syslog As New clsSyslogReceiver()
         Dim traps As New clsSnmpTrapReceiver()
         Try
-            WaitFor(Function() AgentCommunications.SendInfo(0, New NameValueCollection(), "") <> "", "the stand-in server did not answer")
+            server.WaitUntilAnswered(Function() AgentCommunications.SendInfo(0, New NameValueCollection(), "") <> "")
             modProbeVariables.refProbeSystem.PeformSynchonization(syslog)
             Assert.Equal({19853, 19854}, {syslog.ListeningPort, traps.ListeningPort})
 
@@ -255,9 +255,8 @@ Public Class ProbeListenersTests
             SendUdp(19853, Text.Encoding.UTF8.GetBytes("<11>kernel: disk failure on sda"))
             SendUdp(19854, Bytes(EnterpriseV1))
             SendUdp(19854, Bytes(LinkDownV2))
-            Dim requests As String = Path.Combine(data, "requests.log")
-            WaitFor(Function() File.ReadAllText(requests).Contains("<CommandCode>116</CommandCode>") AndAlso File.ReadAllText(requests).Contains("<CommandCode>117</CommandCode>"), "no alerts came")
-            Dim lines() As String = File.ReadAllLines(requests)
+            WaitFor(Function() server.Requests().Contains("<CommandCode>116</CommandCode>") AndAlso server.Requests().Contains("<CommandCode>117</CommandCode>"), "no alerts came")
+            Dim lines() As String = server.RequestLines()
             Dim syslogAlert As String = Assert.Single(lines.Where(Function(l) l.Contains("<CommandCode>117</CommandCode>")))
             Assert.Contains("<Item Name=""FilterId"">1</Item><Item Name=""IPAddress"">127.0.0.1</Item><Item Name=""Facility"">1</Item><Item Name=""Severity"">3</Item><Item Name=""Message"">kernel: disk failure on sda</Item>", syslogAlert)
             Dim trapAlert As String = Assert.Single(lines.Where(Function(l) l.Contains("<CommandCode>116</CommandCode>")))
@@ -266,7 +265,7 @@ Public Class ProbeListenersTests
         Finally
             syslog.AttemptToStopThread()
             traps.AttemptToStopThread()
-            server.Kill()
+            server.Dispose()
             modProbeVariables.listSyslogTrapFilters.Clear()
             modProbeVariables.listSnmpTrapFilters.Clear()
         End Try
