@@ -27,14 +27,6 @@ Public Class ProbeListenersTests
         modProbeVariables.listCachedUploadData.Clear()
     End Sub
 
-    Private Shared Sub WaitFor(condition As Func(Of Boolean), what As String, Optional seconds As Integer = 20)
-        Dim deadline As Date = Now.AddSeconds(seconds)
-        While Not condition()
-            Assert.True(Now < deadline, what)
-            Threading.Thread.Sleep(100)
-        End While
-    End Sub
-
     Private Shared Function Bytes(hex As String) As Byte()
         Return Enumerable.Range(0, hex.Length \ 2).Select(Function(i) Convert.ToByte(hex.Substring(i * 2, 2), 16)).ToArray()
     End Function
@@ -87,7 +79,7 @@ Public Class ProbeListenersTests
         Dim server As New clsSimpleWebServer()
         Try
             server.PendingPort = 19850
-            WaitFor(Function()
+            ProbeTests.WaitFor(Function()
                         Try
                             Return Page("http://127.0.0.1:19850/showthreads.abc").Contains("name=""password""")
                         Catch ex As WebException
@@ -105,7 +97,7 @@ Public Class ProbeListenersTests
             Assert.Contains("<th>Events</th>", Page("http://127.0.0.1:19850/showthreadsandlogs.abc"))
 
             server.PendingPort = 19851
-            WaitFor(Function()
+            ProbeTests.WaitFor(Function()
                         Try
                             Return Page("http://127.0.0.1:19851/main.abc").Contains("<p>Main Menu</p>")
                         Catch ex As WebException
@@ -178,7 +170,7 @@ Public Class ProbeListenersTests
             Dim flow As Func(Of Integer, Integer, Byte, Byte()) =
                 Function(packets, octets, protocol)
                     Dim record(47) As Byte
-                    record(0) = 10 : record(4) = 10 : record(13) = 1 : record(15) = 2
+                    record(0) = 127 : record(4) = 127 : record(13) = 1 : record(15) = 2
                     BitConverter.GetBytes(IPAddress.HostToNetworkOrder(packets)).CopyTo(record, 16)
                     BitConverter.GetBytes(IPAddress.HostToNetworkOrder(octets)).CopyTo(record, 20)
                     record(38) = protocol
@@ -190,13 +182,13 @@ Public Class ProbeListenersTests
             datagram.AddRange(flow(5, 1000, 6))
             datagram.AddRange(flow(2, 300, 17))
             SendUdp(19852, datagram.ToArray())
-            WaitFor(Function() collector.ToString().Contains("|6: 15 packets, 5000 bytes"), "the TCP flows were not summed")
+            ProbeTests.WaitFor(Function() collector.ToString().Contains("|6: 15 packets, 5000 bytes"), "the TCP flows were not summed")
             Assert.Matches("^Port:19852, 9\|[^,]+\|1\|2\|6: 15 packets, 5000 bytes, 9\|[^,]+\|1\|2\|17: 2 packets, 300 bytes$", collector.ToString())
 
             ' A device that tracks nothing is counted in and dropped.
             device.NetFlowTrackingPeriod = 0
             SendUdp(19852, datagram.ToArray())
-            WaitFor(Function() collector.ThreadTask = "UDP In Packet Count:2", "the second report did not arrive")
+            ProbeTests.WaitFor(Function() collector.ThreadTask = "UDP In Packet Count:2", "the second report did not arrive")
             Assert.Contains("|6: 15 packets, 5000 bytes", collector.ToString())
         Finally
             collector.AttemptToStopThread()
@@ -255,7 +247,7 @@ Public Class ProbeListenersTests
             SendUdp(19853, Text.Encoding.UTF8.GetBytes("<11>kernel: disk failure on sda"))
             SendUdp(19854, Bytes(EnterpriseV1))
             SendUdp(19854, Bytes(LinkDownV2))
-            WaitFor(Function() server.Requests().Contains("<CommandCode>116</CommandCode>") AndAlso server.Requests().Contains("<CommandCode>117</CommandCode>"), "no alerts came")
+            ProbeTests.WaitFor(Function() server.Requests().Contains("<CommandCode>116</CommandCode>") AndAlso server.Requests().Contains("<CommandCode>117</CommandCode>"), "no alerts came")
             Dim lines() As String = server.RequestLines()
             Dim syslogAlert As String = Assert.Single(lines.Where(Function(l) l.Contains("<CommandCode>117</CommandCode>")))
             Assert.Contains("<Item Name=""FilterId"">1</Item><Item Name=""IPAddress"">127.0.0.1</Item><Item Name=""Facility"">1</Item><Item Name=""Severity"">3</Item><Item Name=""Message"">kernel: disk failure on sda</Item>", syslogAlert)

@@ -45,7 +45,7 @@ Public Class ProbeTests
         If server IsNot Nothing Then server.WaitUntilAnswered(Function() AgentCommunications.SendInfo(0, New NameValueCollection(), "") <> "")
     End Sub
 
-    Private Shared Sub WaitFor(condition As Func(Of Boolean), what As String, Optional seconds As Integer = 20)
+    Friend Shared Sub WaitFor(condition As Func(Of Boolean), what As String, Optional seconds As Integer = 20)
         Dim deadline As Date = Now.AddSeconds(seconds)
         While Not condition()
             Assert.True(Now < deadline, what)
