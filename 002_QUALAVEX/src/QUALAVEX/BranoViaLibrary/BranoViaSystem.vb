@@ -18,9 +18,9 @@ Namespace QUALAVEX.BranoViaLibrary
     ''' <summary>
     ''' The network probe's state. Item holds the log level of each ProbeLogSection; a section with
     ''' no level set logs errors only. StartProbe makes the probe (ServiceState2.ProbeSystem, also
-    ''' refProbeSystem) and its supervisor, sync-and-scan and LTNet threads; the sync-and-scan
-    ''' thread calls PeformSynchonization, which fetches the configuration, the devices, the known
-    ''' devices and the templates over the probe channel and runs the commands that came with them.
+    ''' refProbeSystem) and its threads; the sync-and-scan thread calls PeformSynchonization, which
+    ''' fetches the configuration, the devices, the known devices, the templates and the syslog and
+    ''' trap filters over the probe channel and runs the commands that came with them.
     ''' </summary>
     Public Class BranoViaSystem
         Private ReadOnly logLevels(ProbeConstants.ProbeLogSection.Count - 1) As Integer
@@ -57,6 +57,18 @@ Namespace QUALAVEX.BranoViaLibrary
         Public Property AdditionalResources As Integer
         Public Property ProbeState As ProbeState = ProbeState.Running
         Public Property AgentInstaller As IAgentInstaller = New AgentInstaller()
+        ''' <summary>
+        ''' The UDP port the NetFlow collector listens on; 0 listens on none.
+        ''' </summary>
+        Public Property NetflowInPort As Integer
+        Public Property TftpAllowUpload As Boolean
+        Public Property PortScanTimeout As Integer = 1000
+        Public Property SnmpWalkLimit As Integer = 100000
+        Public Property SSDPPort As Integer = 1900
+        ''' <summary>
+        ''' While False the probe log takes nothing, whatever the sections' levels.
+        ''' </summary>
+        Public Property DoErrorLogging As Boolean = True
         Public ReadOnly Property GenerationTwoSettings As New GenerationTwoConfiguration
 
         ''' <summary>
@@ -95,6 +107,27 @@ Namespace QUALAVEX.BranoViaLibrary
             Public ReadOnly Property Credentials As New List(Of GenerationTwoCredential)
             Public ReadOnly Property Subnets As New List(Of GenerationTwoSubnet)
             Public ReadOnly Property ExlusionIPAddresses As New List(Of String)
+            Public Property EnableComputerArpTableUsage As Boolean
+            Public Property ConcurrentThreadCount As Integer
+            ''' <summary>
+            ''' The UDP ports of the trap and syslog receivers; 0 receives nothing.
+            ''' </summary>
+            Public Property SnmpTrapServerListeningPort As Integer
+            Public Property SyslogServerListeningPort As Integer
+            ''' <summary>
+            ''' The addresses (comma-separated) the syslog receiver and the TFTP server take
+            ''' messages and requests from; empty takes them from every address.
+            ''' </summary>
+            Public Property SyslogServerIpFilter As String = ""
+            Public Property TftpServerIpFilter As String = ""
+            Public Property AllowTftpUploads As Boolean
+            Public Property CommunityStringGetList As String = ""
+            Public Property SnmpTimeoutInSeconds As Integer
+            Public Property SnmpV3Username As String = ""
+            Public Property AuthenticationSecret As String = ""
+            Public Property AuthenticationHashMethod As Integer
+            Public Property EncryptionMethodId As Integer
+            Public Property EncryptionPassword As String = ""
         End Class
 
         Default Public Property Item(ByVal section As Integer) As Integer
@@ -110,8 +143,39 @@ Namespace QUALAVEX.BranoViaLibrary
         ''' True when level is within the level set for the section.
         ''' </summary>
         Public Function ShouldLog(ByVal section As Integer, ByVal level As Integer) As Boolean
-            Return level <= Item(section)
+            Return DoErrorLogging AndAlso level <= Item(section)
         End Function
+
+        ''' <summary>
+        ''' The addresses discovery treats as sensitive: the second generation's exclusions.
+        ''' </summary>
+        Public Function CloneGlobalSensitiveIPAddresses() As List(Of String)
+            Return New List(Of String)(GenerationTwoSettings.ExlusionIPAddresses)
+        End Function
+
+        ''' <summary>
+        ''' Makes the sync-and-scan thread sync at its next pass.
+        ''' </summary>
+        Public Sub RequestImmediateSync()
+            boolSyncImmediately = True
+        End Sub
+
+        ''' <summary>
+        ''' Writes every probe thread's state, its own information and its last events to
+        ''' ProbeTraceDump.txt in the base folder.
+        ''' </summary>
+        Public Sub PerformTraceDump()
+            Dim sb As New Text.StringBuilder
+            sb.AppendLine("Trace dump " & Date.Now.ToString())
+            SyncLock listThreads
+                For Each thread As clsThreadBase In listThreads
+                    sb.AppendLine(String.Format("{0} | {1} | {2} | {3}", thread.ThreadName, thread.ThreadTask, thread.ThreadSubTask, thread.ToString()))
+                    thread.DumpCustomInformationToStringBuilder(sb)
+                    thread.DumpEventsToStringBuilder(sb)
+                Next
+            End SyncLock
+            IO.File.WriteAllText(SystemCmds.ExpandEnvironment(Settings.BasePath & "\ProbeTraceDump.txt"), sb.ToString())
+        End Sub
 
         Public Function IsFeatureDisabled(ByVal feature As Integer) As Boolean
             Return (DisabledFeatures And feature) <> 0
@@ -147,8 +211,8 @@ Namespace QUALAVEX.BranoViaLibrary
 
         ''' <summary>
         ''' Fetches the configuration, then the network devices, known devices, detection and
-        ''' collection templates, each as the Data of the server's reply, and runs the commands the
-        ''' replies brought. When the server does not answer the configuration request, everything
+        ''' collection templates and syslog and trap filters, each as the Data of the server's reply,
+        ''' moves the listeners to the configured ports and runs the commands the replies brought. When the server does not answer the configuration request, everything
         ''' stays as it was.
         ''' </summary>
         Public Sub PeformSynchonization(ByVal thread As clsThreadBase)
@@ -170,6 +234,11 @@ Namespace QUALAVEX.BranoViaLibrary
                 If reply?.DataNode IsNot Nothing Then SyncDetectionTemplates(reply.DataNode.ChildNodes)
                 reply = SendToServerViaXml(ProbeConstants.cmdGetCollectionTemplates, New NameValueCollection, False)
                 If reply?.DataNode IsNot Nothing Then SyncCollectionTemplates(reply.DataNode.ChildNodes)
+                reply = SendToServerViaXml(ProbeConstants.cmdGetSyslogTrapFilters, New NameValueCollection, False)
+                If reply?.DataNode IsNot Nothing Then clsSyslogReceiver.SyncFilters(reply.DataNode.ChildNodes)
+                reply = SendToServerViaXml(ProbeConstants.cmdGetSnmpTrapFilters, New NameValueCollection, False)
+                If reply?.DataNode IsNot Nothing Then clsSnmpTrapReceiver.SyncFilters(reply.DataNode.ChildNodes)
+                UpdateListeningPorts()
                 AddSystemEvent(String.Format("Synchronized: {0} devices, {1} known devices, {2} detection and {3} collection templates",
                                              listFoundDevices.Count, listKnownDevices.Count, listDetectionTemplates.Count, listCollectionTemplates.Count), clsBranoViaEvent.ProbeEventLevel.EventLevelNormal)
                 RunCommands()
@@ -220,6 +289,22 @@ Namespace QUALAVEX.BranoViaLibrary
                             LogProbeEvent(ProbeConstants.ProbeLogSection.Generic, ProbeConstants.ProbeLogLevel.SignificantActivity, "Unknown configuration element " & node.Name)
                         End If
                 End Select
+            Next
+        End Sub
+
+        ''' <summary>
+        ''' Moves the NetFlow collector and the syslog and trap receivers to the ports the
+        ''' configuration names.
+        ''' </summary>
+        Private Sub UpdateListeningPorts()
+            Dim threads As List(Of clsThreadBase)
+            SyncLock listThreads
+                threads = New List(Of clsThreadBase)(listThreads)
+            End SyncLock
+            For Each thread As clsThreadBase In threads
+                If TypeOf thread Is clsNetFlowCollector Then DirectCast(thread, clsNetFlowCollector).UpdateNetFlowListeningPort(NetflowInPort)
+                If TypeOf thread Is clsSyslogReceiver Then DirectCast(thread, clsSyslogReceiver).UpdateListeningPort(GenerationTwoSettings.SyslogServerListeningPort)
+                If TypeOf thread Is clsSnmpTrapReceiver Then DirectCast(thread, clsSnmpTrapReceiver).UpdateListeningPort(GenerationTwoSettings.SnmpTrapServerListeningPort)
             Next
         End Sub
 
@@ -279,17 +364,22 @@ Namespace QUALAVEX.BranoViaLibrary
 #Region "Start and stop"
 
         ''' <summary>
-        ''' Starts the probe when none runs: the probe system, then its supervisor, sync-and-scan and
-        ''' LTNet threads.
+        ''' Starts the probe when none runs: the probe system, then its web server (before the
+        ''' supervisor, which gives it its port), supervisor, sync-and-scan and LTNet threads, and
+        ''' the NetFlow collector and syslog and trap receivers, which each sync moves to their ports.
         ''' </summary>
         Public Shared Sub StartProbe()
             If ServiceState2.ProbeSystem IsNot Nothing AndAlso ServiceState2.ProbeSystem.ProbeState <> ProbeState.Stopped Then Return
             Dim probe As New BranoViaSystem
             ServiceState2.ProbeSystem = probe
             refProbeSystem = probe
+            Dim webServer As New clsSimpleWebServer()
             Dim supervisor As New clsSupervisorThread()
             Dim syncAndScan As New clsSyncAndScanThread()
             Dim discovery As New LTNetActivationThread()
+            Dim netFlow As New clsNetFlowCollector()
+            Dim syslog As New clsSyslogReceiver()
+            Dim traps As New clsSnmpTrapReceiver()
             AddSystemEvent("Probe started", clsBranoViaEvent.ProbeEventLevel.EventLevelSignificant)
             LogService.WriteLogEntry("Network probe started")
         End Sub
