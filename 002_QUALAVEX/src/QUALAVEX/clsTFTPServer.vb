@@ -7,7 +7,7 @@ Namespace QUALAVEX
 ''' setting, and with the second generation only the addresses of its IP filter are served.
 ''' </summary>
 Public Class clsTFTPServer
-    Inherits clsThreadBase
+    Inherits clsUdpReceiverThread
 
     ''' <summary>
     ''' The transfers that run, keyed by the client's address.
@@ -18,36 +18,15 @@ Public Class clsTFTPServer
     ''' </summary>
     Public Shared IPAdd As New List(Of String)
 
-    Private ReadOnly listener As Net.Sockets.UdpClient
-
     Public ReadOnly Property TftpListeningPort As Integer
+        Get
+            Return ListeningPort
+        End Get
+    End Property
 
     Public Sub New(ByVal name As String, ByVal port As Integer)
         MyBase.New(name)
-        boolAutoRemove = True
-        TftpListeningPort = port
-        listener = New Net.Sockets.UdpClient(port)
-        threadRunningThread = New Threading.Thread(AddressOf ServerLoop)
-        threadRunningThread.IsBackground = True
-        threadRunningThread.Start()
-    End Sub
-
-    Private Sub ServerLoop()
-        ThreadTask = "Listening on port " & TftpListeningPort
-        Do While KeeepRunning
-            Try
-                Dim remote As New Net.IPEndPoint(Net.IPAddress.Any, 0)
-                Dim request() As Byte = listener.Receive(remote)
-                ResetWatchdog()
-                HandleRequest(request, remote)
-            Catch ex As Exception
-                If KeeepRunning Then
-                    LogProbeEvent(ProbeConstants.ProbeLogSection.Generic, ProbeConstants.ProbeLogLevel.Errors, "TFTP server: " & ex.Message)
-                    Threading.Thread.Sleep(500)
-                End If
-            End Try
-        Loop
-        OnThreadExit()
+        UpdateListeningPort(port)
     End Sub
 
     ''' <summary>
@@ -55,7 +34,7 @@ Public Class clsTFTPServer
     ''' client whose transfer still runs is a retransmission and is dropped, and so is any packet
     ''' that is no request.
     ''' </summary>
-    Friend Sub HandleRequest(ByVal request() As Byte, ByVal remote As Net.IPEndPoint)
+    Protected Overrides Sub HandleDatagram(ByVal request() As Byte, ByVal remote As Net.IPEndPoint)
         Dim opcode As Integer = If(request.Length > 1, request(1), 0)
         If request.Length < 4 OrElse request(0) <> 0 OrElse (opcode <> 1 AndAlso opcode <> 2) Then Return
         Dim fields() As String = Text.Encoding.ASCII.GetString(request, 2, request.Length - 2).Split(ChrW(0))
@@ -97,23 +76,7 @@ Public Class clsTFTPServer
         Dim packet As New List(Of Byte) From {0, 5, 0, CByte(code)}
         packet.AddRange(Text.Encoding.ASCII.GetBytes(message))
         packet.Add(0)
-        listener.Send(packet.ToArray(), packet.Count, remote)
-    End Sub
-
-    Public Overrides Function IsPaused() As Boolean
-        Return True
-    End Function
-
-    ''' <summary>
-    ''' Closing the socket ends the wait for the next request.
-    ''' </summary>
-    Public Overrides Sub AttemptToStopThread()
-        KeeepRunning = False
-        listener.Close()
-    End Sub
-
-    Protected Overrides Sub Dispose(ByVal disposing As Boolean)
-        listener.Close()
+        Reply(packet.ToArray(), remote)
     End Sub
 End Class
 

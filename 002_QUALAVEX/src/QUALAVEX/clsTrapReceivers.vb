@@ -1,7 +1,8 @@
 Namespace QUALAVEX
 ''' <summary>
-''' A probe thread that receives datagrams on one UDP port and hands each to HandleDatagram. It
-''' listens on no port until UpdateListeningPort names one; port 0 stops listening.
+''' A probe thread that receives datagrams on one UDP port and hands each to HandleDatagram, which
+''' may answer the sender through Reply. It listens on no port until UpdateListeningPort names one;
+''' port 0 stops listening.
 ''' </summary>
 Public MustInherit Class clsUdpReceiverThread
     Inherits clsThreadBase
@@ -38,7 +39,7 @@ Public MustInherit Class clsUdpReceiverThread
                     Dim remote As New Net.IPEndPoint(Net.IPAddress.Any, 0)
                     Dim datagram() As Byte = client.Receive(remote)
                     ThreadSubTask = String.Format("{0} bytes from {1}", datagram.Length, remote.Address)
-                    HandleDatagram(datagram, remote.Address.ToString)
+                    HandleDatagram(datagram, remote)
                 End If
             Catch ex As Exception
                 ' A socket closed for another port ends its wait here.
@@ -51,7 +52,11 @@ Public MustInherit Class clsUdpReceiverThread
         OnThreadExit()
     End Sub
 
-    Protected MustOverride Sub HandleDatagram(ByVal datagram() As Byte, ByVal sender As String)
+    Protected MustOverride Sub HandleDatagram(ByVal datagram() As Byte, ByVal remote As Net.IPEndPoint)
+
+    Protected Sub Reply(ByVal datagram() As Byte, ByVal remote As Net.IPEndPoint)
+        listener.Send(datagram, datagram.Length, remote)
+    End Sub
 
     Public Overrides Function IsPaused() As Boolean
         Return True
@@ -59,6 +64,10 @@ Public MustInherit Class clsUdpReceiverThread
 
     Public Overrides Sub AttemptToStopThread()
         KeeepRunning = False
+        If listener IsNot Nothing Then listener.Close()
+    End Sub
+
+    Protected Overrides Sub Dispose(ByVal disposing As Boolean)
         If listener IsNot Nothing Then listener.Close()
     End Sub
 
@@ -99,7 +108,8 @@ Public Class clsSyslogReceiver
         MyBase.New("Syslog receiver")
     End Sub
 
-    Protected Overrides Sub HandleDatagram(ByVal datagram() As Byte, ByVal sender As String)
+    Protected Overrides Sub HandleDatagram(ByVal datagram() As Byte, ByVal remote As Net.IPEndPoint)
+        Dim sender As String = remote.Address.ToString
         Dim allowed As String() = refProbeSystem.GenerationTwoSettings.SyslogServerIpFilter.Split(New Char() {","c, ";"c, " "c}, StringSplitOptions.RemoveEmptyEntries)
         If allowed.Length > 0 AndAlso Not allowed.Contains(sender) Then Return
         Dim line As String = Text.Encoding.UTF8.GetString(datagram).TrimEnd(ChrW(0), ChrW(13), ChrW(10))
@@ -144,7 +154,8 @@ Public Class clsSnmpTrapReceiver
         MyBase.New("SNMP trap receiver")
     End Sub
 
-    Protected Overrides Sub HandleDatagram(ByVal datagram() As Byte, ByVal sender As String)
+    Protected Overrides Sub HandleDatagram(ByVal datagram() As Byte, ByVal remote As Net.IPEndPoint)
+        Dim sender As String = remote.Address.ToString
         Dim trap As SnmpTrapMessage = SnmpTrapMessage.Decode(datagram)
         If trap Is Nothing Then Return
         Dim filters As List(Of modSNMPTrap.SNMPTrap)
