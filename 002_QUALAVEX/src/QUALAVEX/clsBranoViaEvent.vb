@@ -30,5 +30,26 @@ Namespace QUALAVEX
             EventText = text
             EventLevel = level
         End Sub
+
+        ''' <summary>
+        ''' Adds the event to a thread's or device's list, which keeps the last limit events.
+        ''' </summary>
+        Public Shared Sub AddToList(ByVal events As List(Of clsBranoViaEvent), ByVal probeEvent As clsBranoViaEvent, ByVal limit As Integer)
+            SyncLock events
+                events.Add(probeEvent)
+                If events.Count > limit Then events.RemoveRange(0, events.Count - limit)
+            End SyncLock
+        End Sub
+
+        ''' <summary>
+        ''' Writes the list's events, a line each: time and text.
+        ''' </summary>
+        Public Shared Sub DumpList(ByVal events As List(Of clsBranoViaEvent), ByVal sb As Text.StringBuilder)
+            SyncLock events
+                For Each e As clsBranoViaEvent In events
+                    sb.AppendLine(e.EventDate.ToString() & " " & e.EventText)
+                Next
+            End SyncLock
+        End Sub
     End Class
 End Namespace

@@ -107,18 +107,11 @@ Namespace QUALAVEX
         Public Property QueueSize As Integer = 50
 
         Public Sub AddEvent(ByVal probeEvent As clsBranoViaEvent)
-            SyncLock Events
-                Events.Add(probeEvent)
-                If Events.Count > QueueSize Then Events.RemoveRange(0, Events.Count - QueueSize)
-            End SyncLock
+            clsBranoViaEvent.AddToList(Events, probeEvent, QueueSize)
         End Sub
 
         Public Sub DumpEventsToStringBuilder(ByVal sb As Text.StringBuilder)
-            SyncLock Events
-                For Each e As clsBranoViaEvent In Events
-                    sb.AppendLine(e.EventDate.ToString() & " " & e.EventText)
-                Next
-            End SyncLock
+            clsBranoViaEvent.DumpList(Events, sb)
         End Sub
 
         ''' <summary>

@@ -120,19 +120,12 @@ Namespace QUALAVEX
         ''' Keeps the thread's last events for its dump and writes them to the probe log.
         ''' </summary>
         Public Sub AddEvent(ByVal probeEvent As clsBranoViaEvent)
-            SyncLock listEvents
-                listEvents.Add(probeEvent)
-                If listEvents.Count > MaxEvents Then listEvents.RemoveAt(0)
-            End SyncLock
+            clsBranoViaEvent.AddToList(listEvents, probeEvent, MaxEvents)
             LogProbeEvent(ProbeConstants.ProbeLogSection.Generic, probeEvent.EventLevel, ThreadName & ": " & probeEvent.EventText)
         End Sub
 
         Public Sub DumpEventsToStringBuilder(ByVal sb As Text.StringBuilder)
-            SyncLock listEvents
-                For Each e As clsBranoViaEvent In listEvents
-                    sb.AppendLine(e.EventDate.ToString() & " " & e.EventText)
-                Next
-            End SyncLock
+            clsBranoViaEvent.DumpList(listEvents, sb)
         End Sub
 
         Public Overridable Sub DumpCustomInformationToStringBuilder(ByVal sb As Text.StringBuilder)
