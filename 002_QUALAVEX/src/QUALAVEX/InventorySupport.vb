@@ -63,7 +63,7 @@ Module InventorySupport
     ''' <summary>
     ''' Opens the key of "HIVE\key" (HKLM, HKCU, HKU, HKCR), creating it when create is set.
     ''' </summary>
-    Private Function OpenRegistryPath(ByVal keyPath As String, ByVal create As Boolean) As RegistryKey
+    Friend Function OpenRegistryPath(ByVal keyPath As String, ByVal create As Boolean) As RegistryKey
         Dim hive As String = keyPath.Split("\"c)(0).ToUpperInvariant()
         Dim subKey As String = keyPath.Substring(Math.Min(keyPath.Length, hive.Length + 1))
         Dim root As RegistryKey
@@ -152,13 +152,7 @@ Partial Module PatchingModule
     ''' The first non-empty date an inventory plugin reports, "" when none does.
     ''' </summary>
     Public Function GetWindowsUpdateDateFromPlugin() As String
-        Try
-            For Each plugin As IInventory In ObjPlugin.InventoryPlugin
-                If Not String.IsNullOrEmpty(plugin.WindowsUpdate()) Then Return plugin.WindowsUpdate()
-            Next
-        Catch
-        End Try
-        Return ""
+        Return PatchingOrchestrator.GetWindowsUpdateStatus()
     End Function
 
     ''' <summary>

@@ -1890,19 +1890,12 @@ Friend Module modHotfix
     End Function
 
     ''' <summary>
-    ''' Creates the key of a "HIVE\key" path (HKLM, HKCU, HKU) when it is missing; False when that
-    ''' fails.
+    ''' Creates the key of a "HIVE\key" path when it is missing; False when that fails or the hive
+    ''' is none RegWrite knows.
     ''' </summary>
     Public Function TryCreatingRegistryKey(ByVal fullRegistryPath As String) As Boolean
         Try
-            Dim split As Integer = fullRegistryPath.IndexOf("\"c)
-            Dim root As RegistryKey = Nothing
-            Select Case fullRegistryPath.Substring(0, split).ToUpperInvariant()
-                Case "HKLM", "HKEY_LOCAL_MACHINE" : root = Registry.LocalMachine
-                Case "HKCU", "HKEY_CURRENT_USER" : root = Registry.CurrentUser
-                Case "HKU", "HKEY_USERS" : root = Registry.Users
-            End Select
-            Using key As RegistryKey = root.CreateSubKey(fullRegistryPath.Substring(split + 1))
+            Using key As RegistryKey = OpenRegistryPath(fullRegistryPath, True)
                 Return key IsNot Nothing
             End Using
         Catch ex As Exception
