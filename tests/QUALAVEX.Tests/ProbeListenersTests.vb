@@ -128,12 +128,18 @@ Public Class ProbeListenersTests
         Dim server As New clsTFTPServer("tftp", 19870)
         Try
             Dim send As Func(Of String, String) = AgentCommands.Handlers(modEnums.RemoteCommandIDs.TFTPSend_Obsolete)
+            ' A client has one transfer at a time: the next waits until the server ended the last.
+            Dim ended As Action = Sub() ProbeTests.WaitFor(Function() clsTFTPServer.TFTPconnections.Count = 0, "the transfer did not end")
             Assert.Equal("True", send("up.bin|127.0.0.1:19870"))
+            ended()
             Assert.Equal("True", send("exact.bin|127.0.0.1:19870"))
+            ended()
             Assert.Equal(content, File.ReadAllBytes(Path.Combine(Settings.BasePath, "TFTP", "up.bin")))
             Dim errorCode As Integer = 0
             Assert.Equal(content, TftpRead(19870, "up.bin", errorCode))
+            ended()
             Assert.Equal(exact, TftpRead(19870, "exact.bin", errorCode))
+            ended()
 
             ' A file that is there already, a missing one, uploads turned off, another address.
             Assert.Throws(Of CommandFailedException)(Function() send("up.bin|127.0.0.1:19870"))
