@@ -150,8 +150,14 @@ Namespace QUALAVEX
                    End Function
         End Function
 
-        Private Shared checkInThread As Threading.Thread
-        Private Shared ReadOnly checkInStop As New Threading.ManualResetEvent(False)
+        Private Shared ReadOnly checkIns As New PeriodicLoop("Check-in", Function() CheckInSeconds() * 1000,
+            Sub()
+                Try
+                    SendStatus(False, "")
+                Catch ex As Exception
+                    LogAgentEvent(AgentConstants.LogSection.Communication, AgentConstants.LogLevel.Errors, "Check-in: " & ex.Message)
+                End Try
+            End Sub)
 
         ''' <summary>
         ''' A reply is the plugin's data, "|||", then the commands part, or the commands part alone.
@@ -216,25 +222,11 @@ Namespace QUALAVEX
         ''' interval is set, until StopCheckIns.
         ''' </summary>
         Public Shared Sub StartCheckIns()
-            checkInStop.Reset()
-            checkInThread = New Threading.Thread(
-                Sub()
-                    Do
-                        Try
-                            SendStatus(False, "")
-                        Catch ex As Exception
-                            LogAgentEvent(AgentConstants.LogSection.Communication, AgentConstants.LogLevel.Errors, "Check-in: " & ex.Message)
-                        End Try
-                    Loop Until checkInStop.WaitOne(CheckInSeconds() * 1000)
-                End Sub) With {.IsBackground = True, .Name = "Check-in"}
-            checkInThread.Start()
+            checkIns.Start()
         End Sub
 
         Public Shared Sub StopCheckIns()
-            If checkInThread Is Nothing Then Return
-            checkInStop.Set()
-            checkInThread.Join()
-            checkInThread = Nothing
+            checkIns.Stop()
         End Sub
 
         Private Shared Function CheckInSeconds() As Integer

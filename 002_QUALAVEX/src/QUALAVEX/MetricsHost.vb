@@ -22,8 +22,14 @@ Public Class MetricsHost
     ''' </summary>
     Public Shared Property Engine As MetricsEngine
 
-    Private Shared processingThread As Threading.Thread
-    Private Shared ReadOnly processingStop As New Threading.ManualResetEvent(False)
+    Private Shared ReadOnly processing As New PeriodicLoop("Metrics", Function() 1000,
+        Sub()
+            Try
+                Engine.DoMetricEngineProcessing()
+            Catch ex As Exception
+                LogAgentEvent(AgentConstants.LogSection.Communication, AgentConstants.LogLevel.Errors, "Metrics: " & ex.Message)
+            End Try
+        End Sub)
 
     ''' <summary>
     ''' Unix time of the last gather: the records collected since are the ones a save uploads.
@@ -35,25 +41,11 @@ Public Class MetricsHost
         Integer.TryParse(CStr(Settings.GlobalSettings(GSettings.ID)), computerId)
         Engine = New MetricsEngine() With {.EngineHost = New MetricsHost(), .ComputerId = computerId}
         Engine.InitializeMetricsEngine()
-        processingStop.Reset()
-        processingThread = New Threading.Thread(
-            Sub()
-                Do
-                    Try
-                        Engine.DoMetricEngineProcessing()
-                    Catch ex As Exception
-                        LogAgentEvent(AgentConstants.LogSection.Communication, AgentConstants.LogLevel.Errors, "Metrics: " & ex.Message)
-                    End Try
-                Loop Until processingStop.WaitOne(1000)
-            End Sub) With {.IsBackground = True, .Name = "Metrics"}
-        processingThread.Start()
+        processing.Start()
     End Sub
 
     Public Shared Sub [Stop]()
-        If processingThread Is Nothing Then Return
-        processingStop.Set()
-        processingThread.Join()
-        processingThread = Nothing
+        processing.Stop()
     End Sub
 
 #Region " Policies and registration "

@@ -9,33 +9,25 @@ Namespace QUALAVEX
     ''' monitor and network commands.
     ''' </summary>
     Public NotInheritable Class MonitorRunner
-        Private Shared runnerThread As Threading.Thread
-        Private Shared ReadOnly runnerStop As New Threading.ManualResetEvent(False)
+        Private Shared ReadOnly runner As New PeriodicLoop("Monitors", Function() 1000,
+            Sub()
+                For Each monitor As NetMonitor.MonitorDef In Monitors()
+                    If Not monitor.Running AndAlso Now >= monitor.LastScan.AddSeconds(monitor.Interval) Then
+                        monitor.Running = True
+                        Threading.ThreadPool.QueueUserWorkItem(Sub(state) RunMonitor(monitor))
+                    End If
+                Next
+            End Sub)
 
         ''' <summary>
         ''' Looks for due monitors every second until StopMonitors.
         ''' </summary>
         Public Shared Sub StartMonitors()
-            runnerStop.Reset()
-            runnerThread = New Threading.Thread(
-                Sub()
-                    Do
-                        For Each monitor As NetMonitor.MonitorDef In Monitors()
-                            If Not monitor.Running AndAlso Now >= monitor.LastScan.AddSeconds(monitor.Interval) Then
-                                monitor.Running = True
-                                Threading.ThreadPool.QueueUserWorkItem(Sub(state) RunMonitor(monitor))
-                            End If
-                        Next
-                    Loop Until runnerStop.WaitOne(1000)
-                End Sub) With {.IsBackground = True, .Name = "Monitors"}
-            runnerThread.Start()
+            runner.Start()
         End Sub
 
         Public Shared Sub StopMonitors()
-            If runnerThread Is Nothing Then Return
-            runnerStop.Set()
-            runnerThread.Join()
-            runnerThread = Nothing
+            runner.Stop()
         End Sub
 
         ''' <summary>
