@@ -179,23 +179,32 @@ Namespace QUALAVEX
                 Dim result As String
                 Dim handler As Func(Of String, String) = Nothing
                 Try
-                    Dim queued As Interfaces.RemoteAgentCommands.IRemoteAgentCommand = RemoteCommandHost.CreateCommand(CInt(command(0)), CInt(command(1)), StringUtilities.EvvaLinStringDecode(command(2)))
+                    Dim number As Integer = CInt(command(1))
+                    Dim parameters As String = StringUtilities.EvvaLinStringDecode(command(2))
+                    Dim queued As Interfaces.RemoteAgentCommands.IRemoteAgentCommand = RemoteCommandHost.CreateCommand(CInt(command(0)), number, parameters)
                     If queued IsNot Nothing Then
                         RemoteCommandHost.Processor.AddCommand(queued)
                         Continue For
                     End If
-                    If Not Handlers.TryGetValue(CInt(command(1)), handler) Then Throw New NotSupportedException("No handler for command " & command(1))
-                    result = handler(StringUtilities.EvvaLinStringDecode(command(2)))
+                    If Not Handlers.TryGetValue(number, handler) Then Throw New NotSupportedException("No handler for command " & command(1))
+                    result = handler(parameters)
                 Catch ex As Exception
                     status = modEnums.CmdStatus.Failed
                     result = ex.Message
                 End Try
                 If responses IsNot Nothing Then responses.Add(result)
-                AgentCommunications.SendInfo(modEnums.AgentCommandIDs.cmdFinishCommand, New NameValueCollection From {
-                    {"CommandID", command(0)}, {"Status", CStr(CInt(status))}, {"Result", AgentCommunications.FormatString(result)}}, "")
+                ReportFinished(command(0), status, result)
             Next
             Return fields(0) <> FailureStatus
         End Function
+
+        ''' <summary>
+        ''' Sends a command's status and result to the server (cmdFinishCommand).
+        ''' </summary>
+        Friend Shared Sub ReportFinished(ByVal commandId As String, ByVal status As modEnums.CmdStatus, ByVal result As String)
+            AgentCommunications.SendInfo(modEnums.AgentCommandIDs.cmdFinishCommand, New NameValueCollection From {
+                {"CommandID", commandId}, {"Status", CStr(CInt(status))}, {"Result", AgentCommunications.FormatString(result)}}, "")
+        End Sub
 
         ''' <summary>
         ''' Checks in with the server and runs the commands it answers with.

@@ -1,4 +1,3 @@
-Imports System.Collections.Specialized
 Imports QUALAVEX.Classes.RemoteAgentCommand
 Imports QUALAVEX.Classes.RemoteAgentCommand.Template
 Imports QUALAVEX.Enums
@@ -39,8 +38,7 @@ Namespace QUALAVEX
 
         Private Shared Sub ReportResult(ByVal sender As Object, ByVal e As RemoteAgentCommandCompletedEventArgs)
             Dim status As modEnums.CmdStatus = If(e.Result.OperationResult = RemoteAgentCommandOperationResult.Successful, modEnums.CmdStatus.Success, modEnums.CmdStatus.Failed)
-            AgentCommunications.SendInfo(modEnums.AgentCommandIDs.cmdFinishCommand, New NameValueCollection From {
-                {"CommandID", CStr(e.Command.CommandId)}, {"Status", CStr(CInt(status))}, {"Result", AgentCommunications.FormatString(e.Result.ResultValue)}}, "")
+            AgentCommands.ReportFinished(CStr(e.Command.CommandId), status, e.Result.ResultValue)
         End Sub
 
         ''' <summary>
