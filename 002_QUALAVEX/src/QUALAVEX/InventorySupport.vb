@@ -61,7 +61,7 @@ Module InventorySupport
     End Function
 
     ''' <summary>
-    ''' Opens the key of "HIVE\key" (HKLM, HKCU, HKU, HKCR), creating it when create is set.
+    ''' Opens the key of "HIVE\key" (HKLM, HKCU, HKU or HKUU, HKCR), creating it when create is set.
     ''' </summary>
     Friend Function OpenRegistryPath(ByVal keyPath As String, ByVal create As Boolean) As RegistryKey
         Dim hive As String = keyPath.Split("\"c)(0).ToUpperInvariant()
@@ -70,7 +70,7 @@ Module InventorySupport
         Select Case hive
             Case "HKLM", "HKEY_LOCAL_MACHINE" : root = Registry.LocalMachine
             Case "HKCU", "HKEY_CURRENT_USER" : root = Registry.CurrentUser
-            Case "HKU", "HKEY_USERS" : root = Registry.Users
+            Case "HKU", "HKUU", "HKEY_USERS" : root = Registry.Users
             Case "HKCR", "HKEY_CLASSES_ROOT" : root = Registry.ClassesRoot
             Case Else : Return Nothing
         End Select

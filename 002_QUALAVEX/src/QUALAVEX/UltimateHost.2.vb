@@ -133,27 +133,15 @@ Namespace QUALAVEX
         End Function
 
         ''' <summary>
-        ''' Opens the key of a "key:value" path under HKLM, HKCU or HKUU (created when writable) and
-        ''' gives the value's name.
+        ''' Opens the key of a "key:value" path (created when writable; a hive as RegWrite takes it,
+        ''' or ScriptUtilities' HKUU) and gives the value's name.
         ''' </summary>
         Private Shared Function OpenRegistryKey(ByVal path As String, ByVal writable As Boolean, ByRef valueName As String) As Microsoft.Win32.RegistryKey
             Dim colon As Integer = path.LastIndexOf(":"c)
             valueName = path.Substring(colon + 1)
-            Dim keyPath As String = path.Substring(0, colon).TrimEnd("\"c)
-            Dim slash As Integer = (keyPath & "\").IndexOf("\"c)
-            Dim hive As Microsoft.Win32.RegistryKey
-            Select Case keyPath.Substring(0, slash).ToUpper()
-                Case "HKLM"
-                    hive = Microsoft.Win32.Registry.LocalMachine
-                Case "HKCU"
-                    hive = Microsoft.Win32.Registry.CurrentUser
-                Case "HKUU"
-                    hive = Microsoft.Win32.Registry.Users
-                Case Else
-                    Throw New ArgumentException("Unknown registry hive in " & path)
-            End Select
-            Dim subKey As String = (keyPath & "\").Substring(slash + 1).TrimEnd("\"c)
-            Return If(writable, hive.CreateSubKey(subKey), hive.OpenSubKey(subKey))
+            Dim key As Microsoft.Win32.RegistryKey = OpenRegistryPath(path.Substring(0, colon).TrimEnd("\"c), writable)
+            If key Is Nothing AndAlso writable Then Throw New ArgumentException("Unknown registry hive in " & path)
+            Return key
         End Function
     End Class
 End Namespace
