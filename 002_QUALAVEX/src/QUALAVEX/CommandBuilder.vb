@@ -53,7 +53,7 @@ Namespace QUALAVEX
         ''' A text read from a device with its control characters taken out and its ends trimmed.
         ''' </summary>
         Public Shared Function Sanitize(ByVal value As String) As String
-            Return New String(value.Where(Function(c) Not Char.IsControl(c)).ToArray()).Trim()
+            Return StringUtilities.RemoveSpecialCharactersFromString(value).Trim()
         End Function
 
         Public Shared Function dgx(ByVal value As String) As String
