@@ -79,7 +79,7 @@ Namespace ShadowStor
         Public BackupHistory As New List(Of HistoryEntry)
 
         Friend Shared ReadOnly File As String = Path.Combine(Path.GetDirectoryName(New Uri(GetType(Configuration).Assembly.CodeBase).LocalPath), "ShadowProtect.xml")
-        Public Shared Property Current As Configuration = Load()
+        Public Shared Property Current As Configuration = New Configuration
 
         Friend Shared Function Load() As Configuration
             If Not IO.File.Exists(File) Then Return New Configuration
@@ -214,12 +214,19 @@ Namespace ShadowStor
         ''' Runs the backup of the type now: it is recorded completed (9) in the history.
         ''' </summary>
         Public Sub Execute(ByVal type As Integer)
-            Dim parts() As String = If(Volumes.Count = 0, {"", Name}, Volumes(0).Split("|"c))
+            Dim parts() As String = FirstVolume()
             Dim target As Destination = Configuration.Current.Destinations.Find(Function(item) item.Id = Destination)
             Status = 9
             Configuration.Current.BackupHistory.Add(New HistoryEntry With {.TaskID = ID, .StartTime = Date.Now, .FinishTime = Date.Now, .SrcPath = parts(0),
                                                     .DOPath = If(target Is Nothing, "", target.Path & "\") & parts(1), .Type = type, .FinishStatus = Status})
         End Sub
+
+        ''' <summary>
+        ''' The source and image name of the first volume; "" and the job's name when it has none.
+        ''' </summary>
+        Private Function FirstVolume() As String()
+            Return If(Volumes.Count = 0, {"", Name}, Volumes(0).Split("|"c))
+        End Function
 
         ''' <summary>
         ''' Stops the run; it is then aborted (6).
@@ -233,7 +240,7 @@ Namespace ShadowStor
         ''' first volume; target "destination id|image name"; comment the job's comment.
         ''' </summary>
         Public Sub GetParameters(ByRef status As Integer, ByRef priority As Integer, ByRef unused1 As Object, ByRef source As String, ByRef target As String, ByRef comment As String, ByRef unused2 As Object, ByRef unused3 As Object)
-            Dim parts() As String = If(Volumes.Count = 0, {"", Name}, Volumes(0).Split("|"c))
+            Dim parts() As String = FirstVolume()
             status = If(Enabled, 1, 5)
             priority = CInt(Options)
             source = parts(0)

@@ -64,11 +64,12 @@ namespace StubServer
             {
                 List<KeyValuePair<string, string>> form = ReadForm(request);
                 string probePayload = Value(form, ProbePayloadField);
+                string probeXml = probePayload == null ? null : Encoding.UTF8.GetString(Convert.FromBase64String(probePayload));
                 string line = DateTime.Now.ToString("yyyy-MM-ddTHH:mm:ss") + " " + request.HttpMethod + " " + request.RawUrl;
-                if (probePayload != null)
+                if (probeXml != null)
                 {
                     form.RemoveAll(field => field.Key == ProbePayloadField);
-                    line += " " + JoinFields(form) + "&" + ProbePayloadField + "=" + Encoding.UTF8.GetString(Convert.FromBase64String(probePayload));
+                    line += " " + JoinFields(form) + "&" + ProbePayloadField + "=" + probeXml;
                 }
                 else if (form.Count > 0) line += " " + JoinFields(form);
                 lock (LogLock)
@@ -98,9 +99,9 @@ namespace StubServer
                     Console.WriteLine(line + " -> " + ServeFile(Uri.UnescapeDataString(path.Substring("/files/".Length)), response));
                     return;
                 }
-                else if (probePayload != null)
+                else if (probeXml != null)
                 {
-                    answer = ProbeAnswer(probePayload);
+                    answer = ProbeAnswer(probeXml);
                 }
                 else if (Value(form, "CMD") == "44")
                 {
@@ -183,23 +184,33 @@ namespace StubServer
         /// </summary>
         private static string TakeQueue()
         {
-            string queueFile = Path.Combine(_dataFolder, "queue.txt");
             var commands = new List<string>();
-            lock (QueueLock)
+            foreach (string line in TakeLines("queue.txt"))
             {
-                if (!File.Exists(queueFile)) return "";
-                foreach (string line in File.ReadAllLines(queueFile))
-                {
-                    if (line.Trim().Length == 0) continue;
-                    string[] parts = line.Split(new[] { ',' }, 3);
-                    string id = parts[0];
-                    string number = parts.Length > 1 ? parts[1] : "";
-                    string parameters = parts.Length > 2 ? parts[2] : "";
-                    commands.Add(id + "," + number + "," + Encode(parameters));
-                }
-                File.WriteAllText(queueFile, "");
+                if (line.Trim().Length == 0) continue;
+                string[] parts = line.Split(new[] { ',' }, 3);
+                string id = parts[0];
+                string number = parts.Length > 1 ? parts[1] : "";
+                string parameters = parts.Length > 2 ? parts[2] : "";
+                commands.Add(id + "," + number + "," + Encode(parameters));
             }
             return string.Join("|", commands);
+        }
+
+        /// <summary>
+        /// The lines of the queue file &lt;data&gt;/&lt;fileName&gt; (none when it is missing), and
+        /// empties it.
+        /// </summary>
+        private static string[] TakeLines(string fileName)
+        {
+            string queueFile = Path.Combine(_dataFolder, fileName);
+            lock (QueueLock)
+            {
+                if (!File.Exists(queueFile)) return new string[0];
+                string[] lines = File.ReadAllLines(queueFile);
+                File.WriteAllText(queueFile, "");
+                return lines;
+            }
         }
 
         /// <summary>
@@ -266,27 +277,19 @@ namespace StubServer
         /// of probe/&lt;CommandCode&gt;.xml. Element names that start with a digit (the agent's
         /// hidden-string ids) are escaped as XML writes such names: 12482 becomes _x0031_2482.
         /// </summary>
-        private static string ProbeAnswer(string payload)
+        private static string ProbeAnswer(string transmissionXml)
         {
             var transmission = new XmlDocument();
-            transmission.LoadXml(Encoding.UTF8.GetString(Convert.FromBase64String(payload)));
+            transmission.LoadXml(transmissionXml);
             XmlNode code = transmission.SelectSingleNode("/Transmission/MetaData/CommandCode");
             string dataFile = Path.Combine(_dataFolder, "probe", (code == null ? "" : code.InnerText) + ".xml");
             var reply = new StringBuilder("<Transmission><Commands>");
-            lock (QueueLock)
+            foreach (string command in TakeLines("probequeue.txt"))
             {
-                string queueFile = Path.Combine(_dataFolder, "probequeue.txt");
-                if (File.Exists(queueFile))
-                {
-                    foreach (string command in File.ReadAllLines(queueFile))
-                    {
-                        string[] parts = command.Split(new[] { ',' }, 3);
-                        if (parts.Length < 2) continue;
-                        reply.Append("<Command><58461>" + parts[0] + "</58461><58455>" + parts[1] + "</58455><58447>" +
-                                     System.Security.SecurityElement.Escape(parts.Length > 2 ? parts[2] : "") + "</58447></Command>");
-                    }
-                    File.WriteAllText(queueFile, "");
-                }
+                string[] parts = command.Split(new[] { ',' }, 3);
+                if (parts.Length < 2) continue;
+                reply.Append("<Command><58461>" + parts[0] + "</58461><58455>" + parts[1] + "</58455><58447>" +
+                             System.Security.SecurityElement.Escape(parts.Length > 2 ? parts[2] : "") + "</58447></Command>");
             }
             reply.Append("</Commands><Data>" + (File.Exists(dataFile) ? File.ReadAllText(dataFile) : "") + "</Data></Transmission>");
             string escaped = Regex.Replace(reply.ToString(), "<(/?)([0-9])", m => "<" + m.Groups[1].Value + "_x003" + m.Groups[2].Value + "_");
