@@ -9,7 +9,10 @@ Imports Xunit
 <Collection("Server channel")>
 Public Class AgentCommandsTests
 
-    Private Shared Sub UseServer(address As String)
+    ''' <summary>
+    ''' Fresh global settings of computer 42 that talk to the server at address.
+    ''' </summary>
+    Friend Shared Sub UseServer(address As String)
         Settings.GlobalSettings = Hashtable.Synchronized(New Hashtable)
         Settings.GlobalSettings(EvvaLin.Interfaces.GSettings.ID) = 42
         Settings.SystemSettings(16) = address

@@ -1,5 +1,4 @@
 Imports System.IO
-Imports System.Reflection
 Imports MeldeLix.Constants.modEnums
 Imports Microsoft.Win32
 Imports QUALAVEX
@@ -14,13 +13,6 @@ Public Class CacheTransfersBackupCleanupTests
         Return AgentCommands.Handlers(command)(parameters)
     End Function
 
-    ''' <summary>
-    ''' Calls a member of one of the program's modules, which the tests cannot name.
-    ''' </summary>
-    Private Shared Function CallModule(moduleName As String, member As String, ParamArray args() As Object) As Object
-        Return GetType(AgentService).Assembly.GetType(moduleName).GetMethod(member, BindingFlags.Static Or BindingFlags.Public Or BindingFlags.NonPublic).Invoke(Nothing, args)
-    End Function
-
     Private Shared Function NewFolder() As String
         Dim folder As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
         Directory.CreateDirectory(folder)
@@ -29,37 +21,36 @@ Public Class CacheTransfersBackupCleanupTests
 
     <Fact>
     Public Sub CacheLockTakenIsTheOneCheckedAndReleased()
-        Dim cacheModule As Type = GetType(AgentService).Assembly.GetType("QUALAVEX.modCache")
         Dim cache As String = NewFolder()
         Dim work As String = NewFolder()
         ' The state InitCache leaves for a local cache folder without credentials.
-        cacheModule.GetField("CachingPath").SetValue(Nothing, cache)
-        cacheModule.GetField("CacheLocks").SetValue(Nothing, New ArrayList)
-        cacheModule.GetField("CachingEnabled").SetValue(Nothing, True)
+        modCache.CachingPath = cache
+        modCache.CacheLocks = New ArrayList
+        modCache.CachingEnabled = True
         Dim remote As String = "http://127.0.0.1/files/Big File.exe"
         Dim lockFile As String = Path.Combine(cache, "big-file.exe.cache")
 
-        CallModule("QUALAVEX.modCache", "LockCacheFile", remote, "setup.exe")
+        modCache.LockCacheFile(remote, "setup.exe")
         Assert.True(File.Exists(lockFile))
-        CallModule("QUALAVEX.modCache", "UnLockCacheFile", remote, "setup.exe", False)
+        modCache.UnLockCacheFile(remote, "setup.exe", False)
         Assert.False(File.Exists(lockFile))
 
         ' A miss takes the lock; storing the download releases it, and the next run gets the copy.
         Dim download As String = Path.Combine(work, "setup.exe")
-        Assert.False(CBool(CallModule("QUALAVEX.modCache", "GetFileFromCache", remote, download, True, False, False)))
+        Assert.False(modCache.GetFileFromCache(remote, download, True, False, False))
         Assert.True(File.Exists(lockFile))
         File.WriteAllText(download, "payload")
-        CallModule("QUALAVEX.modCache", "LoadCacheFile", remote, download, False)
+        modCache.LoadCacheFile(remote, download, False)
         Assert.False(File.Exists(lockFile))
         Dim copy As String = Path.Combine(work, "copy.exe")
-        Assert.True(CBool(CallModule("QUALAVEX.modCache", "GetFileFromCache", remote, copy, True, True, False)))
+        Assert.True(modCache.GetFileFromCache(remote, copy, True, True, False))
         Assert.Equal("payload", File.ReadAllText(copy))
 
         ' Closing the cache removes the locks this run still holds and turns caching off.
-        CallModule("QUALAVEX.modCache", "LockCacheFile", "http://127.0.0.1/files/other.msi", "other.msi")
-        CallModule("QUALAVEX.modCache", "CloseCache")
+        modCache.LockCacheFile("http://127.0.0.1/files/other.msi", "other.msi")
+        modCache.CloseCache()
         Assert.Empty(Directory.GetFiles(cache, "*.cache"))
-        Assert.False(CBool(cacheModule.GetField("CachingEnabled").GetValue(Nothing)))
+        Assert.False(modCache.CachingEnabled)
     End Sub
 
     <Fact>
@@ -83,7 +74,7 @@ Public Class CacheTransfersBackupCleanupTests
                 Assert.Equal("BG_JOB_STATE_ERROR", failed(5))
 
                 ' The transferred job runs its script with the $BITS variables; the failed one none.
-                CallModule("BitsJobHelper", "ProcessPendingJobs")
+                BitsJobHelper.ProcessPendingJobs()
                 ' The log encodes the form fields again over the agent's own encoding of the parameters.
                 Dim log As String = Uri.UnescapeDataString(Uri.UnescapeDataString(server.Requests()))
                 Assert.Contains("ScriptID=77&Parameters=$BITSBYTESTOTAL=6$BITSBYTESTRANSFERRED=6$", log)
@@ -148,7 +139,7 @@ Public Class CacheTransfersBackupCleanupTests
         Try
             Settings.ReadSettings(String.Empty)
             ' Without deleting, the bytes of the files the rule takes; the command deletes them.
-            Assert.Equal("6", CallModule("QUALAVEX.modDiskCleanUp", "CleanDisk", False))
+            Assert.Equal("6", modDiskCleanUp.CleanDisk(False))
             Assert.Equal(4, Directory.GetFiles(folder, "*", SearchOption.AllDirectories).Length)
             Assert.Equal("0", Run(RemoteCommandIDs.CleanDisk, ""))
             Assert.Equal({"new.tmp", "old.log"}, Directory.GetFiles(folder, "*", SearchOption.AllDirectories).Select(Function(name) Path.GetFileName(name)).OrderBy(Function(name) name))

@@ -28,17 +28,12 @@ Public Class EventLogsTests
         server.WaitUntilAnswered(Function() AgentCommands.SendStatus(False, ""))
     End Sub
 
-    ' modEventLogs is a Friend module of the agent.
-    Private Shared Function EventLogs(name As String, ParamArray args() As Object) As Object
-        Return GetType(AgentService).Assembly.GetType("QUALAVEX.modEventLogs").GetMethod(name).Invoke(Nothing, args)
-    End Function
-
     <Fact>
     Public Sub GetEventsPostsTheEntriesOfEachLogAsCompressedRows()
         EventLog.WriteEntry(source, "bad, block", EventLogEntryType.Error, 1001)
         EventLog.WriteEntry(source, "done", EventLogEntryType.Information, 3000)
         Assert.Equal("True", AgentCommands.Handlers(MeldeLix.Constants.modEnums.RemoteCommandIDs.getEvents)(""))
-        Dim fields As String = server.Requests().Split({vbLf}, StringSplitOptions.None).Single(Function(line) line.Contains("LG=" & TestLog & "&"))
+        Dim fields As String = server.RequestLines().Single(Function(line) line.Contains("LG=" & TestLog & "&"))
         Assert.Contains("&SCMD=6&EventLogV2=1&CMD=3&ID=42", fields)
         Dim packed As String = Uri.UnescapeDataString(fields.Split("&"c).Single(Function(field) field.StartsWith("cevtdata=")).Substring(9))
         Dim rows As String
@@ -60,34 +55,30 @@ Public Class EventLogsTests
         Next
         Settings.SaveSettings()
         Diagnostics2.Events.Clear()
-        EventLogs("StartEventLogging")
+        modEventLogs.StartEventLogging()
         Try
             EventLog.WriteEntry(source, "all is well", EventLogEntryType.Information, 3000)
             EventLog.WriteEntry(source, "Disk 2: bad  block", EventLogEntryType.Error, 1001)
-            Dim deadline As Date = Now.AddSeconds(20)
-            While Not server.Requests().Contains("CMD=5")
-                Assert.True(Now < deadline, "no alert was posted")
-                Threading.Thread.Sleep(200)
-            End While
-            Dim alerts = server.Requests().Split({vbLf}, StringSplitOptions.None).Where(Function(line) line.Contains("CMD=5")).ToList()
+            StubServerProcess.WaitFor(Function() server.Requests().Contains("CMD=5"), "no alert was posted")
+            Dim alerts = server.RequestLines().Where(Function(line) line.Contains("CMD=5")).ToList()
             Assert.Single(alerts)
             Assert.Matches("an=disk&ao=1001%3A%20.+%20%20" & source & "-Disk%202%3A%20bad%20%20block&af=1&afc=0&ft=\d+&sa=0&CMD=5&ID=42$", alerts(0))
         Finally
-            EventLogs("StopEventLogging")
-            CType(GetType(AgentService).Assembly.GetType("QUALAVEX.modEventLogs").GetField("EventIDs").GetValue(Nothing), Hashtable).Clear()
+            modEventLogs.StopEventLogging()
+            modEventLogs.EventIDs.Clear()
         End Try
     End Sub
 
     <Fact>
     Public Sub MonitorsMatchByTypeLogSourceAndPatternWithWildcards()
         Dim monitor = NetMonitor.EventDef.CreateNewEventDef("m", "", 0, 0, 0, "", "Application,1,DemoApp,1001,bad\s+block", 1, 1)
-        Assert.True(EventLogs("CheckIfEventLogMatchesMonitor", monitor, 1, " application", "DEMOAPP ", "The BAD  Block"))
-        Assert.False(EventLogs("CheckIfEventLogMatchesMonitor", monitor, 2, "Application", "DemoApp", "bad block"))
-        Assert.False(EventLogs("CheckIfEventLogMatchesMonitor", monitor, 1, "System", "DemoApp", "bad block"))
-        Assert.False(EventLogs("CheckIfEventLogMatchesMonitor", monitor, 1, "Application", "Other", "bad block"))
-        Assert.False(EventLogs("CheckIfEventLogMatchesMonitor", monitor, 1, "Application", "DemoApp", "badblock"))
+        Assert.True(modEventLogs.CheckIfEventLogMatchesMonitor(monitor, 1, " application", "DEMOAPP ", "The BAD  Block"))
+        Assert.False(modEventLogs.CheckIfEventLogMatchesMonitor(monitor, 2, "Application", "DemoApp", "bad block"))
+        Assert.False(modEventLogs.CheckIfEventLogMatchesMonitor(monitor, 1, "System", "DemoApp", "bad block"))
+        Assert.False(modEventLogs.CheckIfEventLogMatchesMonitor(monitor, 1, "Application", "Other", "bad block"))
+        Assert.False(modEventLogs.CheckIfEventLogMatchesMonitor(monitor, 1, "Application", "DemoApp", "badblock"))
         Dim any = NetMonitor.EventDef.CreateNewEventDef("any", "", 0, 0, 0, "", "*,0,*,0", 1, 1)
-        Assert.True(EventLogs("CheckIfEventLogMatchesMonitor", any, 16, "Security", "Audit", ""))
+        Assert.True(modEventLogs.CheckIfEventLogMatchesMonitor(any, 16, "Security", "Audit", ""))
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose

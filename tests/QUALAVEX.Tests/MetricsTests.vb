@@ -72,7 +72,7 @@ Public Class MetricsTests
             Policy(Common.Metrics.Templates.ComputerTemplates.ProcessMetricTemplate.MyGuid, 1, 42, "Process", 60) &
             Policy(Common.Metrics.Templates.ComputerTemplates.PingMetricTemplate.MyGuid, 1, 42, "loopback", 60, "Remote Destination|127.0.0.1") &
             Policy(SystemInformationGuid, 5, 7, "", 60))
-            Dim devices As List(Of clsMonitoredDevice) = CType(GetType(AgentCommands).Assembly.GetType("ServiceState2").GetField("MonitoredDevices").GetValue(Nothing), List(Of clsMonitoredDevice))
+            Dim devices As List(Of clsMonitoredDevice) = ServiceState2.MonitoredDevices
             Dim device As New clsMonitoredDevice With {.UniqueIdentifier = 7, .IPAddress = Snmpd, .SnmpVersionFlags = 2, .SnmpReadCommunityName = "public"}
             devices.Add(device)
             Try

@@ -79,7 +79,7 @@ Public Class ProbeListenersTests
         Dim server As New clsSimpleWebServer()
         Try
             server.PendingPort = 19850
-            ProbeTests.WaitFor(Function()
+            StubServerProcess.WaitFor(Function()
                         Try
                             Return Page("http://127.0.0.1:19850/showthreads.abc").Contains("name=""password""")
                         Catch ex As WebException
@@ -97,7 +97,7 @@ Public Class ProbeListenersTests
             Assert.Contains("<th>Events</th>", Page("http://127.0.0.1:19850/showthreadsandlogs.abc"))
 
             server.PendingPort = 19851
-            ProbeTests.WaitFor(Function()
+            StubServerProcess.WaitFor(Function()
                         Try
                             Return Page("http://127.0.0.1:19851/main.abc").Contains("<p>Main Menu</p>")
                         Catch ex As WebException
@@ -129,7 +129,7 @@ Public Class ProbeListenersTests
         Try
             Dim send As Func(Of String, String) = AgentCommands.Handlers(modEnums.RemoteCommandIDs.TFTPSend_Obsolete)
             ' A client has one transfer at a time: the next waits until the server ended the last.
-            Dim ended As Action = Sub() ProbeTests.WaitFor(Function() clsTFTPServer.TFTPconnections.Count = 0, "the transfer did not end")
+            Dim ended As Action = Sub() StubServerProcess.WaitFor(Function() clsTFTPServer.TFTPconnections.Count = 0, "the transfer did not end")
             Assert.Equal("True", send("up.bin|127.0.0.1:19870"))
             ended()
             Assert.Equal("True", send("exact.bin|127.0.0.1:19870"))
@@ -188,13 +188,13 @@ Public Class ProbeListenersTests
             datagram.AddRange(flow(5, 1000, 6))
             datagram.AddRange(flow(2, 300, 17))
             SendUdp(19852, datagram.ToArray())
-            ProbeTests.WaitFor(Function() collector.ToString().Contains("|6: 15 packets, 5000 bytes"), "the TCP flows were not summed")
+            StubServerProcess.WaitFor(Function() collector.ToString().Contains("|6: 15 packets, 5000 bytes"), "the TCP flows were not summed")
             Assert.Matches("^Port:19852, 9\|[^,]+\|1\|2\|6: 15 packets, 5000 bytes, 9\|[^,]+\|1\|2\|17: 2 packets, 300 bytes$", collector.ToString())
 
             ' A device that tracks nothing is counted in and dropped.
             device.NetFlowTrackingPeriod = 0
             SendUdp(19852, datagram.ToArray())
-            ProbeTests.WaitFor(Function() collector.ThreadTask = "UDP In Packet Count:2", "the second report did not arrive")
+            StubServerProcess.WaitFor(Function() collector.ThreadTask = "UDP In Packet Count:2", "the second report did not arrive")
             Assert.Contains("|6: 15 packets, 5000 bytes", collector.ToString())
         Finally
             collector.AttemptToStopThread()
@@ -253,7 +253,7 @@ Public Class ProbeListenersTests
             SendUdp(19853, Text.Encoding.UTF8.GetBytes("<11>kernel: disk failure on sda"))
             SendUdp(19854, Bytes(EnterpriseV1))
             SendUdp(19854, Bytes(LinkDownV2))
-            ProbeTests.WaitFor(Function() server.Requests().Contains("<CommandCode>116</CommandCode>") AndAlso server.Requests().Contains("<CommandCode>117</CommandCode>"), "no alerts came")
+            StubServerProcess.WaitFor(Function() server.Requests().Contains("<CommandCode>116</CommandCode>") AndAlso server.Requests().Contains("<CommandCode>117</CommandCode>"), "no alerts came")
             Dim lines() As String = server.RequestLines()
             Dim syslogAlert As String = Assert.Single(lines.Where(Function(l) l.Contains("<CommandCode>117</CommandCode>")))
             Assert.Contains("<Item Name=""FilterId"">1</Item><Item Name=""IPAddress"">127.0.0.1</Item><Item Name=""Facility"">1</Item><Item Name=""Severity"">3</Item><Item Name=""Message"">kernel: disk failure on sda</Item>", syslogAlert)

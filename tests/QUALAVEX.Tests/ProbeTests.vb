@@ -45,14 +45,6 @@ Public Class ProbeTests
         If server IsNot Nothing Then server.WaitUntilAnswered(Function() AgentCommunications.SendInfo(0, New NameValueCollection(), "") <> "")
     End Sub
 
-    Friend Shared Sub WaitFor(condition As Func(Of Boolean), what As String, Optional seconds As Integer = 20)
-        Dim deadline As Date = Now.AddSeconds(seconds)
-        While Not condition()
-            Assert.True(Now < deadline, what)
-            Threading.Thread.Sleep(100)
-        End While
-    End Sub
-
     <Fact>
     Public Sub TransmissionReachesTheServerAndItsReplyBringsCommandsAndDevices()
         Using server As New StubServerProcess()
@@ -133,13 +125,13 @@ Public Class ProbeTests
             Assert.Equal({1, 1, 2}, {ServiceState.GetBusyWorkerThreadCount(clsWorkerThread.WorkerTask.ctDoPush), ServiceState.GetFreeWorkerThreadCount(),
                                      ServiceState.GetTotalWorkerCount(clsWorkerThread.PermissionFlags.TaskIpScanDiscovery)})
             installer.Release.Set()
-            WaitFor(Function() Not all.IsBusy, "the push did not end")
+            StubServerProcess.WaitFor(Function() Not all.IsBusy, "the push did not end")
             Assert.Same(all, ServiceState.FindFreeWorkerThread(clsWorkerThread.PermissionFlags.TaskPush))
         Finally
             installer.Release.Set()
             scanner.DoCloseThread()
             all.DoCloseThread()
-            WaitFor(Function() modProbeVariables.listThreads.Count = 0, "the workers did not end")
+            StubServerProcess.WaitFor(Function() modProbeVariables.listThreads.Count = 0, "the workers did not end")
         End Try
     End Sub
 
@@ -155,7 +147,7 @@ Public Class ProbeTests
             Dim worker As New clsWorkerThread(1, Nothing, clsWorkerThread.PermissionFlags.TaskDetection)
             Try
                 Assert.True(worker.DoDetection(New clsMonitoredDevice With {.UniqueIdentifier = 7, .IPAddress = "127.0.0.1:19061", .SnmpVersionFlags = 2, .SnmpReadCommunityName = "public"}))
-                WaitFor(Function() server.Requests().Contains("<CommandCode>108</CommandCode>"), "no device update was sent")
+                StubServerProcess.WaitFor(Function() server.Requests().Contains("<CommandCode>108</CommandCode>"), "no device update was sent")
                 Dim sent As String = server.Requests()
                 Assert.Contains("<Item Name=""1.3.6.1.2.1.1.5.0"">" & Environment.MachineName & "</Item>", sent)
                 Assert.Contains("<Item Name=""Manufacturer"">Net-SNMP</Item>", sent)
@@ -163,7 +155,7 @@ Public Class ProbeTests
             Finally
                 modProbeVariables.listDetectionTemplates.RemoveObject(5)
                 worker.DoCloseThread()
-                WaitFor(Function() modProbeVariables.listThreads.Count = 0, "the worker did not end")
+                StubServerProcess.WaitFor(Function() modProbeVariables.listThreads.Count = 0, "the worker did not end")
             End Try
         End Using
     End Sub
@@ -181,8 +173,8 @@ Public Class ProbeTests
             ServiceState2.ProbeSystem.AgentInstaller = installer
             Assert.True(installer.Started.WaitOne(30000), "no worker took the push")
             Dim stuck As clsWorkerThread = modProbeVariables.listThreads.OfType(Of clsWorkerThread).Single(Function(w) w.State = clsWorkerThread.WorkerTask.ctDoPush)
-            WaitFor(Function() Not modProbeVariables.listThreads.Contains(stuck), "the stuck worker was not closed")
-            WaitFor(Function() ServiceState.GetTotalWorkerCount() >= 50, "the worker was not replaced")
+            StubServerProcess.WaitFor(Function() Not modProbeVariables.listThreads.Contains(stuck), "the stuck worker was not closed")
+            StubServerProcess.WaitFor(Function() ServiceState.GetTotalWorkerCount() >= 50, "the worker was not replaced")
 
             Assert.Equal("True", AgentCommands.Handlers(modEnums.RemoteCommandIDs.ProbeControl)("pause"))
             Assert.True(ServiceState2.IsPaused)

@@ -114,14 +114,6 @@ Public Class RemoteAgentCommandTests
         End Function
     End Class
 
-    Private Shared Sub WaitUntil(condition As Func(Of Boolean))
-        Dim deadline As Date = Now.AddSeconds(20)
-        While Not condition()
-            Assert.True(Now < deadline, "timed out")
-            Threading.Thread.Sleep(50)
-        End While
-    End Sub
-
     Private Shared Function Ids(commands As List(Of IRemoteAgentCommand)) As Integer()
         Return commands.Select(Function(command) command.CommandId).ToArray()
     End Function
@@ -157,15 +149,15 @@ Public Class RemoteAgentCommandTests
         Dim free As New FakeCommand(12, 602, started)
         Dim namedByRunning As New FakeCommand(13, 603, started)
         processor.AddCommand(running)
-        WaitUntil(Function() started.Count = 1)
+        StubServerProcess.WaitFor(Function() started.Count = 1, "the first command did not start")
         For Each command As FakeCommand In {namesRunning, free, namedByRunning}
             command.Release.Set()
             processor.AddCommand(command)
         Next
-        WaitUntil(Function() processor.GetRunningCommands().Count = 1)
+        StubServerProcess.WaitFor(Function() processor.GetRunningCommands().Count = 1, "the free command did not end")
         Assert.Equal({11, 13}, Ids(processor.GetPendingCommands()))
         running.Release.Set()
-        WaitUntil(Function() started.Count = 4 AndAlso processor.GetRunningCommands().Count = 0)
+        StubServerProcess.WaitFor(Function() started.Count = 4 AndAlso processor.GetRunningCommands().Count = 0, "the commands did not all run")
         Assert.Equal({10, 12}, started.Take(2))
     End Sub
 
@@ -247,8 +239,8 @@ Public Class RemoteAgentCommandTests
             File.WriteAllText(Path.Combine(server.Data, "queue.txt"), "7,58,nosuchservice" & vbLf & "8,9100,10" & vbLf)
             Try
                 server.PointAgentHere()
-                WaitUntil(Function() AgentCommands.SendStatus(False, ""))
-                WaitUntil(Function() server.Requests().Contains("CommandID=7&") AndAlso server.Requests().Contains("CommandID=8&"))
+                StubServerProcess.WaitFor(Function() AgentCommands.SendStatus(False, ""), "the stand-in server did not answer")
+                StubServerProcess.WaitFor(Function() server.Requests().Contains("CommandID=7&") AndAlso server.Requests().Contains("CommandID=8&"), "the commands were not reported")
                 Assert.Contains("CommandID=7&Status=4&Result=", server.Requests())
                 Assert.Contains("CommandID=8&Status=3&Result=initialised%20", server.Requests())
             Finally

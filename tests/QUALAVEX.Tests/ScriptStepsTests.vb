@@ -35,10 +35,7 @@ Public Class ScriptStepsTests
                 spu.AddScriptInstance(si)
                 instances.Add(si)
             Next
-            Dim deadline As Date = Date.UtcNow.AddSeconds(30)
-            While instances.Exists(Function(si) Not si.IsFinished) AndAlso Date.UtcNow < deadline
-                Threading.Thread.Sleep(50)
-            End While
+            StubServerProcess.WaitFor(Function() Not instances.Exists(Function(si) Not si.IsFinished), "the scripts did not finish", 30)
             Return instances
         Finally
             spu.ResetKeepRunningFlag()

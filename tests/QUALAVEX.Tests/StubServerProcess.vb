@@ -39,9 +39,19 @@ Public Class StubServerProcess
     ''' Fresh global settings of computer 42 that talk to this server.
     ''' </summary>
     Public Sub PointAgentHere()
-        Settings.GlobalSettings = Hashtable.Synchronized(New Hashtable)
-        Settings.GlobalSettings(EvvaLin.Interfaces.GSettings.ID) = 42
-        Settings.SystemSettings(16) = Address
+        AgentCommandsTests.UseServer(Address)
+    End Sub
+
+    ''' <summary>
+    ''' Polls condition every 100 ms until it holds; fails with what when it does not within
+    ''' seconds.
+    ''' </summary>
+    Public Shared Sub WaitFor(condition As Func(Of Boolean), what As String, Optional seconds As Integer = 20)
+        Dim deadline As Date = Now.AddSeconds(seconds)
+        While Not condition()
+            Assert.True(Now < deadline, what)
+            Threading.Thread.Sleep(100)
+        End While
     End Sub
 
     ''' <summary>
@@ -50,14 +60,12 @@ Public Class StubServerProcess
     ''' </summary>
     Public Sub WaitUntilAnswered(Optional answered As Func(Of Boolean) = Nothing)
         If answered Is Nothing Then answered = AddressOf Logged
-        Dim deadline As Date = Now.AddSeconds(20)
-        While Not answered()
-            If Now > deadline Then
-                Dispose()
-                Assert.Fail("the stand-in server did not answer")
-            End If
-            Threading.Thread.Sleep(200)
-        End While
+        Try
+            WaitFor(answered, "the stand-in server did not answer")
+        Catch ex As Xunit.Sdk.TrueException
+            Dispose()
+            Throw
+        End Try
     End Sub
 
     Private Function Logged() As Boolean

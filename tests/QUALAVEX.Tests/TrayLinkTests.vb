@@ -1,6 +1,4 @@
 Imports System.IO
-Imports System.Net
-Imports System.Net.Sockets
 Imports System.Runtime.Remoting
 Imports System.Runtime.Remoting.Channels
 Imports EvvaLin.Interfaces
@@ -13,10 +11,7 @@ Public Class TrayLinkTests
 
     <Fact>
     Public Sub TrayRegistersAndEachEndAnswersTheOtherThroughTheSecureSinks()
-        Dim probe As New TcpListener(IPAddress.Loopback, 0)
-        probe.Start()
-        Dim port As Integer = CType(probe.LocalEndpoint, IPEndPoint).Port
-        probe.Stop()
+        Dim port As Integer = StubServerProcess.FreePort()
         Settings.BasePath = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
         Directory.CreateDirectory(Settings.BasePath)
         Settings.GlobalSettings = Hashtable.Synchronized(New Hashtable)
