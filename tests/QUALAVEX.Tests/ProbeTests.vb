@@ -18,10 +18,12 @@ Public Class ProbeTests
         Public ReadOnly Started As New Threading.ManualResetEvent(False)
         Public ReadOnly Release As New Threading.ManualResetEvent(False)
         Public User As String
+        Public LocationId As Integer
 
         Public Function InstallEvvalin(pcName As String, user As String, password As String, ByRef errorLevel As Integer, pushAccounts() As String, locationId As Integer, basePath As String, tempPath As String,
                                        foundDevices As List(Of clsMonitoredDevice), probeSystem As BranoViaSystem) As String Implements IAgentInstaller.InstallEvvalin
             Me.User = user
+            Me.LocationId = locationId
             Started.Set()
             Release.WaitOne()
             Return "held"
@@ -132,6 +134,32 @@ Public Class ProbeTests
             scanner.DoCloseThread()
             all.DoCloseThread()
             StubServerProcess.WaitFor(Function() modProbeVariables.listThreads.Count = 0, "the workers did not end")
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub TheStoredLocationReachesThePushAndTheSystemInformationPage()
+        Settings.MainRegkey = "EvvaLinTest" & Path.GetRandomFileName().Replace(".", "")
+        Settings.BasePath = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
+        Directory.CreateDirectory(Settings.BasePath)
+        Microsoft.Win32.Registry.LocalMachine.CreateSubKey(RegistryHelpers.DisplayTitle & LTSystemKeyNames.Base).SetValue(LTSystemKeyNames.SystemLocationID, "7")
+        modProbeVariables.refProbeSystem = New BranoViaSystem
+        Dim installer As New HeldInstaller
+        installer.Release.Set()
+        Dim worker As New clsWorkerThread(1, installer, clsWorkerThread.PermissionFlags.TaskAll)
+        Try
+            Settings.ReadSettings(String.Empty)
+            Assert.True(worker.DoPush(New clsMonitoredDevice With {.IPAddress = "127.0.0.9"}))
+            Assert.True(installer.Started.WaitOne(10000))
+            Assert.Equal(7, installer.LocationId)
+            Dim page As New Text.StringBuilder
+            Call New clsSimpleWebServer(True).ShowSystemInformation(page, False)
+            Assert.Contains("<th>GSettings.LocID   </th>" & Environment.NewLine & "   <td align=""right"">7", page.ToString())
+            Assert.Contains("<th>Global Compiled Sensitive IP Addresses", page.ToString())
+        Finally
+            worker.DoCloseThread()
+            StubServerProcess.WaitFor(Function() modProbeVariables.listThreads.Count = 0, "the worker did not end")
+            Microsoft.Win32.Registry.LocalMachine.DeleteSubKeyTree("SOFTWARE\" & Settings.MainRegkey, False)
         End Try
     End Sub
 

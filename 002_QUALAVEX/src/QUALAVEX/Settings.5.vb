@@ -69,6 +69,11 @@ Namespace QUALAVEX
             GlobalSettings(GSettings.Pass) = SystemSettings(14)
             GlobalSettings(GSettings.Server) = SystemSettings(16)
             GlobalSettings(GSettings.SvrPass) = SystemSettings(59)
+            ' The computer's location (slot 26) for the probe's push, its pages and the script tokens;
+            ' the probe's verbose logging starts off.
+            GlobalSettings(GSettings.LocID) = CInt(Val(SystemSettings(26)))
+            GlobalSettings(GSettings.LocationId) = SystemSettings(26)
+            GlobalSettings(GSettings.NoDebug) = False
         End Sub
 
         ''' <summary>

@@ -23,7 +23,8 @@ Namespace QUALAVEX.BranoViaLibrary
     ''' trap filters over the probe channel and runs the commands that came with them.
     ''' </summary>
     Public Class BranoViaSystem
-        Private ReadOnly logLevels(ProbeConstants.ProbeLogSection.Count - 1) As Integer
+        ' One level per section and one for Count, which the pages list with the sections.
+        Private ReadOnly logLevels(ProbeConstants.ProbeLogSection.Count) As Integer
         Private ReadOnly temporaryPushAddresses As New Queue(Of String)
 
         Public Sub New()
