@@ -30,7 +30,6 @@ Namespace QUALAVEX
             clsRemoteService.StartTrayChannel(CInt(Configuration.ConfigurationManager.AppSettings("TrayPort")))
             Main.ObjPlugin.LoadPlugins()
             RemoteCommandHost.StartTemplateUpdate()
-            AgentCommands.StartCheckIns()
             modCache.InitCache()
             bitsJobs = New Threading.Timer(Sub(state) BitsJobHelper.ProcessPendingJobs(), Nothing, 0, 60000)
             InitCommunicationLibarary()
@@ -40,6 +39,7 @@ Namespace QUALAVEX
             MetricsHost.Start()
             PatchingSystem.StartPatchWindows()
             If CInt(Settings.GlobalSettings(GSettings.ProbeInstalled)) = 1 Then BranoViaLibrary.BranoViaSystem.StartProbe()
+            AgentCommands.StartCheckIns()
             LogEvent(LTServiceName & " started", False, False)
         End Sub
 
