@@ -64,6 +64,7 @@ Namespace WUApiLib
         End Function
     End Module
 
+    <Runtime.InteropServices.ProgId("Microsoft.Update.Session")>
     Public Class UpdateSessionClass
         Implements UpdateSession
         Public Property ClientApplicationID As String Implements IUpdateSession.ClientApplicationID
@@ -83,6 +84,7 @@ Namespace WUApiLib
         End Function
     End Class
 
+    <Runtime.InteropServices.ProgId("Microsoft.Update.UpdateColl")>
     Public Class UpdateCollectionClass
         Implements UpdateCollection
         Private ReadOnly items As New List(Of IUpdate)
@@ -112,6 +114,7 @@ Namespace WUApiLib
     ''' <summary>
     ''' The agent's version: this stand-in's own.
     ''' </summary>
+    <Runtime.InteropServices.ProgId("Microsoft.Update.AgentInfo")>
     Public Class WindowsUpdateAgentInfo
         Public Function GetInfo(ByVal varInfoIdentifier As Object) As Object
             Return GetType(WindowsUpdateAgentInfo).Assembly.GetName().Version.ToString()

@@ -37,6 +37,18 @@ Public Class TrayLinkTests
     End Sub
 
     <Fact>
+    Public Sub TrayInstallsTheGivenUpdatesThroughTheWindowsUpdateAgent()
+        Settings.BasePath = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
+        Directory.CreateDirectory(Settings.BasePath)
+        Dim list As String = Path.Combine(Settings.BasePath, "WindowsUpdates.txt")
+        File.WriteAllLines(list, {"u1|Old fix|1|Security Updates|1", "u2|New fix|2|Critical Updates|0"})
+        ' An id the agent does not list is left out.
+        Assert.Equal("Old fix is already installed." & vbCrLf & "New fix downloaded and installed successfully." & vbCrLf,
+                     New SelmeTo.clsRemoteTray().MessageFromService(-45, "u1,u2,u3"))
+        Assert.Equal("u2|New fix|2|Critical Updates|1", File.ReadAllLines(list)(1))
+    End Sub
+
+    <Fact>
     Public Sub TheServerSinkRefusesAnotherKeyAndAnOldStamp()
         Dim sink As New MiriTix.Remote.SecureServerSink(Nothing, New MiriTix.Security.ClientCrypto() With {.Key = "LTService"})
         For Each stamp In {(Key:="other", Time:=Date.UtcNow), (Key:="LTService", Time:=Date.UtcNow.AddMinutes(-6))}
