@@ -30,6 +30,7 @@ namespace StubServer
         private const string ProbePayloadField = "116972";
         private static readonly object PushLock = new object();
         private static readonly HashSet<string> PushedIds = new HashSet<string>();
+        private static readonly Dictionary<string, object> LatestPolls = new Dictionary<string, object>();
         private static readonly Dictionary<string, int> MetricIds = new Dictionary<string, int>();
 
         private static int Main(string[] args)
@@ -305,18 +306,25 @@ namespace StubServer
             }
         }
 
-        /// <summary>True when a check-in was pushed for id within wait ms; takes the push.</summary>
+        /// <summary>
+        /// True when a check-in was pushed for id within wait ms; takes the push. A newer poll for
+        /// id takes the place of this one, which then gives false.
+        /// </summary>
         private static bool WaitForPush(string id, int wait)
         {
             DateTime deadline = DateTime.UtcNow.AddMilliseconds(wait);
+            object poll = new object();
             lock (PushLock)
             {
-                while (!PushedIds.Contains(id))
+                LatestPolls[id] = poll;
+                Monitor.PulseAll(PushLock);
+                while (LatestPolls[id] == poll && !PushedIds.Contains(id))
                 {
                     int left = (int)(deadline - DateTime.UtcNow).TotalMilliseconds;
                     if (left <= 0) return false;
                     Monitor.Wait(PushLock, left);
                 }
+                if (LatestPolls[id] != poll) return false;
                 PushedIds.Remove(id);
                 return true;
             }
