@@ -79,9 +79,10 @@ Public MustInherit Class clsUdpReceiverThread
     End Sub
 
     ''' <summary>
-    ''' Makes each element of each node a field of the same name of a new filter.
+    ''' Replaces the filters of target with one new filter a node, each element of the node set on
+    ''' the filter's field of the same name.
     ''' </summary>
-    Friend Shared Function ReadFilters(Of T)(ByVal nodes As Xml.XmlNodeList, ByVal create As Func(Of T)) As List(Of T)
+    Friend Shared Sub ReplaceFilters(Of T)(ByVal target As List(Of T), ByVal nodes As Xml.XmlNodeList, ByVal create As Func(Of T))
         Dim filters As New List(Of T)
         For Each node As Xml.XmlNode In nodes
             Dim filter As T = create()
@@ -92,8 +93,11 @@ Public MustInherit Class clsUdpReceiverThread
             Next
             filters.Add(filter)
         Next
-        Return filters
-    End Function
+        SyncLock target
+            target.Clear()
+            target.AddRange(filters)
+        End SyncLock
+    End Sub
 End Class
 
 ''' <summary>
@@ -134,11 +138,7 @@ Public Class clsSyslogReceiver
     ''' elements named after SyslogTrap's fields; facility and severity are any (-1) unless given.
     ''' </summary>
     Friend Shared Sub SyncFilters(ByVal nodes As Xml.XmlNodeList)
-        Dim filters As List(Of SyslogTrap) = ReadFilters(nodes, Function() New SyslogTrap(0, "", 0, "", "", -1, -1))
-        SyncLock listSyslogTrapFilters
-            listSyslogTrapFilters.Clear()
-            listSyslogTrapFilters.AddRange(filters)
-        End SyncLock
+        ReplaceFilters(listSyslogTrapFilters, nodes, Function() New SyslogTrap(0, "", 0, "", "", -1, -1))
     End Sub
 End Class
 
@@ -175,11 +175,7 @@ Public Class clsSnmpTrapReceiver
     ''' named after SNMPTrap's fields.
     ''' </summary>
     Friend Shared Sub SyncFilters(ByVal nodes As Xml.XmlNodeList)
-        Dim filters As List(Of modSNMPTrap.SNMPTrap) = ReadFilters(nodes, Function() New modSNMPTrap.SNMPTrap(0, "", 0, "", "", ""))
-        SyncLock listSnmpTrapFilters
-            listSnmpTrapFilters.Clear()
-            listSnmpTrapFilters.AddRange(filters)
-        End SyncLock
+        ReplaceFilters(listSnmpTrapFilters, nodes, Function() New modSNMPTrap.SNMPTrap(0, "", 0, "", "", ""))
     End Sub
 End Class
 
