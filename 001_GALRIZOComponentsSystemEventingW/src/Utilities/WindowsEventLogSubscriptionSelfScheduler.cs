@@ -59,7 +59,8 @@ namespace GALRIZO.Components.SystemEventing.Windows.Utilities
         {
             _threadStopped = true;
             _processingThreadSignal.Set();
-            _processingThread.Join();
+            if (_processingThread.IsAlive)
+                _processingThread.Join();
             // Events still queued at stop are discarded, not delivered.
             _eventQueue.Clear();
         }
