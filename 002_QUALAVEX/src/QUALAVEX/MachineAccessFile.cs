@@ -242,7 +242,7 @@ public class MachineAccessFile
                 if (CheckFile.Length > 0)
                     ErrorLevel = 0;
             }
-            else if (Conversions.ToInteger(CheckType) > 6)
+            else if (Information.IsNumeric(CheckType) && Conversions.ToInteger(CheckType) > 6)
             {
                 // The two paths arrive joined by '&', and each is decoded with PathCodec. Parts
                 // after the second are ignored.
