@@ -74,12 +74,12 @@ public class MachineAccessOperatingSystem
                             try
                             {
                                 string OSEditionTmp = "";
-                                // Only the text before the first space of Caption is kept. A
+                                // The word before the first space of Caption is dropped. A
                                 // caption with no space is used whole.
                                 OSEditionTmp = EachRecord["Caption"].ToString();
                                 // Remove the part we don't like
                                 if (OSEditionTmp.IndexOf(" ") > -1)
-                                    OSEditionTmp = Strings.Split(EachRecord["Caption"].ToString(), " ", -1, CompareMethod.Binary)[0].Trim();
+                                    OSEditionTmp = OSEditionTmp.Substring(OSEditionTmp.IndexOf(" ") + 1).Trim();
                                 // The suffix follows process bitness, so a 32-bit process on
                                 // 64-bit Windows gets no " x64".
                                 if (IntPtr.Size == 8)
