@@ -88,8 +88,8 @@ Public Class MachineAccessFile
     End Function
 
     ''' <summary>
-    ''' Named CheckTypes are tested before the numeric branch, so CInt is only reached for other
-    ''' values. A non-numeric value there throws and is reported through the outer Catch.
+    ''' Named CheckTypes are tested before the numeric branch, and only a numeric CheckType reaches
+    ''' CInt; the other names go on to the file and folder checks.
     ''' </summary>
     Public Shared Function CheckFile(ByVal rah As IRemoteAgentHost, ByVal CheckType As String, ByVal FileName As String, Optional ByRef ErrorLevel As Integer = 0) As String
         CheckFile = ""
@@ -132,7 +132,7 @@ Public Class MachineAccessFile
                 If (Not String.IsNullOrEmpty(CheckFile)) Then
                     ErrorLevel = 0
                 End If
-            ElseIf (CInt(CheckType) > 6) Then
+            ElseIf (IsNumeric(CheckType) AndAlso CInt(CheckType) > 6) Then
                 ' Expects "path1&path2". Anything after the second part is ignored.
                 Dim Files As String() = FileName.Split("&"c)
                 If (Files.Length > 1) Then
