@@ -40,9 +40,9 @@ Public Class MachineAccessOperatingSystem
                                     Dim tmpOS As String = ""
                                     tmpOS = .Item("Caption").ToString
                                     If (tmpOS.IndexOf(" ") > -1) Then
-                                        ' Keeps only the text before the first space, so a caption
-                                        ' "A B C" becomes "A".
-                                        tmpOS = Split(.Item("Caption").ToString, " ", -1, CompareMethod.Binary)(0).Trim
+                                        ' Drops the word before the first space, so a caption
+                                        ' "A B C" becomes "B C".
+                                        tmpOS = tmpOS.Substring(tmpOS.IndexOf(" ") + 1).Trim
                                     End If
                                     ' Tests the process pointer size, not the OS, like
                                     ' GetOperatingSystemBitSize.
