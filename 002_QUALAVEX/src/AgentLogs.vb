@@ -2,7 +2,7 @@ Imports MeldeLix.Constants
 
 ''' <summary>
 ''' The agent's logs. LogEvent writes to the agent log (LogService) and to the event log (the
-''' clsLogger in Diagnostics2.dtf); LogAgentEvent writes to the agent log when its level is within
+''' clsLogger in Diagnostics2.EventLogger); LogAgentEvent writes to the agent log when its level is within
 ''' the level set for its section in Settings.TracingOptions.
 ''' </summary>
 Public Module LogError
@@ -27,7 +27,7 @@ Public Module LogError
 
     Public Sub LogEvent(ByVal text As String, ByVal isError As Boolean, ByVal isPlugin As Boolean)
         LogService.WriteLogEntry(text)
-        Diagnostics2.dtf.LogEvent(text, If(isError, EventLogEntryType.Error, EventLogEntryType.Information), 1, isPlugin)
+        Diagnostics2.EventLogger.LogEvent(text, If(isError, EventLogEntryType.Error, EventLogEntryType.Information), 1, isPlugin)
     End Sub
 
     Public Sub LogPatch(ByVal text As String)

@@ -4,13 +4,10 @@ Imports MeldeLix.Constants
 ''' The agent's shared diagnostics: its product name, its event-log logger and its trace writers.
 ''' </summary>
 Public Module Diagnostics2
-    Public duv As String = LTServiceName
-
-    Public dtf As New MiriTix.Logging.clsLogger(LTServiceName)
+    Public EventLogger As New MiriTix.Logging.clsLogger(LTServiceName)
 
     Public Tracer As New ServiceTrace(AgentConstants.LogSection.MainThread)
     Public Log As ServiceTrace = Tracer
-    Public dvw As ServiceTrace = Tracer
     Public Debug As ServiceTrace = Tracer
     Public TraceLog As ServiceTrace = Tracer
     Public TraceService As ServiceTrace = Tracer
@@ -18,12 +15,11 @@ Public Module Diagnostics2
 
     ''' <summary>
     ''' The agent's key-value settings, kept in RegistrySafe.ini under the base path; CustomSettings
-    ''' dvg and RegistryAccess are the same store.
+    ''' and RegistryAccess are the same store.
     ''' </summary>
     Public KeyValStorage As New QUALAVEX.ManagedDictionary
     Public KeyValStorageLock As New Object
     Public CustomSettings As QUALAVEX.ManagedDictionary = KeyValStorage
-    Public dvg As QUALAVEX.ManagedDictionary = KeyValStorage
     Public RegistryAccess As QUALAVEX.ManagedDictionary = KeyValStorage
     ''' <summary>
     ''' SaveSettings stores IniSettings in the RegistrySafe.ini that ReadSettings loads into

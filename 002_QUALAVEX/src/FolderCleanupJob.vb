@@ -72,7 +72,7 @@ Friend Module FolderCleanupJob
                 rules = Nothing
             End If
         Catch ex As Exception
-            Diagnostics2.dvw.WriteTraceException(ex, StringTable.fmf(190545), New Object() {doDelete})
+            Diagnostics2.Tracer.WriteTraceException(ex, StringTable.fmf(190545), New Object() {doDelete})
             AgentMaintenance.LogTraced(4, 1, StringTable.fmf(190495) & ex.Message)
         End Try
         CompatibilityChecker.dmm()
@@ -91,7 +91,7 @@ Friend Module FolderCleanupJob
                 writer.WriteLine(StringTable.fmf(194501) & path & StringTable.fmf(194549))
             End If
         Catch ex As Exception
-            Diagnostics2.dvw.WriteTraceException(ex, StringTable.fmf(190473), New Object() {path, doDelete})
+            Diagnostics2.Tracer.WriteTraceException(ex, StringTable.fmf(190473), New Object() {path, doDelete})
             AgentMaintenance.LogTraced(4, 1, StringTable.fmf(190661) & ex.Message)
         End Try
         Return size

@@ -20,7 +20,7 @@ Friend Module ImpersonationHelper
             End If
             proxypass = Nothing
         Catch ex2 As Exception
-            Diagnostics2.dvw.WriteTraceException(ex2, "Unable to get proxy information from command line for argument", New Object() {ArgumentReader.JoinArray(cArgs, False, StringTable.fmf(46683)), i})
+            Diagnostics2.Tracer.WriteTraceException(ex2, "Unable to get proxy information from command line for argument", New Object() {ArgumentReader.JoinArray(cArgs, False, StringTable.fmf(46683)), i})
             AgentMaintenance.LogTraced(4, 1, "Unable to get proxy information from command line: " & Command())
         End Try
     End Sub
@@ -46,7 +46,7 @@ Friend Module ImpersonationHelper
             Catch ex2 As Exception
                 QUALAVEX.NetLogon.UndoImpersonation(pic)
                 success = False
-                Diagnostics2.dvw.WriteTraceException(ex2, "Unable to impersonate user", New Object() {ProxyUsername, user})
+                Diagnostics2.Tracer.WriteTraceException(ex2, "Unable to impersonate user", New Object() {ProxyUsername, user})
                 AgentMaintenance.LogTraced(4, 1, "Unable to get proxy information from command line: " & Command())
             End Try
         End If

@@ -363,7 +363,7 @@ Partial Friend Module BitsJobHelper
                 End If
 
             Catch ex As Exception
-                Diagnostics2.dvw.WriteTraceException(ex, "BITSHalper.AddJob - Login", jobDescription, jobLocalFile, priority)
+                Diagnostics2.Tracer.WriteTraceException(ex, "BITSHalper.AddJob - Login", jobDescription, jobLocalFile, priority)
                 AgentMaintenance.LogTraced(4, 1, "BITSHalper.AddJob - Login: " & ex.Message)
             End Try
 
@@ -449,7 +449,7 @@ Partial Friend Module BitsJobHelper
         Catch ex As Exception
             ' Errors are logged and swallowed, so CreateTransferJob still returns the job ID when
             ' the record could not be written.
-            Diagnostics2.dvw.WriteTraceException(ex, "BITSHelper.AddJobToWatchers", Job, Script)
+            Diagnostics2.Tracer.WriteTraceException(ex, "BITSHelper.AddJobToWatchers", Job, Script)
             AgentMaintenance.LogTraced(4, 1, "BITSHelper.AddJobToWatchers: " & ex.Message)
         End Try
     End Sub
@@ -546,7 +546,7 @@ Partial Friend Module BitsJobHelper
                 End If
             End Using
         Catch ex As Exception
-            Diagnostics2.dvw.WriteTraceException(ex, "BITSHelper.CheckForCompleteJobs")
+            Diagnostics2.Tracer.WriteTraceException(ex, "BITSHelper.CheckForCompleteJobs")
             AgentMaintenance.LogTraced(4, 1, "BITSHelper.CheckForCompletedJobs: " & ex.Message)
         End Try
     End Sub

@@ -33,7 +33,7 @@ Friend Module LogService
       Console.WriteLine(logText)
 
       Using sw As New IO.StreamWriter(SystemTasks.ExpandEvvaLinPath(LogFilePath), True)
-        sw.WriteLine(Diagnostics2.duv & " Version=" & CStr(Reflection.Assembly.GetExecutingAssembly().GetName().Version.Major) & "." & CStr(Reflection.Assembly.GetExecutingAssembly().GetName().Version.Minor) & ": " & CStr(Now()) & ": " & logText & ": ")
+        sw.WriteLine(LTServiceName & " Version=" & CStr(Reflection.Assembly.GetExecutingAssembly().GetName().Version.Major) & "." & CStr(Reflection.Assembly.GetExecutingAssembly().GetName().Version.Minor) & ": " & CStr(Now()) & ": " & logText & ": ")
         sw.Close()
       End Using
 

@@ -35,7 +35,7 @@ Module RoleDefinitionLoader
 	End Function
 
 	Private Function RequestRoleKeys() As String()
-		Diagnostics2.dvw.WriteTrace(StringTable.fmf(94412))
+		Diagnostics2.Tracer.WriteTrace(StringTable.fmf(94412))
 		Dim result() As String
 		Dim params As New Collections.Specialized.NameValueCollection
 		params.Clear()
@@ -44,7 +44,7 @@ Module RoleDefinitionLoader
 		' Split on an empty string still yields one empty element, so rSplit(0) always exists and
 		' only the first segment is used.
 		Dim rSplit() As String = Split(CommandBuilder.dha(35, params, ""), StringTable.fmf(39762))
-		Diagnostics2.dvw.WriteTrace(StringTable.fmf(94382), rSplit(0))
+		Diagnostics2.Tracer.WriteTrace(StringTable.fmf(94382), rSplit(0))
 		AgentMaintenance.LogTraced(1, 3, String.Format(StringTable.fmf(94587), rSplit(0)))
 
 		' Without this check an empty response would yield the key "", which would collect the

@@ -9,11 +9,11 @@ Friend Module SmbiosParser
     ''' </summary>
     Public Function ParseStrings(ByVal data() As Byte, Optional ByVal startIndex As Integer = 8, Optional ByVal version As Integer = 0) As SmbiosRecords.IndexedItem()
         Dim structureStart As Integer = startIndex
-        Diagnostics2.dvw.WriteTrace(StringTable.fmf(201288) & CStr(data(1)) & StringTable.fmf(34036) & CStr(data(2)), New Object() {})
+        Diagnostics2.Tracer.WriteTrace(StringTable.fmf(201288) & CStr(data(1)) & StringTable.fmf(34036) & CStr(data(2)), New Object() {})
         If version = 0 Then
             version = CInt(CStr(data(1)) & CStr(data(2)))
         End If
-        Diagnostics2.dvw.WriteTrace(StringTable.fmf(201333) & CStr(data(3)), New Object() {})
+        Diagnostics2.Tracer.WriteTrace(StringTable.fmf(201333) & CStr(data(3)), New Object() {})
         Dim index As Integer
         ' Slot 0 is never filled, so parsed structures start at index 1.
         Dim items() As SmbiosRecords.IndexedItem = New SmbiosRecords.IndexedItem(0) {}
@@ -22,7 +22,7 @@ Friend Module SmbiosParser
             ' 123, and Next makes it 124. Lengths under 3 end parsing.
             If index = structureStart + 1 Then
                 If data(index) > 0 And data(index) - 2 >= 1 Then
-                    Diagnostics2.dvw.WriteTrace(StringTable.fmf(201232) & CStr(index) & StringTable.fmf(34036) & CStr(data(index)), New Object() {})
+                    Diagnostics2.Tracer.WriteTrace(StringTable.fmf(201232) & CStr(index) & StringTable.fmf(34036) & CStr(data(index)), New Object() {})
                     index += data(index) - 2
                 Else
                     Exit For

@@ -291,11 +291,11 @@ Friend Module SnmpService
           snmpManager.Timeout = 300
         End If
         '\ Try to get a correct time-out from dyn-table Ids
-        If Diagnostics2.dvg.SafeCheckKey("SNMP_TIMEOUT") Then
+        If Diagnostics2.KeyValStorage.SafeCheckKey("SNMP_TIMEOUT") Then
           ' The SNMP_TIMEOUT key takes priority over both the caller's timeout and the default of
           ' 300; if its value cannot be converted, the timeout chosen above stays.
           Try
-            snmpManager.Timeout = CInt(Diagnostics2.dvg.SafeGetValue("SNMP_TIMEOUT"))
+            snmpManager.Timeout = CInt(Diagnostics2.KeyValStorage.SafeGetValue("SNMP_TIMEOUT"))
             LogService.LogIfEnabled(0, 3, "Using a new SNMP timeout: " & snmpManager.Timeout.ToString)
           Catch ex As Exception
             LogService.LogIfEnabled(0, 3, "Cannot set specific SNMP timeout, " & ex.Message)

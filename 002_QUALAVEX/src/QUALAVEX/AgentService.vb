@@ -21,7 +21,7 @@ Namespace QUALAVEX
             Settings.MainRegkey = "EvvaLin"
             If My.Settings.BasePath <> "" Then Settings.BasePath = Environment.ExpandEnvironmentVariables(My.Settings.BasePath)
             IO.Directory.CreateDirectory(SystemTasks.ExpandEvvaLinPath(Settings.BasePath))
-            Diagnostics2.dtf.CreateSources()
+            Diagnostics2.EventLogger.CreateSources()
             LogEvent(String.Format("{0} starting in {1}", LTServiceName, Settings.BasePath), False, False)
             Settings.ReadSettings(String.Empty)
             LogEvent(String.Format("Settings loaded: computer {0}, server {1}, check-in interval {2} s, passwords decrypted: {3}", Settings.GlobalSettings(GSettings.ID), Settings.GlobalSettings(GSettings.Server),

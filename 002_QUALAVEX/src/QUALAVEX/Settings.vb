@@ -99,10 +99,10 @@ Namespace QUALAVEX
 
                     Using newKey
                         Dim RemoveKey = False
-                        ' The subkey name is duv without its first two characters. The delete
+                        ' The subkey name is LTServiceName without its first two characters. The delete
                         ' below uses the same expression, so the key that was copied is the key
                         ' that is removed.
-                        Dim regKey As RegistryKey = newKey.OpenSubKey(Diagnostics2.duv.Substring(2), RegistryKeyPermissionCheck.ReadWriteSubTree, RegistryRights.FullControl)
+                        Dim regKey As RegistryKey = newKey.OpenSubKey(LTServiceName.Substring(2), RegistryKeyPermissionCheck.ReadWriteSubTree, RegistryRights.FullControl)
                         If regKey Is Nothing Then Return
                         Using regKey
                             Using oldKey = Registry.LocalMachine.OpenSubKey(RegistryHelpers.DisplayTitle)
@@ -124,24 +124,24 @@ Namespace QUALAVEX
                             ' exists, so the settings then sit in both places.
                             Try
 
-                                newKey.DeleteSubKeyTree(Diagnostics2.duv.Substring(2))
+                                newKey.DeleteSubKeyTree(LTServiceName.Substring(2))
                             Catch e1 As ArgumentNullException
-                                Diagnostics2.dtf.LogEvent("Could not remove the 64 bit registry keys:", EventLogEntryType.Information, 1, False)
+                                Diagnostics2.EventLogger.LogEvent("Could not remove the 64 bit registry keys:", EventLogEntryType.Information, 1, False)
                             Catch e2 As ArgumentException
-                                Diagnostics2.dtf.LogEvent("Could not remove the 64 bit registry keys:", EventLogEntryType.Information, 1, False)
+                                Diagnostics2.EventLogger.LogEvent("Could not remove the 64 bit registry keys:", EventLogEntryType.Information, 1, False)
                             Catch e3 As System.IO.IOException
-                                Diagnostics2.dtf.LogEvent("Could not remove the 64 bit registry keys:", EventLogEntryType.Information, 1, False)
+                                Diagnostics2.EventLogger.LogEvent("Could not remove the 64 bit registry keys:", EventLogEntryType.Information, 1, False)
                             Catch e4 As System.Security.SecurityException
-                                Diagnostics2.dtf.LogEvent("Could not remove the 64 bit registry keys:", EventLogEntryType.Information, 1, False)
+                                Diagnostics2.EventLogger.LogEvent("Could not remove the 64 bit registry keys:", EventLogEntryType.Information, 1, False)
                             Catch e5 As UnauthorizedAccessException
-                                Diagnostics2.dtf.LogEvent("Could not remove the 64 bit registry keys:", EventLogEntryType.Information, 1, False)
+                                Diagnostics2.EventLogger.LogEvent("Could not remove the 64 bit registry keys:", EventLogEntryType.Information, 1, False)
                             End Try
 
                         End If
                     End Using
                 End Using
             Catch ex As Exception
-                Diagnostics2.dtf.LogEvent(String.Format("Unable to Update Registry Members or paths to use Wow:" & ex.ToString, New Object() {}), EventLogEntryType.Error, 1, False)
+                Diagnostics2.EventLogger.LogEvent(String.Format("Unable to Update Registry Members or paths to use Wow:" & ex.ToString, New Object() {}), EventLogEntryType.Error, 1, False)
             End Try
         End Sub
 
@@ -154,7 +154,7 @@ Namespace QUALAVEX
 
             ' If the probe file is already present or the key check passes, the test is skipped
             ' and TestMode is left as it is.
-            If bExists OrElse Diagnostics2.dvg.SafeCheckKey(StringTable.fmf(145074)) Then Exit Sub
+            If bExists OrElse Diagnostics2.KeyValStorage.SafeCheckKey(StringTable.fmf(145074)) Then Exit Sub
 
             Try
                 ' Creating the file and writing one byte shows the folder is writable. Any failure
@@ -173,7 +173,7 @@ Namespace QUALAVEX
                 ' later calls exit at the existence check.
                 IO.File.Delete(SystemTasks.ExpandEvvaLinPath(BasePath & StringTable.fmf(145028)))
             Catch E As Exception
-                Diagnostics2.dvw.WriteTraceException(E, "Checking for test mode resulted in an error." & vbCrLf, New Object() {})
+                Diagnostics2.Tracer.WriteTraceException(E, "Checking for test mode resulted in an error." & vbCrLf, New Object() {})
                 GlobalSettings.Item(EvvaLin.Interfaces.GSettings.TestMode) = 0
             End Try
 
@@ -212,7 +212,7 @@ Namespace QUALAVEX
                     new_time(index + 1) = Now.AddDays(-1.0)
                 Next
                 GlobalSettings.Add(EvvaLin.Interfaces.GSettings.RegTroubleTimes, new_time)
-                Diagnostics2.dvw.WriteTraceException(regE, "ReadSettings:Get Troubles Reg ERror" & vbCrLf, New Object() {})
+                Diagnostics2.Tracer.WriteTraceException(regE, "ReadSettings:Get Troubles Reg ERror" & vbCrLf, New Object() {})
                 AgentMaintenance.WriteLog(vbTab & vbTab & "Error getting trouble times from registry. - " & regE.Message, True, False)
                 AgentMaintenance.LogTraced(4, 1, vbTab & vbTab & "Error getting trouble times from registry. - " & regE.Message)
             End Try
@@ -247,7 +247,7 @@ Namespace QUALAVEX
                 End If
                 GlobalSettings.Add(EvvaLin.Interfaces.GSettings.TicketTaskList, temp)
             Catch ex As Exception
-                Diagnostics2.dvw.WriteTraceException(ex, "GetRegFullStoredTickets:Error encountered when reading full tasklist keys." & vbCrLf, New Object() {})
+                Diagnostics2.Tracer.WriteTraceException(ex, "GetRegFullStoredTickets:Error encountered when reading full tasklist keys." & vbCrLf, New Object() {})
                 AgentMaintenance.WriteLog(vbTab & vbTab & "Error encountered when reading full tasklist keys." & ex.Message, True, False)
                 AgentMaintenance.LogTraced(4, 1, vbTab & vbTab & "Error encountered when reading full tasklist keys." & ex.Message)
                 ' The catch still stores the list, possibly partial, so TicketTaskList exists
@@ -282,7 +282,7 @@ Namespace QUALAVEX
                 ' The list is stored before logging so that TaskListShown exists even if the
                 ' logging throws.
                 GlobalSettings.Add(EvvaLin.Interfaces.GSettings.TaskListShown, temp)
-                Diagnostics2.dvw.WriteTraceException(ex, "GetRegFullStoredTickets:Error encountered when reading full tasklist keys." & vbCrLf, New Object() {})
+                Diagnostics2.Tracer.WriteTraceException(ex, "GetRegFullStoredTickets:Error encountered when reading full tasklist keys." & vbCrLf, New Object() {})
                 AgentMaintenance.LogTraced(4, 1, vbTab & vbTab & "Error encountered when reading full tasklist keys." & ex.Message)
             End Try
         End Sub
@@ -317,7 +317,7 @@ Namespace QUALAVEX
                 If Not GlobalSettings.ContainsKey(EvvaLin.Interfaces.GSettings.RoleDefinitionPaths) Then
                     GlobalSettings.Add(EvvaLin.Interfaces.GSettings.RoleDefinitionPaths, temp)
                 End If
-                Diagnostics2.dvw.WriteTraceException(ex, "GetRegFullScriptTasks:Error encountered when reading full script list keys." & vbCrLf, New Object() {})
+                Diagnostics2.Tracer.WriteTraceException(ex, "GetRegFullScriptTasks:Error encountered when reading full script list keys." & vbCrLf, New Object() {})
                 AgentMaintenance.LogTraced(4, 1, vbTab & vbTab & "No script tasks.  Empty list will be created." & ex.Message)
             End Try
         End Sub
@@ -340,7 +340,7 @@ Namespace QUALAVEX
                     End Using
                 End If
             Catch regE As Exception
-                Diagnostics2.dvw.WriteTraceException(regE, "PH:  Error reading plugin last run file" & vbCrLf, New Object() {})
+                Diagnostics2.Tracer.WriteTraceException(regE, "PH:  Error reading plugin last run file" & vbCrLf, New Object() {})
                 AgentMaintenance.LogTraced(4, 1, vbTab & vbTab & "No plugin last executed regsitry key था create_new to record the process id.  credp: " & regE.Message)
             End Try
         End Sub
@@ -361,7 +361,7 @@ Namespace QUALAVEX
                     End Using
                 End If
             Catch regE As Exception
-                Diagnostics2.dvw.WriteTraceException(regE, "PH:  Error reading plugin next update time(s) from registry" & vbCrLf, New Object() {})
+                Diagnostics2.Tracer.WriteTraceException(regE, "PH:  Error reading plugin next update time(s) from registry" & vbCrLf, New Object() {})
                 AgentMaintenance.LogTraced(4, 1, vbTab & vbTab & "No plugin last executed regsitry key था create_new to record the process id.  credp: " & regE.Message)
             End Try
         End Sub
@@ -394,7 +394,7 @@ Namespace QUALAVEX
                 GlobalSettings.Add(EvvaLin.Interfaces.GSettings.FolderCleanup, temp)
             Catch ex As Exception
                 GlobalSettings.Add(EvvaLin.Interfaces.GSettings.FolderCleanup, temp)
-                Diagnostics2.dvw.WriteTraceException(ex, "GetRegFullStoredTickets:Error encountered when reading full tasklist keys." & vbCrLf, New Object() {})
+                Diagnostics2.Tracer.WriteTraceException(ex, "GetRegFullStoredTickets:Error encountered when reading full tasklist keys." & vbCrLf, New Object() {})
                 AgentMaintenance.LogTraced(4, 1, vbTab & vbTab & "Error encountered when reading full tasklist keys." & ex.Message)
             End Try
         End Sub
@@ -428,7 +428,7 @@ Namespace QUALAVEX
                 GlobalSettings.Add(EvvaLin.Interfaces.GSettings.TriggerChecks, temp)
             Catch ex As Exception
                 GlobalSettings.Add(EvvaLin.Interfaces.GSettings.TriggerChecks, temp)
-                Diagnostics2.dvw.WriteTraceException(ex, "GetRegFullStoredTickets:Error encountered when reading full tasklist keys." & vbCrLf, New Object() {})
+                Diagnostics2.Tracer.WriteTraceException(ex, "GetRegFullStoredTickets:Error encountered when reading full tasklist keys." & vbCrLf, New Object() {})
                 AgentMaintenance.LogTraced(4, 1, vbTab & vbTab & "Error encountered when reading full tasklist keys." & ex.Message)
             End Try
         End Sub

@@ -647,9 +647,9 @@ Module ShadowProtectAgent
                 ' to 200; otherwise the second marker lowers it to 2. When both are present the
                 ' first check wins.
                 Dim maxNumberOfJobs As Integer = 100
-                If File.Exists(SystemTasks.ExpandEvvaLinPath(QUALAVEX.Settings.BasePath & StringTable.fmf(250193))) OrElse Diagnostics2.dvg.SafeCheckKey(StringTable.fmf(250179)) Then
+                If File.Exists(SystemTasks.ExpandEvvaLinPath(QUALAVEX.Settings.BasePath & StringTable.fmf(250193))) OrElse Diagnostics2.KeyValStorage.SafeCheckKey(StringTable.fmf(250179)) Then
                     maxNumberOfJobs = 200
-                ElseIf File.Exists(SystemTasks.ExpandEvvaLinPath(QUALAVEX.Settings.BasePath & StringTable.fmf(250227))) OrElse Diagnostics2.dvg.SafeCheckKey(StringTable.fmf(250223)) Then
+                ElseIf File.Exists(SystemTasks.ExpandEvvaLinPath(QUALAVEX.Settings.BasePath & StringTable.fmf(250227))) OrElse Diagnostics2.KeyValStorage.SafeCheckKey(StringTable.fmf(250223)) Then
                     maxNumberOfJobs = 2
                 End If
 

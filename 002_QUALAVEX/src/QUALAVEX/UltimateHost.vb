@@ -20,11 +20,11 @@ Namespace QUALAVEX
         End Sub
 
         Sub WriteTrace(msg As String, ByVal ParamArray args() As Object) Implements IRemoteAgentHost.WriteTrace
-            Diagnostics2.dvw.WriteTrace(msg, args)
+            Diagnostics2.Tracer.WriteTrace(msg, args)
         End Sub
 
         Sub WriteTraceException(ex As Exception, msg As String, ByVal ParamArray args() As Object) Implements MeldeLix.Scripting.IScriptProcessingUnitHost.WriteTraceException
-            Diagnostics2.dvw.WriteTraceException(ex, msg, args)
+            Diagnostics2.Tracer.WriteTraceException(ex, msg, args)
         End Sub
 
         ''' <summary>
