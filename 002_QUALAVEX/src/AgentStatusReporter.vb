@@ -24,7 +24,7 @@ Module AgentStatusReporter
 
       parameters.Add(StringTable.fmf(98194), identifier)
 
-      Dim data As String = CommandBuilder.dha(15, parameters, "")
+      Dim data As String = CommandBuilder.SendInfo(15, parameters, "")
       Dim outParams As Collections.Generic.List(Of String) = Nothing
       QUALAVEX.AgentCommands.ProcessIncomingCommands(data, outParams)
       parameters = Nothing

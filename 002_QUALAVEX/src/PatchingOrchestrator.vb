@@ -1470,7 +1470,7 @@ Friend Module PatchingOrchestrator
                     result = StringTable.GetString(80847)
                 End If
             End Using
-            result = CommandBuilder.dgx(result)
+            result = CommandBuilder.EncodeValue(result)
         Catch ex As Exception
             result = StringTable.GetString(80847)
         End Try

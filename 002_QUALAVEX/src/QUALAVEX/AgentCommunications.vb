@@ -44,7 +44,7 @@ Namespace QUALAVEX
         Public Shared Function SendFile(ByVal path As String, ByVal code As Integer) As String
             Try
                 Using client As New WebClient()
-                    client.Proxy = CommandBuilder.dhh()
+                    client.Proxy = CommandBuilder.GetWebProxy()
                     Dim address As String = String.Format("{0}?CMD={1}&ID={2}", FirstServer(), code, Settings.GlobalSettings(GSettings.ID))
                     Return Text.Encoding.UTF8.GetString(client.UploadFile(address, path))
                 End Using
@@ -61,7 +61,7 @@ Namespace QUALAVEX
         Public Shared Function GetRemoteFile(ByVal url As String, ByVal target As String, ByVal useProxy As Boolean) As String
             Try
                 Using client As New WebClient()
-                    If useProxy Then client.Proxy = CommandBuilder.dhh()
+                    If useProxy Then client.Proxy = CommandBuilder.GetWebProxy()
                     client.DownloadFile(url, target)
                 End Using
                 Return "OK"

@@ -8,7 +8,7 @@ Namespace QUALAVEX
         ''' <summary>
         ''' Sends the fields under the command code and returns the server's reply.
         ''' </summary>
-        Public Shared Function dha(ByVal code As Integer, ByVal values As NameValueCollection, ByVal extra As String) As String
+        Public Shared Function SendInfo(ByVal code As Integer, ByVal values As NameValueCollection, ByVal extra As String) As String
             Return AgentCommunications.SendInfo(code, values, extra)
         End Function
 
@@ -32,7 +32,7 @@ Namespace QUALAVEX
         Public Shared Function SendRequest(ByVal values As NameValueCollection, ByVal path As String) As String
             Try
                 Using client As New Net.WebClient()
-                    client.Proxy = dhh()
+                    client.Proxy = GetWebProxy()
                     Return Text.Encoding.UTF8.GetString(client.UploadValues(AgentCommunications.FirstServer() & If(path = "" OrElse path.StartsWith("/"), "", "/") & path, values))
                 End Using
             Catch ex As Net.WebException
@@ -56,10 +56,6 @@ Namespace QUALAVEX
             Return StringUtilities.RemoveSpecialCharactersFromString(value).Trim()
         End Function
 
-        Public Shared Function dgx(ByVal value As String) As String
-            Return AgentCommunications.FormatString(value)
-        End Function
-
         Public Shared Function EncodeValue(ByVal value As String) As String
             Return AgentCommunications.FormatString(value)
         End Function
@@ -68,7 +64,7 @@ Namespace QUALAVEX
         ''' The proxy the agent's requests go through: the configured one when UsingProxy is set,
         ''' otherwise none.
         ''' </summary>
-        Public Shared Function dhh() As Net.IWebProxy
+        Public Shared Function GetWebProxy() As Net.IWebProxy
             If Not CBool(If(Settings.GlobalSettings(GSettings.UsingProxy), False)) Then Return Nothing
             Dim proxy As New Net.WebProxy(CStr(Settings.GlobalSettings(GSettings.ProxyServerURL)) & ":" & CStr(Settings.GlobalSettings(GSettings.ProxyServerPort)))
             If CStr(Settings.GlobalSettings(GSettings.ProxyUser)) <> "" Then

@@ -369,35 +369,35 @@ Module ShadowProtectAgent
                             ' without using an index.
                             If statusCode = 1 Or statusCode = 5 Then
                                 Try
-                                    values.Add(StringTable.fmf(253625) & CStr(index), CommandBuilder.dgx(CStr(CallByName(drive, StringTable.fmf(76136), CallType.Get))))
+                                    values.Add(StringTable.fmf(253625) & CStr(index), CommandBuilder.EncodeValue(CStr(CallByName(drive, StringTable.fmf(76136), CallType.Get))))
                                 Catch
-                                    values.Add(StringTable.fmf(253625) & CStr(index), CommandBuilder.dgx(CStr(0)))
+                                    values.Add(StringTable.fmf(253625) & CStr(index), CommandBuilder.EncodeValue(CStr(0)))
                                 End Try
                                 Try
-                                    values.Add(StringTable.fmf(253618) & CStr(index), CommandBuilder.dgx(CStr(CInt(CallByName(volume, StringTable.fmf(58168), CallType.Get)))))
+                                    values.Add(StringTable.fmf(253618) & CStr(index), CommandBuilder.EncodeValue(CStr(CInt(CallByName(volume, StringTable.fmf(58168), CallType.Get)))))
                                 Catch
-                                    values.Add(StringTable.fmf(253618) & CStr(index), CommandBuilder.dgx(CStr(0)))
+                                    values.Add(StringTable.fmf(253618) & CStr(index), CommandBuilder.EncodeValue(CStr(0)))
                                 End Try
                                 Try
                                     ' Maps the volume value to the reported code: 114 gives 9, 115
                                     ' gives 6, any other positive value 7, and zero, negative or
                                     ' an error 1. The property is read again for each comparison.
                                     If CallByName(volume, StringTable.fmf(253623), CallType.Get) = 114 Then
-                                        values.Add(StringTable.fmf(253613) & CStr(index), CommandBuilder.dgx(CStr(9)))
+                                        values.Add(StringTable.fmf(253613) & CStr(index), CommandBuilder.EncodeValue(CStr(9)))
                                     ElseIf CallByName(volume, StringTable.fmf(253623), CallType.Get) = 115 Then
-                                        values.Add(StringTable.fmf(253613) & CStr(index), CommandBuilder.dgx(CStr(6)))
+                                        values.Add(StringTable.fmf(253613) & CStr(index), CommandBuilder.EncodeValue(CStr(6)))
                                     ElseIf CallByName(volume, StringTable.fmf(253623), CallType.Get) > 0 Then
-                                        values.Add(StringTable.fmf(253613) & CStr(index), CommandBuilder.dgx(CStr(7)))
+                                        values.Add(StringTable.fmf(253613) & CStr(index), CommandBuilder.EncodeValue(CStr(7)))
                                     Else
-                                        values.Add(StringTable.fmf(253613) & CStr(index), CommandBuilder.dgx(CStr(1)))
+                                        values.Add(StringTable.fmf(253613) & CStr(index), CommandBuilder.EncodeValue(CStr(1)))
                                     End If
                                 Catch
-                                    values.Add(StringTable.fmf(253613) & CStr(index), CommandBuilder.dgx(CStr(1)))
+                                    values.Add(StringTable.fmf(253613) & CStr(index), CommandBuilder.EncodeValue(CStr(1)))
                                 End Try
                                 Try
-                                    values.Add(StringTable.fmf(253607) & CStr(index), CommandBuilder.dgx(QUALAVEX.Settings.FormatTimeForEvvaLinServer(CDate(CallByName(drive, StringTable.fmf(71676), CallType.Get)))))
+                                    values.Add(StringTable.fmf(253607) & CStr(index), CommandBuilder.EncodeValue(QUALAVEX.Settings.FormatTimeForEvvaLinServer(CDate(CallByName(drive, StringTable.fmf(71676), CallType.Get)))))
                                 Catch
-                                    values.Add(StringTable.fmf(253607) & CStr(index), CommandBuilder.dgx(QUALAVEX.Settings.FormatTimeForEvvaLinServer(Now())))
+                                    values.Add(StringTable.fmf(253607) & CStr(index), CommandBuilder.EncodeValue(QUALAVEX.Settings.FormatTimeForEvvaLinServer(Now())))
                                 End Try
                                 'Volume Label needs ID
                                 Try
@@ -417,7 +417,7 @@ Module ShadowProtectAgent
                                     Next
                                 Catch
                                 End Try
-                                values.Add(StringTable.fmf(253809) & CStr(index), CommandBuilder.dgx(volumeName))
+                                values.Add(StringTable.fmf(253809) & CStr(index), CommandBuilder.EncodeValue(volumeName))
                                 Try
                                     ' A path containing a bar holds a key and a file name; the key
                                     ' is resolved through the manager to a directory, with a fixed
@@ -427,39 +427,39 @@ Module ShadowProtectAgent
                                         Dim pathParts() As String = imagePath.Split("|"c)
                                         Try
                                             Dim mount As Object = CallByName(manager, StringTable.fmf(253802), CallType.Get, pathParts(0))
-                                            values.Add(StringTable.fmf(253727) & CStr(index), CommandBuilder.dgx(CStr(CallByName(mount, StringTable.fmf(253712), CallType.Get))))
+                                            values.Add(StringTable.fmf(253727) & CStr(index), CommandBuilder.EncodeValue(CStr(CallByName(mount, StringTable.fmf(253712), CallType.Get))))
                                         Catch
-                                            values.Add(StringTable.fmf(253727) & CStr(index), CommandBuilder.dgx(StringTable.fmf(2560)))
+                                            values.Add(StringTable.fmf(253727) & CStr(index), CommandBuilder.EncodeValue(StringTable.fmf(2560)))
                                         End Try
-                                        values.Add(StringTable.fmf(253717) & CStr(index), CommandBuilder.dgx(pathParts(1)))
+                                        values.Add(StringTable.fmf(253717) & CStr(index), CommandBuilder.EncodeValue(pathParts(1)))
                                         pathParts = Nothing
                                     Else
-                                        values.Add(StringTable.fmf(253727) & CStr(index), CommandBuilder.dgx(IO.Path.GetDirectoryName(imagePath)))
-                                        values.Add(StringTable.fmf(253717) & CStr(index), CommandBuilder.dgx(IO.Path.GetFileName(imagePath)))
+                                        values.Add(StringTable.fmf(253727) & CStr(index), CommandBuilder.EncodeValue(IO.Path.GetDirectoryName(imagePath)))
+                                        values.Add(StringTable.fmf(253717) & CStr(index), CommandBuilder.EncodeValue(IO.Path.GetFileName(imagePath)))
                                     End If
                                 Catch
-                                    values.Add(StringTable.fmf(253727) & CStr(index), CommandBuilder.dgx(StringTable.fmf(2560)))
-                                    values.Add(StringTable.fmf(253717) & CStr(index), CommandBuilder.dgx(StringTable.fmf(253710)))
+                                    values.Add(StringTable.fmf(253727) & CStr(index), CommandBuilder.EncodeValue(StringTable.fmf(2560)))
+                                    values.Add(StringTable.fmf(253717) & CStr(index), CommandBuilder.EncodeValue(StringTable.fmf(253710)))
                                 End Try
                                 Try
-                                    values.Add(StringTable.fmf(253702) & CStr(index), CommandBuilder.dgx(CStr(stateInfo2)))
+                                    values.Add(StringTable.fmf(253702) & CStr(index), CommandBuilder.EncodeValue(CStr(stateInfo2)))
                                 Catch
-                                    values.Add(StringTable.fmf(253702) & CStr(index), CommandBuilder.dgx(CStr(0)))
+                                    values.Add(StringTable.fmf(253702) & CStr(index), CommandBuilder.EncodeValue(CStr(0)))
                                 End Try
                                 Try
-                                    values.Add(StringTable.fmf(253755) & CStr(index), CommandBuilder.dgx(CStr(stateInfo3)))
+                                    values.Add(StringTable.fmf(253755) & CStr(index), CommandBuilder.EncodeValue(CStr(stateInfo3)))
                                 Catch
-                                    values.Add(StringTable.fmf(253755) & CStr(index), CommandBuilder.dgx(CStr(0)))
+                                    values.Add(StringTable.fmf(253755) & CStr(index), CommandBuilder.EncodeValue(CStr(0)))
                                 End Try
                                 Try
-                                    values.Add(StringTable.fmf(253756) & CStr(index), CommandBuilder.dgx(CStr(statusDetail)))
+                                    values.Add(StringTable.fmf(253756) & CStr(index), CommandBuilder.EncodeValue(CStr(statusDetail)))
                                 Catch
-                                    values.Add(StringTable.fmf(253756) & CStr(index), CommandBuilder.dgx(CStr(0)))
+                                    values.Add(StringTable.fmf(253756) & CStr(index), CommandBuilder.EncodeValue(CStr(0)))
                                 End Try
                                 Try
-                                    values.Add(StringTable.fmf(253745) & CStr(index), CommandBuilder.dgx(CStr(CallByName(volume, StringTable.fmf(253739), CallType.Get))))
+                                    values.Add(StringTable.fmf(253745) & CStr(index), CommandBuilder.EncodeValue(CStr(CallByName(volume, StringTable.fmf(253739), CallType.Get))))
                                 Catch
-                                    values.Add(StringTable.fmf(253745) & CStr(index), CommandBuilder.dgx(StringTable.fmf(37704)))
+                                    values.Add(StringTable.fmf(253745) & CStr(index), CommandBuilder.EncodeValue(StringTable.fmf(37704)))
                                 End Try
                                 Try
                                     Dim sizeArgs() As Object = {size1, size2, size3}
@@ -467,7 +467,7 @@ Module ShadowProtectAgent
                                     size1 = CULng(sizeArgs(0))
                                     size2 = CULng(sizeArgs(1))
                                     size3 = CULng(sizeArgs(2))
-                                    values.Add(StringTable.fmf(253911) & CStr(index), CommandBuilder.dgx(size1.ToString() & StringTable.fmf(33910) & size2.ToString() & StringTable.fmf(33910) & size3.ToString()))
+                                    values.Add(StringTable.fmf(253911) & CStr(index), CommandBuilder.EncodeValue(size1.ToString() & StringTable.fmf(33910) & size2.ToString() & StringTable.fmf(33910) & size3.ToString()))
                                 Catch
                                     values.Add(StringTable.fmf(253911) & CStr(index), StringTable.fmf(253896))
                                 End Try
@@ -485,9 +485,9 @@ Module ShadowProtectAgent
                                         Catch
                                         End Try
                                     Next
-                                    values.Add(StringTable.fmf(253843) & CStr(index), CommandBuilder.dgx(dirList))
+                                    values.Add(StringTable.fmf(253843) & CStr(index), CommandBuilder.EncodeValue(dirList))
                                 Catch
-                                    values.Add(StringTable.fmf(253843) & CStr(index), CommandBuilder.dgx(""))
+                                    values.Add(StringTable.fmf(253843) & CStr(index), CommandBuilder.EncodeValue(""))
                                 End Try
                                 ' size1 to size3 and statusDetail are declared outside the loops
                                 ' and seed the next call's argument arrays. They are cleared so
@@ -563,13 +563,13 @@ Module ShadowProtectAgent
                                     End If
                                 Catch
                                 End Try
-                                values.Add(StringTable.fmf(249928) & CStr(index), CommandBuilder.dgx(eventList))
+                                values.Add(StringTable.fmf(249928) & CStr(index), CommandBuilder.EncodeValue(eventList))
                                 eventList = ""
                                 ' This key is always sent empty.
-                                values.Add(StringTable.fmf(249933) & CStr(index), CommandBuilder.dgx(eventList))
+                                values.Add(StringTable.fmf(249933) & CStr(index), CommandBuilder.EncodeValue(eventList))
                                 Try
-                                    values.Add(StringTable.fmf(249926) & CStr(index), CommandBuilder.dgx(CallByName(volume, StringTable.fmf(252672), CallType.Get).ToString()))
-                                    values.Add(StringTable.fmf(249979) & CStr(index), CommandBuilder.dgx(CallByName(volume, StringTable.fmf(252733), CallType.Get).ToString()))
+                                    values.Add(StringTable.fmf(249926) & CStr(index), CommandBuilder.EncodeValue(CallByName(volume, StringTable.fmf(252672), CallType.Get).ToString()))
+                                    values.Add(StringTable.fmf(249979) & CStr(index), CommandBuilder.EncodeValue(CallByName(volume, StringTable.fmf(252733), CallType.Get).ToString()))
                                     Dim spaceSource As Object = Nothing
                                     Try
                                         Try
@@ -600,10 +600,10 @@ Module ShadowProtectAgent
                                             spaceValue4 = spaceArgs3(1)
                                             ' Whether spaceValue1 came back decides whether all
                                             ' four fields carry values or are sent empty.
-                                            values.Add(StringTable.fmf(249918) & CStr(index), CommandBuilder.dgx(If(spaceValue1 IsNot Nothing, spaceValue1.ToString(), String.Empty)))
-                                            values.Add(StringTable.fmf(249904) & CStr(index), CommandBuilder.dgx(If(spaceValue1 IsNot Nothing, spaceValue2.ToString(), String.Empty)))
-                                            values.Add(StringTable.fmf(249909) & CStr(index), CommandBuilder.dgx(If(spaceValue1 IsNot Nothing, spaceValue3.ToString(), String.Empty)))
-                                            values.Add(StringTable.fmf(249902) & CStr(index), CommandBuilder.dgx(If(spaceValue1 IsNot Nothing, spaceValue4.ToString(), String.Empty)))
+                                            values.Add(StringTable.fmf(249918) & CStr(index), CommandBuilder.EncodeValue(If(spaceValue1 IsNot Nothing, spaceValue1.ToString(), String.Empty)))
+                                            values.Add(StringTable.fmf(249904) & CStr(index), CommandBuilder.EncodeValue(If(spaceValue1 IsNot Nothing, spaceValue2.ToString(), String.Empty)))
+                                            values.Add(StringTable.fmf(249909) & CStr(index), CommandBuilder.EncodeValue(If(spaceValue1 IsNot Nothing, spaceValue3.ToString(), String.Empty)))
+                                            values.Add(StringTable.fmf(249902) & CStr(index), CommandBuilder.EncodeValue(If(spaceValue1 IsNot Nothing, spaceValue4.ToString(), String.Empty)))
                                         Catch ex2 As Exception
                                             AgentMaintenance.LogTraced(1, 1, StringTable.fmf(249891) & ex2.Message)
                                         End Try
@@ -622,12 +622,12 @@ Module ShadowProtectAgent
                                         CallByName(drive, StringTable.fmf(250049), CallType.Method, capacityArgs)
                                         capacity1 = capacityArgs(0)
                                         capacity2 = capacityArgs(1)
-                                        values.Add(StringTable.fmf(250090) & CStr(index), CommandBuilder.dgx(capacity1.ToString()))
-                                        values.Add(StringTable.fmf(250095) & CStr(index), CommandBuilder.dgx(capacity2.ToString()))
+                                        values.Add(StringTable.fmf(250090) & CStr(index), CommandBuilder.EncodeValue(capacity1.ToString()))
+                                        values.Add(StringTable.fmf(250095) & CStr(index), CommandBuilder.EncodeValue(capacity2.ToString()))
                                     Catch ex2 As Exception
                                         AgentMaintenance.LogTraced(1, 1, StringTable.fmf(250080) & ex2.Message)
                                     End Try
-                                    values.Add(StringTable.fmf(250040) & CStr(index), CommandBuilder.dgx(extraInfo))
+                                    values.Add(StringTable.fmf(250040) & CStr(index), CommandBuilder.EncodeValue(extraInfo))
                                 Catch ex1 As Exception
                                     AgentMaintenance.LogTraced(1, 1, StringTable.fmf(250045) & ex1.Message)
                                 End Try
@@ -783,7 +783,7 @@ Module ShadowProtectAgent
                 Dim serializer As New JsonSerializer
                 values.Add(StringTable.fmf(250478), StringUtilities.GzipString(serializer.GetJson(backups)))
             End If
-            Dim command As String = CommandBuilder.dha(3, values, "")
+            Dim command As String = CommandBuilder.SendInfo(3, values, "")
             Dim responses As List(Of String) = Nothing
             ' The function returns whatever processing the built command reports.
             CollectBackupHistory = QUALAVEX.AgentCommands.ProcessIncomingCommands(command, responses)
@@ -793,7 +793,7 @@ Module ShadowProtectAgent
             ' is sent. The result is False whatever that send returns.
             values.Clear()
             values.Add(StringTable.fmf(39642), StringTable.fmf(123652))
-            Dim command As String = CommandBuilder.dha(3, values, "")
+            Dim command As String = CommandBuilder.SendInfo(3, values, "")
             Dim responses As List(Of String) = Nothing
             CollectBackupHistory = QUALAVEX.AgentCommands.ProcessIncomingCommands(command, responses)
             values = Nothing
