@@ -30,16 +30,12 @@ Public NotInheritable Class CompatibilityChecker
         End Get
     End Property
 
-    Public Shared Function dmn(ByVal level As Compatiblity) As Boolean
+    Public Shared Function IsCompat(ByVal level As Compatiblity) As Boolean
         Return CompatiblityLevel <= level
     End Function
 
-    Public Shared Function IsCompat(ByVal level As Compatiblity) As Boolean
-        Return dmn(level)
-    End Function
-
     Public Shared Function CheckCompatibility(ByVal level As Compatiblity) As Boolean
-        Return dmn(level)
+        Return IsCompat(level)
     End Function
 
     Private Shared busyCount As Integer
@@ -59,13 +55,13 @@ Public NotInheritable Class CompatibilityChecker
 
     ''' <summary>
     ''' Turns off the file-system redirection of a 32-bit process on 64-bit Windows, so that it
-    ''' sees the real system folders; dmm turns it back on. Elsewhere there is none to turn off.
+    ''' sees the real system folders; RevertWowRedirection turns it back on. Elsewhere there is none to turn off.
     ''' </summary>
-    Public Shared Sub dml()
+    Public Shared Sub DisableWowRedirection()
         If IsWow64() Then MiriTix.Utilities.LibWrap.Wow64DisableWow64FsRedirection(wowRedirection)
     End Sub
 
-    Public Shared Sub dmm()
+    Public Shared Sub RevertWowRedirection()
         If IsWow64() Then MiriTix.Utilities.LibWrap.Wow64RevertWow64FsRedirection(wowRedirection)
     End Sub
 

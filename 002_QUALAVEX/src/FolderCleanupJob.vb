@@ -8,7 +8,7 @@ Friend Module FolderCleanupJob
 
     Friend Function RunCleanup(doDelete As Boolean) As String
         Dim totalSize As Double
-        CompatibilityChecker.dml()
+        CompatibilityChecker.DisableWowRedirection()
         Try
             Do While QUALAVEX.Settings.UpdatingConfig
                 Thread.Sleep(200)
@@ -75,7 +75,7 @@ Friend Module FolderCleanupJob
             Diagnostics2.Tracer.WriteTraceException(ex, StringTable.fmf(190545), New Object() {doDelete})
             AgentMaintenance.LogTraced(4, 1, StringTable.fmf(190495) & ex.Message)
         End Try
-        CompatibilityChecker.dmm()
+        CompatibilityChecker.RevertWowRedirection()
         Return CStr(totalSize)
     End Function
 

@@ -1,6 +1,6 @@
 Friend Module IniFileHelpers
     Friend Function SetIniValue(ByVal spec As String, Optional ByRef status As Integer = 0) As String
-        CompatibilityChecker.dml()
+        CompatibilityChecker.DisableWowRedirection()
         Dim result As String
         Try
             ' The spec is path|section|key|value. Fewer fields throw IndexOutOfRangeException,
@@ -20,13 +20,13 @@ Friend Module IniFileHelpers
             AgentMaintenance.LogTraced(0, 1, StringTable.fmf(144940) & spec & StringTable.fmf(40955) & ex.Message)
             result = StringTable.fmf(35449)
         End Try
-        ' Runs after both success and a caught failure, so it always pairs with dml above.
-        CompatibilityChecker.dmm()
+        ' Runs after both success and a caught failure, so it always pairs with DisableWowRedirection above.
+        CompatibilityChecker.RevertWowRedirection()
         Return result
     End Function
 
     Friend Function GetIniValue(ByVal spec As String, Optional ByRef status As Integer = 0) As String
-        CompatibilityChecker.dml()
+        CompatibilityChecker.DisableWowRedirection()
         Dim result As String
         Try
             Dim found As String = ""
@@ -48,7 +48,7 @@ Friend Module IniFileHelpers
             AgentMaintenance.LogTraced(0, 1, StringTable.fmf(145098) & spec & StringTable.fmf(40955) & ex.Message)
             result = StringTable.fmf(145146)
         End Try
-        CompatibilityChecker.dmm()
+        CompatibilityChecker.RevertWowRedirection()
         Return result
     End Function
 End Module

@@ -10,10 +10,10 @@ Friend Module PrinterControl
     ''' </summary>
     Friend Function SendPrinterCommand(ByVal command As MiriTix.Utilities.Printer_Control_Commands, ByVal printerName As String, Optional ByRef resultCode As Integer = 0) As String
         Try
-            If CompatibilityChecker.dmn(MeldeLix.Constants.modEnums.Compatiblity.UEC_0017) Then
+            If CompatibilityChecker.IsCompat(MeldeLix.Constants.modEnums.Compatiblity.UEC_0017) Then
                 Select Case command
                     Case MiriTix.Utilities.Printer_Control_Commands.DefaultPrinter
-                        If CompatibilityChecker.dmn(MeldeLix.Constants.modEnums.Compatiblity.UEC_0018) Then
+                        If CompatibilityChecker.IsCompat(MeldeLix.Constants.modEnums.Compatiblity.UEC_0018) Then
                             Try
                                 Dim trayName As String = ""
                                 ' The default printer is set by the user's tray, not by this
@@ -64,7 +64,7 @@ Friend Module PrinterControl
                         resultCode = 0
                         Return StringTable.fmf(157484) & printerName
                     Case MiriTix.Utilities.Printer_Control_Commands.TestPage
-                        If CompatibilityChecker.dmn(MeldeLix.Constants.modEnums.Compatiblity.UEC_0017) Then
+                        If CompatibilityChecker.IsCompat(MeldeLix.Constants.modEnums.Compatiblity.UEC_0017) Then
                             ProcessRunner2.ecm(StringTable.fmf(157632), StringTable.fmf(157693) & printerName & StringTable.fmf(38169), 0, "", True, "", "", "", False)
                         End If
                         resultCode = 0

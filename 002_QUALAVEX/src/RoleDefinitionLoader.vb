@@ -9,7 +9,7 @@ Module RoleDefinitionLoader
 	''' settings or any error give an empty list.
 	''' </summary>
 	Friend Function LoadRoleDefinitions() As ArrayList
-		CompatibilityChecker.dml()
+		CompatibilityChecker.DisableWowRedirection()
 		Try
 			Dim roles As New ArrayList
 

@@ -164,7 +164,7 @@ Namespace QUALAVEX
                     FileObj.Close()
                 End Using
                 ' TestMode becomes 1 only when the write succeeded and both checks pass.
-                If CompatibilityChecker.dmn(MeldeLix.Constants.modEnums.Compatiblity.StandardDNS) AndAlso modShadowProtect.TestShadowProtect() Then
+                If CompatibilityChecker.IsCompat(MeldeLix.Constants.modEnums.Compatiblity.StandardDNS) AndAlso modShadowProtect.TestShadowProtect() Then
                     GlobalSettings.Item(EvvaLin.Interfaces.GSettings.TestMode) = 1
                 Else
                     GlobalSettings.Item(EvvaLin.Interfaces.GSettings.TestMode) = 0

@@ -319,7 +319,7 @@ Module ShadowProtectAgent
         Dim time1, time2 As Date
         Try
             ' Volume and job data are gathered only when this compatibility check passes.
-            If CompatibilityChecker.dmn(modEnums.Compatiblity.ATI) Then
+            If CompatibilityChecker.IsCompat(modEnums.Compatiblity.ATI) Then
                 Dim statusNames() As String = New String(14) {}
                 statusNames(1) = StringTable.fmf(253460)
                 statusNames(2) = StringTable.fmf(253449)
