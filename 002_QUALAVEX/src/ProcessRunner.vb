@@ -32,7 +32,7 @@ Friend Class ProcessRunner
             startInfo.Domain = domain
         End If
         Try
-            If ProcessRunner2.ecl(fileName, arguments) Then
+            If ProcessRunner2.UsesUnicodeOutput(fileName, arguments) Then
                 ' If this selection throws, the default console encoding stays in effect.
                 startInfo.StandardErrorEncoding = System.Text.Encoding.Unicode
                 startInfo.StandardOutputEncoding = System.Text.Encoding.Unicode
@@ -152,7 +152,7 @@ Friend Class ProcessRunner
     End Sub
 
     ''' <summary>
-    ''' When ecq accepts the arguments, each output word it accepts is replaced with the matching
+    ''' When HasNonAscii accepts the arguments, each output word it accepts is replaced with the matching
     ''' accepted argument word, in order. With argument words A and B and output words x, y and z, x
     ''' becomes A and y becomes B. Once the last argument word is used, the rest are left alone.
     ''' </summary>
@@ -161,13 +161,13 @@ Friend Class ProcessRunner
         Dim EmptyData As List(Of String) = New List(Of String)
         Try
             Dim sLine As String = startInfo.Arguments.ToString
-            If ProcessRunner2.ecq(sLine) Then
+            If ProcessRunner2.HasNonAscii(sLine) Then
                 For Each sWord As String In sLine.Split(" ")
                     If sWord = StringTable.fmf(81395) Then
                         content = stream.ReadToEnd()
                         Return content
                     End If
-                    If ProcessRunner2.ecq(sWord) Then
+                    If ProcessRunner2.HasNonAscii(sWord) Then
                         EmptyData.Add(sWord)
                     End If
                 Next
@@ -177,7 +177,7 @@ Friend Class ProcessRunner
                 End Using
                 Dim Position As Integer = 0
                 For Each s As String In content.Split(" ")
-                    If ProcessRunner2.ecq(s) Then
+                    If ProcessRunner2.HasNonAscii(s) Then
                         content = content.Replace(s, EmptyData(Position))
                         If EmptyData.Count - 1 > Position Then
                             Position += 1

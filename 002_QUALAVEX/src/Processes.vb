@@ -44,11 +44,11 @@ End Module
 ''' the arguments.
 ''' </summary>
 Friend Module ProcessRunner2
-    Friend Function ecl(ByVal fileName As String, ByVal arguments As String) As Boolean
+    Friend Function UsesUnicodeOutput(ByVal fileName As String, ByVal arguments As String) As Boolean
         Return Array.IndexOf(arguments.Split(" "c), StringTable.fmf(81395)) >= 0
     End Function
 
-    Friend Function ecq(ByVal text As String) As Boolean
+    Friend Function HasNonAscii(ByVal text As String) As Boolean
         For Each c As Char In text
             If AscW(c) > 127 Then Return True
         Next
