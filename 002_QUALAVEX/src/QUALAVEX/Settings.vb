@@ -325,7 +325,7 @@ Namespace QUALAVEX
         Private Sub LoadPluginTimestamps(ByRef reg As RegistryKey)
             ' The table is replaced before reading, so after a failure it holds only the values
             ' parsed before the error.
-            clsPlugin.cuu = New Hashtable
+            clsPlugin.PluginLastRunTimes = New Hashtable
             Try
                 reg = Registry.LocalMachine.CreateSubKey(RegistryHelpers.DisplayTitle & StringTable.fmf(230626))
                 If reg IsNot Nothing Then
@@ -334,7 +334,7 @@ Namespace QUALAVEX
                             ' Each value name becomes a key. A value DateTime.Parse rejects, or a
                             ' repeated name, ends the loop, and the remaining values are not
                             ' loaded.
-                            clsPlugin.cuu.Add(strKey, DateTime.Parse(reg.GetValue(strKey).ToString))
+                            clsPlugin.PluginLastRunTimes.Add(strKey, DateTime.Parse(reg.GetValue(strKey).ToString))
                         Next
                         reg.Close()
                     End Using
@@ -347,7 +347,7 @@ Namespace QUALAVEX
 
 
         Private Sub LoadPluginDates(ByRef reg As RegistryKey)
-            clsPlugin.cuv = New Hashtable
+            clsPlugin.PluginNextUpdateTimes = New Hashtable
             Try
                 reg = Registry.LocalMachine.CreateSubKey(RegistryHelpers.DisplayTitle & StringTable.fmf(230780))
                 If reg IsNot Nothing Then
@@ -355,7 +355,7 @@ Namespace QUALAVEX
                         For Each strKey In reg.GetValueNames
                             ' The Now default applies only if a value disappears between
                             ' enumeration and the read.
-                            clsPlugin.cuv.Add(strKey, DateTime.Parse(reg.GetValue(strKey, Now).ToString))
+                            clsPlugin.PluginNextUpdateTimes.Add(strKey, DateTime.Parse(reg.GetValue(strKey, Now).ToString))
                         Next
                         reg.Close()
                     End Using

@@ -14,25 +14,25 @@ Namespace QUALAVEX
         ''' <summary>
         ''' Last run time of each plugin, as loaded from the registry.
         ''' </summary>
-        Public Shared cuu As Hashtable
+        Public Shared PluginLastRunTimes As Hashtable
         ''' <summary>
         ''' Next update time of each plugin, as loaded from the registry.
         ''' </summary>
-        Public Shared cuv As Hashtable
+        Public Shared PluginNextUpdateTimes As Hashtable
         ''' <summary>
-        ''' The name SaveSettings saves cuu under.
+        ''' The name SaveSettings saves PluginLastRunTimes under.
         ''' </summary>
         Public Shared ReadOnly Property PluginVersions As Hashtable
             Get
-                Return cuu
+                Return PluginLastRunTimes
             End Get
         End Property
         ''' <summary>
-        ''' The name SaveSettings saves cuv under.
+        ''' The name SaveSettings saves PluginNextUpdateTimes under.
         ''' </summary>
         Public Shared ReadOnly Property PluginUpdateTimes As Hashtable
             Get
-                Return cuv
+                Return PluginNextUpdateTimes
             End Get
         End Property
     End Class
