@@ -1,7 +1,7 @@
 ''' <summary>
-''' The tray's state that RegistryTools.ParseArgs sets: aed is the registry location the tray was
+''' The tray's state that RegistryTools.ParseArgs sets: RegistryLocation is the registry location the tray was
 ''' started with, or its default.
 ''' </summary>
 Friend NotInheritable Class AppState
-    Public Shared aed As String
+    Public Shared RegistryLocation As String
 End Class
