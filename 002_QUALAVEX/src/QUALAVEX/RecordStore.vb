@@ -1,6 +1,6 @@
 Namespace QUALAVEX
     ''' <summary>
-    ''' Holds the event records the settings load and save. The loader names it ke.
+    ''' Holds the event records the settings load and save.
     ''' </summary>
     Public Class RecordStore
         ''' <summary>

@@ -269,7 +269,7 @@ Namespace QUALAVEX
                         For Each strKey In reg.GetSubKeyNames
                             Dim regKey = reg.OpenSubKey(strKey)
                             Try
-                                temp.Add(New ke.ExtendedRecord(CInt(regKey.GetValue("TicketID")), CStr(regKey.GetValue("IDKey")), CStr(regKey.GetValue("Name")), CStr(regKey.GetValue("MachineEmail")), CStr(regKey.GetValue("MachineFrom")), CStr(regKey.GetValue(StringTable.fmf(230197), StringTable.fmf(34978))), CStr(regKey.GetValue("DateLastModified", "")), CStr(regKey.GetValue("TicketStatus", "")), CStr(regKey.GetValue("LocationID", "")), CStr(regKey.GetValue("DateLastNotified", ""))))
+                                temp.Add(New RecordStore.ExtendedRecord(CInt(regKey.GetValue("TicketID")), CStr(regKey.GetValue("IDKey")), CStr(regKey.GetValue("Name")), CStr(regKey.GetValue("MachineEmail")), CStr(regKey.GetValue("MachineFrom")), CStr(regKey.GetValue(StringTable.fmf(230197), StringTable.fmf(34978))), CStr(regKey.GetValue("DateLastModified", "")), CStr(regKey.GetValue("TicketStatus", "")), CStr(regKey.GetValue("LocationID", "")), CStr(regKey.GetValue("DateLastNotified", ""))))
                             Catch
                             End Try
                             regKey = Nothing
