@@ -28,7 +28,7 @@ Public Class MeldeLixTests
 
     <Fact>
     Public Sub ComparerTakesTheCodesItsCallersPass()
-        ' Monitors are stored with two-letter codes (Settings.4 writes them, NetMonitor reads them).
+        ' Monitors are stored with two-letter codes (Settings.Save.vb writes them, NetMonitor reads them).
         For Each c As EvvaLinComparer.Comparers In [Enum].GetValues(GetType(EvvaLinComparer.Comparers))
             Assert.Equal(c, EvvaLinComparer.ConvertTextComparerToEnum(EvvaLinComparer.GetTextComparorFromEnum(c).ToUpper()))
         Next
