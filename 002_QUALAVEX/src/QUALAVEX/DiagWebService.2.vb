@@ -13,311 +13,311 @@ Partial Public Class DiagWebService
 
 #Region " Private variables "
 
-    Private ciq As List(Of String)
-    Private cir As List(Of String)
-    Private cis As List(Of String)
-    Private cit As clsSimpleWebServer
-    Private civ As String
-    Private ciw As String
+    Private archivefiles1 As List(Of String)
+    Private archivefiles2 As List(Of String)
+    Private archivefiles3 As List(Of String)
+    Private probewebserver As clsSimpleWebServer
+    Private pagetitle As String
+    Private pagepath As String
 
 #End Region
 
 #Region " Private Methods "
 
     ''' <summary>
-    ''' Every page handler follows the same shape: clear the builder, set the title in civ, call
-    ''' cjt, add the two headings, run the cit action, then call cjw. The Do Until True = False loop
-    ''' runs its body exactly once, because the body always ends in Return. cjt must come before the
-    ''' headings and cjw must come last.
+    ''' Every page handler follows the same shape: clear the builder, set the title in pagetitle, call
+    ''' AppendPageHead, add the two headings, run the probewebserver action, then call AppendPageFoot. The Do Until True = False loop
+    ''' runs its body exactly once, because the body always ends in Return. AppendPageHead must come before the
+    ''' headings and AppendPageFoot must come last.
     ''' </summary>
-    Private Sub clh(request As HttpListenerRequest, builder As StringBuilder)
+    Private Sub WriteDeviceQueuePage(request As HttpListenerRequest, builder As StringBuilder)
         builder.Remove(0, builder.Length)
 
         Do Until True = False
-            civ = ob.fvh(119050)
-            cjt(builder, False)
-            builder.AppendLine(cjy(ciw, 1))
-            builder.AppendLine(cjy(civ, 2))
+            pagetitle = ob.fvh(119050)
+            AppendPageHead(builder, False)
+            builder.AppendLine(FormatHeading(pagepath, 1))
+            builder.AppendLine(FormatHeading(pagetitle, 2))
 
             'Main code
-            cit.ShowDeviceQueue(request, builder, False)
+            probewebserver.ShowDeviceQueue(request, builder, False)
 
-            cjw(builder)
+            AppendPageFoot(builder)
             Return
         Loop
 
     End Sub
-    Private Sub cli(request As HttpListenerRequest, builder As StringBuilder)
+    Private Sub WriteIncreaseDeviceQueuePage(request As HttpListenerRequest, builder As StringBuilder)
         builder.Remove(0, builder.Length)
 
         Do Until True = False
-            civ = ob.fvh(119268)
-            cjt(builder, False)
-            builder.AppendLine(cjy(ciw, 1))
-            builder.AppendLine(cjy(civ, 2))
+            pagetitle = ob.fvh(119268)
+            AppendPageHead(builder, False)
+            builder.AppendLine(FormatHeading(pagepath, 1))
+            builder.AppendLine(FormatHeading(pagetitle, 2))
 
             'Main code
-            cit.IncreaseDeviceQueue(request, builder, False)
+            probewebserver.IncreaseDeviceQueue(request, builder, False)
 
-            cjw(builder)
+            AppendPageFoot(builder)
             Return
         Loop
 
     End Sub
-    Private Sub clj(request As HttpListenerRequest, builder As StringBuilder)
+    Private Sub WriteResetDeviceQueuePage(request As HttpListenerRequest, builder As StringBuilder)
         builder.Remove(0, builder.Length)
 
         Do Until True = False
-            civ = ob.fvh(119247)
-            cjt(builder, False)
-            builder.AppendLine(cjy(ciw, 1))
-            builder.AppendLine(cjy(civ, 2))
+            pagetitle = ob.fvh(119247)
+            AppendPageHead(builder, False)
+            builder.AppendLine(FormatHeading(pagepath, 1))
+            builder.AppendLine(FormatHeading(pagetitle, 2))
 
             'Main code
-            cit.ResetDeviceQueue(request, builder, False)
+            probewebserver.ResetDeviceQueue(request, builder, False)
 
-            cjw(builder)
+            AppendPageFoot(builder)
             Return
         Loop
 
     End Sub
-    Private Sub clk(request As HttpListenerRequest, builder As StringBuilder)
+    Private Sub WriteInitiateDetectionScanPage(request As HttpListenerRequest, builder As StringBuilder)
         builder.Remove(0, builder.Length)
 
         Do Until True = False
-            civ = ob.fvh(119187)
-            cjt(builder, False)
-            builder.AppendLine(cjy(ciw, 1))
-            builder.AppendLine(cjy(civ, 2))
+            pagetitle = ob.fvh(119187)
+            AppendPageHead(builder, False)
+            builder.AppendLine(FormatHeading(pagepath, 1))
+            builder.AppendLine(FormatHeading(pagetitle, 2))
 
             'Main code
-            cit.InitiateDetectionScan(request, builder, False)
+            probewebserver.InitiateDetectionScan(request, builder, False)
 
-            cjw(builder)
+            AppendPageFoot(builder)
             Return
         Loop
 
     End Sub
-    Private Sub cll(request As HttpListenerRequest, builder As StringBuilder)
+    Private Sub WriteResetCollectionTrackingPage(request As HttpListenerRequest, builder As StringBuilder)
         builder.Remove(0, builder.Length)
 
         Do Until True = False
-            civ = ob.fvh(118906)
-            cjt(builder, False)
-            builder.AppendLine(cjy(ciw, 1))
-            builder.AppendLine(cjy(civ, 2))
+            pagetitle = ob.fvh(118906)
+            AppendPageHead(builder, False)
+            builder.AppendLine(FormatHeading(pagepath, 1))
+            builder.AppendLine(FormatHeading(pagetitle, 2))
 
             'Main code
-            cit.ResetCollectionTracking(request, builder, False)
+            probewebserver.ResetCollectionTracking(request, builder, False)
 
-            cjw(builder)
+            AppendPageFoot(builder)
             Return
         Loop
 
     End Sub
-    Private Sub clm(request As HttpListenerRequest, builder As StringBuilder)
+    Private Sub WriteDeviceInternalsPage(request As HttpListenerRequest, builder As StringBuilder)
         builder.Remove(0, builder.Length)
 
         Do Until True = False
-            civ = ob.fvh(118856)
-            cjt(builder, False)
-            builder.AppendLine(cjy(ciw, 1))
-            builder.AppendLine(cjy(civ, 2))
+            pagetitle = ob.fvh(118856)
+            AppendPageHead(builder, False)
+            builder.AppendLine(FormatHeading(pagepath, 1))
+            builder.AppendLine(FormatHeading(pagetitle, 2))
 
             'Main code
-            cit.ShowDeviceInternals(request, builder, False)
+            probewebserver.ShowDeviceInternals(request, builder, False)
 
-            cjw(builder)
+            AppendPageFoot(builder)
             Return
         Loop
 
     End Sub
     ''' <summary>
-    ''' Uses the same title as clo, which handles the form this page shows.
+    ''' Uses the same title as WriteProcessPushEvvaLinPage, which handles the form this page shows.
     ''' </summary>
-    Private Sub cln(builder As StringBuilder)
+    Private Sub WritePushEvvaLinFormPage(builder As StringBuilder)
         builder.Remove(0, builder.Length)
 
         Do Until True = False
-            civ = ob.fvh(118803)
-            cjt(builder, False)
-            builder.AppendLine(cjy(ciw, 1))
-            builder.AppendLine(cjy(civ, 2))
+            pagetitle = ob.fvh(118803)
+            AppendPageHead(builder, False)
+            builder.AppendLine(FormatHeading(pagepath, 1))
+            builder.AppendLine(FormatHeading(pagetitle, 2))
 
             'Main code
-            cit.ShowEvvaLinPushForm(builder, False)
+            probewebserver.ShowEvvaLinPushForm(builder, False)
 
-            cjw(builder)
+            AppendPageFoot(builder)
             Return
         Loop
 
     End Sub
-    Private Sub clo(request As HttpListenerRequest, builder As StringBuilder)
+    Private Sub WriteProcessPushEvvaLinPage(request As HttpListenerRequest, builder As StringBuilder)
         builder.Remove(0, builder.Length)
 
         Do Until True = False
-            civ = ob.fvh(118803)
-            cjt(builder, False)
-            builder.AppendLine(cjy(ciw, 1))
-            builder.AppendLine(cjy(civ, 2))
+            pagetitle = ob.fvh(118803)
+            AppendPageHead(builder, False)
+            builder.AppendLine(FormatHeading(pagepath, 1))
+            builder.AppendLine(FormatHeading(pagetitle, 2))
 
             'Main code
-            cit.ShowProcessPushEvvalinForm(request, builder, False)
+            probewebserver.ShowProcessPushEvvalinForm(request, builder, False)
 
-            cjw(builder)
+            AppendPageFoot(builder)
             Return
         Loop
 
     End Sub
     ''' <summary>
-    ''' Shares its title with clq.
+    ''' Shares its title with WriteProcessDetectionPage.
     ''' </summary>
-    Private Sub clp(builder As StringBuilder)
+    Private Sub WriteDetectionFormPage(builder As StringBuilder)
         builder.Remove(0, builder.Length)
 
         Do Until True = False
-            civ = ob.fvh(119026)
-            cjt(builder, False)
-            builder.AppendLine(cjy(ciw, 1))
-            builder.AppendLine(cjy(civ, 2))
+            pagetitle = ob.fvh(119026)
+            AppendPageHead(builder, False)
+            builder.AppendLine(FormatHeading(pagepath, 1))
+            builder.AppendLine(FormatHeading(pagetitle, 2))
 
             'Main code
-            cit.ShowEvvalinDetectionForm(builder, False)
+            probewebserver.ShowEvvalinDetectionForm(builder, False)
 
-            cjw(builder)
+            AppendPageFoot(builder)
             Return
         Loop
 
     End Sub
-    Private Sub clq(request As HttpListenerRequest, builder As StringBuilder)
+    Private Sub WriteProcessDetectionPage(request As HttpListenerRequest, builder As StringBuilder)
         builder.Remove(0, builder.Length)
 
         Do Until True = False
-            civ = ob.fvh(119026)
-            cjt(builder, False)
-            builder.AppendLine(cjy(ciw, 1))
-            builder.AppendLine(cjy(civ, 2))
+            pagetitle = ob.fvh(119026)
+            AppendPageHead(builder, False)
+            builder.AppendLine(FormatHeading(pagepath, 1))
+            builder.AppendLine(FormatHeading(pagetitle, 2))
 
             'Main code
-            cit.ShowDetectionForm(request, builder, False)
+            probewebserver.ShowDetectionForm(request, builder, False)
 
-            cjw(builder)
+            AppendPageFoot(builder)
             Return
         Loop
 
     End Sub
-    Private Sub clr(request As HttpListenerRequest, builder As StringBuilder)
+    Private Sub WriteToggleTransmissionTrackingPage(request As HttpListenerRequest, builder As StringBuilder)
         builder.Remove(0, builder.Length)
 
         Do Until True = False
-            civ = ob.fvh(119020)
-            cjt(builder, False)
-            builder.AppendLine(cjy(ciw, 1))
-            builder.AppendLine(cjy(civ, 2))
+            pagetitle = ob.fvh(119020)
+            AppendPageHead(builder, False)
+            builder.AppendLine(FormatHeading(pagepath, 1))
+            builder.AppendLine(FormatHeading(pagetitle, 2))
 
             'Main code
-            cit.ToggleTransmissionTracking(request, builder, False)
+            probewebserver.ToggleTransmissionTracking(request, builder, False)
 
-            cjw(builder)
+            AppendPageFoot(builder)
             Return
         Loop
 
     End Sub
-    Private Sub cls(request As HttpListenerRequest, builder As StringBuilder)
+    Private Sub WriteTransmissionTrackingPage(request As HttpListenerRequest, builder As StringBuilder)
         builder.Remove(0, builder.Length)
 
         Do Until True = False
-            civ = ob.fvh(118984)
-            cjt(builder, False)
+            pagetitle = ob.fvh(118984)
+            AppendPageHead(builder, False)
 
             'Main code
-            builder.AppendLine(cjy(ciw, 1))
-            builder.AppendLine(cjy(civ, 2))
+            builder.AppendLine(FormatHeading(pagepath, 1))
+            builder.AppendLine(FormatHeading(pagetitle, 2))
 
 
             Dim tempStringBuilder As New StringBuilder
-            cit.ShowTransmissionTracking(request, builder, False)
+            probewebserver.ShowTransmissionTracking(request, builder, False)
 
             tempStringBuilder.Replace(ob.fvh(61447), ob.fvh(99783))
             builder.AppendLine(tempStringBuilder.ToString)
 
-            cjw(builder)
+            AppendPageFoot(builder)
             Return
         Loop
 
     End Sub
-    Private Sub clt(request As HttpListenerRequest, builder As StringBuilder)
+    Private Sub WriteTransmissionPage(request As HttpListenerRequest, builder As StringBuilder)
         builder.Remove(0, builder.Length)
 
         Do Until True = False
-            civ = ob.fvh(118953)
-            cjt(builder, False)
+            pagetitle = ob.fvh(118953)
+            AppendPageHead(builder, False)
 
             'Main code
-            builder.AppendLine(cjy(ciw, 1))
-            builder.AppendLine(cjy(civ, 2))
+            builder.AppendLine(FormatHeading(pagepath, 1))
+            builder.AppendLine(FormatHeading(pagetitle, 2))
 
 
             Dim tempStringBuilder As New StringBuilder
             ' Output goes into a separate builder so it can be HTML-encoded as a whole. Its
             ' content then shows as text between the two fixed fragments instead of as markup.
-            cit.ShowTransmission(request, tempStringBuilder, False)
+            probewebserver.ShowTransmission(request, tempStringBuilder, False)
 
             builder.AppendLine(ob.fvh(118913))
             builder.AppendLine(HttpUtility.HtmlEncode(tempStringBuilder.ToString))
             builder.AppendLine(ob.fvh(102931))
-            cjw(builder)
+            AppendPageFoot(builder)
             Return
         Loop
 
     End Sub
-    Private Sub clu(request As HttpListenerRequest, builder As StringBuilder)
+    Private Sub WriteResetSyncTimersPage(request As HttpListenerRequest, builder As StringBuilder)
         builder.Remove(0, builder.Length)
 
         Do Until True = False
-            civ = ob.fvh(119675)
-            cjt(builder, False)
-            builder.AppendLine(cjy(ciw, 1))
-            builder.AppendLine(cjy(civ, 2))
+            pagetitle = ob.fvh(119675)
+            AppendPageHead(builder, False)
+            builder.AppendLine(FormatHeading(pagepath, 1))
+            builder.AppendLine(FormatHeading(pagetitle, 2))
 
             'Main code
-            cit.ResetSyncTimers(request, builder, False)
+            probewebserver.ResetSyncTimers(request, builder, False)
 
-            cjw(builder)
+            AppendPageFoot(builder)
             Return
         Loop
 
     End Sub
-    Private Sub clv(request As HttpListenerRequest, builder As StringBuilder)
+    Private Sub WriteScanImmediatelyPage(request As HttpListenerRequest, builder As StringBuilder)
         builder.Remove(0, builder.Length)
 
         Do Until True = False
-            civ = ob.fvh(119635)
-            cjt(builder, False)
-            builder.AppendLine(cjy(ciw, 1))
-            builder.AppendLine(cjy(civ, 2))
+            pagetitle = ob.fvh(119635)
+            AppendPageHead(builder, False)
+            builder.AppendLine(FormatHeading(pagepath, 1))
+            builder.AppendLine(FormatHeading(pagetitle, 2))
 
             'Main code
-            cit.ScanImmediately(request, builder, False)
+            probewebserver.ScanImmediately(request, builder, False)
 
-            cjw(builder)
+            AppendPageFoot(builder)
             Return
         Loop
 
     End Sub
-    Private Sub clw(request As HttpListenerRequest, builder As StringBuilder)
+    Private Sub WriteSendHeartbeatPage(request As HttpListenerRequest, builder As StringBuilder)
         builder.Remove(0, builder.Length)
 
         Do Until True = False
-            civ = ob.fvh(119624)
-            cjt(builder, False)
-            builder.AppendLine(cjy(ciw, 1))
-            builder.AppendLine(cjy(civ, 2))
+            pagetitle = ob.fvh(119624)
+            AppendPageHead(builder, False)
+            builder.AppendLine(FormatHeading(pagepath, 1))
+            builder.AppendLine(FormatHeading(pagetitle, 2))
 
             'Main code
-            cit.SendHeartbeat(request, builder, False)
+            probewebserver.SendHeartbeat(request, builder, False)
 
-            cjw(builder)
+            AppendPageFoot(builder)
             Return
         Loop
 
@@ -326,145 +326,145 @@ Partial Public Class DiagWebService
     ''' value is passed through unchanged as the switch state. The same page serves both turning the
     ''' setting on and turning it off.
     ''' </summary>
-    Private Sub clx(request As HttpListenerRequest, builder As StringBuilder, value As Boolean)
+    Private Sub WriteChangeFastTalkPage(request As HttpListenerRequest, builder As StringBuilder, value As Boolean)
         builder.Remove(0, builder.Length)
 
         Do Until True = False
-            civ = ob.fvh(119613)
-            cjt(builder, False)
-            builder.AppendLine(cjy(ciw, 1))
-            builder.AppendLine(cjy(civ, 2))
+            pagetitle = ob.fvh(119613)
+            AppendPageHead(builder, False)
+            builder.AppendLine(FormatHeading(pagepath, 1))
+            builder.AppendLine(FormatHeading(pagetitle, 2))
 
             'Main code
-            cit.ChangeFastTalk(request, builder, value, False)
+            probewebserver.ChangeFastTalk(request, builder, value, False)
 
-            cjw(builder)
+            AppendPageFoot(builder)
             Return
         Loop
 
     End Sub
-    Private Sub cly(request As HttpListenerRequest, builder As StringBuilder)
+    Private Sub WriteAdvancedLoggingFormPage(request As HttpListenerRequest, builder As StringBuilder)
         builder.Remove(0, builder.Length)
 
         Do Until True = False
-            civ = ob.fvh(119574)
-            cjt(builder, False)
+            pagetitle = ob.fvh(119574)
+            AppendPageHead(builder, False)
 
             'Main code
-            builder.AppendLine(cjy(ciw, 1))
-            builder.AppendLine(cjy(civ, 2))
+            builder.AppendLine(FormatHeading(pagepath, 1))
+            builder.AppendLine(FormatHeading(pagetitle, 2))
 
 
             Dim tempStringBuilder As New StringBuilder
-            cit.ShowAdvancedLoggingForm(request, builder, False)
+            probewebserver.ShowAdvancedLoggingForm(request, builder, False)
 
             tempStringBuilder.Replace(ob.fvh(61447), ob.fvh(99783))
             builder.AppendLine(tempStringBuilder.ToString)
 
 
-            cjw(builder)
+            AppendPageFoot(builder)
             Return
         Loop
 
     End Sub
     ''' <summary>
-    ''' Shares its title with cly, the form this request processes.
+    ''' Shares its title with WriteAdvancedLoggingFormPage, the form this request processes.
     ''' </summary>
-    Private Sub clz(request As HttpListenerRequest, builder As StringBuilder)
+    Private Sub WriteProcessAdvancedLoggingPage(request As HttpListenerRequest, builder As StringBuilder)
         builder.Remove(0, builder.Length)
 
         Do Until True = False
-            civ = ob.fvh(119574)
-            cjt(builder, False)
-            builder.AppendLine(cjy(ciw, 1))
-            builder.AppendLine(cjy(civ, 2))
+            pagetitle = ob.fvh(119574)
+            AppendPageHead(builder, False)
+            builder.AppendLine(FormatHeading(pagepath, 1))
+            builder.AppendLine(FormatHeading(pagetitle, 2))
 
             'Main code
-            cit.ProcessAdvancedLoggingForm(request, builder, False)
+            probewebserver.ProcessAdvancedLoggingForm(request, builder, False)
 
-            cjw(builder)
+            AppendPageFoot(builder)
             Return
         Loop
 
     End Sub
     ''' <summary>
-    ''' Like clx, one handler serves both states of the switch.
+    ''' Like WriteChangeFastTalkPage, one handler serves both states of the switch.
     ''' </summary>
-    Private Sub cma(request As HttpListenerRequest, builder As StringBuilder, value As Boolean)
+    Private Sub WriteChangeVerboseLoggingPage(request As HttpListenerRequest, builder As StringBuilder, value As Boolean)
         builder.Remove(0, builder.Length)
 
         Do Until True = False
-            civ = ob.fvh(119561)
-            cjt(builder, False)
-            builder.AppendLine(cjy(ciw, 1))
-            builder.AppendLine(cjy(civ, 2))
+            pagetitle = ob.fvh(119561)
+            AppendPageHead(builder, False)
+            builder.AppendLine(FormatHeading(pagepath, 1))
+            builder.AppendLine(FormatHeading(pagetitle, 2))
 
             'Main code
-            cit.ChangeVerboseLogging(request, builder, value, False)
+            probewebserver.ChangeVerboseLogging(request, builder, value, False)
 
-            cjw(builder)
+            AppendPageFoot(builder)
             Return
         Loop
 
     End Sub
-    Private Sub cmb(builder As StringBuilder)
+    Private Sub WriteTraceDumpPage(builder As StringBuilder)
         builder.Remove(0, builder.Length)
 
         Do Until True = False
-            civ = ob.fvh(119779)
-            cjt(builder, False)
-            builder.AppendLine(cjy(ciw, 1))
-            builder.AppendLine(cjy(civ, 2))
+            pagetitle = ob.fvh(119779)
+            AppendPageHead(builder, False)
+            builder.AppendLine(FormatHeading(pagepath, 1))
+            builder.AppendLine(FormatHeading(pagetitle, 2))
 
             ' A failed trace dump is reported on the page with the exception message instead of
-            ' propagating. The page is still closed by cjw.
+            ' propagating. The page is still closed by AppendPageFoot.
             Try
                 refProbeSystem.PerformTraceDump()
-                builder.AppendLine(ckd(ob.fvh(119768), False))
+                builder.AppendLine(FormatMessageLine(ob.fvh(119768), False))
             Catch e As Exception
-                builder.AppendLine(ckd(String.Format(ob.fvh(119718), e.Message), False))
+                builder.AppendLine(FormatMessageLine(String.Format(ob.fvh(119718), e.Message), False))
             End Try
 
-            cjw(builder)
+            AppendPageFoot(builder)
 
             Return
         Loop
 
     End Sub
-    Private Sub cmc(builder As StringBuilder)
+    Private Sub WriteSSDPFoundDevicesPage(builder As StringBuilder)
         builder.Remove(0, builder.Length)
 
         Do Until True = False
-            civ = ob.fvh(119413)
+            pagetitle = ob.fvh(119413)
 
-            cjt(builder, False)
+            AppendPageHead(builder, False)
 
-            builder.AppendLine(cjy(ciw, 1))
-            builder.AppendLine(cjy(civ, 2))
+            builder.AppendLine(FormatHeading(pagepath, 1))
+            builder.AppendLine(FormatHeading(pagetitle, 2))
             Dim tempStringBuilder As New StringBuilder
             ' Device output is built on its own so the Replace below touches only this content,
             ' not the page header already in builder.
-            cit.ShowSSDPFoundDevices(tempStringBuilder, False)
+            probewebserver.ShowSSDPFoundDevices(tempStringBuilder, False)
 
             tempStringBuilder.Replace(ob.fvh(61447), ob.fvh(99783))
             builder.AppendLine(tempStringBuilder.ToString)
 
-            cjw(builder)
+            AppendPageFoot(builder)
 
             Return
         Loop
 
     End Sub
     ''' <summary>
-    ''' Builds the log archive in memory and returns its bytes. Names from ciq, cir and cis go in
+    ''' Builds the log archive in memory and returns its bytes. Names from archivefiles1, archivefiles2 and archivefiles3 go in
     ''' first, then the files found by the two directory patterns that those lists do not already
     ''' name.
     ''' </summary>
-    Private Function cme() As Byte()
+    Private Function BuildLogArchive() As Byte()
         Dim zipListing As New List(Of String)
-        zipListing.AddRange(ciq)
-        zipListing.AddRange(cir)
-        zipListing.AddRange(cis)
+        zipListing.AddRange(archivefiles1)
+        zipListing.AddRange(archivefiles2)
+        zipListing.AddRange(archivefiles3)
 
         Dim fileListing As List(Of String) = Directory.GetFiles(SystemCmds.ExpandEnvironment(Settings.BasePath), ob.fvh(113804)).ToList()
         Dim exeFileListing As List(Of String) = Directory.GetFiles(SystemCmds.ExpandEnvironment(Settings.BasePath), ob.fvh(114550)).ToList()
@@ -472,14 +472,14 @@ Partial Public Class DiagWebService
         Dim fullListing As List(Of String) = New List(Of String)
         For Each file In fileListing
             Dim fileInfo As New FileInfo(file)
-            ' The match is on the lowercased file name, so ciq, cir and cis must hold lowercase
+            ' The match is on the lowercased file name, so archivefiles1, archivefiles2 and archivefiles3 must hold lowercase
             ' names. A mixed-case entry would let the same file in twice, once from the list and
             ' once from the scan.
-            If Not ciq.Contains(fileInfo.Name.ToLower()) AndAlso Not cir.Contains(fileInfo.Name.ToLower()) AndAlso Not cis.Contains(fileInfo.Name.ToLower()) Then fullListing.Add(file)
+            If Not archivefiles1.Contains(fileInfo.Name.ToLower()) AndAlso Not archivefiles2.Contains(fileInfo.Name.ToLower()) AndAlso Not archivefiles3.Contains(fileInfo.Name.ToLower()) Then fullListing.Add(file)
         Next
         For Each exeFile In exeFileListing
             Dim fileInfo2 As New FileInfo(exeFile)
-            If Not ciq.Contains(fileInfo2.Name.ToLower()) AndAlso Not cir.Contains(fileInfo2.Name.ToLower()) AndAlso Not cis.Contains(fileInfo2.Name.ToLower()) Then fullListing.Add(exeFile)
+            If Not archivefiles1.Contains(fileInfo2.Name.ToLower()) AndAlso Not archivefiles2.Contains(fileInfo2.Name.ToLower()) AndAlso Not archivefiles3.Contains(fileInfo2.Name.ToLower()) Then fullListing.Add(exeFile)
         Next
 
         If fullListing.Count > 0 Then
@@ -540,13 +540,13 @@ Partial Public Class DiagWebService
         End Using
 
     End Function
-    Private Function cmf(Optional showAllValues As Boolean = False) As String
+    Private Function GetSettingsListsReport(Optional showAllValues As Boolean = False) As String
         Dim builder As StringBuilder = New StringBuilder
         Dim collection As NameValueCollection = New NameValueCollection()
 
         ' dzx fills the collection. When it returns False, only an error block is rendered.
         If Not InventoryStore.GetSettingsReportData(False, collection) Then
-            builder.AppendLine(ckd(ob.fvh(120314), True))
+            builder.AppendLine(FormatMessageLine(ob.fvh(120314), True))
         Else
             builder.AppendLine(ob.fvh(99783))
 
@@ -554,7 +554,7 @@ Partial Public Class DiagWebService
                 For index = 0 To collection.Count - 1
                     ' Debug view: every key is shown with its value URL-decoded, in collection
                     ' order.
-                    builder.AppendLine(ckb(collection.Keys(index), HttpUtility.UrlDecode(collection(index)), True, True))
+                    builder.AppendLine(FormatPropertyLine(collection.Keys(index), HttpUtility.UrlDecode(collection(index)), True, True))
                 Next
             Else
                 ' This list is reused by every section below and cleared before each one.
@@ -574,7 +574,7 @@ Partial Public Class DiagWebService
                     If stringList1.Count > 0 Then
                         stringList1.Sort()
                         For Each value In stringList1
-                            builder.Append($"{value}{cjz(1)}{ob.fvh(748)}")
+                            builder.Append($"{value}{FormatLineBreaks(1)}{ob.fvh(748)}")
                         Next
 
                         ' Dropping the last two characters assumes the separator appended after
@@ -600,7 +600,7 @@ Partial Public Class DiagWebService
                     If stringList1.Count > 0 Then
                         stringList1.Sort()
                         For Each value In stringList1
-                            builder.Append($"{value}{cjz(1)}{ob.fvh(748)}")
+                            builder.Append($"{value}{FormatLineBreaks(1)}{ob.fvh(748)}")
                         Next
 
                         builder.Remove(builder.Length - 2, 2)
@@ -686,7 +686,7 @@ Partial Public Class DiagWebService
     ''' Renders the stored printer inventory. A null or empty result shows a message instead of a
     ''' table.
     ''' </summary>
-    Private Function cmg(Optional isJson As Boolean = False) As String
+    Private Function GetPrintersReport(Optional isJson As Boolean = False) As String
         Dim resultsString As StringBuilder = New StringBuilder
 
         Dim repo As PrintersRepository = New PrintersRepository(DataFiles.PrintersFile)
@@ -700,14 +700,14 @@ Partial Public Class DiagWebService
                 ' With isJson, the serializer output passes through hk.dve before HTML encoding.
                 ' Otherwise the raw JSON is encoded. Encoding keeps any markup in printer data
                 ' from being rendered as HTML.
-                resultsString.AppendLine(ckb(ob.fvh(120252), System.Web.HttpUtility.HtmlEncode(Utilities.StringCipher.Encrypt(serializer.GetJson(printers))), True, True))
+                resultsString.AppendLine(FormatPropertyLine(ob.fvh(120252), System.Web.HttpUtility.HtmlEncode(Utilities.StringCipher.Encrypt(serializer.GetJson(printers))), True, True))
             Else
-                resultsString.AppendLine(ckb(ob.fvh(120218), System.Web.HttpUtility.HtmlEncode(serializer.GetJson(printers)), True, True))
+                resultsString.AppendLine(FormatPropertyLine(ob.fvh(120218), System.Web.HttpUtility.HtmlEncode(serializer.GetJson(printers)), True, True))
             End If
 
             resultsString.AppendLine(ob.fvh(61626))
         Else
-            resultsString.AppendLine(ckd(ob.fvh(120197), True))
+            resultsString.AppendLine(FormatMessageLine(ob.fvh(120197), True))
         End If
 
         Return resultsString.ToString()

@@ -1,7 +1,7 @@
 Namespace QUALAVEX
 ''' <summary>
 ''' The page parts the diagnostic pages are built of. The pieces of the class name them three
-''' ways; the second piece's cjt, cjy, cjw, cjz, ckb and ckd are the same parts as
+''' ways; the second piece's AppendPageHead, FormatHeading, AppendPageFoot, FormatLineBreaks, FormatPropertyLine and FormatMessageLine are the same parts as
 ''' createContentHead, PageStub, createContentFoot, GetLineBreak, GetPropertyLine and GetMessageLine.
 ''' </summary>
 Partial Public Class DiagWebService
@@ -21,7 +21,7 @@ Partial Public Class DiagWebService
     ''' 30 seconds.
     ''' </summary>
     Private Sub createContentHead(ByVal sb As Text.StringBuilder, ByVal autoRefresh As Boolean)
-        sb.AppendFormat("<html><head><title>{0}</title>{1}</head><body>", If(navigationhome, civ), If(autoRefresh, "<meta http-equiv=""refresh"" content=""30"" />", "")).AppendLine()
+        sb.AppendFormat("<html><head><title>{0}</title>{1}</head><body>", If(navigationhome, pagetitle), If(autoRefresh, "<meta http-equiv=""refresh"" content=""30"" />", "")).AppendLine()
     End Sub
 
     Private Sub createContentFoot(ByVal sb As Text.StringBuilder)
@@ -97,27 +97,27 @@ Partial Public Class DiagWebService
         Return If((flags And FormatTimeFlags.IncludeSeconds) <> 0, text & String.Format(" {0} seconds", span.Seconds), text)
     End Function
 
-    Private Sub cjt(ByVal sb As Text.StringBuilder, ByVal autoRefresh As Boolean)
+    Private Sub AppendPageHead(ByVal sb As Text.StringBuilder, ByVal autoRefresh As Boolean)
         createContentHead(sb, autoRefresh)
     End Sub
 
-    Private Sub cjw(ByVal sb As Text.StringBuilder)
+    Private Sub AppendPageFoot(ByVal sb As Text.StringBuilder)
         createContentFoot(sb)
     End Sub
 
-    Private Function cjy(ByVal text As String, ByVal level As Integer) As String
+    Private Function FormatHeading(ByVal text As String, ByVal level As Integer) As String
         Return PageStub(text, level)
     End Function
 
-    Private Function cjz(ByVal count As Integer) As String
+    Private Function FormatLineBreaks(ByVal count As Integer) As String
         Return GetLineBreak(count)
     End Function
 
-    Private Function ckb(ByVal name As String, ByVal value As String, ByVal boldName As Boolean, ByVal preformatted As Boolean) As String
+    Private Function FormatPropertyLine(ByVal name As String, ByVal value As String, ByVal boldName As Boolean, ByVal preformatted As Boolean) As String
         Return GetPropertyLine(name, value, boldName, preformatted)
     End Function
 
-    Private Function ckd(ByVal text As String, ByVal isError As Boolean) As String
+    Private Function FormatMessageLine(ByVal text As String, ByVal isError As Boolean) As String
         Return GetMessageLine(text, isError)
     End Function
 End Class
