@@ -1,7 +1,7 @@
 Namespace QUALAVEX
 ''' <summary>
 ''' The page parts the diagnostic pages are built of. The pieces of the class name them three
-''' ways; the second piece's AppendPageHead, FormatHeading, AppendPageFoot, FormatLineBreaks, FormatPropertyLine and FormatMessageLine are the same parts as
+''' ways; DiagWebService.ProbePages.vb's AppendPageHead, FormatHeading, AppendPageFoot, FormatLineBreaks, FormatPropertyLine and FormatMessageLine are the same parts as
 ''' createContentHead, PageStub, createContentFoot, GetLineBreak, GetPropertyLine and GetMessageLine.
 ''' </summary>
 Partial Public Class DiagWebService
