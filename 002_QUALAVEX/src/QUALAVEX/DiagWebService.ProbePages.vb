@@ -544,7 +544,7 @@ Partial Public Class DiagWebService
         Dim builder As StringBuilder = New StringBuilder
         Dim collection As NameValueCollection = New NameValueCollection()
 
-        ' dzx fills the collection. When it returns False, only an error block is rendered.
+        ' GetSettingsReportData fills the collection. When it returns False, only an error block is rendered.
         If Not InventoryStore.GetSettingsReportData(False, collection) Then
             builder.AppendLine(FormatMessageLine(ob.fvh(120314), True))
         Else
@@ -697,7 +697,7 @@ Partial Public Class DiagWebService
 
             Dim serializer As New JsonSerializer
             If isJson Then
-                ' With isJson, the serializer output passes through hk.dve before HTML encoding.
+                ' With isJson, the serializer output passes through StringCipher.Encrypt before HTML encoding.
                 ' Otherwise the raw JSON is encoded. Encoding keeps any markup in printer data
                 ' from being rendered as HTML.
                 resultsString.AppendLine(FormatPropertyLine(ob.fvh(120252), System.Web.HttpUtility.HtmlEncode(Utilities.StringCipher.Encrypt(serializer.GetJson(printers))), True, True))
