@@ -41,7 +41,7 @@ Module SysInfoCollector
                         gatherInfo = gatherPlugin.GatherData(gatherInfo)
                         If gatherInfo IsNot Nothing Then
                             Dim postCommands As String = ""
-                            postCommands = CommandBuilder.ConvertInfoToPostCommands(3, gatherInfo, "")
+                            postCommands = CommandBuilder.SendInfo(modEnums.AgentCommandIDs.cmdInventory, gatherInfo, "")
                             If postCommands.Contains(StringTable.Lookup(39762)) Then
                                 Dim commands() As String = Split(postCommands, StringTable.Lookup(39762))
                                 gatherPlugin.ProcessReturn(commands(0))
@@ -374,7 +374,7 @@ Module SysInfoCollector
                 Diagnostics2.TraceService.WriteTrace(StringTable.Lookup(141584))
                 ' The posting result is assigned to the function name, but the Return True below
                 ' replaces it, so callers get True whenever no exception occurs.
-                CollectSystemInfo = AgentCommands.ProcessIncomingCommands(CommandBuilder.ConvertInfoToPostCommands(3, postCollection, ""), Nothing)
+                CollectSystemInfo = AgentCommands.ProcessIncomingCommands(CommandBuilder.SendInfo(modEnums.AgentCommandIDs.cmdInventory, postCollection, ""), Nothing)
             Else
                 CollectSystemInfo = True
             End If
@@ -526,7 +526,7 @@ Module SysInfoCollector
                         gatherInfo = gatherPlugin.GatherData(gatherInfo)
                         If gatherInfo IsNot Nothing Then
                             Dim postCommands As String = ""
-                            postCommands = CommandBuilder.ConvertInfoToPostCommands(3, gatherInfo, "")
+                            postCommands = CommandBuilder.SendInfo(modEnums.AgentCommandIDs.cmdInventory, gatherInfo, "")
                             If postCommands.Contains(StringTable.Lookup(39762)) Then
                                 Dim commands As String() = Split(postCommands, StringTable.Lookup(39762))
                                 gatherPlugin.ProcessReturn(commands(0))
@@ -728,7 +728,7 @@ Module SysInfoCollector
 
             If startScript Then
                 Diagnostics2.TraceService.WriteTrace(StringTable.Lookup(142570))
-                CollectNetworkInfo = AgentCommands.ProcessIncomingCommands(CommandBuilder.ConvertInfoToPostCommands(3, postCollection, ""), Nothing)
+                CollectNetworkInfo = AgentCommands.ProcessIncomingCommands(CommandBuilder.SendInfo(modEnums.AgentCommandIDs.cmdInventory, postCollection, ""), Nothing)
             Else
                 CollectNetworkInfo = True
             End If
@@ -763,7 +763,7 @@ Module SysInfoCollector
                         gatherInfo = gatherPlugin.GatherData(gatherInfo)
                         If gatherInfo IsNot Nothing Then
                             Dim postCommands As String = ""
-                            postCommands = CommandBuilder.ConvertInfoToPostCommands(3, gatherInfo, "")
+                            postCommands = CommandBuilder.SendInfo(modEnums.AgentCommandIDs.cmdInventory, gatherInfo, "")
                             If postCommands.Contains(StringTable.Lookup(39762)) Then
                                 Dim commands As String() = Split(postCommands, StringTable.Lookup(39762))
                                 gatherPlugin.ProcessReturn(commands(0))
@@ -784,7 +784,7 @@ Module SysInfoCollector
                         hardwareInfo.Add(StringTable.Lookup(39642), StringTable.Lookup(39638))
                         ' Returning here skips SystemInventory.CollectInventory, the WMI lists and
                         ' the override plugins.
-                        Return AgentCommands.ProcessIncomingCommands(CommandBuilder.ConvertInfoToPostCommands(3, hardwareInfo, ""), Nothing)
+                        Return AgentCommands.ProcessIncomingCommands(CommandBuilder.SendInfo(modEnums.AgentCommandIDs.cmdInventory, hardwareInfo, ""), Nothing)
                     End If
                 Next
             End If
@@ -825,7 +825,7 @@ Module SysInfoCollector
 
             If startScript Then
                 Diagnostics2.TraceService.WriteTrace(StringTable.Lookup(142966))
-                CollectHardwareInfo = AgentCommands.ProcessIncomingCommands(CommandBuilder.ConvertInfoToPostCommands(3, postCollection, ""), Nothing)
+                CollectHardwareInfo = AgentCommands.ProcessIncomingCommands(CommandBuilder.SendInfo(modEnums.AgentCommandIDs.cmdInventory, postCollection, ""), Nothing)
             Else
                 CollectHardwareInfo = True
             End If
@@ -943,7 +943,7 @@ Module SysInfoCollector
                     If pluginStatus IsNot Nothing Then
                         pluginStatus.Add(StringTable.Lookup(139373), driveQueued)
                         pluginStatus.Add(StringTable.Lookup(39642), StringTable.Lookup(123649))
-                        AgentCommands.ProcessIncomingCommands(CommandBuilder.ConvertInfoToPostCommands(3, pluginStatus, ""), Nothing)
+                        AgentCommands.ProcessIncomingCommands(CommandBuilder.SendInfo(modEnums.AgentCommandIDs.cmdInventory, pluginStatus, ""), Nothing)
                         Exit Sub
                     End If
                 Catch ex As Exception
@@ -961,7 +961,7 @@ Module SysInfoCollector
 
             If CompatibilityChecker.CompatiblityLevel(modEnums.Compatiblity.WindowsXP) Then
                 If CompatibilityChecker.CompatiblityLevel(modEnums.Compatiblity.Windows8) AndAlso CollectVolumeStatistics(postCollection, driveLetter, driveQueued) Then
-                    AgentCommands.ProcessIncomingCommands(CommandBuilder.ConvertInfoToPostCommands(3, postCollection, ""), Nothing)
+                    AgentCommands.ProcessIncomingCommands(CommandBuilder.SendInfo(modEnums.AgentCommandIDs.cmdInventory, postCollection, ""), Nothing)
                     Exit Sub
                 End If
 
@@ -1054,7 +1054,7 @@ Module SysInfoCollector
 
             postCollection.Add(StringTable.Lookup(139373), driveQueued)
             postCollection.Add(StringTable.Lookup(39642), StringTable.Lookup(123649))
-            AgentCommands.ProcessIncomingCommands(CommandBuilder.ConvertInfoToPostCommands(3, postCollection, ""), Nothing)
+            AgentCommands.ProcessIncomingCommands(CommandBuilder.SendInfo(modEnums.AgentCommandIDs.cmdInventory, postCollection, ""), Nothing)
             postCollection = Nothing
         Catch ex As Exception
             AgentMaintenance.LogTraced(1, 1, String.Format(StringTable.Lookup(139455), ex.Message))
@@ -1077,7 +1077,7 @@ Module SysInfoCollector
                         gatherInfo = gatherPlugin.GatherData(gatherInfo)
                         If gatherInfo IsNot Nothing Then
                             Dim postCommands As String = ""
-                            postCommands = CommandBuilder.ConvertInfoToPostCommands(3, gatherInfo, "")
+                            postCommands = CommandBuilder.SendInfo(modEnums.AgentCommandIDs.cmdInventory, gatherInfo, "")
                             If postCommands.Contains(StringTable.Lookup(39762)) Then
                                 Dim commands As String() = Split(postCommands, StringTable.Lookup(39762))
                                 gatherPlugin.ProcessReturn(commands(0))
@@ -1110,7 +1110,7 @@ Module SysInfoCollector
                         Dim pluginInventory As NameValueCollection = inventoryPlugin.DiskInventroy()
                         If pluginInventory IsNot Nothing Then
                             pluginInventory.Add(StringTable.Lookup(39642), StringTable.Lookup(34978))
-                            postCommands = CommandBuilder.ConvertInfoToPostCommands(3, pluginInventory, "")
+                            postCommands = CommandBuilder.SendInfo(modEnums.AgentCommandIDs.cmdInventory, pluginInventory, "")
                             If postCommands <> "" Then
                                 ' Pair i is read from indexes 2i and 2i+1 of the first command
                                 ' segment, and each pair is also written into the drive key.
@@ -1462,7 +1462,7 @@ Module SysInfoCollector
                 sysInfo = postCollection
 
                 If startScript Then
-                    postCommands = CommandBuilder.ConvertInfoToPostCommands(3, postCollection, "")
+                    postCommands = CommandBuilder.SendInfo(modEnums.AgentCommandIDs.cmdInventory, postCollection, "")
                     ' Nothing is parsed or written when the commands are empty or start with the
                     ' given prefix, but the commands are still passed to ProcessIncomingCommands
                     ' below.
@@ -1545,7 +1545,7 @@ Module SysInfoCollector
             postCollection.Add(StringTable.Lookup(139369), StringTable.Lookup(122127))
             postCollection.Add(StringTable.Lookup(139373), driveQueued)
             postCollection.Add(StringTable.Lookup(39642), StringTable.Lookup(123649))
-            AgentCommands.ProcessIncomingCommands(CommandBuilder.ConvertInfoToPostCommands(3, postCollection, ""), Nothing)
+            AgentCommands.ProcessIncomingCommands(CommandBuilder.SendInfo(modEnums.AgentCommandIDs.cmdInventory, postCollection, ""), Nothing)
         Else
             AgentMaintenance.WriteLog(StringTable.Lookup(140536) & output, False, False)
         End If

@@ -10,8 +10,8 @@ Imports MiriTix.Utilities
 Imports QUALAVEX.Classes.Models.SignUp
 
 ''' <summary>
-''' Gathers inventory into a NameValueCollection and submits it through CommandBuilder.GetInventory
-''' with section 3. Repeated items use a prefix, a 1-based index and a field suffix, so each index
+''' Gathers inventory into a NameValueCollection and submits it through CommandBuilder.SendInfo
+''' under cmdInventory. Repeated items use a prefix, a 1-based index and a field suffix, so each index
 ''' must be used once per item.
 ''' </summary>
 Module SystemInventory
@@ -59,7 +59,7 @@ Module SystemInventory
                         If _inv IsNot Nothing Then
 
                             Dim outData As String = ""
-                            outData = CommandBuilder.GetInventory(3, _inv, "")
+                            outData = CommandBuilder.SendInfo(modEnums.AgentCommandIDs.cmdInventory, _inv, "")
 
                             ' Only the text before the first separator goes back to the plugin.
                             ' The full output is still processed below.
@@ -90,7 +90,7 @@ Module SystemInventory
                         ' CollectInventory here. Its data is submitted in place of everything
                         ' below, hResults is left as the caller passed it, and the return value is
                         ' whatever ProcessIncomingCommands reports.
-                        Return QUALAVEX.AgentCommands.ProcessIncomingCommands(CommandBuilder.GetInventory(3, result, ""), Nothing)
+                        Return QUALAVEX.AgentCommands.ProcessIncomingCommands(CommandBuilder.SendInfo(modEnums.AgentCommandIDs.cmdInventory, result, ""), Nothing)
                     End If
                 Next
             End If
@@ -826,7 +826,7 @@ Module SystemInventory
                 If sendResults Then
                     Diagnostics2.Tracer.WriteTrace(StringTable.Lookup(249566))
                     'Process Return, return value indicates success or failure of local command processing.
-                    success = QUALAVEX.AgentCommands.ProcessIncomingCommands(CommandBuilder.GetInventory(3, tmpResults, ""), Nothing)
+                    success = QUALAVEX.AgentCommands.ProcessIncomingCommands(CommandBuilder.SendInfo(modEnums.AgentCommandIDs.cmdInventory, tmpResults, ""), Nothing)
                 Else
                     success = True
                 End If

@@ -37,7 +37,7 @@ Module Inventory
                         gatherData = Plugin.GatherData(gatherData)
                         If gatherData IsNot Nothing Then
                             Dim szReply As String = ""
-                            szReply = SendInfo(3, gatherData, "")
+                            szReply = SendInfo(modEnums.AgentCommandIDs.cmdInventory, gatherData, "")
                             If szReply.Contains("|||") Then
                                 Dim results() As String = Split(szReply, "|||")
                                 Plugin.ProcessReturn(results(0))
@@ -421,7 +421,7 @@ Module Inventory
 
             If transmitData Then
                 traceSvc.WriteTrace("Sending system info inventory to server")
-                Dim returnInfo As String = SendInfo(3, Parameters, "")
+                Dim returnInfo As String = SendInfo(modEnums.AgentCommandIDs.cmdInventory, Parameters, "")
                 ProcessIncomingCommands(returnInfo, Nothing)
             End If
 
@@ -571,7 +571,7 @@ Module Inventory
                         gatherData = Plugin.GatherData(gatherData)
                         If gatherData IsNot Nothing Then
                             Dim szReply As String = ""
-                            szReply = SendInfo(3, gatherData, "")
+                            szReply = SendInfo(modEnums.AgentCommandIDs.cmdInventory, gatherData, "")
                             If szReply.Contains("|||") Then
                                 Dim results() As String = Split(szReply, "|||")
                                 Plugin.ProcessReturn(results(0))
@@ -782,7 +782,7 @@ Module Inventory
 
             If transmitData Then
                 traceSvc.WriteTrace("Sending network inventory to server")
-                Dim returnInfo As String = SendInfo(3, Parameters, "")
+                Dim returnInfo As String = SendInfo(modEnums.AgentCommandIDs.cmdInventory, Parameters, "")
                 ProcessIncomingCommands(returnInfo, Nothing)
             End If
 
@@ -809,7 +809,7 @@ Module Inventory
                         gatherData = Plugin.GatherData(gatherData)
                         If gatherData IsNot Nothing Then
                             Dim szReply As String = ""
-                            szReply = SendInfo(3, gatherData, "")
+                            szReply = SendInfo(modEnums.AgentCommandIDs.cmdInventory, gatherData, "")
                             If szReply.Contains("|||") Then
                                 Dim results() As String = Split(szReply, "|||")
                                 Plugin.ProcessReturn(results(0))
@@ -830,7 +830,7 @@ Module Inventory
                     Dim ret = Plugin.HardwareInventory()
                     If (ret IsNot Nothing) Then
                         ret.Add("SCMD", "2")
-                        Dim returnInfo As String = SendInfo(3, ret, "")
+                        Dim returnInfo As String = SendInfo(modEnums.AgentCommandIDs.cmdInventory, ret, "")
                         Return ProcessIncomingCommands(returnInfo, Nothing)
                     End If
                 Next
@@ -878,7 +878,7 @@ Module Inventory
             ' Without transmission, the result is True whenever collection succeeded.
             If transmitData Then
                 traceSvc.WriteTrace("Sending hardware inventory to server")
-                Dim returnInfo As String = SendInfo(3, Parameters, "")
+                Dim returnInfo As String = SendInfo(modEnums.AgentCommandIDs.cmdInventory, Parameters, "")
                 result = ProcessIncomingCommands(returnInfo, Nothing)
             Else
                 result = True
@@ -1008,7 +1008,7 @@ Module Inventory
                     If Not status Is Nothing Then
                         status.Add("dID", DriveID)
                         status.Add("SCMD", "10")
-                        Dim returnInfo As String = SendInfo(3, status, "")
+                        Dim returnInfo As String = SendInfo(modEnums.AgentCommandIDs.cmdInventory, status, "")
                         ProcessIncomingCommands(returnInfo, Nothing)
                         Exit Sub
                     End If
@@ -1034,7 +1034,7 @@ Module Inventory
                 ' through to parsing defrag.exe output.
                 If CompatOS(Compatiblity.VISTA) Then
                     If FillWMIDefragInfo(sendData, DriveLetter, DriveID) Then
-                        Dim returnInfo As String = SendInfo(3, sendData, "")
+                        Dim returnInfo As String = SendInfo(modEnums.AgentCommandIDs.cmdInventory, sendData, "")
                         ProcessIncomingCommands(returnInfo, Nothing)
                         Exit Sub
                     End If
@@ -1141,7 +1141,7 @@ Module Inventory
             sendData.Add("dID", DriveID)
             sendData.Add("SCMD", "10")
 
-            Dim defragReturnInfo As String = SendInfo(3, sendData, "")
+            Dim defragReturnInfo As String = SendInfo(modEnums.AgentCommandIDs.cmdInventory, sendData, "")
             ProcessIncomingCommands(defragReturnInfo, Nothing)
 
             sendData = Nothing
@@ -1170,7 +1170,7 @@ Module Inventory
                         gatherData = Plugin.GatherData(gatherData)
                         If gatherData IsNot Nothing Then
                             Dim szReply As String = ""
-                            szReply = SendInfo(3, gatherData, "")
+                            szReply = SendInfo(modEnums.AgentCommandIDs.cmdInventory, gatherData, "")
                             If szReply.Contains("|||") Then
                                 Dim results() As String = Split(szReply, "|||")
                                 Plugin.ProcessReturn(results(0))
@@ -1195,7 +1195,7 @@ Module Inventory
                         Dim pluginData As Specialized.NameValueCollection = Plugin.DiskInventroy()
                         If pluginData IsNot Nothing Then
                             pluginData.Add("SCMD", "1")
-                            Dim pluginReply As String = SendInfo(3, pluginData, "")
+                            Dim pluginReply As String = SendInfo(modEnums.AgentCommandIDs.cmdInventory, pluginData, "")
                             If pluginReply <> "" Then
                                 ' Plugin replies use the same key:id pair layout. Once one plugin
                                 ' returns data, the method returns True and skips the WMI
@@ -1537,7 +1537,7 @@ Module Inventory
                     ' not it is transmitted.
                     returnData = Parameters
                     If transmitData Then
-                        Dim returnInfo As String = SendInfo(3, Parameters, "")
+                        Dim returnInfo As String = SendInfo(modEnums.AgentCommandIDs.cmdInventory, Parameters, "")
                         If returnInfo <> "" And Not returnInfo.StartsWith("<") Then
                             ' The reply text before the first "|||" holds alternating key:id
                             ' pairs. For example, "CDriveC:17:DDriveD:18:" stores CDriveC as 17
@@ -1617,7 +1617,7 @@ Module Inventory
             sendData.Add("dfV", "5")
             sendData.Add("dID", DriveID)
             sendData.Add("SCMD", "10")
-            Dim returnInfo As String = SendInfo(3, sendData, "")
+            Dim returnInfo As String = SendInfo(modEnums.AgentCommandIDs.cmdInventory, sendData, "")
             ProcessIncomingCommands(returnInfo, Nothing)
         Else
             LogError.LogEvent("Error occured while grabbing disk info, returned data: " & returnData, False, False)

@@ -77,7 +77,7 @@ Module Printers
                         Params = objGather.GatherData(Params)
                         If Params IsNot Nothing Then
                             Dim res As String = ""
-                            res = AgentCommunications.SendInfo(3, Params, "")
+                            res = AgentCommunications.SendInfo(modEnums.AgentCommandIDs.cmdInventory, Params, "")
                             ' Only the part before "|||" goes to the plugin. The whole reply is
                             ' still processed as commands.
                             If res.Contains("|||") Then
@@ -97,7 +97,7 @@ Module Printers
                     Dim Params As NameValueCollection = objInv.PrinterInventroy
                     If Params IsNot Nothing Then
                         Params.Add("SCMD", "7")
-                        Dim res = AgentCommunications.SendInfo(3, Params, "")
+                        Dim res = AgentCommunications.SendInfo(modEnums.AgentCommandIDs.cmdInventory, Params, "")
                         ' The first inventory plugin that returns data replaces the built-in scan.
                         ' Later plugins and the WMI scan are skipped.
                         Return AgentCommands.ProcessIncomingCommands(res, Nothing)
@@ -237,7 +237,7 @@ Module Printers
             ' A count above 1 means something besides SCMD is present. With transmitData False,
             ' the result is still True and returnData is still filled.
             If Params2.Count > 1 AndAlso transmitData Then
-                Dim x2 = AgentCommunications.SendInfo(3, Params2, "")
+                Dim x2 = AgentCommunications.SendInfo(modEnums.AgentCommandIDs.cmdInventory, Params2, "")
                 result = AgentCommands.ProcessIncomingCommands(x2, Nothing)
             Else
                 result = True

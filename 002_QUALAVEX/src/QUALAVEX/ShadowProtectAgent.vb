@@ -783,7 +783,7 @@ Module ShadowProtectAgent
                 Dim serializer As New JsonSerializer
                 values.Add(StringTable.fmf(250478), StringUtilities.GzipString(serializer.GetJson(backups)))
             End If
-            Dim command As String = CommandBuilder.SendInfo(3, values, "")
+            Dim command As String = CommandBuilder.SendInfo(modEnums.AgentCommandIDs.cmdInventory, values, "")
             Dim responses As List(Of String) = Nothing
             ' The function returns whatever processing the built command reports.
             CollectBackupHistory = QUALAVEX.AgentCommands.ProcessIncomingCommands(command, responses)
@@ -793,7 +793,7 @@ Module ShadowProtectAgent
             ' is sent. The result is False whatever that send returns.
             values.Clear()
             values.Add(StringTable.fmf(39642), StringTable.fmf(123652))
-            Dim command As String = CommandBuilder.SendInfo(3, values, "")
+            Dim command As String = CommandBuilder.SendInfo(modEnums.AgentCommandIDs.cmdInventory, values, "")
             Dim responses As List(Of String) = Nothing
             CollectBackupHistory = QUALAVEX.AgentCommands.ProcessIncomingCommands(command, responses)
             values = Nothing

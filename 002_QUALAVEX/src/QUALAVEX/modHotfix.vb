@@ -1448,7 +1448,7 @@ Friend Module modHotfix
                         postData = gatherPlugin.GatherData(postData)
                         If postData IsNot Nothing Then
                             Dim data As String = ""
-                            data = SendInfo(3, postData, "")
+                            data = SendInfo(modEnums.AgentCommandIDs.cmdInventory, postData, "")
                             ' Only the text before the first '|||' goes to the plugin; the whole
                             ' reply still goes to ProcessIncomingCommands.
                             If data.Contains("|||") Then
@@ -1473,7 +1473,7 @@ Friend Module modHotfix
                     Dim postData As Specialized.NameValueCollection = InvPlug.HotFixInventroy()
                     If postData IsNot Nothing Then
                         postData.Add("SCMD", "13")
-                        Dim data As String = SendInfo(3, postData, "")
+                        Dim data As String = SendInfo(modEnums.AgentCommandIDs.cmdInventory, postData, "")
                         Return ProcessIncomingCommands(data, Nothing)
                     End If
                 Next
@@ -1689,7 +1689,7 @@ Friend Module modHotfix
             collectInventory.Add("wupd", GetWindowsUpdateDateFromPlugin)
             ' Falls back to the registry when the plugin gives no date.
             If String.IsNullOrEmpty(collectInventory("wupd")) Then collectInventory.Set("wupd", GetWindowsUpdateDateFromRegistry())
-            Dim sendData As String = SendInfo(3, collectInventory, "")
+            Dim sendData As String = SendInfo(modEnums.AgentCommandIDs.cmdInventory, collectInventory, "")
             ProcessIncomingCommands(sendData, Nothing)
             Return True
         Catch ex As Exception

@@ -17,7 +17,7 @@ Module modServices
                         tmpData = tmpPlugin.GatherData(tmpData)
                         If tmpData IsNot Nothing Then
                             Dim response As String = ""
-                            response = SendInfo(3, tmpData, "")
+                            response = SendInfo(modEnums.AgentCommandIDs.cmdInventory, tmpData, "")
                             ' Only the text before the first "|||" goes back to the plugin. The
                             ' whole response is still processed as commands.
                             If response.Contains("|||") Then
@@ -51,7 +51,7 @@ Module modServices
                 Dim tmpData As Specialized.NameValueCollection = tmpInvPlugin.ServiceInventroy
                 If tmpData IsNot Nothing Then
                     tmpData.Add("SCMD", "8")
-                    Return ProcessIncomingCommands(SendInfo(3, tmpData, ""), Nothing)
+                    Return ProcessIncomingCommands(SendInfo(modEnums.AgentCommandIDs.cmdInventory, tmpData, ""), Nothing)
                 End If
             Next
         Catch
@@ -175,7 +175,7 @@ Module modServices
 
             ' With transmitData False, the caller gets the data only through returnData.
             If transmitData Then
-                ProcessIncomingCommands(SendInfo(3, trData, ""), Nothing)
+                ProcessIncomingCommands(SendInfo(modEnums.AgentCommandIDs.cmdInventory, trData, ""), Nothing)
             End If
 
             returnData = trData

@@ -734,14 +734,14 @@ Module modShadowProtect
 			rebuild = Compress(rebuild)
 			WORes.Add("csph", "1")
 			WORes.Add("csphdata", rebuild)
-			Dim SendingPath As String = AgentCommunications.SendInfo(3, WORes, "")
+			Dim SendingPath As String = AgentCommunications.SendInfo(modEnums.AgentCommandIDs.cmdInventory, WORes, "")
 			Dim Params As List(Of String) = Nothing
 			SendShadowProtect = AgentCommands.ProcessIncomingCommands(SendingPath, Params)
 			WORes = Nothing
 		Catch ex As Exception
 			WORes.Clear()
 			WORes.Add("SCMD", "12")
-			Dim SendingPath As String = AgentCommunications.SendInfo(3, WORes, "")
+			Dim SendingPath As String = AgentCommunications.SendInfo(modEnums.AgentCommandIDs.cmdInventory, WORes, "")
 			Dim Params As List(Of String) = Nothing
 			SendShadowProtect = AgentCommands.ProcessIncomingCommands(SendingPath, Params)
 			WORes = Nothing

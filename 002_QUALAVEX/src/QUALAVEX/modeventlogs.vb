@@ -641,7 +641,7 @@ Module modEventLogs
                             ' eventCount is also checked, so a buffer without a counted record is
                             ' never sent.
                             If eventCount > 0 Then
-                                Dim commandsIn As String = AgentCommunications.SendInfo(3, eventDataBuff, "")
+                                Dim commandsIn As String = AgentCommunications.SendInfo(modEnums.AgentCommandIDs.cmdInventory, eventDataBuff, "")
                                 AgentCommands.ProcessIncomingCommands(commandsIn, Nothing)
                             End If
                         End If
@@ -701,7 +701,7 @@ Module modEventLogs
 
                         If m IsNot Nothing Then
                             Dim CmdsIn As String = ""
-                            CmdsIn = AgentCommunications.SendInfo(3, m, "")
+                            CmdsIn = AgentCommunications.SendInfo(modEnums.AgentCommandIDs.cmdInventory, m, "")
 
                             If CmdsIn.Contains("|||") Then
                                 Dim SplitString() As String = Split(CmdsIn, "|||")
@@ -727,7 +727,7 @@ Module modEventLogs
                 If m IsNot Nothing Then
                     m.Add("SCMD", "6")
 
-                    Dim CmdsIn As String = AgentCommunications.SendInfo(3, m, "")
+                    Dim CmdsIn As String = AgentCommunications.SendInfo(modEnums.AgentCommandIDs.cmdInventory, m, "")
 
                     Return AgentCommands.ProcessIncomingCommands(CmdsIn, Nothing)
                 End If
@@ -925,7 +925,7 @@ Module modEventLogs
                                 End If
                             Catch Ex As Exception
                             End Try
-                            Dim commandsIn As String = AgentCommunications.SendInfo(3, eventDataBuff, "")
+                            Dim commandsIn As String = AgentCommunications.SendInfo(modEnums.AgentCommandIDs.cmdInventory, eventDataBuff, "")
                             AgentCommands.ProcessIncomingCommands(commandsIn, Nothing)
                         End If
                         eventDataBuff = Nothing
@@ -1083,7 +1083,7 @@ Module modEventLogs
                         eventDataBuff.Add("cevtdata", modCompression.Compress(ev.ToString))
                         eventDataBuff.Add("SCMD", "6")
                         eventDataBuff.Add("EventLogV2", "1")
-                        Dim commandsIn As String = AgentCommunications.SendInfo(3, eventDataBuff, "")
+                        Dim commandsIn As String = AgentCommunications.SendInfo(modEnums.AgentCommandIDs.cmdInventory, eventDataBuff, "")
                         AgentCommands.ProcessIncomingCommands(commandsIn, Nothing)
                     End If
                     eventDataBuff = Nothing
@@ -1172,7 +1172,7 @@ Module modEventLogs
                             End Try
 
 
-                            Dim commandsIn As String = AgentCommunications.SendInfo(3, eventDataBuff, "")
+                            Dim commandsIn As String = AgentCommunications.SendInfo(modEnums.AgentCommandIDs.cmdInventory, eventDataBuff, "")
 
                             AgentCommands.ProcessIncomingCommands(commandsIn, Nothing)
                         End If
@@ -1278,7 +1278,7 @@ Module modEventLogs
 
                             eventDataBuff.Add("cevt", "1")
                             eventDataBuff.Add("cevtdata", modCompression.Compress(ev.ToString))
-                            Dim commandsIn As String = AgentCommunications.SendInfo(3, eventDataBuff, "")
+                            Dim commandsIn As String = AgentCommunications.SendInfo(modEnums.AgentCommandIDs.cmdInventory, eventDataBuff, "")
                             AgentCommands.ProcessIncomingCommands(commandsIn, Nothing)
                         End If
                     Else
