@@ -29,7 +29,7 @@ Friend Module PatchingOrchestrator
         Dim Differences As NameValueCollection = Current2.GetDifferences(Current)
 
         If Differences IsNot Nothing AndAlso Differences.Count <> 0 Then
-            Dim Parsed As String = CommandBuilder.BuildCommand(37, Differences, "")
+            Dim Parsed As String = CommandBuilder.SendInfo(modEnums.AgentCommandIDs.cmdSendPatchInfo, Differences, "")
             Dim responses As List(Of String) = Nothing
             AgentCommands.ProcessIncomingCommands(Parsed, responses)
             ' The reply is read back from Parsed. The local store is updated only when the first
@@ -176,7 +176,7 @@ Friend Module PatchingOrchestrator
             parameters.Clear()
             parameters.Add(StringTable.GetString(68720), StringTable.GetString(34978))
 
-            Dim serverResponse As String = CommandBuilder.BuildCommand(37, parameters, "")
+            Dim serverResponse As String = CommandBuilder.SendInfo(modEnums.AgentCommandIDs.cmdSendPatchInfo, parameters, "")
             Dim responses As List(Of String) = Nothing
             AgentCommands.ProcessIncomingCommands(serverResponse, responses)
             If String.IsNullOrEmpty(serverResponse) Then
@@ -206,7 +206,7 @@ Friend Module PatchingOrchestrator
             End If
             parameters.Clear()
             parameters.Add(StringTable.GetString(68656), StringTable.GetString(34978))
-            serverResponse = CommandBuilder.BuildCommand(37, parameters, "")
+            serverResponse = CommandBuilder.SendInfo(modEnums.AgentCommandIDs.cmdSendPatchInfo, parameters, "")
             responses = Nothing
             AgentCommands.ProcessIncomingCommands(serverResponse, responses)
             If String.IsNullOrEmpty(serverResponse) Then
@@ -1074,7 +1074,7 @@ Friend Module PatchingOrchestrator
         While (Now - StartTime).TotalMinutes < 15
             Dim NameValueParameters As New NameValueCollection()
             NameValueParameters.Add(StringTable.GetString(67534), CStr(ServerCommand))
-            Dim serverResponse As String = CommandBuilder.BuildCommand(38, NameValueParameters, "")
+            Dim serverResponse As String = CommandBuilder.SendInfo(modEnums.AgentCommandIDs.cmdCheckPendingScript, NameValueParameters, "")
             Dim responses As List(Of String) = Nothing
             AgentCommands.ProcessIncomingCommands(serverResponse, responses)
             Dim commandResult() As String = serverResponse.Split(New Char() {"|"c})
@@ -1141,7 +1141,7 @@ Friend Module PatchingOrchestrator
         Dim NameValueParameters As New NameValueCollection()
         NameValueParameters.Add(StringTable.GetString(67513), CStr(ServerCommand))
         NameValueParameters.Add(StringTable.GetString(67517), Script)
-        Dim serverResponse As String = CommandBuilder.BuildCommand(38, NameValueParameters, "")
+        Dim serverResponse As String = CommandBuilder.SendInfo(modEnums.AgentCommandIDs.cmdCheckPendingScript, NameValueParameters, "")
         Dim responses As List(Of String) = Nothing
         AgentCommands.ProcessIncomingCommands(serverResponse, responses)
     End Sub
@@ -1303,7 +1303,7 @@ Friend Module PatchingOrchestrator
 
     Public Function SendPatchingCommand(parameters As NameValueCollection) As Boolean
         Try
-            Dim parsed As String = CommandBuilder.BuildCommand(37, parameters, "")
+            Dim parsed As String = CommandBuilder.SendInfo(modEnums.AgentCommandIDs.cmdSendPatchInfo, parameters, "")
             Dim responses As List(Of String) = Nothing
             AgentCommands.ProcessIncomingCommands(parsed, responses)
             ' The reply is read back from parsed. The failure value in its first field, or any
@@ -1323,7 +1323,7 @@ Friend Module PatchingOrchestrator
         parameters.Add(key, checkInTime.ToString(StringTable.GetString(19135)))
         ' The offset sent is the one in force at the moment of sending.
         parameters.Add(StringTable.GetString(80561), TimeZone.CurrentTimeZone.GetUtcOffset(DateTime.Now).ToString())
-        Dim query As String = CommandBuilder.BuildCommand(37, parameters, "")
+        Dim query As String = CommandBuilder.SendInfo(modEnums.AgentCommandIDs.cmdSendPatchInfo, parameters, "")
         Dim responses As List(Of String) = Nothing
         AgentCommands.ProcessIncomingCommands(query, responses)
     End Sub
@@ -1347,7 +1347,7 @@ Friend Module PatchingOrchestrator
         parameters.Add(StringTable.GetString(37706), CStr(statusCode))
         parameters.Add(StringTable.GetString(80729), StringUtilities.GzipString(resultText))
         parameters.Add(StringTable.GetString(80732), StringUtilities.GzipString(errorText))
-        Dim query As String = CommandBuilder.BuildCommand(39, parameters, "")
+        Dim query As String = CommandBuilder.SendInfo(modEnums.AgentCommandIDs.cmdFinishPatchJob, parameters, "")
         Dim responses As List(Of String) = Nothing
         AgentCommands.ProcessIncomingCommands(query, responses)
     End Sub
@@ -1356,7 +1356,7 @@ Friend Module PatchingOrchestrator
         Dim parameters As New NameValueCollection()
         parameters.Add(StringTable.GetString(80551), TimeZone.CurrentTimeZone.GetUtcOffset(Now).ToString())
         parameters.Add(StringTable.GetString(80723), StringUtilities.GzipString(job.Serialize()))
-        Dim query As String = CommandBuilder.BuildCommand(43, parameters, "")
+        Dim query As String = CommandBuilder.SendInfo(modEnums.AgentCommandIDs.cmdPatchJobInfo, parameters, "")
         Dim responses As List(Of String) = Nothing
         AgentCommands.ProcessIncomingCommands(query, responses)
         ' Success means the reply starts with the success prefix.
@@ -1369,7 +1369,7 @@ Friend Module PatchingOrchestrator
         parameters.Add(StringTable.GetString(80726), Now.ToString(CultureInfo.InvariantCulture))
         parameters.Add(StringTable.GetString(80714), CStr(rebootState))
         parameters.Add(StringTable.GetString(98523), CStr(rebootResult))
-        Dim query As String = CommandBuilder.BuildCommand(43, parameters, "")
+        Dim query As String = CommandBuilder.SendInfo(modEnums.AgentCommandIDs.cmdPatchJobInfo, parameters, "")
         Dim responses As List(Of String) = Nothing
         AgentCommands.ProcessIncomingCommands(query, responses)
     End Sub
@@ -1379,7 +1379,7 @@ Friend Module PatchingOrchestrator
         parameters.Add(StringTable.GetString(80718), PatchJobGUID.ToString())
         parameters.Add(StringTable.GetString(80706), CStr(CInt(JobScriptType)))
         parameters.Add(StringTable.GetString(80711), CStr(ServerCommand))
-        Dim query As String = CommandBuilder.BuildCommand(43, parameters, "")
+        Dim query As String = CommandBuilder.SendInfo(modEnums.AgentCommandIDs.cmdPatchJobInfo, parameters, "")
         Dim responses As List(Of String) = Nothing
         AgentCommands.ProcessIncomingCommands(query, responses)
     End Sub
@@ -1388,7 +1388,7 @@ Friend Module PatchingOrchestrator
         Dim parameters As New NameValueCollection()
         parameters.Add(StringTable.GetString(80551), TimeZone.CurrentTimeZone.GetUtcOffset(Now).ToString())
         parameters.Add(StringTable.GetString(80763), StringUtilities.GzipString(reboot.Serialize()))
-        Dim query As String = CommandBuilder.BuildCommand(43, parameters, "")
+        Dim query As String = CommandBuilder.SendInfo(modEnums.AgentCommandIDs.cmdPatchJobInfo, parameters, "")
         Dim responses As List(Of String) = Nothing
         AgentCommands.ProcessIncomingCommands(query, responses)
         Return query.StartsWith(StringTable.GetString(37896))
@@ -1413,7 +1413,7 @@ Friend Module PatchingOrchestrator
     Public Function SendPatchJobPatch(ByVal patch As PatchJobPatch) As Boolean
         Dim parameters As New NameValueCollection()
         parameters.Add(StringTable.GetString(80767), StringUtilities.GzipString(patch.Serialize()))
-        Dim query As String = CommandBuilder.BuildCommand(43, parameters, "")
+        Dim query As String = CommandBuilder.SendInfo(modEnums.AgentCommandIDs.cmdPatchJobInfo, parameters, "")
         Dim responses As List(Of String) = Nothing
         Dim sent As Boolean = AgentCommands.ProcessIncomingCommands(query, responses)
         ' Result codes 0 and 1 are always kept locally. Any other code is kept only when the send
@@ -1428,7 +1428,7 @@ Friend Module PatchingOrchestrator
         Dim parameters As New NameValueCollection()
         parameters.Add(StringTable.GetString(80718), PatchJobGUID.ToString())
         parameters.Add(StringTable.GetString(80755), StringUtilities.GzipString(details))
-        Dim query As String = CommandBuilder.BuildCommand(43, parameters, "")
+        Dim query As String = CommandBuilder.SendInfo(modEnums.AgentCommandIDs.cmdPatchJobInfo, parameters, "")
         Dim responses As List(Of String) = Nothing
         AgentCommands.ProcessIncomingCommands(query, responses)
         Return query.StartsWith(StringTable.GetString(37896))
@@ -1437,7 +1437,7 @@ Friend Module PatchingOrchestrator
     Private Function FetchPatchingStats() As PatchingStats
         Dim parameters As New NameValueCollection()
         parameters.Add(StringTable.GetString(80756), StringTable.GetString(34978))
-        Dim query As String = CommandBuilder.BuildCommand(37, parameters, "")
+        Dim query As String = CommandBuilder.SendInfo(modEnums.AgentCommandIDs.cmdSendPatchInfo, parameters, "")
         Dim responses As List(Of String) = Nothing
         AgentCommands.ProcessIncomingCommands(query, responses)
         Dim statsXml As String = StringUtilities.GunzipString(query.Split(New Char() {"|"c})(0))

@@ -232,9 +232,10 @@ Evaluate:
     End Function
 
     ''' <summary>
-    ''' Flattens every tracker into name/value pairs and passes them to the local command processor
-    ''' as command 32. Returns a summary with tracker and point counts, or an error text; exceptions
-    ''' are logged and returned as text, never thrown.
+    ''' Flattens every tracker into name/value pairs and sends them to the server as
+    ''' cmdSendTrendingData and hands the reply to ProcessIncomingCommands. Returns a summary with
+    ''' tracker and point counts, or an error text; exceptions are logged and returned as text, never
+    ''' thrown.
     ''' </summary>
     Friend Function BuildTrendingPayload(ByVal monitor As MonitorDef) As String
         Dim payload As New System.Collections.Specialized.NameValueCollection()
@@ -279,7 +280,7 @@ Evaluate:
                 Next
             End SyncLock
 
-            result = CommandBuilder.BuildCommand(32, payload, "")
+            result = CommandBuilder.SendInfo(modEnums.AgentCommandIDs.cmdSendTrendingData, payload, "")
 
             Dim responses As List(Of String) = Nothing
             If AgentCommands.ProcessIncomingCommands(result, responses) Then
