@@ -12,18 +12,6 @@ Namespace QUALAVEX
             Return AgentCommunications.SendInfo(code, values, extra)
         End Function
 
-        Public Shared Function BuildCommand(ByVal code As Integer, ByVal values As NameValueCollection, ByVal extra As String) As String
-            Return AgentCommunications.SendInfo(code, values, extra)
-        End Function
-
-        Public Shared Function ConvertInfoToPostCommands(ByVal code As Integer, ByVal values As NameValueCollection, ByVal extra As String) As String
-            Return AgentCommunications.SendInfo(code, values, extra)
-        End Function
-
-        Public Shared Function GetInventory(ByVal code As Integer, ByVal values As NameValueCollection, ByVal extra As String) As String
-            Return AgentCommunications.SendInfo(code, values, extra)
-        End Function
-
         ''' <summary>
         ''' Posts the fields to the path under the first server address and returns the reply, or
         ''' "" when the server can't be reached. A path that does not start with "/" (the probe
