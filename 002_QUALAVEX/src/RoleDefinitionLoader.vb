@@ -43,7 +43,7 @@ Module RoleDefinitionLoader
 		AgentMaintenance.LogTraced(1, 3, StringTable.fmf(94348))
 		' Split on an empty string still yields one empty element, so rSplit(0) always exists and
 		' only the first segment is used.
-		Dim rSplit() As String = Split(CommandBuilder.SendInfo(35, params, ""), StringTable.fmf(39762))
+		Dim rSplit() As String = Split(CommandBuilder.SendInfo(modEnums.AgentCommandIDs.cmdGetServerDetectedRoles, params, ""), StringTable.fmf(39762))
 		Diagnostics2.Tracer.WriteTrace(StringTable.fmf(94382), rSplit(0))
 		AgentMaintenance.LogTraced(1, 3, String.Format(StringTable.fmf(94587), rSplit(0)))
 

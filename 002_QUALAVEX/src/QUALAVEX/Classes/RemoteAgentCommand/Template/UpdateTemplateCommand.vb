@@ -110,7 +110,7 @@ Namespace QUALAVEX.Classes.RemoteAgentCommand.Template
             aLogger.LogAgentEvent(2, 3, "requesting template from main control server")
             asTemplateData = String.Empty
 
-            asTemplateData = aAgentCommunicationWrapper.SendInfo(31, New System.Collections.Specialized.NameValueCollection)
+            asTemplateData = aAgentCommunicationWrapper.SendInfo(modEnums.AgentCommandIDs.cmdGetCondensedTemplateInformation, New System.Collections.Specialized.NameValueCollection)
 
             'Request tray menus; servers have returned empty lists rather than bringing the string from the line up or just being empty... placing the responsibility on the agent to verify integrity.
             Dim asMenuOnlyTemplate As String = String.Empty
