@@ -30,7 +30,7 @@ Module SystemInventory
 
     ''' <summary>
     ''' Returns True when the built-in inventory was gathered and either submitted successfully or
-    ''' not meant to be sent. Returns False without compatibility 7, when the built-in collection
+    ''' not meant to be sent. Returns False without compatibility WinNT, when the built-in collection
     ''' throws, or when submission reports failure. Plugins and hardware interfaces run first.
     ''' </summary>
     Public Function CollectInventory(Optional sendResults As Boolean = True,
@@ -99,9 +99,9 @@ Module SystemInventory
         End Try
 
         tmpResults = New NameValueCollection
-        ' All built-in collection needs compatibility 7. Without it, the method returns False
+        ' All built-in collection needs compatibility WinNT. Without it, the method returns False
         ' without gathering anything.
-        If CompatibilityChecker.IsCompat(CType(7, Compatiblity)) Then
+        If CompatibilityChecker.IsCompat(Compatiblity.WinNT) Then
             Try
                 Dim inven As ItemIndex = Nothing
                 inven = ReadSmbiosTables()
@@ -619,7 +619,7 @@ Module SystemInventory
                     If Not System.IO.File.Exists(QUALAVEX.Settings.BasePath & StringTable.Lookup(248342)) AndAlso Not Main.ManagedDictionaryTemplateProperties.SafeCheckKey(StringTable.Lookup(248333)) Then
                         Dim NICCount = 1
                         Dim strPhysicalNICQuery = StringTable.Lookup(248382)
-                        If CompatibilityChecker.IsCompat(CType(5, Compatiblity)) Then strPhysicalNICQuery = StringTable.Lookup(248536)
+                        If CompatibilityChecker.IsCompat(Compatiblity.WinXP) Then strPhysicalNICQuery = StringTable.Lookup(248536)
                         Using NICINFO As New ManagementObjectSearcher(strPhysicalNICQuery)
                             ' With Rewindable off, the results can be enumerated only once.
                             NICINFO.Options.EnumerateDeep = False
@@ -684,9 +684,9 @@ Module SystemInventory
                                                             tmpResults.Add(StringTable.Lookup(35401) & NICCount & StringTable.Lookup(249019), StringTable.Lookup(40955))
                                                         End Try
                                                         Try
-                                                            ' Without compatibility 3, the two counter keys get
+                                                            ' Without compatibility VISTA, the two counter keys get
                                                             ' the 40955 placeholder instead of a queried value.
-                                                            If CompatibilityChecker.IsCompat(CType(3, Compatiblity)) Then
+                                                            If CompatibilityChecker.IsCompat(Compatiblity.VISTA) Then
                                                                 Dim MIBCntrQuery = StringTable.Lookup(248994) & objAdapter(StringTable.Lookup(12482)).ToString.Replace(StringTable.Lookup(37746), StringTable.Lookup(34777)) & StringTable.Lookup(38169)
                                                                 Using SpeedNumber As New ManagementObjectSearcher(MIBCntrQuery)
                                                                     SpeedNumber.Options.EnumerateDeep = False
@@ -856,7 +856,7 @@ Module SystemInventory
 
     Public Function ReadSmbiosTables() As ItemIndex
         Dim result As ItemIndex = Nothing
-        If CompatibilityChecker.IsCompat(CType(4, Compatiblity)) Then
+        If CompatibilityChecker.IsCompat(Compatiblity.Win2003) Then
             ' The first call passes no buffer and returns the number of bytes needed. The second
             ' call fills a buffer of exactly that size.
             Dim tableSize As Integer = LibWrap.EnumSystemFirmwareTables(ModFirmware.GetFirmProvider(StringTable.Lookup(249797)), Nothing, 0)
@@ -876,7 +876,7 @@ Module SystemInventory
                 result.PrimaryLabel = CStr(table(1)) & StringTable.Lookup(34036) & CStr(table(2))
                 result.SecondaryLabel = table(3).ToString
             Next
-        ElseIf CompatibilityChecker.IsCompat(CType(7, Compatiblity)) Then
+        ElseIf CompatibilityChecker.IsCompat(Compatiblity.WinNT) Then
             Dim smbiosClass As New ManagementClass(StringTable.Lookup(249854), StringTable.Lookup(249835), New ObjectGetOptions())
             Dim smbiosData As ManagementObjectCollection = smbiosClass.GetInstances
             For Each smbiosObject As ManagementObject In smbiosData
@@ -887,8 +887,8 @@ Module SystemInventory
                 result.PrimaryLabel = smbiosObject(StringTable.Lookup(249743)).ToString & StringTable.Lookup(34036) & smbiosObject(StringTable.Lookup(249778)).ToString
                 result.SecondaryLabel = smbiosObject(StringTable.Lookup(249761)).ToString
             Next
-        ElseIf CompatibilityChecker.IsCompat(CType(10, Compatiblity)) Then
-        ElseIf CompatibilityChecker.IsCompat(CType(11, Compatiblity)) Then
+        ElseIf CompatibilityChecker.IsCompat(Compatiblity.MAC) Then
+        ElseIf CompatibilityChecker.IsCompat(Compatiblity.LINUX) Then
         End If
         If result Is Nothing Then
             Return Nothing
@@ -1064,10 +1064,10 @@ Module SystemInventory
     ''' <summary>
     ''' Builds the full operating system collection just to read one key. It therefore runs the same
     ''' WMI and registry queries and can set Diagnostics2.IsWin8x. Returns an empty string without
-    ''' compatibility 7, when the name key is missing, or on failure.
+    ''' compatibility WinNT, when the name key is missing, or on failure.
     ''' </summary>
     Public Function GetOperatingSystemName() As String
-        If CompatibilityChecker.IsCompat(CType(7, Compatiblity)) Then
+        If CompatibilityChecker.IsCompat(Compatiblity.WinNT) Then
             Try
                 Dim tmpInventory As New NameValueCollection
                 Dim resHashtable As NameValueCollection = tmpInventory
@@ -1164,7 +1164,7 @@ Module SystemInventory
                     Else
                         resHashtable.Add(StringTable.Lookup(246229), StringTable.Lookup(37704))
                     End If
-                    If CompatibilityChecker.IsCompat(CType(3, Compatiblity)) Then
+                    If CompatibilityChecker.IsCompat(Compatiblity.VISTA) Then
                         If LibWrap.GetProductInfo(OIS.dwMajorVersion, OIS.dwMinorVersion, OIS.wServicePackMajor, OIS.wServicePackMinor, ProductType) <> 0 Then
                             resHashtable.Add(StringTable.Lookup(246217), CStr(ProductType))
                             ' For this value the product type is still written, but the next two
@@ -1316,7 +1316,7 @@ Module SystemInventory
     ''' the build string.
     ''' </summary>
     Public Function GetOperatingSystemVersion() As String
-        If CompatibilityChecker.IsCompat(CType(7, Compatiblity)) Then
+        If CompatibilityChecker.IsCompat(Compatiblity.WinNT) Then
             Try
                 Dim tmpInventory As New NameValueCollection
                 Dim resHashtable As NameValueCollection = tmpInventory
