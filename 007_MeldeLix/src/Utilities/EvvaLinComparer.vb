@@ -254,7 +254,7 @@ Public Class EvvaLinComparer
         Try
 
             Select Case compareType
-                Case 0 'ex, exists
+                Case Comparers.Exists 'ex
                     ' With noBlankExistsCheck set, an empty value counts as existing, and only the
                     ' exact text "-9999" counts as missing.
                     If noBlankExistsCheck Then
@@ -262,13 +262,13 @@ Public Class EvvaLinComparer
                     Else
                         Return (valueOne.Length > 0)
                     End If
-                Case 12 'mi, missing
+                Case Comparers.Missing 'mi
                     If noBlankExistsCheck Then
                         Return (valueOne = "-9999")
                     Else
                         Return (valueOne.Length = 0)
                     End If
-                Case 1 'eq, equals
+                Case Comparers.Equals 'eq
                     If IsNumeric(valueOne) AndAlso IsNumeric(valueTwo) Then
                         Return CDbl(valueOne) = CDbl(valueTwo)
                     ElseIf IsStringVersion(valueOne) AndAlso IsStringVersion(valueTwo) Then
@@ -287,7 +287,7 @@ Public Class EvvaLinComparer
 
                         Return (valueOne = valueTwo)
                     End If
-                Case 2 'ne, not equals
+                Case Comparers.NotEquals 'ne
                     If IsNumeric(valueOne) AndAlso IsNumeric(valueTwo) Then
                         Return Not (CDbl(valueOne) = CDbl(valueTwo))
                     ElseIf IsStringVersion(valueOne) AndAlso IsStringVersion(valueTwo) Then
@@ -303,7 +303,7 @@ Public Class EvvaLinComparer
 
                         Return (valueOne <> valueTwo)
                     End If
-                Case 4 'lt, less than
+                Case Comparers.LessThan 'lt
                     If IsNumeric(valueOne) AndAlso IsNumeric(valueTwo) Then
                         Return (CDbl(valueOne) < CDbl(valueTwo))
                     ElseIf IsStringVersion(valueOne) AndAlso IsStringVersion(valueTwo) Then
@@ -315,7 +315,7 @@ Public Class EvvaLinComparer
                     Else
                         Return (valueOne < valueTwo)
                     End If
-                Case 13 'le, less than or equal
+                Case Comparers.LessThanOrEqual 'le
                     If IsNumeric(valueOne) AndAlso IsNumeric(valueTwo) Then
                         Return CDbl(valueOne) <= CDbl(valueTwo)
                     ElseIf IsStringVersion(valueOne) AndAlso IsStringVersion(valueTwo) Then
@@ -327,7 +327,7 @@ Public Class EvvaLinComparer
                     Else
                         Return (valueOne <= valueTwo)
                     End If
-                Case 3 'gt, greater than
+                Case Comparers.GreaterThan 'gt
                     If IsNumeric(valueOne) AndAlso IsNumeric(valueTwo) Then
                         Return (CDbl(valueOne) > CDbl(valueTwo))
                     ElseIf IsStringVersion(valueOne) AndAlso IsStringVersion(valueTwo) Then
@@ -339,7 +339,7 @@ Public Class EvvaLinComparer
                     Else
                         Return (valueOne > valueTwo)
                     End If
-                Case 14 'ge, greater than or equal
+                Case Comparers.GreaterThanOrEqual 'ge
                     If IsNumeric(valueOne) AndAlso IsNumeric(valueTwo) Then
                         Return CDbl(valueOne) >= CDbl(valueTwo)
                     ElseIf IsStringVersion(valueOne) AndAlso IsStringVersion(valueTwo) Then
@@ -351,15 +351,15 @@ Public Class EvvaLinComparer
                     Else
                         Return (valueOne >= valueTwo)
                     End If
-                Case 5 'ct, contains
+                Case Comparers.Contains 'ct
                     ' Ordinal search on the lowercased strings; an empty valueTwo is found at
                     ' index 0, so Contains is True and NotContains False.
                     If valueOne.IndexOf(valueTwo, StringComparison.Ordinal) > -1 Then
                         Return True
                     End If
-                Case 9 'nc, does not contain
+                Case Comparers.NotContains 'nc
                     Return Not DoComparison(valueOne, 5, valueTwo, False, False)
-                Case 7 'in, in
+                Case Comparers.InSet 'in
                     ' Entries are trimmed and empty ones skipped, so "aa, bb" matches "bb" and
                     ' "aa,,bb" behaves like "aa,bb".
                     Dim sets = valueTwo.Split(","c)
@@ -368,11 +368,11 @@ Public Class EvvaLinComparer
                             Return True
                         End If
                     Next
-                Case 15 'ni, not in
+                Case Comparers.NotInSet 'ni
                     Return Not DoComparison(valueOne, 7, valueTwo, False, False)
-                Case 6 'at, anything
+                Case Comparers.Anything 'at
                     Return True
-                Case 8 'bt, between
+                Case Comparers.Between 'bt
                     'special case: here, valueTwo should be a string set in term of a (low) and a (high)
                     If valueTwo.IndexOf(" and ") > -1 AndAlso IsNumeric(valueOne) Then
                         Dim parts() = Split(valueTwo, " and ")
@@ -382,7 +382,7 @@ Public Class EvvaLinComparer
                             End If
                         End If
                     End If
-                Case 10 'rl, regex like
+                Case Comparers.RegexLike 'rl
                     ' Uses the original, untrimmed strings, so leading spaces and letter case in
                     ' the pattern still count; matching ignores case. An invalid pattern throws,
                     ' is logged by the catch below, and gives False for RegexLike and NotRegexLike
@@ -390,15 +390,15 @@ Public Class EvvaLinComparer
                     If Regex.IsMatch(valueOneOriginal, valueTwoOriginal, RegexOptions.IgnoreCase) Then
                         Return True
                     End If
-                Case 11 'nr, not regex like
+                Case Comparers.NotRegexLike 'nr
                     If Not Regex.IsMatch(valueOneOriginal, valueTwoOriginal, RegexOptions.IgnoreCase) Then
                         Return True
                     End If
-                Case 16 'sb, state based
+                Case Comparers.StateBased 'sb
                     ' A single value can't yield a state; DoStateBasedCheck produces the state
                     ' instead.
                     Return False
-                Case 17 'nx, never match
+                Case Comparers.NeverMatch 'nx
                     Return False
             End Select
 
@@ -530,18 +530,18 @@ Public Class EvvaLinComparer
         Try
 
             Select Case compareType
-                Case 1 'eq, equals
+                Case Comparers.Equals 'eq
                     Return valueOneOriginal.CompareTo(valueTwoOriginal) = 0
-                Case 2 'ne, not equals
+                Case Comparers.NotEquals 'ne
                     Return valueOneOriginal.CompareTo(valueTwoOriginal) <> 0
 
-                Case 4 'lt, less than
+                Case Comparers.LessThan 'lt
                     Return valueOneOriginal.CompareTo(valueTwoOriginal) < 0
-                Case 13 'le, less than or equal
+                Case Comparers.LessThanOrEqual 'le
                     Return valueOneOriginal.CompareTo(valueTwoOriginal) <= 0
-                Case 3 'gt, greater than
+                Case Comparers.GreaterThan 'gt
                     Return valueOneOriginal.CompareTo(valueTwoOriginal) > 0
-                Case 14 'ge, greater than or equal
+                Case Comparers.GreaterThanOrEqual 'ge
                     Return valueOneOriginal.CompareTo(valueTwoOriginal) >= 0
                 Case Else
                     Logger?.Debug("Comparer provided to generic comparer was not a binary comparer: {0}", compareType.ToString())
