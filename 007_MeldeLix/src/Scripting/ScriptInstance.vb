@@ -976,8 +976,8 @@ Public Class ScriptInstance : Implements IScriptInstance
    Public Function FindLabelIndex(label As String) As Integer Implements IScriptInstance.FindLabelIndex
       ' Search for the target step in the body
       For i As Integer = 0 To Me.myBodySteps.Count - 1
-         ' Only steps with FunctionId 139 whose first parameter starts with ":" count as labels.
-         If myBodySteps(i).FunctionId = 139 AndAlso myBodySteps(i).ParamOne.StartsWith(":") Then
+         ' Only ScriptNote steps whose first parameter starts with ":" count as labels.
+         If myBodySteps(i).FunctionId = PackedScript.FunctionIdentifiers.ScriptNote AndAlso myBodySteps(i).ParamOne.StartsWith(":") Then
             If myBodySteps(i).ParamOne.ToLower = label.ToLower Then
                Return i
             End If

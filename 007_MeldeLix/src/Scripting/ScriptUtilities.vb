@@ -15,7 +15,7 @@ Namespace Scripting
         ' Converts script registry strings into the "key:value" format.
         Public Shared Function ConvertScriptRegsitryParameterToCommandRegistryParameter(ByVal parameter As String,
                                                                                         ByVal ScriptInstance As IScriptInstance) As String
-            If ScriptInstance.CurrentFunctionId() = 14 AndAlso parameter.IndexOf(":") = -1 Then
+            If ScriptInstance.CurrentFunctionId() = PackedScript.FunctionIdentifiers.RegistryDeleteKey AndAlso parameter.IndexOf(":") = -1 Then
                 If parameter.EndsWith("\") Then
                     ' Every trailing backslash is removed before the split, and exactly one is
                     ' added back after the last segment.
