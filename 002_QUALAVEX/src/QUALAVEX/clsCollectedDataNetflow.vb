@@ -265,7 +265,7 @@ Friend Class clsCollectedDataNetflow
             If (md.NetFlowTrackingFlags And 16) Then str &= "|D" & DestinationPort.ToString
 
         Catch ex As Exception
-            LogProbeEvent(4, 1, "Error creating key")
+            LogProbeEvent(ProbeConstants.ProbeLogSection.NetFlow, ProbeConstants.ProbeLogLevel.Errors, "Error creating key")
         End Try
         Return str
     End Function
@@ -280,7 +280,7 @@ Friend Class clsCollectedDataNetflow
             ' A Long overflow throws here and is logged; ByteCount keeps its previous value.
             Me.ByteCount += addition.ByteCount
         Catch ex As Exception
-            LogProbeEvent(4, 1, "Error aggregating data:" & ex.Message)
+            LogProbeEvent(ProbeConstants.ProbeLogSection.NetFlow, ProbeConstants.ProbeLogLevel.Errors, "Error aggregating data:" & ex.Message)
         End Try
         ' Don't let us go over a max long
         If (Me.ByteCount < 0 OrElse Me.ByteCount > Long.MaxValue) Then Me.ByteCount = Long.MaxValue

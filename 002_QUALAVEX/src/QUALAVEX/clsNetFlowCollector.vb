@@ -131,7 +131,7 @@ Friend Class clsNetFlowCollector
                     Case 7
                     Case 9
                     Case Else
-                        LogProbeEvent(4, 3, "Got unexpected netflow version:" & intVersion.ToString)
+                        LogProbeEvent(ProbeConstants.ProbeLogSection.NetFlow, ProbeConstants.ProbeLogLevel.NormalActivity, "Got unexpected netflow version:" & intVersion.ToString)
                 End Select
             Next
         Catch ex As Exception
@@ -163,7 +163,7 @@ Friend Class clsNetFlowCollector
                 cnt += 1
                 Me.ThreadTask = String.Format("UDP In Packet Count:{0}", cnt)
                 Me.ThreadSubTask = String.Format("UDP Data from {0} - {1} bytes", remote_endpoint.Address, recvBytes.Length)
-                LogProbeEvent(4, 3, Me.ThreadSubTask)
+                LogProbeEvent(ProbeConstants.ProbeLogSection.NetFlow, ProbeConstants.ProbeLogLevel.NormalActivity, Me.ThreadSubTask)
 
                 ' Devices are matched by the sender's address as text.
                 md = FindDeviceByIp(remote_endpoint.Address.ToString())
