@@ -946,11 +946,11 @@ Module modEventLogs
                     eventCount = 0
 
                     Try
-                        ' The agent's own RMM System log is scanned only when tracing level 3 is
-                        ' on.
+                        ' The agent's own RMM System log is scanned only when the Inventory section's
+                        ' tracing level is NormalActivity.
                         If Log.Log = "RMM System" Then
                             'lets still allow me to turn on tracing
-                            If GetTracingOptionLevel(1) <> 3 Then
+                            If GetTracingOptionLevel(AgentConstants.LogSection.Inventory) <> AgentConstants.LogLevel.NormalActivity Then
                                 Exit Try
                             End If
                         End If
