@@ -227,7 +227,7 @@ Namespace QUALAVEX
         End Function
 
         ''' <summary>
-        ''' Checks in every CheckinInterval seconds, or every SystemSettings(0) seconds when no
+        ''' Checks in every CheckinInterval seconds, or every PokeSeconds seconds when no
         ''' interval is set, until StopCheckIns.
         ''' </summary>
         Public Shared Sub StartCheckIns()
@@ -241,7 +241,7 @@ Namespace QUALAVEX
         Private Shared Function CheckInSeconds() As Integer
             Dim seconds As Integer
             If Integer.TryParse(CStr(Settings.GlobalSettings(GSettings.CheckinInterval)), seconds) AndAlso seconds > 0 Then Return seconds
-            Return CInt(Settings.SystemSettings(0))
+            Return CInt(Settings.SystemSettings(Settings.SSettings.PokeSeconds))
         End Function
     End Class
 

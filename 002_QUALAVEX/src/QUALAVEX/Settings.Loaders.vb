@@ -51,8 +51,8 @@ Namespace QUALAVEX
                     SystemSettings(20) = RegKey.GetValue(StringTable.fmf(94073), "")
                     SystemSettings(4) = RegKey.GetValue(StringTable.fmf(93729), New DateTime(2007, 1, 4, 4, 0, 0))
                     SystemSettings(12) = RegKey.GetValue(StringTable.fmf(76143), StringTable.fmf(37704))
-                    ' Slot 0 is fixed at 300 and is never read from the registry.
-                    SystemSettings(0) = 300
+                    ' PokeSeconds is fixed at 300 and is never read from the registry.
+                    SystemSettings(SSettings.PokeSeconds) = 300
                     Try
                         ' A value that is blank or only whitespace is ignored and the passed-in
                         ' address is kept. If no value is stored, ServerAddress is the default, so
