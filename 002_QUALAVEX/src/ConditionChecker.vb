@@ -55,7 +55,7 @@ Module ConditionChecker
                 Next
             End If
         Catch ex As Exception
-            AgentMaintenance.LogTraced(1, 1, StringTable.GetString(260987) & ex.Message)
+            AgentMaintenance.LogTraced(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.Errors, StringTable.GetString(260987) & ex.Message)
         End Try
         Return idList.ToString()
     End Function
@@ -182,7 +182,7 @@ Module ConditionChecker
                     End If
             End Select
         Catch ex As Exception
-            AgentMaintenance.LogTraced(1, 1, StringTable.GetString(260975) & ex.Message)
+            AgentMaintenance.LogTraced(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.Errors, StringTable.GetString(260975) & ex.Message)
         End Try
         Return matched
     End Function

@@ -76,7 +76,7 @@ Module DirectoryUtils
         Catch ex As Exception
             CompatibilityChecker.ReleaseBusy()
             ' On failure the partial index built so far is still returned.
-            AgentMaintenance.LogTraced(1, 1, StringTable.GetString(246715) & ex.Source & StringTable.GetString(39996) & ex.Message)
+            AgentMaintenance.LogTraced(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.Errors, StringTable.GetString(246715) & ex.Source & StringTable.GetString(39996) & ex.Message)
         End Try
 
         Return folders

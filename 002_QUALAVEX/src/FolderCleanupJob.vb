@@ -73,7 +73,7 @@ Friend Module FolderCleanupJob
             End If
         Catch ex As Exception
             Diagnostics2.Tracer.WriteTraceException(ex, StringTable.fmf(190545), New Object() {doDelete})
-            AgentMaintenance.LogTraced(4, 1, StringTable.fmf(190495) & ex.Message)
+            AgentMaintenance.LogTraced(AgentConstants.LogSection.MainThread, AgentConstants.LogLevel.Errors, StringTable.fmf(190495) & ex.Message)
         End Try
         CompatibilityChecker.RevertWowRedirection()
         Return CStr(totalSize)
@@ -92,7 +92,7 @@ Friend Module FolderCleanupJob
             End If
         Catch ex As Exception
             Diagnostics2.Tracer.WriteTraceException(ex, StringTable.fmf(190473), New Object() {path, doDelete})
-            AgentMaintenance.LogTraced(4, 1, StringTable.fmf(190661) & ex.Message)
+            AgentMaintenance.LogTraced(AgentConstants.LogSection.MainThread, AgentConstants.LogLevel.Errors, StringTable.fmf(190661) & ex.Message)
         End Try
         Return size
     End Function

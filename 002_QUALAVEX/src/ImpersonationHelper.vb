@@ -8,7 +8,7 @@ Friend Module ImpersonationHelper
             Exit Sub
         End If
         Try
-            AgentMaintenance.LogTraced(4, 2, "Got impersonation command: " & Command())
+            AgentMaintenance.LogTraced(AgentConstants.LogSection.MainThread, AgentConstants.LogLevel.SignificantActivity, "Got impersonation command: " & Command())
             Dim proxypass As String = HttpUtility.UrlDecode(cArgs(i + 1))
 
             proxypass = (New MeldeLix.Utilities.EvvaLinSecurity(StringTable.fmf(37420))).Decrypt(proxypass)
@@ -21,7 +21,7 @@ Friend Module ImpersonationHelper
             proxypass = Nothing
         Catch ex2 As Exception
             Diagnostics2.Tracer.WriteTraceException(ex2, "Unable to get proxy information from command line for argument", New Object() {ArgumentReader.JoinArray(cArgs, False, StringTable.fmf(46683)), i})
-            AgentMaintenance.LogTraced(4, 1, "Unable to get proxy information from command line: " & Command())
+            AgentMaintenance.LogTraced(AgentConstants.LogSection.MainThread, AgentConstants.LogLevel.Errors, "Unable to get proxy information from command line: " & Command())
         End Try
     End Sub
 
@@ -30,7 +30,7 @@ Friend Module ImpersonationHelper
         Dim ProxyUsername As String = StringTable.fmf(34036)
         If (user.Trim <> "") AndAlso (pass.Trim <> "") Then
             Try
-                AgentMaintenance.LogTraced(4, 2, "Got impersonation command: " & Command())
+                AgentMaintenance.LogTraced(AgentConstants.LogSection.MainThread, AgentConstants.LogLevel.SignificantActivity, "Got impersonation command: " & Command())
 
                 Dim userdomain() As String = user.Split("\")
                 If userdomain.Length = 2 Then
@@ -47,7 +47,7 @@ Friend Module ImpersonationHelper
                 QUALAVEX.NetLogon.UndoImpersonation(pic)
                 success = False
                 Diagnostics2.Tracer.WriteTraceException(ex2, "Unable to impersonate user", New Object() {ProxyUsername, user})
-                AgentMaintenance.LogTraced(4, 1, "Unable to get proxy information from command line: " & Command())
+                AgentMaintenance.LogTraced(AgentConstants.LogSection.MainThread, AgentConstants.LogLevel.Errors, "Unable to get proxy information from command line: " & Command())
             End Try
         End If
         Return success

@@ -17,7 +17,7 @@ Friend Module IniFileHelpers
             End If
             result = StringTable.fmf(37896)
         Catch ex As Exception
-            AgentMaintenance.LogTraced(0, 1, StringTable.fmf(144940) & spec & StringTable.fmf(40955) & ex.Message)
+            AgentMaintenance.LogTraced(AgentConstants.LogSection.Generic, AgentConstants.LogLevel.Errors, StringTable.fmf(144940) & spec & StringTable.fmf(40955) & ex.Message)
             result = StringTable.fmf(35449)
         End Try
         ' Runs after both success and a caught failure, so it always pairs with DisableWowRedirection above.
@@ -45,7 +45,7 @@ Friend Module IniFileHelpers
             End If
             result = found
         Catch ex As Exception
-            AgentMaintenance.LogTraced(0, 1, StringTable.fmf(145098) & spec & StringTable.fmf(40955) & ex.Message)
+            AgentMaintenance.LogTraced(AgentConstants.LogSection.Generic, AgentConstants.LogLevel.Errors, StringTable.fmf(145098) & spec & StringTable.fmf(40955) & ex.Message)
             result = StringTable.fmf(145146)
         End Try
         CompatibilityChecker.RevertWowRedirection()

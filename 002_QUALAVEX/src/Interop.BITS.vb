@@ -364,7 +364,7 @@ Partial Friend Module BitsJobHelper
 
             Catch ex As Exception
                 Diagnostics2.Tracer.WriteTraceException(ex, "BITSHalper.AddJob - Login", jobDescription, jobLocalFile, priority)
-                AgentMaintenance.LogTraced(4, 1, "BITSHalper.AddJob - Login: " & ex.Message)
+                AgentMaintenance.LogTraced(AgentConstants.LogSection.MainThread, AgentConstants.LogLevel.Errors, "BITSHalper.AddJob - Login: " & ex.Message)
             End Try
 
             ' The remote name is decoded here, while CreateJob received jobDescription still
@@ -450,7 +450,7 @@ Partial Friend Module BitsJobHelper
             ' Errors are logged and swallowed, so CreateTransferJob still returns the job ID when
             ' the record could not be written.
             Diagnostics2.Tracer.WriteTraceException(ex, "BITSHelper.AddJobToWatchers", Job, Script)
-            AgentMaintenance.LogTraced(4, 1, "BITSHelper.AddJobToWatchers: " & ex.Message)
+            AgentMaintenance.LogTraced(AgentConstants.LogSection.MainThread, AgentConstants.LogLevel.Errors, "BITSHelper.AddJobToWatchers: " & ex.Message)
         End Try
     End Sub
     ''' <summary>
@@ -487,7 +487,7 @@ Partial Friend Module BitsJobHelper
                                                 Try
                                                     Job.Complete()
                                                 Catch ex As Exception
-                                                    AgentMaintenance.LogTraced(4, 1, "BITSHelper.CheckForCompletedJobs: " & ex.Message)
+                                                    AgentMaintenance.LogTraced(AgentConstants.LogSection.MainThread, AgentConstants.LogLevel.Errors, "BITSHelper.CheckForCompletedJobs: " & ex.Message)
                                                 End Try
                                                 ' The record is removed even if Complete throws, so
                                                 ' an errored job is handled only once.
@@ -525,7 +525,7 @@ Partial Friend Module BitsJobHelper
                                                     ' but the record below is still removed.
                                                     Job.Complete()
                                                 Catch ex As Exception
-                                                    AgentMaintenance.LogTraced(4, 1, "BITSHelper.CheckForCompletedJobs: " & ex.Message)
+                                                    AgentMaintenance.LogTraced(AgentConstants.LogSection.MainThread, AgentConstants.LogLevel.Errors, "BITSHelper.CheckForCompletedJobs: " & ex.Message)
                                                 End Try
                                                 bitsJobs.DeleteValue(keyName, False)
                                         End Select
@@ -547,7 +547,7 @@ Partial Friend Module BitsJobHelper
             End Using
         Catch ex As Exception
             Diagnostics2.Tracer.WriteTraceException(ex, "BITSHelper.CheckForCompleteJobs")
-            AgentMaintenance.LogTraced(4, 1, "BITSHelper.CheckForCompletedJobs: " & ex.Message)
+            AgentMaintenance.LogTraced(AgentConstants.LogSection.MainThread, AgentConstants.LogLevel.Errors, "BITSHelper.CheckForCompletedJobs: " & ex.Message)
         End Try
     End Sub
 End Module

@@ -52,7 +52,7 @@ Public Module Main
                 If IO.File.Exists(commandLine) AndAlso String.Equals(IO.Path.GetFileName(IO.File.ReadAllText(commandLine).Split(ChrW(0)).Skip(1).FirstOrDefault(
                     Function(arg) Not arg.StartsWith("-"))), "SelmeTo.exe", StringComparison.OrdinalIgnoreCase) Then running.Kill()
             Catch ex As Exception
-                LogAgentEvent(0, 1, "EndAllTrayPrograms " & running.Id & ": " & ex.Message)
+                LogAgentEvent(AgentConstants.LogSection.Generic, AgentConstants.LogLevel.Errors, "EndAllTrayPrograms " & running.Id & ": " & ex.Message)
             End Try
         Next
         Dim consoles As Hashtable = TryCast(QUALAVEX.Settings.GlobalSettings(GSettings.UserConsoles), Hashtable)

@@ -10,7 +10,7 @@ Module NetworkStatistics
         Try
             result = value \ 256 + (value Mod 256) * 256
         Catch ex As Exception
-            AgentMaintenance.LogTraced(0, 1, String.Format("Failed to convert port {1}: {0}", ex.Message, value))
+            AgentMaintenance.LogTraced(AgentConstants.LogSection.Generic, AgentConstants.LogLevel.Errors, String.Format("Failed to convert port {1}: {0}", ex.Message, value))
             result = 0
         End Try
         Return result
@@ -69,7 +69,7 @@ Module NetworkStatistics
                 Next
             End If
         Catch ex As Exception
-            AgentMaintenance.LogTraced(0, 1, "Error getting gateway address." & ex.Message)
+            AgentMaintenance.LogTraced(AgentConstants.LogSection.Generic, AgentConstants.LogLevel.Errors, "Error getting gateway address." & ex.Message)
         End Try
     End Sub
 
@@ -96,7 +96,7 @@ Module NetworkStatistics
                 End If
             Next
         Catch ex As Exception
-            AgentMaintenance.LogTraced(0, 1, "Error getting DNS data." & ex.Message)
+            AgentMaintenance.LogTraced(AgentConstants.LogSection.Generic, AgentConstants.LogLevel.Errors, "Error getting DNS data." & ex.Message)
         End Try
 
         Return retDNS
@@ -148,7 +148,7 @@ Module NetworkStatistics
                         row = Nothing
                     End If
                 Catch ex As Exception
-                    AgentMaintenance.LogTraced(0, 1, "Failed to read the interface table." & ex.Message)
+                    AgentMaintenance.LogTraced(AgentConstants.LogSection.Generic, AgentConstants.LogLevel.Errors, "Failed to read the interface table." & ex.Message)
                 Finally
                     ' DataPtr stays zero when nothing was allocated, so nothing is freed then.
                     If (DataPtr.ToInt32 <> 0) Then Runtime.InteropServices.Marshal.FreeHGlobal(DataPtr)
@@ -190,7 +190,7 @@ Module NetworkStatistics
                 Down = DiffD \ CType(Div, Int64)
             End If
         Catch ex As Exception
-            AgentMaintenance.LogTraced(0, 1, "Failed to retrieve bandwidth information." & ex.Message)
+            AgentMaintenance.LogTraced(AgentConstants.LogSection.Generic, AgentConstants.LogLevel.Errors, "Failed to retrieve bandwidth information." & ex.Message)
             ' On any failure both outputs are zero, whatever had been accumulated.
             Up = 0 : Down = 0
         End Try
@@ -272,7 +272,7 @@ Module NetworkStatistics
                 mib = Nothing
                 index = 0
             Catch ex As Exception
-                AgentMaintenance.LogTraced(0, 1, "Failed to get list of open ports." & ex.Message)
+                AgentMaintenance.LogTraced(AgentConstants.LogSection.Generic, AgentConstants.LogLevel.Errors, "Failed to get list of open ports." & ex.Message)
             Finally
                 ' Freeing IntPtr.Zero does nothing, so this also covers a failure before
                 ' allocation.
@@ -330,7 +330,7 @@ Module NetworkStatistics
                 ptr_i_p = Nothing
             End If
         Catch ex As Exception
-            AgentMaintenance.LogTraced(0, 1, "Failed to get list of open ports." & ex.Message)
+            AgentMaintenance.LogTraced(AgentConstants.LogSection.Generic, AgentConstants.LogLevel.Errors, "Failed to get list of open ports." & ex.Message)
             Return "0.0.0.0"
         End Try
 

@@ -1198,7 +1198,7 @@ Friend Module PatchingOrchestrator
             End Using
         Catch ex As SecurityException
             ' The user does not have the permissions required to read from the registry key.
-            AgentMaintenance.LogTraced(0, 2, StringTable.GetString(80347) & ex.Message)
+            AgentMaintenance.LogTraced(AgentConstants.LogSection.Generic, AgentConstants.LogLevel.SignificantActivity, StringTable.GetString(80347) & ex.Message)
         End Try
         Return False
     End Function

@@ -21,7 +21,7 @@ Module PortReporter
             CType(Activator.GetObject(GetType(IRemoteTray), String.Format(StringTable.GetString(261118), QUALAVEX.Settings.TrayPort + 1 + sessionOffset, Diagnostics2.TrayAddress)), IRemoteTray).ReRegisterClient()
         Catch ex As Exception
             Diagnostics2.TraceWriter.WriteTraceException(ex, StringTable.GetString(261020), New Object() {sessionOffset})
-            AgentMaintenance.LogTraced(4, 2, StringTable.GetString(261039) & ex.Message)
+            AgentMaintenance.LogTraced(AgentConstants.LogSection.MainThread, AgentConstants.LogLevel.SignificantActivity, StringTable.GetString(261039) & ex.Message)
         End Try
     End Sub
 End Module

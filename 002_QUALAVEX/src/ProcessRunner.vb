@@ -190,7 +190,7 @@ Friend Class ProcessRunner
                 content = stream.ReadToEnd()
             End If
         Catch ex As Exception
-            AgentMaintenance.LogTraced(3, 1, StringTable.fmf(81396) + streamName + StringTable.fmf(81383) + ex.ToString)
+            AgentMaintenance.LogTraced(AgentConstants.LogSection.Communication, AgentConstants.LogLevel.Errors, StringTable.fmf(81396) + streamName + StringTable.fmf(81383) + ex.ToString)
         End Try
         Return content
     End Function

@@ -30,7 +30,7 @@ Public Module Processes
                 Try
                     running.Kill()
                 Catch ex As Exception
-                    LogAgentEvent(0, 1, "KillProcess " & processName & ": " & ex.Message)
+                    LogAgentEvent(AgentConstants.LogSection.Generic, AgentConstants.LogLevel.Errors, "KillProcess " & processName & ": " & ex.Message)
                 End Try
             End If
         Next

@@ -16,7 +16,7 @@ Module RoleDefinitionLoader
 			' A missing key and a Nothing value are treated alike, and no request is sent to the
 			' server.
 			If QUALAVEX.Settings.GlobalSettings.ContainsKey(GSettings.RoleDefinitionPaths) = False OrElse QUALAVEX.Settings.GlobalSettings(GSettings.RoleDefinitionPaths) Is Nothing Then
-				AgentMaintenance.LogTraced(1, 3, StringTable.fmf(94210))
+				AgentMaintenance.LogTraced(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.NormalActivity, StringTable.fmf(94210))
 				Return New ArrayList
 			End If
 
@@ -29,7 +29,7 @@ Module RoleDefinitionLoader
 
 			Return roles
 		Catch ex As Exception
-			AgentMaintenance.LogTraced(1, 1, StringTable.fmf(94244) & ex.Message)
+			AgentMaintenance.LogTraced(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.Errors, StringTable.fmf(94244) & ex.Message)
 		End Try
 		Return New ArrayList
 	End Function
@@ -40,12 +40,12 @@ Module RoleDefinitionLoader
 		Dim params As New Collections.Specialized.NameValueCollection
 		params.Clear()
 		params.Add(StringTable.fmf(94353), StringTable.fmf(113357))
-		AgentMaintenance.LogTraced(1, 3, StringTable.fmf(94348))
+		AgentMaintenance.LogTraced(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.NormalActivity, StringTable.fmf(94348))
 		' Split on an empty string still yields one empty element, so rSplit(0) always exists and
 		' only the first segment is used.
 		Dim rSplit() As String = Split(CommandBuilder.SendInfo(modEnums.AgentCommandIDs.cmdGetServerDetectedRoles, params, ""), StringTable.fmf(39762))
 		Diagnostics2.Tracer.WriteTrace(StringTable.fmf(94382), rSplit(0))
-		AgentMaintenance.LogTraced(1, 3, String.Format(StringTable.fmf(94587), rSplit(0)))
+		AgentMaintenance.LogTraced(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.NormalActivity, String.Format(StringTable.fmf(94587), rSplit(0)))
 
 		' Without this check an empty response would yield the key "", which would collect the
 		' root-level definitions a second time.
@@ -95,10 +95,10 @@ Module RoleDefinitionLoader
 		' If expansion leaves the field unchanged or still wrapped in the marker strings, the
 		' field is treated as unresolved. It is logged and never matched.
 		If s = definition.FieldName OrElse (s.StartsWith(StringTable.fmf(73485)) AndAlso s.EndsWith(StringTable.fmf(94491))) Then
-			AgentMaintenance.LogTraced(1, 3, String.Format(StringTable.fmf(94494), definition.Id, s))
+			AgentMaintenance.LogTraced(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.NormalActivity, String.Format(StringTable.fmf(94494), definition.Id, s))
 		Else
 			If CompareValues(s, definition.ComparisonOperator, SystemTasks.ExpandEvvaLinPath(definition.Result)) Then
-				AgentMaintenance.LogTraced(1, 3, StringTable.fmf(94675) & definition.Id)
+				AgentMaintenance.LogTraced(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.NormalActivity, StringTable.fmf(94675) & definition.Id)
 				Return New RoleMatch() With {.RoleId = definition.Id, .SecondaryValue = SystemTasks.ExpandEvvaLinPath(definition.AlternateValue), .PrimaryValue = SystemTasks.ExpandEvvaLinPath(definition.ValueTemplate)}
 			End If
 		End If
@@ -128,7 +128,7 @@ Module RoleDefinitionLoader
 				Return (actual.Length = 0)
 			End Select
 		Catch ex As Exception
-			AgentMaintenance.LogTraced(1, 1, String.Format(StringTable.fmf(94716), actual, expected))
+			AgentMaintenance.LogTraced(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.Errors, String.Format(StringTable.fmf(94716), actual, expected))
 		End Try
 
 		Return False

@@ -35,7 +35,7 @@ Friend Module SettingsHelper
             End Select
         Catch ex As Exception
             Diagnostics2.Log.WriteTraceException(ex, StringTable.GetString(137871), New Object() {[Enum].GetName(GetType(EvvaLin.Interfaces.GSettings), mSettingIndex), mRestartConfig, forceEnabled, forcedEnabledState})
-            AgentMaintenance.LogTraced(0, 1, StringTable.GetString(138092) & ex.Message)
+            AgentMaintenance.LogTraced(AgentConstants.LogSection.Generic, AgentConstants.LogLevel.Errors, StringTable.GetString(138092) & ex.Message)
             ' Failures come back as text with the exception message, not as a thrown exception.
             Return StringTable.GetString(138008) & ex.Message
         End Try
@@ -82,7 +82,7 @@ Friend Module SettingsHelper
             End If
         Catch ex As Exception
             Diagnostics2.Log.WriteTraceException(ex, StringTable.GetString(138442), New Object() {mValue, mRestartConfig})
-            AgentMaintenance.LogTraced(0, 1, StringTable.GetString(138092) & ex.Message)
+            AgentMaintenance.LogTraced(AgentConstants.LogSection.Generic, AgentConstants.LogLevel.Errors, StringTable.GetString(138092) & ex.Message)
             Return ""
         End Try
         Return ""

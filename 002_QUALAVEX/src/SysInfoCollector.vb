@@ -409,9 +409,9 @@ Module SysInfoCollector
 
             If Diagnostics2.TraceService.TracingEnabled Then statusFlags += 128
 
-            AgentMaintenance.LogTraced(1, 3, String.Format(StringTable.Lookup(141753), statusFlags))
+            AgentMaintenance.LogTraced(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.NormalActivity, String.Format(StringTable.Lookup(141753), statusFlags))
         Catch ex As Exception
-            AgentMaintenance.LogTraced(1, 1, String.Format(StringTable.Lookup(141734), ex.Message))
+            AgentMaintenance.LogTraced(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.Errors, String.Format(StringTable.Lookup(141734), ex.Message))
             statusFlags = 0
         End Try
         Return statusFlags.ToString()
@@ -470,7 +470,7 @@ Module SysInfoCollector
                     ' fails to parse, which reports False.
                     checkTime = DateTime.Parse(CStr(rootKey.GetValue(StringTable.Lookup(168460))), CultureInfo.CurrentCulture)
                 Catch ex As Exception
-                    AgentMaintenance.LogTraced(1, 1, StringTable.Lookup(142174))
+                    AgentMaintenance.LogTraced(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.Errors, StringTable.Lookup(142174))
                     rootKey.Close()
                     Return False
                 End Try
@@ -491,7 +491,7 @@ Module SysInfoCollector
                 Try
                     checkTime = DateTime.Parse(CStr(rootKey.GetValue(StringTable.Lookup(168498))), CultureInfo.CurrentCulture)
                 Catch ex As Exception
-                    AgentMaintenance.LogTraced(1, 1, StringTable.Lookup(142190))
+                    AgentMaintenance.LogTraced(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.Errors, StringTable.Lookup(142190))
                     rootKey.Close()
                     Return False
                 End Try
@@ -834,7 +834,7 @@ Module SysInfoCollector
             Diagnostics2.TraceService.WriteTrace(StringTable.Lookup(142859) & CStr(CollectHardwareInfo))
 
         Catch ex As Exception
-            AgentMaintenance.LogTraced(1, 1, StringTable.Lookup(143065) & ex.Source & StringTable.Lookup(39996) & ex.Message & StringTable.Lookup(40955) & ex.StackTrace & StringTable.Lookup(40955) & ex.TargetSite.Name & errorContext)
+            AgentMaintenance.LogTraced(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.Errors, StringTable.Lookup(143065) & ex.Source & StringTable.Lookup(39996) & ex.Message & StringTable.Lookup(40955) & ex.StackTrace & StringTable.Lookup(40955) & ex.TargetSite.Name & errorContext)
 
             If ex.GetBaseException() IsNot Nothing Then
                 AgentMaintenance.WriteLog(StringTable.Lookup(143063) & ex.GetBaseException().Message, False, False)
@@ -917,7 +917,7 @@ Module SysInfoCollector
             postCollection.Add(StringTable.Lookup(39642), StringTable.Lookup(123649))
             Return True
         Catch ex As Exception
-            AgentMaintenance.LogTraced(1, 1, StringTable.Lookup(139361) & ex.Message)
+            AgentMaintenance.LogTraced(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.Errors, StringTable.Lookup(139361) & ex.Message)
             postCollection.Clear()
             Return False
         End Try
@@ -947,7 +947,7 @@ Module SysInfoCollector
                         Exit Sub
                     End If
                 Catch ex As Exception
-                    AgentMaintenance.LogTraced(1, 1, String.Format(StringTable.Lookup(139278), ex.Message))
+                    AgentMaintenance.LogTraced(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.Errors, String.Format(StringTable.Lookup(139278), ex.Message))
                 End Try
             Next
 
@@ -1057,7 +1057,7 @@ Module SysInfoCollector
             AgentCommands.ProcessIncomingCommands(CommandBuilder.SendInfo(modEnums.AgentCommandIDs.cmdInventory, postCollection, ""), Nothing)
             postCollection = Nothing
         Catch ex As Exception
-            AgentMaintenance.LogTraced(1, 1, String.Format(StringTable.Lookup(139455), ex.Message))
+            AgentMaintenance.LogTraced(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.Errors, String.Format(StringTable.Lookup(139455), ex.Message))
         End Try
     End Sub
 
@@ -1408,7 +1408,7 @@ Module SysInfoCollector
                                                     postCollection.Add(StringTable.Lookup(62814) & CStr(driveIndex), CStr(driveKey.GetValue(StringTable.Lookup(179179) & CStr(driveIndex), 0)))
                                                 End If
                                             Catch ex As Exception
-                                                AgentMaintenance.LogTraced(1, 1, String.Format(StringTable.Lookup(140153), driveIndex, ex.Message))
+                                                AgentMaintenance.LogTraced(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.Errors, String.Format(StringTable.Lookup(140153), driveIndex, ex.Message))
                                                 postCollection.Add(StringTable.Lookup(62814) & CStr(driveIndex), CStr(driveKey.GetValue(StringTable.Lookup(179179) & CStr(driveIndex), 0)))
                                             End Try
 
@@ -1428,8 +1428,8 @@ Module SysInfoCollector
                                                     End If
                                                 End If
                                             Catch ex As Exception
-                                                AgentMaintenance.LogTraced(1, 1, String.Format(StringTable.Lookup(140249), StringTable.Lookup(62814) & CStr(driveIndex)))
-                                                AgentMaintenance.LogTraced(1, 1, String.Format(StringTable.Lookup(140213), StringTable.Lookup(62814) & CStr(driveIndex), ex.Message))
+                                                AgentMaintenance.LogTraced(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.Errors, String.Format(StringTable.Lookup(140249), StringTable.Lookup(62814) & CStr(driveIndex)))
+                                                AgentMaintenance.LogTraced(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.Errors, String.Format(StringTable.Lookup(140213), StringTable.Lookup(62814) & CStr(driveIndex), ex.Message))
                                             End Try
 
                                             ' driveIndex advances only for reported drives, so the
@@ -1498,7 +1498,7 @@ Module SysInfoCollector
                 Return True
             End Using
         Catch ex As Exception
-            AgentMaintenance.LogTraced(1, 1, StringTable.Lookup(140391) & ex.Source & StringTable.Lookup(39996) & ex.Message)
+            AgentMaintenance.LogTraced(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.Errors, StringTable.Lookup(140391) & ex.Source & StringTable.Lookup(39996) & ex.Message)
             Return False
         End Try
     End Function

@@ -76,7 +76,7 @@ Module SystemInventory
         Catch ex As Exception
             ' A single Try surrounds the whole loop, so an exception from one plugin stops the
             ' remaining plugins.
-            AgentMaintenance.LogTraced(1, 1, StringTable.Lookup(251011) & ex.Message)
+            AgentMaintenance.LogTraced(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.Errors, StringTable.Lookup(251011) & ex.Message)
         End Try
 
         'Process Hardware Interfaces
@@ -95,7 +95,7 @@ Module SystemInventory
                 Next
             End If
         Catch ex As Exception
-            AgentMaintenance.LogTraced(1, 1, StringTable.Lookup(251047) & ex.Message)
+            AgentMaintenance.LogTraced(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.Errors, StringTable.Lookup(251047) & ex.Message)
         End Try
 
         tmpResults = New NameValueCollection
@@ -161,7 +161,7 @@ Module SystemInventory
                         tmpResults.Add(StringTable.Lookup(251352), biosProps.ChassisUUID)
                         tmpResults.Add(StringTable.Lookup(251356), CommandBuilder.EncodeValue(sysItem.GetString(sysInfo.SkuNumber)))
                         tmpResults.Add(StringTable.Lookup(251344), CommandBuilder.EncodeValue(sysItem.GetString(sysInfo.Family)))
-                        AgentMaintenance.LogTraced(1, 3, StringTable.Lookup(251348) & sysItem.GetString(sysInfo.ProductName))
+                        AgentMaintenance.LogTraced(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.NormalActivity, StringTable.Lookup(251348) & sysItem.GetString(sysInfo.ProductName))
                         ' The product name is lower-cased before matching, so the lookups compared
                         ' here must be lower-case. A name containing the 251329 lookup is never
                         ' matched, whatever else it contains.
@@ -214,7 +214,7 @@ Module SystemInventory
                         tmpResults.Add(StringTable.Lookup(251510), CStr(Convert.ToInt16(listChassisTypes.Contains(CInt(chassis.Type)))))
                     End If
 
-                    AgentMaintenance.LogTraced(1, 3, StringTable.Lookup(251498))
+                    AgentMaintenance.LogTraced(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.NormalActivity, StringTable.Lookup(251498))
                     ' These defaults remain whenever the WMI processor query or any of its three
                     ' property reads fails.
                     Dim cpuArch = StringTable.Lookup(2560)
@@ -230,7 +230,7 @@ Module SystemInventory
                                         cpuSpeed = CurrentCPU(StringTable.Lookup(251399)).ToString
                                         cpuProdID = CurrentCPU(StringTable.Lookup(251441)).ToString
                                     Catch ex As Exception
-                                        AgentMaintenance.LogTraced(1, 1, String.Format(StringTable.Lookup(251427), ex.Message))
+                                        AgentMaintenance.LogTraced(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.Errors, String.Format(StringTable.Lookup(251427), ex.Message))
                                     End Try
                                     ' Exit For sits outside the inner Try, so only the first
                                     ' processor instance is read, whether or not its properties
@@ -240,7 +240,7 @@ Module SystemInventory
                             End Using
                         End Using
                     Catch ex As Exception
-                        AgentMaintenance.LogTraced(1, 1, StringTable.Lookup(251588) & ex.Message)
+                        AgentMaintenance.LogTraced(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.Errors, StringTable.Lookup(251588) & ex.Message)
                     End Try
 
                     ' When genSN is set, the WMI placeholder branch below runs even if processor
@@ -408,7 +408,7 @@ Module SystemInventory
                         End Using
                     End If
 
-                    AgentMaintenance.LogTraced(1, 3, StringTable.Lookup(251894))
+                    AgentMaintenance.LogTraced(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.NormalActivity, StringTable.Lookup(251894))
                     ' Memory sources are tried in order: memory device records, then memory module
                     ' records, then a single WMI summary entry. When genSN is set, the code goes
                     ' straight to the summary.
@@ -484,14 +484,14 @@ Module SystemInventory
                                             memorySum = CLng(memorySum + Convert.ToInt64(memoryObject(StringTable.Lookup(251826))) / 1048576)
                                             memorySpeed = Convert.ToInt64(memoryObject(StringTable.Lookup(251819))).ToString(CultureInfo.InvariantCulture)
                                         Catch ex As Exception
-                                            AgentMaintenance.LogTraced(1, 1, String.Format(StringTable.Lookup(251821), ex.Message))
+                                            AgentMaintenance.LogTraced(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.Errors, String.Format(StringTable.Lookup(251821), ex.Message))
                                         End Try
                                     Next
                                 End Using
                             End Using
                             totalMemory = memorySum.ToString(CultureInfo.InvariantCulture)
                         Catch ex As Exception
-                            AgentMaintenance.LogTraced(1, 1, StringTable.Lookup(247884) & ex.Message)
+                            AgentMaintenance.LogTraced(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.Errors, StringTable.Lookup(247884) & ex.Message)
                             ' This runs only when the enumeration itself throws. The total comes
                             ' from ComputerInfo and is divided as a Double, so it can carry a
                             ' fraction; 17179869184 bytes gives "16384".
@@ -611,7 +611,7 @@ Module SystemInventory
                 End If
 
                 inven = Nothing
-                AgentMaintenance.LogTraced(1, 3, StringTable.Lookup(248429))
+                AgentMaintenance.LogTraced(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.NormalActivity, StringTable.Lookup(248429))
 
                 Try
                     ' The whole adapter scan is skipped when the file under BasePath exists or the
@@ -679,7 +679,7 @@ Module SystemInventory
                                                                 Next
                                                             End Using
                                                         Catch ex As Exception
-                                                            AgentMaintenance.LogTraced(1, 1, StringTable.Lookup(249022) & ex.Message)
+                                                            AgentMaintenance.LogTraced(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.Errors, StringTable.Lookup(249022) & ex.Message)
                                                             tmpResults.Add(StringTable.Lookup(35401) & NICCount & StringTable.Lookup(248964), StringTable.Lookup(40955))
                                                             tmpResults.Add(StringTable.Lookup(35401) & NICCount & StringTable.Lookup(249019), StringTable.Lookup(40955))
                                                         End Try
@@ -703,7 +703,7 @@ Module SystemInventory
                                                                 tmpResults.Add(StringTable.Lookup(35401) & NICCount & StringTable.Lookup(249117), StringTable.Lookup(40955))
                                                             End If
                                                         Catch ex As Exception
-                                                            AgentMaintenance.LogTraced(1, 1, StringTable.Lookup(249104) & ex.Message)
+                                                            AgentMaintenance.LogTraced(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.Errors, StringTable.Lookup(249104) & ex.Message)
                                                             tmpResults.Add(StringTable.Lookup(35401) & NICCount & StringTable.Lookup(249118), StringTable.Lookup(40955))
                                                             tmpResults.Add(StringTable.Lookup(35401) & NICCount & StringTable.Lookup(249117), StringTable.Lookup(40955))
                                                         End Try
@@ -714,7 +714,7 @@ Module SystemInventory
                                             End Using
                                         End If
                                     Catch ex As Exception
-                                        AgentMaintenance.LogTraced(1, 1, StringTable.Lookup(249146) & ex.Message)
+                                        AgentMaintenance.LogTraced(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.Errors, StringTable.Lookup(249146) & ex.Message)
                                     End Try
                                     ' This covers adapters that added no entry above, whether they
                                     ' were filtered out or unmatched, when their name starts with
@@ -734,16 +734,16 @@ Module SystemInventory
                                     End If
                                 Next
                             Catch ex As Exception
-                                AgentMaintenance.LogTraced(1, 1, StringTable.Lookup(249308) & ex.Message)
+                                AgentMaintenance.LogTraced(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.Errors, StringTable.Lookup(249308) & ex.Message)
                             End Try
 
                         End Using
                     End If
                 Catch ex As Exception
-                    AgentMaintenance.LogTraced(1, 1, StringTable.Lookup(249295) & ex.Message)
+                    AgentMaintenance.LogTraced(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.Errors, StringTable.Lookup(249295) & ex.Message)
                 End Try
 
-                AgentMaintenance.LogTraced(1, 3, StringTable.Lookup(249323))
+                AgentMaintenance.LogTraced(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.NormalActivity, StringTable.Lookup(249323))
                 Try
                     Dim nCount = 1
                     Using GPUP As New ManagementClass(StringTable.Lookup(249247))
@@ -799,10 +799,10 @@ Module SystemInventory
                         End Using
                     End Using
                 Catch ex As Exception
-                    AgentMaintenance.LogTraced(1, 1, StringTable.Lookup(249345) & ex.Message)
+                    AgentMaintenance.LogTraced(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.Errors, StringTable.Lookup(249345) & ex.Message)
                 End Try
 
-                AgentMaintenance.LogTraced(1, 3, StringTable.Lookup(249396))
+                AgentMaintenance.LogTraced(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.NormalActivity, StringTable.Lookup(249396))
                 AddNetworkAdapters(tmpResults)
                 AddOperatingSystemInfo(tmpResults)
                 tmpResults.Add(StringTable.Lookup(141689), CommandBuilder.EncodeValue(QUALAVEX.Settings.FormatTimeForEvvaLinServer(Now)))
@@ -845,7 +845,7 @@ Module SystemInventory
                 hResults = tmpResults
                 Diagnostics2.Tracer.WriteTrace(StringTable.Lookup(249677) & success)
             Catch ex As Exception
-                AgentMaintenance.LogTraced(1, 1, StringTable.Lookup(249623) & ex.Message)
+                AgentMaintenance.LogTraced(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.Errors, StringTable.Lookup(249623) & ex.Message)
                 Diagnostics2.Tracer.WriteTrace(StringTable.Lookup(249657))
             End Try
         Else
@@ -1057,7 +1057,7 @@ Module SystemInventory
                 intAdapt += 1
             Next
         Catch ex As Exception
-            AgentMaintenance.LogTraced(1, 1, StringTable.Lookup(245902) & ex.Message)
+            AgentMaintenance.LogTraced(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.Errors, StringTable.Lookup(245902) & ex.Message)
         End Try
     End Sub
 
@@ -1074,7 +1074,7 @@ Module SystemInventory
                 AddOperatingSystemInfo(resHashtable)
                 If (Not String.IsNullOrEmpty(tmpInventory(StringTable.Lookup(245940)))) Then Return tmpInventory(StringTable.Lookup(245940))
             Catch ex As Exception
-                AgentMaintenance.LogTraced(1, 1, StringTable.Lookup(245928) & ex.Message)
+                AgentMaintenance.LogTraced(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.Errors, StringTable.Lookup(245928) & ex.Message)
             End Try
         End If
         Return String.Empty
@@ -1119,7 +1119,7 @@ Module SystemInventory
                     End Using
                 End Using
             Catch ex As Exception
-                AgentMaintenance.LogTraced(1, 1, String.Format(StringTable.Lookup(246096), ex.Message))
+                AgentMaintenance.LogTraced(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.Errors, String.Format(StringTable.Lookup(246096), ex.Message))
             End Try
             OIS = New OSVERSIONINFOEX
             ProductType = 0
@@ -1226,7 +1226,7 @@ Module SystemInventory
                     resHashtable.Add(StringTable.Lookup(246175), Environment.GetEnvironmentVariable(StringTable.Lookup(246163)))
                 End If
             Catch ex As Exception
-                AgentMaintenance.LogTraced(1, 1, StringTable.Lookup(246159) & ex.Message)
+                AgentMaintenance.LogTraced(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.Errors, StringTable.Lookup(246159) & ex.Message)
             End Try
 
             Try
@@ -1237,7 +1237,7 @@ Module SystemInventory
                                 Try
                                     resHashtable.Add(StringTable.Lookup(246203), CommandBuilder.EncodeValue(.Item(StringTable.Lookup(246207)).ToString))
                                 Catch ex As Exception
-                                    AgentMaintenance.LogTraced(1, 2, StringTable.Lookup(246198) & ex.Message)
+                                    AgentMaintenance.LogTraced(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.SignificantActivity, StringTable.Lookup(246198) & ex.Message)
                                 End Try
                             End With
                             CurrentSystem.Dispose()
@@ -1246,7 +1246,7 @@ Module SystemInventory
                     End Using
                 End Using
             Catch ex As Exception
-                AgentMaintenance.LogTraced(1, 1, StringTable.Lookup(246365) & ex.Message)
+                AgentMaintenance.LogTraced(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.Errors, StringTable.Lookup(246365) & ex.Message)
             End Try
 
             revisionText = String.Empty
@@ -1287,7 +1287,7 @@ Module SystemInventory
                     End If
                 End Using
             Catch ex As Exception
-                AgentMaintenance.LogTraced(1, 1, StringTable.Lookup(246383) & ex.Message)
+                AgentMaintenance.LogTraced(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.Errors, StringTable.Lookup(246383) & ex.Message)
                 resHashtable.Add(StringTable.Lookup(112123), StringTable.Lookup(37704))
             End Try
 
@@ -1307,7 +1307,7 @@ Module SystemInventory
             Catch ex As Exception
             End Try
         Catch ex As Exception
-            AgentMaintenance.LogTraced(1, 1, StringTable.Lookup(246494) & ex.Message)
+            AgentMaintenance.LogTraced(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.Errors, StringTable.Lookup(246494) & ex.Message)
         End Try
     End Sub
 
@@ -1323,7 +1323,7 @@ Module SystemInventory
                 AddOperatingSystemInfo(resHashtable)
                 If (Not String.IsNullOrEmpty(tmpInventory(StringTable.Lookup(246233)))) Then Return tmpInventory(StringTable.Lookup(246233))
             Catch ex As Exception
-                AgentMaintenance.LogTraced(1, 1, StringTable.Lookup(246466) & ex.Message)
+                AgentMaintenance.LogTraced(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.Errors, StringTable.Lookup(246466) & ex.Message)
             End Try
         End If
         Return String.Empty
@@ -1374,7 +1374,7 @@ Module SystemInventory
         Try
             processorCount = (New ManagementClass(StringTable.Lookup(251415))).GetInstances.Count
         Catch ex As Exception
-            AgentMaintenance.LogTraced(1, 1, StringTable.Lookup(246418) & ex.Message & StringTable.Lookup(246448))
+            AgentMaintenance.LogTraced(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.Errors, StringTable.Lookup(246418) & ex.Message & StringTable.Lookup(246448))
             processorCount = 1
         End Try
         Return processorCount
@@ -1433,7 +1433,7 @@ Module SystemInventory
                 biosProps.SystemBiosVersion = CStr(biosInfo.ReleaseMajor) & StringTable.Lookup(34036) & CStr(biosInfo.ReleaseMinor)
             End If
         Catch ex As Exception
-            AgentMaintenance.LogTraced(1, 1, StringTable.Lookup(246560) & ex.Message)
+            AgentMaintenance.LogTraced(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.Errors, StringTable.Lookup(246560) & ex.Message)
         End Try
         Return biosProps
     End Function
@@ -1452,7 +1452,7 @@ Module SystemInventory
                 End Using
             End Using
         Catch ex As Exception
-            AgentMaintenance.LogTraced(1, 1, StringTable.Lookup(246774) & ex.Message)
+            AgentMaintenance.LogTraced(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.Errors, StringTable.Lookup(246774) & ex.Message)
         End Try
         Return String.Empty
     End Function

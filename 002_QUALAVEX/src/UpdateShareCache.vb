@@ -31,7 +31,7 @@ Module UpdateShareCache
     ' Sets up our staging area if it hasn't been setup yet
     Public Sub InitializeCache()
         Try
-            AgentMaintenance.LogTraced(2, 2, StringTable.GetString(181568))
+            AgentMaintenance.LogTraced(AgentConstants.LogSection.Commands, AgentConstants.LogLevel.SignificantActivity, StringTable.GetString(181568))
             ' Returning here skips CleanupFiles and the reset, so the previous values, including
             ' IsShareReady, stay as they were.
             If Not CompatibilityChecker.IsCompatible(CType(7, MeldeLix.Constants.modEnums.Compatiblity)) Then Return
@@ -125,7 +125,7 @@ Module UpdateShareCache
             End If
 
             If IsShareReady Then
-                AgentMaintenance.LogTraced(2, 2, String.Format(StringTable.GetString(181824), IsImpersonated, CachePath))
+                AgentMaintenance.LogTraced(AgentConstants.LogSection.Commands, AgentConstants.LogLevel.SignificantActivity, String.Format(StringTable.GetString(181824), IsImpersonated, CachePath))
                 ' Setting 7 selects the message written to the rotating log. RemoveFileEntry also
                 ' does nothing while this setting is False.
                 If Not CBool(Settings.SystemSettings(7)) Then
@@ -134,14 +134,14 @@ Module UpdateShareCache
                     AgentMaintenance.AppendRotatingLog(String.Format(StringTable.GetString(181954), IsImpersonated, CachePath))
                 End If
             Else
-                AgentMaintenance.LogTraced(2, 1, String.Format(StringTable.GetString(181898), hasFailureReason))
+                AgentMaintenance.LogTraced(AgentConstants.LogSection.Commands, AgentConstants.LogLevel.Errors, String.Format(StringTable.GetString(181898), hasFailureReason))
                 AgentMaintenance.AppendRotatingLog(StringTable.GetString(181936) & hasFailureReason)
             End If
         Catch eNetDrvIO As System.ComponentModel.Win32Exception
-            AgentMaintenance.LogTraced(2, 1, StringTable.GetString(182099) + eNetDrvIO.Message)
+            AgentMaintenance.LogTraced(AgentConstants.LogSection.Commands, AgentConstants.LogLevel.Errors, StringTable.GetString(182099) + eNetDrvIO.Message)
         Catch eStage As Exception
             Diagnostics2.TraceLog.WriteTraceException(eStage, StringTable.GetString(182143))
-            AgentMaintenance.LogTraced(2, 1, StringTable.GetString(182033) + eStage.Message)
+            AgentMaintenance.LogTraced(AgentConstants.LogSection.Commands, AgentConstants.LogLevel.Errors, StringTable.GetString(182033) + eStage.Message)
             IsShareReady = False
         End Try
     End Sub
@@ -181,17 +181,17 @@ Module UpdateShareCache
                 End Using
             Catch enetDriveIO As System.ComponentModel.Win32Exception
                 NetLogon.UndoImpersonation(impersonationContext)
-                AgentMaintenance.LogTraced(2, 1, StringTable.GetString(182077) & enetDriveIO.Message)
+                AgentMaintenance.LogTraced(AgentConstants.LogSection.Commands, AgentConstants.LogLevel.Errors, StringTable.GetString(182077) & enetDriveIO.Message)
             Catch ex As Exception
                 NetLogon.UndoImpersonation(impersonationContext)
                 Diagnostics2.TraceLog.WriteTraceException(ex, StringTable.GetString(182238))
-                AgentMaintenance.LogTraced(2, 1, StringTable.GetString(182251) & ex.Message)
+                AgentMaintenance.LogTraced(AgentConstants.LogSection.Commands, AgentConstants.LogLevel.Errors, StringTable.GetString(182251) & ex.Message)
             Finally
                 NetLogon.UndoImpersonation(impersonationContext)
             End Try
         Catch eStage As Exception
             Diagnostics2.TraceLog.WriteTraceException(eStage, StringTable.GetString(182163))
-            AgentMaintenance.LogTraced(2, 1, StringTable.GetString(182186) & eStage.Message)
+            AgentMaintenance.LogTraced(AgentConstants.LogSection.Commands, AgentConstants.LogLevel.Errors, StringTable.GetString(182186) & eStage.Message)
         End Try
 
         Dim regpath As String = StringTable.GetString(194642) & Settings.MainRegkey & StringTable.GetString(37746) & Diagnostics2.LogName.Substring(2) & StringTable.GetString(194637)
@@ -262,13 +262,13 @@ Module UpdateShareCache
                 End Using
             Catch eNetDrvIO As System.ComponentModel.Win32Exception
                 NetLogon.UndoImpersonation(impersonationContext)
-                AgentMaintenance.LogTraced(2, 1, StringTable.GetString(194679) & eNetDrvIO.Message)
+                AgentMaintenance.LogTraced(AgentConstants.LogSection.Commands, AgentConstants.LogLevel.Errors, StringTable.GetString(194679) & eNetDrvIO.Message)
                 result = False
             Catch e As Exception
                 NetLogon.UndoImpersonation(impersonationContext)
                 FlushMessages()
                 Diagnostics2.TraceLog.WriteTraceException(e, StringTable.GetString(194568), scriptFileName, destFilePath, leaveFileOnStage, stageCanUpdate)
-                AgentMaintenance.LogTraced(2, 1, StringTable.GetString(194699) + Command())
+                AgentMaintenance.LogTraced(AgentConstants.LogSection.Commands, AgentConstants.LogLevel.Errors, StringTable.GetString(194699) + Command())
                 result = False
             Finally
                 NetLogon.UndoImpersonation(impersonationContext)
@@ -313,11 +313,11 @@ Module UpdateShareCache
                 End Using
             Catch enetDriveIO As System.ComponentModel.Win32Exception
                 NetLogon.UndoImpersonation(impersonationContext)
-                AgentMaintenance.LogTraced(2, 1, StringTable.GetString(194740) & enetDriveIO.Message)
+                AgentMaintenance.LogTraced(AgentConstants.LogSection.Commands, AgentConstants.LogLevel.Errors, StringTable.GetString(194740) & enetDriveIO.Message)
             Catch ex As Exception
                 NetLogon.UndoImpersonation(impersonationContext)
                 Diagnostics2.TraceLog.WriteTraceException(ex, StringTable.GetString(194901), scriptFileName, sourceFilePath)
-                AgentMaintenance.LogTraced(2, 1, StringTable.GetString(194820) & scriptFileName & StringTable.GetString(40955) & sourceFilePath & StringTable.GetString(40955) & filePath & StringTable.GetString(194859) & ex.Message)
+                AgentMaintenance.LogTraced(AgentConstants.LogSection.Commands, AgentConstants.LogLevel.Errors, StringTable.GetString(194820) & scriptFileName & StringTable.GetString(40955) & sourceFilePath & StringTable.GetString(40955) & filePath & StringTable.GetString(194859) & ex.Message)
             Finally
                 NetLogon.UndoImpersonation(impersonationContext)
             End Try
@@ -352,12 +352,12 @@ Module UpdateShareCache
                 FlushMessages()
             Catch eNetDrvIO As System.ComponentModel.Win32Exception
                 NetLogon.UndoImpersonation(impersonationContext)
-                AgentMaintenance.LogTraced(2, 1, StringTable.GetString(195033) & eNetDrvIO.Message)
+                AgentMaintenance.LogTraced(AgentConstants.LogSection.Commands, AgentConstants.LogLevel.Errors, StringTable.GetString(195033) & eNetDrvIO.Message)
             Catch ex As Exception
                 NetLogon.UndoImpersonation(impersonationContext)
                 FlushMessages()
                 Diagnostics2.TraceLog.WriteTraceException(ex, StringTable.GetString(195070), scriptFileName, destFilePath)
-                AgentMaintenance.LogTraced(2, 1, StringTable.GetString(194985) & scriptFileName & StringTable.GetString(40955) & destFilePath & StringTable.GetString(40955) & filePath & StringTable.GetString(40955) & ex.Message)
+                AgentMaintenance.LogTraced(AgentConstants.LogSection.Commands, AgentConstants.LogLevel.Errors, StringTable.GetString(194985) & scriptFileName & StringTable.GetString(40955) & destFilePath & StringTable.GetString(40955) & filePath & StringTable.GetString(40955) & ex.Message)
             End Try
         End If
     End Sub
@@ -385,11 +385,11 @@ Module UpdateShareCache
                 End Using
             Catch eNetDrvIO As System.ComponentModel.Win32Exception
                 NetLogon.UndoImpersonation(impersonationContext)
-                AgentMaintenance.LogTraced(2, 1, StringTable.GetString(195145) & eNetDrvIO.Message)
+                AgentMaintenance.LogTraced(AgentConstants.LogSection.Commands, AgentConstants.LogLevel.Errors, StringTable.GetString(195145) & eNetDrvIO.Message)
             Catch ex As Exception
                 NetLogon.UndoImpersonation(impersonationContext)
                 Diagnostics2.TraceLog.WriteTraceException(ex, StringTable.GetString(195180), scriptFileName, destFilePath)
-                AgentMaintenance.LogTraced(2, 1, StringTable.GetString(195293) & scriptFileName & StringTable.GetString(40955) & destFilePath & StringTable.GetString(40955) & filePath & StringTable.GetString(194859) & ex.Message)
+                AgentMaintenance.LogTraced(AgentConstants.LogSection.Commands, AgentConstants.LogLevel.Errors, StringTable.GetString(195293) & scriptFileName & StringTable.GetString(40955) & destFilePath & StringTable.GetString(40955) & filePath & StringTable.GetString(194859) & ex.Message)
             Finally
                 NetLogon.UndoImpersonation(impersonationContext)
             End Try
@@ -409,7 +409,7 @@ Module UpdateShareCache
         ' Imports a staged update folder into the Windows Update cache and returns True only when
         ' the update reports IsDownloaded afterwards. A missing staging folder writes a lock named
         ' after the update title; an empty one returns False without a lock.
-        AgentMaintenance.LogTraced(2, 2, StringTable.GetString(195270) & stageDirectoryName & StringTable.GetString(40955) & CType(leaveFileOnStage, String) & StringTable.GetString(40955) & CType(stageCanUpdate, String))
+        AgentMaintenance.LogTraced(AgentConstants.LogSection.Commands, AgentConstants.LogLevel.SignificantActivity, StringTable.GetString(195270) & stageDirectoryName & StringTable.GetString(40955) & CType(leaveFileOnStage, String) & StringTable.GetString(40955) & CType(stageCanUpdate, String))
         Dim impersonationContext As System.Security.Principal.WindowsImpersonationContext = Nothing
         Dim stagingDirectoryPath As String = Path.Combine(SystemTasks.ExpandEvvaLinPath(CachePath), stageDirectoryName)
         Dim lockFilePath As String = String.Format(StringTable.GetString(194681), stagingDirectoryPath)
@@ -461,9 +461,9 @@ Module UpdateShareCache
                             FlushMessages()
                             Diagnostics2.TraceLog.WriteTraceException(ex, StringTable.GetString(195297), stageDirectoryName, leaveFileOnStage, stageCanUpdate)
                             If ex.Message.Contains(StringTable.GetString(195438)) Then
-                                AgentMaintenance.LogTraced(2, 1, StringTable.GetString(195353) & ex.Message & StringTable.GetString(195388))
+                                AgentMaintenance.LogTraced(AgentConstants.LogSection.Commands, AgentConstants.LogLevel.Errors, StringTable.GetString(195353) & ex.Message & StringTable.GetString(195388))
                             Else
-                                AgentMaintenance.LogTraced(2, 1, StringTable.GetString(195353) & ex.Message)
+                                AgentMaintenance.LogTraced(AgentConstants.LogSection.Commands, AgentConstants.LogLevel.Errors, StringTable.GetString(195353) & ex.Message)
                             End If
                             AgentMaintenance.LogException(StringTable.GetString(195548), ex)
                             Return False
@@ -481,7 +481,7 @@ Module UpdateShareCache
             NetLogon.UndoImpersonation(impersonationContext)
             FlushMessages()
             Diagnostics2.TraceLog.WriteTraceException(ex, StringTable.GetString(195456), stageDirectoryName, leaveFileOnStage, stageCanUpdate)
-            AgentMaintenance.LogTraced(2, 1, StringTable.GetString(195610) & ex.Message)
+            AgentMaintenance.LogTraced(AgentConstants.LogSection.Commands, AgentConstants.LogLevel.Errors, StringTable.GetString(195610) & ex.Message)
             AgentMaintenance.LogException(StringTable.GetString(195641), ex)
             Return False
         Finally
@@ -507,7 +507,7 @@ Module UpdateShareCache
         Try
             Using StageConnection As NetworkConnection = OpenShareConnection()
                 Try
-                    AgentMaintenance.LogTraced(2, 2, StringTable.GetString(195789) & scriptFileName & StringTable.GetString(195829))
+                    AgentMaintenance.LogTraced(AgentConstants.LogSection.Commands, AgentConstants.LogLevel.SignificantActivity, StringTable.GetString(195789) & scriptFileName & StringTable.GetString(195829))
                     AgentMaintenance.AppendRotatingLog(StringTable.GetString(195789) & scriptFileName & StringTable.GetString(195829))
 
                     If IsImpersonated Then
@@ -579,7 +579,7 @@ Module UpdateShareCache
                     NetLogon.UndoImpersonation(impersonationContext)
                     FlushMessages()
                     Diagnostics2.TraceLog.WriteTraceException(ex, StringTable.GetString(195998), scriptFileName)
-                    AgentMaintenance.LogTraced(2, 1, StringTable.GetString(196006) & ex.Message)
+                    AgentMaintenance.LogTraced(AgentConstants.LogSection.Commands, AgentConstants.LogLevel.Errors, StringTable.GetString(196006) & ex.Message)
                     AgentMaintenance.LogException(StringTable.GetString(196167), ex)
                 Finally
                     NetLogon.UndoImpersonation(impersonationContext)
@@ -589,15 +589,15 @@ Module UpdateShareCache
                 ' The logged outcome depends only on whether the staging folder exists afterwards.
                 If Not Directory.Exists(stagingDirectoryPath) Then
                     Diagnostics2.TraceLog.WriteTrace(StringTable.GetString(196199), scriptFileName, SystemTasks.ExpandEvvaLinPath(CachePath))
-                    AgentMaintenance.LogTraced(2, 2, StringTable.GetString(196145) & scriptFileName & StringTable.GetString(196308) & SystemTasks.ExpandEvvaLinPath(CachePath))
+                    AgentMaintenance.LogTraced(AgentConstants.LogSection.Commands, AgentConstants.LogLevel.SignificantActivity, StringTable.GetString(196145) & scriptFileName & StringTable.GetString(196308) & SystemTasks.ExpandEvvaLinPath(CachePath))
                 Else
                     Diagnostics2.TraceLog.WriteTrace(StringTable.GetString(196336), scriptFileName, SystemTasks.ExpandEvvaLinPath(CachePath))
-                    AgentMaintenance.LogTraced(2, 2, StringTable.GetString(196145) & scriptFileName & StringTable.GetString(196238) & SystemTasks.ExpandEvvaLinPath(CachePath))
+                    AgentMaintenance.LogTraced(AgentConstants.LogSection.Commands, AgentConstants.LogLevel.SignificantActivity, StringTable.GetString(196145) & scriptFileName & StringTable.GetString(196238) & SystemTasks.ExpandEvvaLinPath(CachePath))
                 End If
             End Using
         Catch eNetDrvIO As System.ComponentModel.Win32Exception
             NetLogon.UndoImpersonation(impersonationContext)
-            AgentMaintenance.LogTraced(2, 1, StringTable.GetString(196278) & eNetDrvIO.Message)
+            AgentMaintenance.LogTraced(AgentConstants.LogSection.Commands, AgentConstants.LogLevel.Errors, StringTable.GetString(196278) & eNetDrvIO.Message)
         End Try
     End Sub
 
@@ -620,10 +620,10 @@ Module UpdateShareCache
                 Next
             End Using
         Catch enetDriveIO As System.ComponentModel.Win32Exception
-            AgentMaintenance.LogTraced(2, 1, StringTable.GetString(196425) & enetDriveIO.Message)
+            AgentMaintenance.LogTraced(AgentConstants.LogSection.Commands, AgentConstants.LogLevel.Errors, StringTable.GetString(196425) & enetDriveIO.Message)
         Catch ex As Exception
             Diagnostics2.TraceLog.WriteTraceException(ex, StringTable.GetString(196458), sourcePath, destPath)
-            AgentMaintenance.LogTraced(2, 1, StringTable.GetString(196393) & ex.Message)
+            AgentMaintenance.LogTraced(AgentConstants.LogSection.Commands, AgentConstants.LogLevel.Errors, StringTable.GetString(196393) & ex.Message)
         End Try
     End Sub
 
@@ -642,7 +642,7 @@ Module UpdateShareCache
                 CollectFiles(sfle, OutResult, True)
             Next
         Catch enetDriveIO As System.ComponentModel.Win32Exception
-            AgentMaintenance.LogTraced(2, 1, StringTable.GetString(196565) & enetDriveIO.Message)
+            AgentMaintenance.LogTraced(AgentConstants.LogSection.Commands, AgentConstants.LogLevel.Errors, StringTable.GetString(196565) & enetDriveIO.Message)
         Catch ex As Exception
             Diagnostics2.TraceLog.WriteTraceException(ex, StringTable.GetString(196587), sourcePath)
             QueueMessage(StringTable.GetString(196532) & ex.Message)
@@ -656,7 +656,7 @@ Module UpdateShareCache
     ''' used as given, without GetStageFileName.
     ''' </summary>
     Public Sub RemoveFileEntry(ByVal scriptFileName As String)
-        AgentMaintenance.LogTraced(2, 2, StringTable.GetString(192598))
+        AgentMaintenance.LogTraced(AgentConstants.LogSection.Commands, AgentConstants.LogLevel.SignificantActivity, StringTable.GetString(192598))
         If IsShareReady Then
             Dim filePath As String = scriptFileName & StringTable.GetString(194854)
             Dim stageFilePath As String = Path.Combine(SystemTasks.ExpandEvvaLinPath(CachePath), filePath)
@@ -675,22 +675,22 @@ Module UpdateShareCache
                     Using StageConnection As NetworkConnection = OpenShareConnection()
                         If File.Exists(stageFilePath) Then
                             File.Delete(stageFilePath)
-                            AgentMaintenance.LogTraced(2, 2, StringTable.GetString(192634) & SystemTasks.ExpandEvvaLinPath(CachePath) & scriptFileName & StringTable.GetString(194854))
+                            AgentMaintenance.LogTraced(AgentConstants.LogSection.Commands, AgentConstants.LogLevel.SignificantActivity, StringTable.GetString(192634) & SystemTasks.ExpandEvvaLinPath(CachePath) & scriptFileName & StringTable.GetString(194854))
                         End If
                     End Using
                 Catch enetDriveIO As System.ComponentModel.Win32Exception
                     NetLogon.UndoImpersonation(impersonationContext)
-                    AgentMaintenance.LogTraced(2, 1, StringTable.GetString(192542) & enetDriveIO.Message)
+                    AgentMaintenance.LogTraced(AgentConstants.LogSection.Commands, AgentConstants.LogLevel.Errors, StringTable.GetString(192542) & enetDriveIO.Message)
                 Catch ex As Exception
                     NetLogon.UndoImpersonation(impersonationContext)
                     Diagnostics2.TraceLog.WriteTraceException(ex, StringTable.GetString(192573), scriptFileName)
-                    AgentMaintenance.LogTraced(2, 1, StringTable.GetString(192745) & ex.Message)
+                    AgentMaintenance.LogTraced(AgentConstants.LogSection.Commands, AgentConstants.LogLevel.Errors, StringTable.GetString(192745) & ex.Message)
                 Finally
                     NetLogon.UndoImpersonation(impersonationContext)
                 End Try
             Catch ex As Exception
                 Diagnostics2.TraceLog.WriteTraceException(ex, StringTable.GetString(192651), scriptFileName)
-                AgentMaintenance.LogTraced(2, 1, StringTable.GetString(192745) & ex.Message)
+                AgentMaintenance.LogTraced(AgentConstants.LogSection.Commands, AgentConstants.LogLevel.Errors, StringTable.GetString(192745) & ex.Message)
             End Try
         End If
     End Sub
@@ -767,7 +767,7 @@ Module UpdateShareCache
             filePath &= Path.GetExtension(outputFilePath)
         Catch ex As Exception
             Diagnostics2.TraceLog.WriteTraceException(ex, StringTable.GetString(192925), scriptName, outputFilePath)
-            AgentMaintenance.LogTraced(2, 1, StringTable.GetString(193101) & ex.Message)
+            AgentMaintenance.LogTraced(AgentConstants.LogSection.Commands, AgentConstants.LogLevel.Errors, StringTable.GetString(193101) & ex.Message)
         End Try
 
         Return filePath
@@ -806,7 +806,7 @@ Module UpdateShareCache
     Private Sub FlushMessages()
         SyncLock MessageQueue
             While MessageQueue.Count > 0
-                AgentMaintenance.LogTraced(2, 2, MessageQueue.Dequeue())
+                AgentMaintenance.LogTraced(AgentConstants.LogSection.Commands, AgentConstants.LogLevel.SignificantActivity, MessageQueue.Dequeue())
             End While
         End SyncLock
     End Sub

@@ -30,12 +30,12 @@ Module ArchiveUtils
         Dim result As Integer = 0
 
         Try
-            AgentMaintenance.LogTraced(0, 3, String.Format(StringTable.GetString(250395), zipPath, targetFolder))
+            AgentMaintenance.LogTraced(AgentConstants.LogSection.Generic, AgentConstants.LogLevel.NormalActivity, String.Format(StringTable.GetString(250395), zipPath, targetFolder))
             Using zipStream As ZipInputStream = New ZipInputStream(File.OpenRead(zipPath))
                 Dim entry As ZipEntry = zipStream.GetNextEntry()
 
                 Do While entry IsNot Nothing
-                    AgentMaintenance.LogTraced(0, 3, StringTable.GetString(250426) & entry.Name)
+                    AgentMaintenance.LogTraced(AgentConstants.LogSection.Generic, AgentConstants.LogLevel.NormalActivity, StringTable.GetString(250426) & entry.Name)
 
                     ' This is plain concatenation, so targetFolder must already end with a
                     ' directory separator, or entry names run into the folder name.
@@ -72,7 +72,7 @@ Module ArchiveUtils
         Catch ex As Exception
             ' Any exception ends extraction at the current entry. Files already written stay on
             ' disk, and the error is only logged.
-            AgentMaintenance.LogTraced(0, 1, StringTable.GetString(250400) & zipPath & StringTable.GetString(15233) & ex.Message)
+            AgentMaintenance.LogTraced(AgentConstants.LogSection.Generic, AgentConstants.LogLevel.Errors, StringTable.GetString(250400) & zipPath & StringTable.GetString(15233) & ex.Message)
         End Try
 
         Return result

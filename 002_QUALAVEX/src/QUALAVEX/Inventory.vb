@@ -450,9 +450,9 @@ Module Inventory
             If (HeartbeatResponseCheck()) Then FFs += 64
 
             If (traceSvc.TracingEnabled) Then FFs += 128
-            LogError.LogAgentEvent(1, 3, $"Feature flags value: {FFs}")
+            LogError.LogAgentEvent(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.NormalActivity, $"Feature flags value: {FFs}")
         Catch ex As Exception
-            LogError.LogAgentEvent(1, 1, $"Error getting Feature Flags: {ex.Message}")
+            LogError.LogAgentEvent(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.Errors, $"Error getting Feature Flags: {ex.Message}")
             FFs = 0
         End Try
         Return FFs.ToString()
@@ -519,7 +519,7 @@ Module Inventory
                     ' returns False.
                     sentDatetime = DateTime.Parse(CStr(regKey.GetValue(("HeartbeatLastSent"))), CultureInfo.CurrentCulture)
                 Catch ex As Exception
-                    LogError.LogAgentEvent(1, 1, "Unable to read HeartbeatLastSent registry value")
+                    LogError.LogAgentEvent(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.Errors, "Unable to read HeartbeatLastSent registry value")
                     regKey.Close()
                     Return False
                 End Try
@@ -540,7 +540,7 @@ Module Inventory
                 Try
                     recvDatetime = DateTime.Parse(CStr(regKey.GetValue(("HeartbeatLastReceived"))), CultureInfo.CurrentCulture)
                 Catch ex As Exception
-                    LogError.LogAgentEvent(1, 1, "Unable to read HeartbeatLastReceived registry value")
+                    LogError.LogAgentEvent(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.Errors, "Unable to read HeartbeatLastReceived registry value")
                     regKey.Close()
                     Return False
                 End Try
@@ -889,7 +889,7 @@ Module Inventory
 
 
         Catch ex As Exception
-            LogError.LogAgentEvent(1, 1, "Hardware " & ex.Source & " - " & ex.Message & " " & ex.StackTrace & " " & ex.TargetSite.Name & modDone)
+            LogError.LogAgentEvent(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.Errors, "Hardware " & ex.Source & " - " & ex.Message & " " & ex.StackTrace & " " & ex.TargetSite.Name & modDone)
 
             If ex.GetBaseException IsNot Nothing Then
                 LogError.LogEvent("HardwareBE " & ex.GetBaseException.Message, False, False)
@@ -985,7 +985,7 @@ Module Inventory
 
             Return True
         Catch ex As Exception
-            LogError.LogAgentEvent(1, 1, $"Defrag Error using WMI: {ex.Message}")
+            LogError.LogAgentEvent(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.Errors, $"Defrag Error using WMI: {ex.Message}")
             status.Clear()
             Return False
         End Try
@@ -1014,7 +1014,7 @@ Module Inventory
                     End If
 
                 Catch ex As Exception
-                    LogError.LogAgentEvent(1, 1, $"Plugin Defrag Error. Ex: {ex.Message}")
+                    LogError.LogAgentEvent(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.Errors, $"Plugin Defrag Error. Ex: {ex.Message}")
                 End Try
 
             Next
@@ -1147,7 +1147,7 @@ Module Inventory
             sendData = Nothing
 
         Catch ex As Exception
-            LogError.LogAgentEvent(1, 1, $"Defrag Error {ex.Message}")
+            LogError.LogAgentEvent(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.Errors, $"Defrag Error {ex.Message}")
         End Try
     End Sub
 
@@ -1482,7 +1482,7 @@ Module Inventory
                                                         Parameters.Add("i" & CStr(driveIndex), CStr(regKey.GetValue("Drive" & CStr(driveIndex), 0)))
                                                     End If
                                                 Catch ex As Exception
-                                                    LogError.LogAgentEvent(1, 1, String.Format("Error Setting drive information for {0} - {1} - using registry default", driveIndex, ex.Message))
+                                                    LogError.LogAgentEvent(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.Errors, String.Format("Error Setting drive information for {0} - {1} - using registry default", driveIndex, ex.Message))
                                                     Parameters.Add("i" & CStr(driveIndex), CStr(regKey.GetValue("Drive" & CStr(driveIndex), 0)))
                                                 End Try
 
@@ -1505,8 +1505,8 @@ Module Inventory
                                                         End If
                                                     End If
                                                 Catch ex As Exception
-                                                    LogError.LogAgentEvent(1, 1, String.Format("Error adding Volume Information for drive {0}, this may display incorrect drive data in the Control Center.", "i" & CStr(driveIndex)))
-                                                    LogError.LogAgentEvent(1, 1, String.Format("An exception was thrown while adding Volume information for drive: {0}, {1}", "i" & CStr(driveIndex), ex.Message))
+                                                    LogError.LogAgentEvent(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.Errors, String.Format("Error adding Volume Information for drive {0}, this may display incorrect drive data in the Control Center.", "i" & CStr(driveIndex)))
+                                                    LogError.LogAgentEvent(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.Errors, String.Format("An exception was thrown while adding Volume information for drive: {0}, {1}", "i" & CStr(driveIndex), ex.Message))
                                                 End Try
 
                                                 Parameters.Add("di" & CStr(driveIndex), diskInfo)
@@ -1569,7 +1569,7 @@ Module Inventory
                 Return True
             End Using
         Catch ex As Exception
-            LogError.LogAgentEvent(1, 1, "Disks " & ex.Source & " - " & ex.Message)
+            LogError.LogAgentEvent(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.Errors, "Disks " & ex.Source & " - " & ex.Message)
             Return False
         End Try
     End Function

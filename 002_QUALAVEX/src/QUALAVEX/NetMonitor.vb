@@ -82,7 +82,7 @@ Public Module NetMonitor
             End Using
         Catch ex As Exception
             Diagnostics2.Tracer.WriteTraceException(ex, "", port, IP, Data, l, Timeout, FastScannerMode)
-            AgentMaintenance.LogTraced(5, 1, LogStrings.GetTCPString & ex.Message)
+            AgentMaintenance.LogTraced(AgentConstants.LogSection.Monitors, AgentConstants.LogLevel.Errors, LogStrings.GetTCPString & ex.Message)
             Return LibStrings.Closed
         Finally
             EndPoint = Nothing
@@ -138,7 +138,7 @@ Public Module NetMonitor
             End Using
         Catch ex As Exception
             Diagnostics2.Tracer.WriteTraceException(ex, "", port, IP, Data, l)
-            AgentMaintenance.LogTraced(5, 2, LogStrings.GetUDPString & ex.Message)
+            AgentMaintenance.LogTraced(AgentConstants.LogSection.Monitors, AgentConstants.LogLevel.SignificantActivity, LogStrings.GetUDPString & ex.Message)
             Return LibStrings.Closed
         Finally
             RemoteEP = Nothing
@@ -162,7 +162,7 @@ Public Module NetMonitor
                 DataInValue = nm.GetDataInText(Result)
             Catch ex As Exception
                 Diagnostics2.Tracer.WriteTraceException(ex, "")
-                AgentMaintenance.LogTraced(5, 2, "** CompareResult failed at GetDataInText: " & ex.Message)
+                AgentMaintenance.LogTraced(AgentConstants.LogSection.Monitors, AgentConstants.LogLevel.SignificantActivity, "** CompareResult failed at GetDataInText: " & ex.Message)
                 IsNumber = False
                 CompareResult = True
             End Try
@@ -227,7 +227,7 @@ Evaluate:
             End If
         Catch ex As Exception
             Diagnostics2.Tracer.WriteTraceException(ex, "")
-            AgentMaintenance.LogTraced(5, 1, "** CompareResult failed: " & ex.Message)
+            AgentMaintenance.LogTraced(AgentConstants.LogSection.Monitors, AgentConstants.LogLevel.Errors, "** CompareResult failed: " & ex.Message)
         End Try
     End Function
 
@@ -291,7 +291,7 @@ Evaluate:
         Catch ex As Exception
             result = StringTable.GetString(59112) & ex.Message
             Diagnostics2.Tracer.WriteTraceException(ex, StringTable.GetString(59031))
-            AgentMaintenance.LogTraced(5, 1, StringTable.GetString(59228) & ex.Message)
+            AgentMaintenance.LogTraced(AgentConstants.LogSection.Monitors, AgentConstants.LogLevel.Errors, StringTable.GetString(59228) & ex.Message)
         End Try
 
         payload = Nothing
@@ -424,7 +424,7 @@ Evaluate:
                 SetState(Me, cs)
             Catch ex As ArgumentException
                 Diagnostics2.Tracer.WriteTraceException(ex, "", Me.Name)
-                AgentMaintenance.LogTraced(5, 1, StringTable.GetString(59375) & ex.Message)
+                AgentMaintenance.LogTraced(AgentConstants.LogSection.Monitors, AgentConstants.LogLevel.Errors, StringTable.GetString(59375) & ex.Message)
             End Try
 
             Me.FailCount = fc
@@ -456,8 +456,8 @@ Evaluate:
                 Me.SmoothingConstant = _SMOOTHING_CONSTANT
                 Me.EvaluateExpression = False
 
-                AgentMaintenance.LogTraced(5, 3, String.Format(StringTable.GetString(59275), Me.OriginalDataIn))
-                AgentMaintenance.LogTraced(5, 3, "DataIn = '" & Me.DataIn)
+                AgentMaintenance.LogTraced(AgentConstants.LogSection.Monitors, AgentConstants.LogLevel.NormalActivity, String.Format(StringTable.GetString(59275), Me.OriginalDataIn))
+                AgentMaintenance.LogTraced(AgentConstants.LogSection.Monitors, AgentConstants.LogLevel.NormalActivity, "DataIn = '" & Me.DataIn)
                 Me.LanguageOverrides.Clear()
 
                 ' Packed settings are base64 of UTF-16 text after the first four characters. The
@@ -468,7 +468,7 @@ Evaluate:
                 If Me.DataIn.StartsWith(StringConstants.NetMon_BASE64_Indicator) Then
 
                     Dim dataInStr As String = System.Text.Encoding.Unicode.GetString(Convert.FromBase64String(Me.DataIn.Substring(4)))
-                    AgentMaintenance.LogTraced(5, 3, "dataInStr = '" & dataInStr)
+                    AgentMaintenance.LogTraced(AgentConstants.LogSection.Monitors, AgentConstants.LogLevel.NormalActivity, "dataInStr = '" & dataInStr)
 
                     ' Try and parse any custom information
                     Dim data() As String = dataInStr.Split("|"c)
@@ -480,10 +480,10 @@ Evaluate:
                             Try
                                 Me.DataIn = StringUtilities.EvvaLinStringDecode(data(3))
                                 Me.OriginalDataIn = Me.DataIn
-                                AgentMaintenance.LogTraced(5, 3, String.Format("DataIn = '{0}'", OriginalDataIn))
+                                AgentMaintenance.LogTraced(AgentConstants.LogSection.Monitors, AgentConstants.LogLevel.NormalActivity, String.Format("DataIn = '{0}'", OriginalDataIn))
                             Catch ex As Exception
                                 Diagnostics2.Tracer.WriteTraceException(ex, "", Me.Name)
-                                AgentMaintenance.LogTraced(5, 1, "**CheckDataIn: " & ex.Message)
+                                AgentMaintenance.LogTraced(AgentConstants.LogSection.Monitors, AgentConstants.LogLevel.Errors, "**CheckDataIn: " & ex.Message)
                             End Try
                         End If
                         If (CInt(data(0)) >= 1) Then
@@ -495,10 +495,10 @@ Evaluate:
                                 End If
                                 Me.EvaluateExpression = CBool(data(2))
                                 Me.ValueToUse = CType(CInt(data(4)), MonitorDef.ValueToUseType)
-                                AgentMaintenance.LogTraced(5, 3, "SmoothingConstant = '" & Me.SmoothingConstant.ToString() & "', EvaluateExpression = '" & CStr(Me.EvaluateExpression) & "', DataIn = '" & Me.DataIn)
+                                AgentMaintenance.LogTraced(AgentConstants.LogSection.Monitors, AgentConstants.LogLevel.NormalActivity, "SmoothingConstant = '" & Me.SmoothingConstant.ToString() & "', EvaluateExpression = '" & CStr(Me.EvaluateExpression) & "', DataIn = '" & Me.DataIn)
                             Catch ex As Exception
                                 Diagnostics2.Tracer.WriteTraceException(ex, "", Me.Name)
-                                AgentMaintenance.LogTraced(5, 1, "**CheckDataIn: " & ex.Message)
+                                AgentMaintenance.LogTraced(AgentConstants.LogSection.Monitors, AgentConstants.LogLevel.Errors, "**CheckDataIn: " & ex.Message)
                             End Try
                         End If
                         If (CInt(data(0)) >= 2) Then
@@ -507,7 +507,7 @@ Evaluate:
                                     Dim langOverridesBase64 As String = data(5)
                                     If langOverridesBase64 <> StringConstants.EmptyString Then
                                         Dim langOverridesString As String = System.Text.Encoding.Unicode.GetString(Convert.FromBase64String(langOverridesBase64))
-                                        AgentMaintenance.LogTraced(5, 3, "langOverridesString = '" & langOverridesString)
+                                        AgentMaintenance.LogTraced(AgentConstants.LogSection.Monitors, AgentConstants.LogLevel.NormalActivity, "langOverridesString = '" & langOverridesString)
                                         ' The full "|!*|" separator is split first, because it
                                         ' contains '|' itself. Pairs without a value are skipped,
                                         ' and the first occurrence of a key wins.
@@ -524,7 +524,7 @@ Evaluate:
                                 End If
                             Catch ex As Exception
                                 Diagnostics2.Tracer.WriteTraceException(ex, "", Me.Name)
-                                AgentMaintenance.LogTraced(5, 1, "**CheckDataIn: " & ex.Message)
+                                AgentMaintenance.LogTraced(AgentConstants.LogSection.Monitors, AgentConstants.LogLevel.Errors, "**CheckDataIn: " & ex.Message)
                             End Try
                         End If
                         If (CInt(data(0)) >= 3) Then
@@ -533,23 +533,23 @@ Evaluate:
                                 ' Only a defined ValueType overrides ResultType; anything else
                                 ' keeps StringValue.
                                 If ((data.Length > 6) AndAlso Integer.TryParse(data(6), tmpResultType) AndAlso [Enum].IsDefined(GetType(EvvaLinComparer.ValueType), tmpResultType)) Then
-                                    AgentMaintenance.LogTraced(5, 3, "Overriding ResultType to '" & CStr(tmpResultType))
+                                    AgentMaintenance.LogTraced(AgentConstants.LogSection.Monitors, AgentConstants.LogLevel.NormalActivity, "Overriding ResultType to '" & CStr(tmpResultType))
                                     Me.ResultType = CType(tmpResultType, EvvaLinComparer.ValueType)
                                 End If
                             Catch ex As Exception
                                 Diagnostics2.Tracer.WriteTraceException(ex, "", Me.Name)
-                                AgentMaintenance.LogTraced(5, 1, StringTable.GetString(6878) & ex.Message)
+                                AgentMaintenance.LogTraced(AgentConstants.LogSection.Monitors, AgentConstants.LogLevel.Errors, StringTable.GetString(6878) & ex.Message)
                             End Try
                             Try
-                                AgentMaintenance.LogTraced(5, 3, String.Format(StringTable.GetString(6901), Me.Name, Me.DataIn, Me.ResultType, Me.Comparer, System.Globalization.CultureInfo.CurrentCulture, MeldeLix.Utilities.EvvaLinComparer.ValueType.StringValue))
+                                AgentMaintenance.LogTraced(AgentConstants.LogSection.Monitors, AgentConstants.LogLevel.NormalActivity, String.Format(StringTable.GetString(6901), Me.Name, Me.DataIn, Me.ResultType, Me.Comparer, System.Globalization.CultureInfo.CurrentCulture, MeldeLix.Utilities.EvvaLinComparer.ValueType.StringValue))
                                 ' Normalization runs only for version 3 and up. It rewrites
                                 ' numeric and date values into current-culture text, while
                                 ' OriginalDataIn keeps the text from before it.
                                 Me.DataIn = NormalizeValue(Me.DataIn, Me.ResultType, Me.Comparer)
-                                AgentMaintenance.LogTraced(5, 3, String.Format("Monitor Definition: {0} - After normalization: '{1}'", Me.Name, Me.DataIn))
+                                AgentMaintenance.LogTraced(AgentConstants.LogSection.Monitors, AgentConstants.LogLevel.NormalActivity, String.Format("Monitor Definition: {0} - After normalization: '{1}'", Me.Name, Me.DataIn))
                             Catch ex As Exception
                                 Diagnostics2.Tracer.WriteTraceException(ex, "", Me.Name)
-                                AgentMaintenance.LogTraced(5, 1, StringTable.GetString(7162) & ex.Message)
+                                AgentMaintenance.LogTraced(AgentConstants.LogSection.Monitors, AgentConstants.LogLevel.Errors, StringTable.GetString(7162) & ex.Message)
                             End Try
                         End If
 
@@ -557,7 +557,7 @@ Evaluate:
                 End If
             Catch ex As Exception
                 Diagnostics2.Tracer.WriteTraceException(ex, "", Me.Name)
-                AgentMaintenance.LogTraced(5, 1, "**CheckDataIn: " & ex.Message)
+                AgentMaintenance.LogTraced(AgentConstants.LogSection.Monitors, AgentConstants.LogLevel.Errors, "**CheckDataIn: " & ex.Message)
             End Try
             ' Must come after Name is set, since Name forms the save-file name.
             LoadTrackingDataFromSave()
@@ -635,7 +635,7 @@ Evaluate:
                 Dim smoothConstant As Double = 0.5
                 ' The mere presence of this registry key skips every trending update.
                 If Diagnostics2.RegistryAccess.SafeCheckKey(StringTable.GetString(7239)) Then
-                    AgentMaintenance.LogTraced(5, 3, "UpdateTrendingData - Registry default smoothing coefficient detected.")
+                    AgentMaintenance.LogTraced(AgentConstants.LogSection.Monitors, AgentConstants.LogLevel.NormalActivity, "UpdateTrendingData - Registry default smoothing coefficient detected.")
                     Exit Sub
                 End If
 
@@ -643,20 +643,20 @@ Evaluate:
                 ' A value that does not parse is logged and still added, as 0, the value TryParse
                 ' leaves on failure.
                 If Not Double.TryParse(argDataValue, dataValue) Then
-                    AgentMaintenance.LogTraced(5, 3, "UpdateTrendingData - Monitor, " & Me.Name & ", data value, " & argDataValue)
+                    AgentMaintenance.LogTraced(AgentConstants.LogSection.Monitors, AgentConstants.LogLevel.NormalActivity, "UpdateTrendingData - Monitor, " & Me.Name & ", data value, " & argDataValue)
                 End If
 
-                AgentMaintenance.LogTraced(5, 3, "UpdateTrendingData - Monitor, " & Me.Name & ", data value: " & dataValue)
+                AgentMaintenance.LogTraced(AgentConstants.LogSection.Monitors, AgentConstants.LogLevel.NormalActivity, "UpdateTrendingData - Monitor, " & Me.Name & ", data value: " & dataValue)
 
                 If SmoothingConstant < 0 Then
-                    AgentMaintenance.LogTraced(5, 3, "UpdateTrendingData - Trending is disabled on Monitor, " & Me.Name)
+                    AgentMaintenance.LogTraced(AgentConstants.LogSection.Monitors, AgentConstants.LogLevel.NormalActivity, "UpdateTrendingData - Trending is disabled on Monitor, " & Me.Name)
                     Exit Sub
                 End If
 
                 If SmoothingConstant > 1 Then
                     If Diagnostics2.RegistryAccess.SafeCheckKey(StringConstants.Reg_NM_DefaultSmoothingCoeff) Then
                         Try
-                            AgentMaintenance.LogTraced(5, 3, "UpdateTrendingData - Registry default smoothing coefficient value(" & Diagnostics2.RegistryAccess.SafeGetValue(StringConstants.Reg_NM_DefaultSmoothingCoeff))
+                            AgentMaintenance.LogTraced(AgentConstants.LogSection.Monitors, AgentConstants.LogLevel.NormalActivity, "UpdateTrendingData - Registry default smoothing coefficient value(" & Diagnostics2.RegistryAccess.SafeGetValue(StringConstants.Reg_NM_DefaultSmoothingCoeff))
                             Double.TryParse(Diagnostics2.RegistryAccess.SafeGetValue(StringConstants.Reg_NM_DefaultSmoothingCoeff), smoothConstant)
                             ' A registry coefficient outside 0 to 1 falls back to 0.5.
                             If ((smoothConstant < 0) OrElse (smoothConstant > 1)) Then
@@ -664,18 +664,18 @@ Evaluate:
                             End If
                         Catch ex As Exception
                             Diagnostics2.Tracer.WriteTraceException(ex, "", Me.Name)
-                            AgentMaintenance.LogTraced(5, 1, "**UpdateTrendingData: " & ex.Message)
+                            AgentMaintenance.LogTraced(AgentConstants.LogSection.Monitors, AgentConstants.LogLevel.Errors, "**UpdateTrendingData: " & ex.Message)
                         End Try
                     Else
-                        AgentMaintenance.LogTraced(5, 3, "UpdateTrendingData - No Registry override for smoothing coefficient, using internal default")
+                        AgentMaintenance.LogTraced(AgentConstants.LogSection.Monitors, AgentConstants.LogLevel.NormalActivity, "UpdateTrendingData - No Registry override for smoothing coefficient, using internal default")
                         smoothConstant = 0.5
                     End If
                 Else
-                    AgentMaintenance.LogTraced(5, 3, "UpdateTrendingData - Using instance defined smoothing coeffieient ")
+                    AgentMaintenance.LogTraced(AgentConstants.LogSection.Monitors, AgentConstants.LogLevel.NormalActivity, "UpdateTrendingData - Using instance defined smoothing coeffieient ")
                     smoothConstant = Me.SmoothingConstant
                 End If
 
-                AgentMaintenance.LogTraced(5, 3, "UpdateTrendingData - Monitor, " & Me.Name & ", smoothing coefficient: " & smoothConstant)
+                AgentMaintenance.LogTraced(AgentConstants.LogSection.Monitors, AgentConstants.LogLevel.NormalActivity, "UpdateTrendingData - Monitor, " & Me.Name & ", smoothing coefficient: " & smoothConstant)
 
                 AddDataPoint(0, dataValue, smoothConstant)
                 AddDataPoint(GetDailyTrackingIndex(), dataValue, smoothConstant)
@@ -685,7 +685,7 @@ Evaluate:
 
             Catch ex As Exception
                 Diagnostics2.Tracer.WriteTraceException(ex, "", Me.Name)
-                AgentMaintenance.LogTraced(5, 1, "**UpdateTrendingData: " & ex.Message)
+                AgentMaintenance.LogTraced(AgentConstants.LogSection.Monitors, AgentConstants.LogLevel.Errors, "**UpdateTrendingData: " & ex.Message)
             End Try
 
         End Sub
@@ -788,7 +788,7 @@ Evaluate:
                     xmlDoc.XmlResolver = Nothing
                     xmlDoc.Load(trackingPath)
                 Else
-                    AgentMaintenance.LogTraced(5, 2, "No saved Monitor Tracking data found. Expected at '" & trackingPath & "'")
+                    AgentMaintenance.LogTraced(AgentConstants.LogSection.Monitors, AgentConstants.LogLevel.SignificantActivity, "No saved Monitor Tracking data found. Expected at '" & trackingPath & "'")
                     Return
                 End If
 
@@ -851,7 +851,7 @@ Evaluate:
                             ' A malformed element is logged, and the remaining elements still
                             ' load.
                             Diagnostics2.Tracer.WriteTraceException(ex, "", Me.Name, trackingPath)
-                            AgentMaintenance.LogTraced(5, 2, "No saved Monitor Tracking data found. Expected at '" & trackingPath & "', ")
+                            AgentMaintenance.LogTraced(AgentConstants.LogSection.Monitors, AgentConstants.LogLevel.SignificantActivity, "No saved Monitor Tracking data found. Expected at '" & trackingPath & "', ")
                         End Try
                     Next
                 End SyncLock
@@ -900,7 +900,7 @@ Evaluate:
                 GetTrackingDataTracker(argDataIndex).AddDataPoint(argValue, argSmoothingConstant, Date.Now)
             Catch ex As Exception
                 Diagnostics2.Tracer.WriteTraceException(ex, "", Me.Name)
-                AgentMaintenance.LogTraced(5, 1, "AddDataPoint Error: " & ex.Message)
+                AgentMaintenance.LogTraced(AgentConstants.LogSection.Monitors, AgentConstants.LogLevel.Errors, "AddDataPoint Error: " & ex.Message)
             End Try
         End Sub
 
@@ -915,7 +915,7 @@ Evaluate:
                 Dim regValue As String
                 Dim sysReg As RegistryKey
 
-                AgentMaintenance.LogTraced(5, 3, StringTable.GetString(4451) & Name & StringTable.GetString(4353) & argTrackingIndex.ToString())
+                AgentMaintenance.LogTraced(AgentConstants.LogSection.Monitors, AgentConstants.LogLevel.NormalActivity, StringTable.GetString(4451) & Name & StringTable.GetString(4353) & argTrackingIndex.ToString())
                 sysReg = Registry.LocalMachine.CreateSubKey(RegistryHelpers.DisplayTitle & Constants.Reg_NetMonStorage)
                 sysReg = sysReg.CreateSubKey(Name)
                 sysReg = sysReg.CreateSubKey(argTrackingIndex.ToString())
@@ -939,7 +939,7 @@ Evaluate:
                 sysReg = Nothing
             Catch ex As Exception
                 Diagnostics2.Tracer.WriteTraceException(ex, "", Me.Name)
-                AgentMaintenance.LogTraced(5, 1, "** SavetrackingIndexData failed: " & ex.Message)
+                AgentMaintenance.LogTraced(AgentConstants.LogSection.Monitors, AgentConstants.LogLevel.Errors, "** SavetrackingIndexData failed: " & ex.Message)
             End Try
         End Sub
 
@@ -953,7 +953,7 @@ Evaluate:
                 Dim defaultDate As Date = New Date(2000, 1, 1)
                 Dim defaultDateText As String = defaultDate.ToString()
 
-                AgentMaintenance.LogTraced(5, 3, StringTable.GetString(4679) & Name)
+                AgentMaintenance.LogTraced(AgentConstants.LogSection.Monitors, AgentConstants.LogLevel.NormalActivity, StringTable.GetString(4679) & Name)
                 ' CreateSubKey creates missing keys, so reading also creates an empty key path.
                 Dim sysReg As RegistryKey = Registry.LocalMachine.CreateSubKey(RegistryHelpers.DisplayTitle & Constants.Reg_NetMonStorage)
                 sysReg = sysReg.CreateSubKey(Name)
@@ -964,13 +964,13 @@ Evaluate:
                     Dim trackingData As MonitorTendingDataTracker = GetTrackingDataTracker(CInt(currentTrackinfIndex))
 
                     trackingSubKey = sysReg.CreateSubKey(currentTrackinfIndex)
-                    AgentMaintenance.LogTraced(5, 3, StringTable.GetString(4634) & trackingSubKey.ToString())
+                    AgentMaintenance.LogTraced(AgentConstants.LogSection.Monitors, AgentConstants.LogLevel.NormalActivity, StringTable.GetString(4634) & trackingSubKey.ToString())
 
                     For index = 0 To 9 ' We only save the last 10 data points
                         valueName = String.Format(Constants.Reg_NetMonData, Constants.Reg_NetMonDate, index)
                         DateValue = Convert.ToDateTime(trackingSubKey.GetValue(valueName, defaultDateText))
 
-                        AgentMaintenance.LogTraced(5, 3, StringTable.GetString(4622) & DateValue.ToString())
+                        AgentMaintenance.LogTraced(AgentConstants.LogSection.Monitors, AgentConstants.LogLevel.NormalActivity, StringTable.GetString(4622) & DateValue.ToString())
                         ' Missing date values read as 2000-01-01 and fail this check; only dates
                         ' after 2010 load.
                         If (DateValue.Year > 2010) Then
@@ -994,7 +994,7 @@ Evaluate:
                 sysReg = Nothing
             Catch ex As Exception
                 Diagnostics2.Tracer.WriteTraceException(ex, "", Me.Name)
-                AgentMaintenance.LogTraced(5, 1, StringTable.GetString(4845) & ex.Message)
+                AgentMaintenance.LogTraced(AgentConstants.LogSection.Monitors, AgentConstants.LogLevel.Errors, StringTable.GetString(4845) & ex.Message)
             End Try
         End Sub
 
@@ -1360,12 +1360,12 @@ Evaluate:
 
                 Dim evaluator As New MeldeLix.Utilities.EquationEvaluator()
 
-                AgentMaintenance.LogTraced(5, 2, "About to evaluate '" & retval)
+                AgentMaintenance.LogTraced(AgentConstants.LogSection.Monitors, AgentConstants.LogLevel.SignificantActivity, "About to evaluate '" & retval)
                 Dim tempValue As Double = evaluator.Evaluate(Me.DataIn, variables)
                 ' Formatted in the current culture, matching DataInCulture's default in
                 ' CompareResult.
                 retval = tempValue.ToString()
-                AgentMaintenance.LogTraced(5, 2, "Evaluated value: '" & retval)
+                AgentMaintenance.LogTraced(AgentConstants.LogSection.Monitors, AgentConstants.LogLevel.SignificantActivity, "Evaluated value: '" & retval)
             End If
 
             Return retval

@@ -150,7 +150,7 @@ Friend Class PilotEventLogMonitorSubscriptionManager
 
             LogError.LogEvent($"Event Log Monitor {definition.Name} Triggered by Event - Channel:'{windowsEvent.LogName}', Source:'{windowsEvent.Source}', EventId:{ windowsEvent.EventId}, Level: {windowsEvent.WindowsLevel}, Keywords: {windowsEvent.Keywords}, Time Generated: {windowsEvent.GenerationDate }", True, False)
             ' The log line carries URL-encoded text, while the registry below stores the raw text.
-            LogError.LogAgentEvent(5, 2, $"Queue Event Log Monitor Alert for {definition.Name}: {HttpUtility.UrlEncode(eventText)}")
+            LogError.LogAgentEvent(AgentConstants.LogSection.Monitors, AgentConstants.LogLevel.SignificantActivity, $"Queue Event Log Monitor Alert for {definition.Name}: {HttpUtility.UrlEncode(eventText)}")
             ' Serializes writes to the alert queue with other code that locks the same object.
             SyncLock (Main.SyncLockAlertObject)
                 definition.LastAlertTimestamp = DateTime.Now
@@ -186,7 +186,7 @@ Friend Class PilotEventLogMonitorSubscriptionManager
                 End Using
             End SyncLock
             If isEventQ3Full Then
-                LogError.LogAgentEvent(5, 1, $"Unable to Queue Event Log Monitor Alert due to Alerting Limits")
+                LogError.LogAgentEvent(AgentConstants.LogSection.Monitors, AgentConstants.LogLevel.Errors, $"Unable to Queue Event Log Monitor Alert due to Alerting Limits")
             End If
         Catch ex As Exception
             ' Any failure is logged and not rethrown, so the event is dropped without an alert.

@@ -106,7 +106,7 @@ Module Printers
             End If
         Catch
         End Try
-        LogError.LogAgentEvent(1, 3, "Scanning Printers")
+        LogError.LogAgentEvent(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.NormalActivity, "Scanning Printers")
         Dim Params2 As New System.Collections.Specialized.NameValueCollection
         Dim Data As New System.Text.StringBuilder(5000)
         Dim x As Integer = 1
@@ -244,10 +244,10 @@ Module Printers
             End If
             returnData = Params2
         Catch ex As Exception
-            LogError.LogAgentEvent(1, 1, "Printer " & ex.Source & " - " & ex.Message & " ")
+            LogError.LogAgentEvent(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.Errors, "Printer " & ex.Source & " - " & ex.Message & " ")
             result = False
         End Try
-        LogError.LogAgentEvent(1, 3, "Finshed Scanning Printers")
+        LogError.LogAgentEvent(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.NormalActivity, "Finshed Scanning Printers")
         Params2 = Nothing
         Return result
     End Function

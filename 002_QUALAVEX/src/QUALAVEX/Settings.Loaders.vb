@@ -172,7 +172,7 @@ Namespace QUALAVEX
                 End If
             Catch ex As Exception
                 Diagnostics2.Debug.WriteTraceException(ex, StringTable.fmf(244773))
-                AgentMaintenance.LogTraced(4, 1, "Error loading the registry: " & ex.Message)
+                AgentMaintenance.LogTraced(AgentConstants.LogSection.MainThread, AgentConstants.LogLevel.Errors, "Error loading the registry: " & ex.Message)
             End Try
         End Sub
 
@@ -204,13 +204,13 @@ Namespace QUALAVEX
                         End Using
                     Next
                 End Using
-                AgentMaintenance.LogTraced(6, 3, String.Format("Loaded {0} Known Devices", Devices.Count))
+                AgentMaintenance.LogTraced(AgentConstants.LogSection.SelfSnmp, AgentConstants.LogLevel.NormalActivity, String.Format("Loaded {0} Known Devices", Devices.Count))
                 ' The shared entry is swapped only after every device has loaded, so readers never
                 ' see a partial table.
                 Settings.GlobalSettings(GSettings.KnownDevices) = Devices
             Catch ex As Exception
                 Diagnostics2.Debug.WriteTraceException(ex, StringTable.fmf(244915))
-                AgentMaintenance.LogTraced(6, 1, "Process Devices: Error loading the registry. Error: " & ex.Message)
+                AgentMaintenance.LogTraced(AgentConstants.LogSection.SelfSnmp, AgentConstants.LogLevel.Errors, "Process Devices: Error loading the registry. Error: " & ex.Message)
             End Try
         End Sub
 
@@ -257,11 +257,11 @@ Namespace QUALAVEX
                         End Using
                     Next
                 End Using
-                AgentMaintenance.LogTraced(6, 3, String.Format("Loaded {0} Templates", Templates.Count))
+                AgentMaintenance.LogTraced(AgentConstants.LogSection.SelfSnmp, AgentConstants.LogLevel.NormalActivity, String.Format("Loaded {0} Templates", Templates.Count))
                 Settings.GlobalSettings(GSettings.DetectionTemplates) = Templates
             Catch ex As Exception
                 Diagnostics2.Debug.WriteTraceException(ex, StringTable.fmf(245052))
-                AgentMaintenance.LogTraced(6, 1, "Process Detection Templates: Error loading the registry. Error: " & ex.Message)
+                AgentMaintenance.LogTraced(AgentConstants.LogSection.SelfSnmp, AgentConstants.LogLevel.Errors, "Process Detection Templates: Error loading the registry. Error: " & ex.Message)
             End Try
         End Sub
 
@@ -290,15 +290,15 @@ Namespace QUALAVEX
                             ' The subkey count is only logged. The array is then reused for the
                             ' value names, which drive the rule loop.
                             Dim devNames As String() = curDev.GetSubKeyNames()
-                            AgentMaintenance.LogTraced(6, 2, "Running Device " & devNames.Length.ToString)
+                            AgentMaintenance.LogTraced(AgentConstants.LogSection.SelfSnmp, AgentConstants.LogLevel.SignificantActivity, "Running Device " & devNames.Length.ToString)
                             devNames = curDev.GetValueNames()
-                            AgentMaintenance.LogTraced(6, 2, StringTable.fmf(245366) & devNames.Length.ToString)
+                            AgentMaintenance.LogTraced(AgentConstants.LogSection.SelfSnmp, AgentConstants.LogLevel.SignificantActivity, StringTable.fmf(245366) & devNames.Length.ToString)
                             For Each devRule As String In devNames
-                                AgentMaintenance.LogTraced(6, 2, "Running Rule " & devRule)
+                                AgentMaintenance.LogTraced(AgentConstants.LogSection.SelfSnmp, AgentConstants.LogLevel.SignificantActivity, "Running Rule " & devRule)
                                 ' Only names that start with "Req" are rules, so a name like
                                 ' "OldReq_1" is skipped here.
                                 If devRule.IndexOf("Req") = 0 Then
-                                    AgentMaintenance.LogTraced(6, 2, "Adding Rule " & devRule)
+                                    AgentMaintenance.LogTraced(AgentConstants.LogSection.SelfSnmp, AgentConstants.LogLevel.SignificantActivity, "Adding Rule " & devRule)
                                     Dim detr As New clsCollectionTemplateRule
                                     ' The number after the four-character prefix goes into
                                     ' CollectionTemplateId. "Req_7" gives 7.
@@ -310,7 +310,7 @@ Namespace QUALAVEX
                                 End If
                             Next
 
-                            AgentMaintenance.LogTraced(6, 2, String.Format("Completed Loading Template [{0}] with {1} rules", obj.TemplateName, obj.ListRules.Count))
+                            AgentMaintenance.LogTraced(AgentConstants.LogSection.SelfSnmp, AgentConstants.LogLevel.SignificantActivity, String.Format("Completed Loading Template [{0}] with {1} rules", obj.TemplateName, obj.ListRules.Count))
 
                             ' A duplicate id makes Add throw, which drops every collection
                             ' template, including those already read.
@@ -320,13 +320,13 @@ Namespace QUALAVEX
                         End Using
                     Next
                 End Using
-                AgentMaintenance.LogTraced(6, 3, String.Format("Loaded {0} Collection Templates", Templates.Count))
+                AgentMaintenance.LogTraced(AgentConstants.LogSection.SelfSnmp, AgentConstants.LogLevel.NormalActivity, String.Format("Loaded {0} Collection Templates", Templates.Count))
                 ' As with the other tables, the entry is replaced only when every template has
                 ' loaded.
                 Settings.GlobalSettings(GSettings.CollectionTemplates) = Templates
             Catch ex As Exception
                 Diagnostics2.Debug.WriteTraceException(ex, StringTable.fmf(245396))
-                AgentMaintenance.LogTraced(4, 1, "Process Collections Read: Error loading the registry. Error: " & ex.Message)
+                AgentMaintenance.LogTraced(AgentConstants.LogSection.MainThread, AgentConstants.LogLevel.Errors, "Process Collections Read: Error loading the registry. Error: " & ex.Message)
             End Try
         End Sub
 
@@ -358,14 +358,14 @@ Namespace QUALAVEX
                                 If monitor.DataIn.StartsWith(StringConstants.NetMon_BASE64_Indicator) Then Throw New FormatException("its packed DataIn does not unpack")
                                 Monitors(name) = monitor
                             Catch ex As Exception
-                                AgentMaintenance.LogTraced(4, 1, "Monitor " & name & " not loaded: " & ex.Message)
+                                AgentMaintenance.LogTraced(AgentConstants.LogSection.MainThread, AgentConstants.LogLevel.Errors, "Monitor " & name & " not loaded: " & ex.Message)
                             End Try
                         End Using
                     Next
                 End Using
-                AgentMaintenance.LogTraced(5, 3, String.Format("Loaded {0} Monitors", Monitors.Count))
+                AgentMaintenance.LogTraced(AgentConstants.LogSection.Monitors, AgentConstants.LogLevel.NormalActivity, String.Format("Loaded {0} Monitors", Monitors.Count))
             Catch ex As Exception
-                AgentMaintenance.LogTraced(4, 1, "Monitors Read: Error loading the registry. Error: " & ex.Message)
+                AgentMaintenance.LogTraced(AgentConstants.LogSection.MainThread, AgentConstants.LogLevel.Errors, "Monitors Read: Error loading the registry. Error: " & ex.Message)
             End Try
             Settings.GlobalSettings(GSettings.Monitors) = Monitors
         End Sub
@@ -381,7 +381,7 @@ Namespace QUALAVEX
                 End SyncLock
             Catch ex As Exception
                 Diagnostics2.Debug.WriteTraceException(ex, StringTable.fmf(245521))
-                AgentMaintenance.LogTraced(4, 1, "Error reading registry settings from safe ini: " & ex.Message)
+                AgentMaintenance.LogTraced(AgentConstants.LogSection.MainThread, AgentConstants.LogLevel.Errors, "Error reading registry settings from safe ini: " & ex.Message)
             End Try
         End Sub
 

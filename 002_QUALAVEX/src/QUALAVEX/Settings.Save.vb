@@ -95,7 +95,7 @@ Partial Public Module Settings
                 End Using
             Catch ex As Exception
                 Diagnostics2.Log.WriteTraceException(ex, "SaveSettings")
-                AgentMaintenance.LogTraced(4, 1, "Exception occured saving 'LTSettings'." & vbTab & ex.Message)
+                AgentMaintenance.LogTraced(AgentConstants.LogSection.MainThread, AgentConstants.LogLevel.Errors, "Exception occured saving 'LTSettings'." & vbTab & ex.Message)
             End Try
 
             ' Save the last contact time
@@ -135,7 +135,7 @@ Partial Public Module Settings
                 End Try
             Catch ex As Exception
                 Diagnostics2.Log.WriteTraceException(ex, "SaveSettings")
-                AgentMaintenance.LogTraced(4, 1, "Exception occured saving 'LTErrors'." & vbTab & ex.Message)
+                AgentMaintenance.LogTraced(AgentConstants.LogSection.MainThread, AgentConstants.LogLevel.Errors, "Exception occured saving 'LTErrors'." & vbTab & ex.Message)
             End Try
 
             ' Save the startup definitions
@@ -179,7 +179,7 @@ Partial Public Module Settings
                 End Using
             Catch ex As Exception
                 Diagnostics2.Log.WriteTraceException(ex, "SaveSettings")
-                AgentMaintenance.LogTraced(4, 1, "Exception occured saving 'LTStartupSet'." & vbTab & ex.Message)
+                AgentMaintenance.LogTraced(AgentConstants.LogSection.MainThread, AgentConstants.LogLevel.Errors, "Exception occured saving 'LTStartupSet'." & vbTab & ex.Message)
             End Try
 
             ' Save The Event Information
@@ -227,7 +227,7 @@ Partial Public Module Settings
 
             Catch ex As Exception
                 Diagnostics2.Log.WriteTraceException(ex, "SaveSettings")
-                AgentMaintenance.LogTraced(4, 1, "Exception occured saving 'LTEventSet'." & vbTab & ex.Message)
+                AgentMaintenance.LogTraced(AgentConstants.LogSection.MainThread, AgentConstants.LogLevel.Errors, "Exception occured saving 'LTEventSet'." & vbTab & ex.Message)
             End Try
 
             ' Save The Plugins
@@ -253,7 +253,7 @@ Partial Public Module Settings
                 End Using
             Catch ex As Exception
                 Diagnostics2.Log.WriteTraceException(ex, "SaveSettings")
-                AgentMaintenance.LogTraced(4, 1, "Exception occured saving 'LTPlugins'." & vbTab & ex.Message)
+                AgentMaintenance.LogTraced(AgentConstants.LogSection.MainThread, AgentConstants.LogLevel.Errors, "Exception occured saving 'LTPlugins'." & vbTab & ex.Message)
             End Try
 
             ' Save the plugin update times
@@ -277,7 +277,7 @@ Partial Public Module Settings
                 End Using
             Catch ex As Exception
                 Diagnostics2.Log.WriteTraceException(ex, "SaveSettings")
-                AgentMaintenance.LogTraced(4, 1, "Exception occured saving 'LTPlugins'." & vbTab & ex.Message)
+                AgentMaintenance.LogTraced(AgentConstants.LogSection.MainThread, AgentConstants.LogLevel.Errors, "Exception occured saving 'LTPlugins'." & vbTab & ex.Message)
             End Try
 
             ' Save the role definitions
@@ -319,7 +319,7 @@ Partial Public Module Settings
                 End Using
             Catch ex As Exception
                 Diagnostics2.Log.WriteTraceException(ex, "SaveSettings")
-                AgentMaintenance.LogTraced(4, 1, "Exception occured saving 'LTRoleDefinitionSet'." & vbTab & ex.Message)
+                AgentMaintenance.LogTraced(AgentConstants.LogSection.MainThread, AgentConstants.LogLevel.Errors, "Exception occured saving 'LTRoleDefinitionSet'." & vbTab & ex.Message)
             End Try
 
             ' Save the folder cleanup rules
@@ -356,7 +356,7 @@ Partial Public Module Settings
                 End Using
             Catch ex As Exception
                 Diagnostics2.Log.WriteTraceException(ex, "SaveSettings")
-                AgentMaintenance.LogTraced(4, 1, "Exception occured saving 'LTCleanupRuleSet'." & vbTab & ex.Message)
+                AgentMaintenance.LogTraced(AgentConstants.LogSection.MainThread, AgentConstants.LogLevel.Errors, "Exception occured saving 'LTCleanupRuleSet'." & vbTab & ex.Message)
             End Try
 
             ' Save the condition check items
@@ -393,7 +393,7 @@ Partial Public Module Settings
                 End Using
             Catch ex As Exception
                 Diagnostics2.Log.WriteTraceException(ex, "SaveSettings")
-                AgentMaintenance.LogTraced(4, 1, "Exception occured saving 'LTCheckItemSet'." & vbTab & ex.Message)
+                AgentMaintenance.LogTraced(AgentConstants.LogSection.MainThread, AgentConstants.LogLevel.Errors, "Exception occured saving 'LTCheckItemSet'." & vbTab & ex.Message)
             End Try
 
             ' Save The Monitor Information
@@ -443,7 +443,7 @@ Partial Public Module Settings
                                                       m.DeviceId, _
                                                       m.FailCount
                                                      )
-                                        AgentMaintenance.LogTraced(5, 3, debugMessage)
+                                        AgentMaintenance.LogTraced(AgentConstants.LogSection.Monitors, AgentConstants.LogLevel.NormalActivity, debugMessage)
 
                                         regMonitorinstanceKey.SetValue(LTMonitorKeys.Address, m.Address)
                                         regMonitorinstanceKey.SetValue(LTMonitorKeys.Port, m.Port)
@@ -461,7 +461,7 @@ Partial Public Module Settings
                                         regMonitorinstanceKey.SetValue(LTMonitorKeys.FailCount, m.FailCount)
                                         regMonitorinstanceKey.Close()
 
-                                        AgentMaintenance.LogTraced(5, 3, String.Format("Saving monitor: {0}", m.Name))
+                                        AgentMaintenance.LogTraced(AgentConstants.LogSection.Monitors, AgentConstants.LogLevel.NormalActivity, String.Format("Saving monitor: {0}", m.Name))
                                     End Using
                                 End If
 
@@ -495,7 +495,7 @@ Partial Public Module Settings
                                                   e.AlertType, _
                                                   e.CurrentState
                                                  )
-                                    AgentMaintenance.LogTraced(5, 3, debugMessage)
+                                    AgentMaintenance.LogTraced(AgentConstants.LogSection.Monitors, AgentConstants.LogLevel.NormalActivity, debugMessage)
 
                                     regMonitorinstanceKey.SetValue(LTMonitorKeys.Address, e.Address)
                                     regMonitorinstanceKey.SetValue(LTMonitorKeys.Port, e.Port)
@@ -507,7 +507,7 @@ Partial Public Module Settings
                                     regMonitorinstanceKey.SetValue(LTMonitorKeys.LastCollection, e.CurrentState)
                                     regMonitorinstanceKey.SetValue(LTMonitorKeys.Version, e.Version)
                                     regMonitorinstanceKey.Close()
-                                    AgentMaintenance.LogTraced(5, 3, String.Format("Saving event monitor: {0}", e.Name))
+                                    AgentMaintenance.LogTraced(AgentConstants.LogSection.Monitors, AgentConstants.LogLevel.NormalActivity, String.Format("Saving event monitor: {0}", e.Name))
 
                                 End Using
                             End If
@@ -527,7 +527,7 @@ Partial Public Module Settings
                 ' only what was written before the failure.
                 GlobalSettings(GSettings.Monitors) = Hashtable.Synchronized(New Hashtable())
                 Diagnostics2.Log.WriteTraceException(ex, "SaveSettings")
-                AgentMaintenance.LogTraced(4, 1, "Exception occured saving 'LTMonitorSet'." & vbTab & ex.Message)
+                AgentMaintenance.LogTraced(AgentConstants.LogSection.MainThread, AgentConstants.LogLevel.Errors, "Exception occured saving 'LTMonitorSet'." & vbTab & ex.Message)
             End Try
 
             ' Save the SNMP variable bindings
@@ -572,7 +572,7 @@ Partial Public Module Settings
                 End Using
             Catch ex As Exception
                 Diagnostics2.Log.WriteTraceException(ex, "SaveSettings")
-                AgentMaintenance.LogTraced(4, 1, "Exception occured saving 'LTServiceStatusInternal'." & vbTab & ex.Message)
+                AgentMaintenance.LogTraced(AgentConstants.LogSection.MainThread, AgentConstants.LogLevel.Errors, "Exception occured saving 'LTServiceStatusInternal'." & vbTab & ex.Message)
             End Try
 
             ' Save the channel records
@@ -616,7 +616,7 @@ Partial Public Module Settings
                 End Using
             Catch ex As Exception
                 Diagnostics2.Log.WriteTraceException(ex, "SaveSettings")
-                AgentMaintenance.LogTraced(4, 1, "Exception occured saving 'LTChannels'." & vbTab & ex.Message)
+                AgentMaintenance.LogTraced(AgentConstants.LogSection.MainThread, AgentConstants.LogLevel.Errors, "Exception occured saving 'LTChannels'." & vbTab & ex.Message)
             End Try
 
             ' Save the stored credentials
@@ -657,7 +657,7 @@ Partial Public Module Settings
                 End Using
             Catch ex As Exception
                 Diagnostics2.Log.WriteTraceException(ex, "SaveSettings")
-                AgentMaintenance.LogTraced(4, 1, "Exception occured saving 'LTCredentials'." & vbTab & ex.Message)
+                AgentMaintenance.LogTraced(AgentConstants.LogSection.MainThread, AgentConstants.LogLevel.Errors, "Exception occured saving 'LTCredentials'." & vbTab & ex.Message)
             End Try
 
             ' Save the log locations
@@ -690,7 +690,7 @@ Partial Public Module Settings
                 End Using
             Catch ex As Exception
                 Diagnostics2.Log.WriteTraceException(ex, "SaveSettings")
-                AgentMaintenance.LogTraced(4, 1, "Exception occured saving 'LTLogLocations'." & vbTab & ex.Message)
+                AgentMaintenance.LogTraced(AgentConstants.LogSection.MainThread, AgentConstants.LogLevel.Errors, "Exception occured saving 'LTLogLocations'." & vbTab & ex.Message)
             End Try
 
             ' This Using covers the system key and everything after it: known devices, detection
@@ -812,7 +812,7 @@ Partial Public Module Settings
                             regSystemKey.SetValue(LTSystemKeyNames.Proxy, SystemSettings(72))
                         Catch ex As Exception
                             Diagnostics2.Log.WriteTraceException(ex, "SaveSettings")
-                            AgentMaintenance.LogTraced(4, 1, "Exception occured saving 'LTSystem'." & vbTab & ex.Message)
+                            AgentMaintenance.LogTraced(AgentConstants.LogSection.MainThread, AgentConstants.LogLevel.Errors, "Exception occured saving 'LTSystem'." & vbTab & ex.Message)
                         End Try
 
                         'utilities
@@ -827,7 +827,7 @@ Partial Public Module Settings
                             nexttime = regSystemKey.CreateSubKey(nextTimeKeyName)
                         Catch ex As Exception
                             Diagnostics2.Log.WriteTraceException(ex, "SaveSettings")
-                            AgentMaintenance.LogTraced(4, 1, "Exception occured saving 'LTSystem'." & vbTab & ex.Message)
+                            AgentMaintenance.LogTraced(AgentConstants.LogSection.MainThread, AgentConstants.LogLevel.Errors, "Exception occured saving 'LTSystem'." & vbTab & ex.Message)
                         End Try
 
                         ' Save the system schedule
@@ -845,7 +845,7 @@ Partial Public Module Settings
                             End If
                         Catch ex As Exception
                             Diagnostics2.Log.WriteTraceException(ex, "SaveSettings")
-                            AgentMaintenance.LogTraced(4, 1, "Exception occured saving 'LTScheduleNmt'." & vbTab & ex.Message)
+                            AgentMaintenance.LogTraced(AgentConstants.LogSection.MainThread, AgentConstants.LogLevel.Errors, "Exception occured saving 'LTScheduleNmt'." & vbTab & ex.Message)
                         End Try
                     End If
                 End Using
@@ -890,7 +890,7 @@ Partial Public Module Settings
                 Catch ex As Exception
                     Diagnostics2.Log.WriteTraceException(ex, "SaveSettings")
 
-                    AgentMaintenance.LogTraced(4, 1, "Exception occured saving 'LTKnownDevices'." & vbTab & ex.Message)
+                    AgentMaintenance.LogTraced(AgentConstants.LogSection.MainThread, AgentConstants.LogLevel.Errors, "Exception occured saving 'LTKnownDevices'." & vbTab & ex.Message)
                 End Try
 
                 Try
@@ -936,12 +936,12 @@ Partial Public Module Settings
                 Catch ex As Exception
                     Diagnostics2.Log.WriteTraceException(ex, "SaveSettings")
 
-                    AgentMaintenance.LogTraced(4, 1, "Exception occured saving 'LTDetectionTemplates'." & vbTab & ex.Message)
+                    AgentMaintenance.LogTraced(AgentConstants.LogSection.MainThread, AgentConstants.LogLevel.Errors, "Exception occured saving 'LTDetectionTemplates'." & vbTab & ex.Message)
                 End Try
 
                 'Saving col templates if there are any
                 Try
-                    AgentMaintenance.LogTraced(6, 3, "Save Col Templates:")
+                    AgentMaintenance.LogTraced(AgentConstants.LogSection.SelfSnmp, AgentConstants.LogLevel.NormalActivity, "Save Col Templates:")
                     Try
                         Registry.LocalMachine.DeleteSubKeyTree(RegistryHelpers.DisplayTitle & LTCollectionTemplateKey.RegKeyBase)
                     Catch ex As Exception
@@ -986,7 +986,7 @@ Partial Public Module Settings
                 Catch ex As Exception
                     Diagnostics2.Log.WriteTraceException(ex, "SaveSettings")
 
-                    AgentMaintenance.LogTraced(4, 1, "Exception occured saving 'LTCollectionTemplates'." & vbTab & ex.Message)
+                    AgentMaintenance.LogTraced(AgentConstants.LogSection.MainThread, AgentConstants.LogLevel.Errors, "Exception occured saving 'LTCollectionTemplates'." & vbTab & ex.Message)
                 End Try
 
                 Try
@@ -997,7 +997,7 @@ Partial Public Module Settings
                         Diagnostics2.IniSettings.StoreToIniFile(SystemTasks.ExpandEvvaLinPath(BasePath & Settings.LTSettingsFilePath))
                     End SyncLock
                 Catch ex As Exception
-                    AgentMaintenance.LogTraced(4, 1, "Exception occured saving settings." & vbTab & ex.Message)
+                    AgentMaintenance.LogTraced(AgentConstants.LogSection.MainThread, AgentConstants.LogLevel.Errors, "Exception occured saving settings." & vbTab & ex.Message)
                 End Try
 
 
@@ -1009,7 +1009,7 @@ Partial Public Module Settings
                 End If
             Catch ex As Exception
                 Diagnostics2.Log.WriteTraceException(ex, "SaveSettings")
-                AgentMaintenance.LogTraced(4, 1, "Exception occured updating the Settings Service Keys." & vbTab & ex.Message)
+                AgentMaintenance.LogTraced(AgentConstants.LogSection.MainThread, AgentConstants.LogLevel.Errors, "Exception occured updating the Settings Service Keys." & vbTab & ex.Message)
             End Try
         Catch ex As Exception
             ' Every exception that reaches this point is only traced. Callers get no sign that a

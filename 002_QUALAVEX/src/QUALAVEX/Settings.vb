@@ -214,7 +214,7 @@ Namespace QUALAVEX
                 GlobalSettings.Add(EvvaLin.Interfaces.GSettings.RegTroubleTimes, new_time)
                 Diagnostics2.Tracer.WriteTraceException(regE, "ReadSettings:Get Troubles Reg ERror" & vbCrLf, New Object() {})
                 AgentMaintenance.WriteLog(vbTab & vbTab & "Error getting trouble times from registry. - " & regE.Message, True, False)
-                AgentMaintenance.LogTraced(4, 1, vbTab & vbTab & "Error getting trouble times from registry. - " & regE.Message)
+                AgentMaintenance.LogTraced(AgentConstants.LogSection.MainThread, AgentConstants.LogLevel.Errors, vbTab & vbTab & "Error getting trouble times from registry. - " & regE.Message)
             End Try
         End Sub
 
@@ -249,7 +249,7 @@ Namespace QUALAVEX
             Catch ex As Exception
                 Diagnostics2.Tracer.WriteTraceException(ex, "GetRegFullStoredTickets:Error encountered when reading full tasklist keys." & vbCrLf, New Object() {})
                 AgentMaintenance.WriteLog(vbTab & vbTab & "Error encountered when reading full tasklist keys." & ex.Message, True, False)
-                AgentMaintenance.LogTraced(4, 1, vbTab & vbTab & "Error encountered when reading full tasklist keys." & ex.Message)
+                AgentMaintenance.LogTraced(AgentConstants.LogSection.MainThread, AgentConstants.LogLevel.Errors, vbTab & vbTab & "Error encountered when reading full tasklist keys." & ex.Message)
                 ' The catch still stores the list, possibly partial, so TicketTaskList exists
                 ' after this call.
                 GlobalSettings.Add(EvvaLin.Interfaces.GSettings.TicketTaskList, temp)
@@ -283,7 +283,7 @@ Namespace QUALAVEX
                 ' logging throws.
                 GlobalSettings.Add(EvvaLin.Interfaces.GSettings.TaskListShown, temp)
                 Diagnostics2.Tracer.WriteTraceException(ex, "GetRegFullStoredTickets:Error encountered when reading full tasklist keys." & vbCrLf, New Object() {})
-                AgentMaintenance.LogTraced(4, 1, vbTab & vbTab & "Error encountered when reading full tasklist keys." & ex.Message)
+                AgentMaintenance.LogTraced(AgentConstants.LogSection.MainThread, AgentConstants.LogLevel.Errors, vbTab & vbTab & "Error encountered when reading full tasklist keys." & ex.Message)
             End Try
         End Sub
 
@@ -318,7 +318,7 @@ Namespace QUALAVEX
                     GlobalSettings.Add(EvvaLin.Interfaces.GSettings.RoleDefinitionPaths, temp)
                 End If
                 Diagnostics2.Tracer.WriteTraceException(ex, "GetRegFullScriptTasks:Error encountered when reading full script list keys." & vbCrLf, New Object() {})
-                AgentMaintenance.LogTraced(4, 1, vbTab & vbTab & "No script tasks.  Empty list will be created." & ex.Message)
+                AgentMaintenance.LogTraced(AgentConstants.LogSection.MainThread, AgentConstants.LogLevel.Errors, vbTab & vbTab & "No script tasks.  Empty list will be created." & ex.Message)
             End Try
         End Sub
 
@@ -341,7 +341,7 @@ Namespace QUALAVEX
                 End If
             Catch regE As Exception
                 Diagnostics2.Tracer.WriteTraceException(regE, "PH:  Error reading plugin last run file" & vbCrLf, New Object() {})
-                AgentMaintenance.LogTraced(4, 1, vbTab & vbTab & "No plugin last executed regsitry key था create_new to record the process id.  credp: " & regE.Message)
+                AgentMaintenance.LogTraced(AgentConstants.LogSection.MainThread, AgentConstants.LogLevel.Errors, vbTab & vbTab & "No plugin last executed regsitry key था create_new to record the process id.  credp: " & regE.Message)
             End Try
         End Sub
 
@@ -362,7 +362,7 @@ Namespace QUALAVEX
                 End If
             Catch regE As Exception
                 Diagnostics2.Tracer.WriteTraceException(regE, "PH:  Error reading plugin next update time(s) from registry" & vbCrLf, New Object() {})
-                AgentMaintenance.LogTraced(4, 1, vbTab & vbTab & "No plugin last executed regsitry key था create_new to record the process id.  credp: " & regE.Message)
+                AgentMaintenance.LogTraced(AgentConstants.LogSection.MainThread, AgentConstants.LogLevel.Errors, vbTab & vbTab & "No plugin last executed regsitry key था create_new to record the process id.  credp: " & regE.Message)
             End Try
         End Sub
 
@@ -395,7 +395,7 @@ Namespace QUALAVEX
             Catch ex As Exception
                 GlobalSettings.Add(EvvaLin.Interfaces.GSettings.FolderCleanup, temp)
                 Diagnostics2.Tracer.WriteTraceException(ex, "GetRegFullStoredTickets:Error encountered when reading full tasklist keys." & vbCrLf, New Object() {})
-                AgentMaintenance.LogTraced(4, 1, vbTab & vbTab & "Error encountered when reading full tasklist keys." & ex.Message)
+                AgentMaintenance.LogTraced(AgentConstants.LogSection.MainThread, AgentConstants.LogLevel.Errors, vbTab & vbTab & "Error encountered when reading full tasklist keys." & ex.Message)
             End Try
         End Sub
 
@@ -429,7 +429,7 @@ Namespace QUALAVEX
             Catch ex As Exception
                 GlobalSettings.Add(EvvaLin.Interfaces.GSettings.TriggerChecks, temp)
                 Diagnostics2.Tracer.WriteTraceException(ex, "GetRegFullStoredTickets:Error encountered when reading full tasklist keys." & vbCrLf, New Object() {})
-                AgentMaintenance.LogTraced(4, 1, vbTab & vbTab & "Error encountered when reading full tasklist keys." & ex.Message)
+                AgentMaintenance.LogTraced(AgentConstants.LogSection.MainThread, AgentConstants.LogLevel.Errors, vbTab & vbTab & "Error encountered when reading full tasklist keys." & ex.Message)
             End Try
         End Sub
     End Module

@@ -605,7 +605,7 @@ Module ShadowProtectAgent
                                             values.Add(StringTable.fmf(249909) & CStr(index), CommandBuilder.EncodeValue(If(spaceValue1 IsNot Nothing, spaceValue3.ToString(), String.Empty)))
                                             values.Add(StringTable.fmf(249902) & CStr(index), CommandBuilder.EncodeValue(If(spaceValue1 IsNot Nothing, spaceValue4.ToString(), String.Empty)))
                                         Catch ex2 As Exception
-                                            AgentMaintenance.LogTraced(1, 1, StringTable.fmf(249891) & ex2.Message)
+                                            AgentMaintenance.LogTraced(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.Errors, StringTable.fmf(249891) & ex2.Message)
                                         End Try
                                     Finally
                                         If spaceSource IsNot Nothing Then
@@ -625,16 +625,16 @@ Module ShadowProtectAgent
                                         values.Add(StringTable.fmf(250090) & CStr(index), CommandBuilder.EncodeValue(capacity1.ToString()))
                                         values.Add(StringTable.fmf(250095) & CStr(index), CommandBuilder.EncodeValue(capacity2.ToString()))
                                     Catch ex2 As Exception
-                                        AgentMaintenance.LogTraced(1, 1, StringTable.fmf(250080) & ex2.Message)
+                                        AgentMaintenance.LogTraced(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.Errors, StringTable.fmf(250080) & ex2.Message)
                                     End Try
                                     values.Add(StringTable.fmf(250040) & CStr(index), CommandBuilder.EncodeValue(extraInfo))
                                 Catch ex1 As Exception
-                                    AgentMaintenance.LogTraced(1, 1, StringTable.fmf(250045) & ex1.Message)
+                                    AgentMaintenance.LogTraced(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.Errors, StringTable.fmf(250045) & ex1.Message)
                                 End Try
                                 index += 1
                             End If
                         Catch ex1 As Exception
-                            AgentMaintenance.LogTraced(1, 1, StringTable.fmf(250207) & ex1.Message)
+                            AgentMaintenance.LogTraced(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.Errors, StringTable.fmf(250207) & ex1.Message)
                         End Try
                         volumeName = Nothing
                         imagePath = Nothing
@@ -679,7 +679,7 @@ Module ShadowProtectAgent
                                         ' this size is neither read nor cached, so each job
                                         ' pointing at it checks it again and gets no events.
                                         Dim maxLogSize As Integer = 10 * 1024 * 1024
-                                        AgentMaintenance.LogTraced(1, 3, StringTable.fmf(250172) & logPath)
+                                        AgentMaintenance.LogTraced(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.NormalActivity, StringTable.fmf(250172) & logPath)
                                         Dim logInfo As New FileInfo(logPath)
                                         If logInfo.Length < maxLogSize Then
                                             AgentMaintenance.WriteLog(StringTable.fmf(250333) & logPath, False, False)
@@ -735,9 +735,9 @@ Module ShadowProtectAgent
                                     End If
                                     Marshal.ReleaseComObject(jobDetails)
                                     jobDetails = Nothing
-                                    AgentMaintenance.LogTraced(1, 3, StringTable.fmf(250366))
+                                    AgentMaintenance.LogTraced(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.NormalActivity, StringTable.fmf(250366))
                                 Catch ex1 As Exception
-                                    AgentMaintenance.LogTraced(1, 1, StringTable.fmf(250270) & ex1.Message)
+                                    AgentMaintenance.LogTraced(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.Errors, StringTable.fmf(250270) & ex1.Message)
                                 End Try
                                 ' Any failing property read here also drops the job; jobCount only
                                 ' advances after the Add.
@@ -757,7 +757,7 @@ Module ShadowProtectAgent
                                 jobCount += 1
                             End If
                         Catch ex1 As Exception
-                            AgentMaintenance.LogTraced(1, 1, StringTable.fmf(250450) & ex1.Message)
+                            AgentMaintenance.LogTraced(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.Errors, StringTable.fmf(250450) & ex1.Message)
                         End Try
                         Marshal.ReleaseComObject(job)
                         job = Nothing
@@ -768,7 +768,7 @@ Module ShadowProtectAgent
                     Next
                     logCache = Nothing
                 Catch ex1 As Exception
-                    AgentMaintenance.LogTraced(1, 1, StringTable.fmf(250436) & ex1.Message)
+                    AgentMaintenance.LogTraced(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.Errors, StringTable.fmf(250436) & ex1.Message)
                 End Try
                 Marshal.ReleaseComObject(manager)
                 manager = Nothing

@@ -19,7 +19,7 @@ Namespace QUALAVEX
                     Return 0
                 End If
             Catch ex As Exception
-                LogError.LogAgentEvent(4, 1, "WinControl " & ex.Source & " " & ex.Message)
+                LogError.LogAgentEvent(AgentConstants.LogSection.MainThread, AgentConstants.LogLevel.Errors, "WinControl " & ex.Source & " " & ex.Message)
                 Return 1
             End Try
             Return 0
@@ -49,7 +49,7 @@ Namespace QUALAVEX
                             Call ExitWindows(CInt(how), force)
                     End Select
                 Catch ex As Exception
-                    Call LogError.LogAgentEvent(4, 1, "Shutdown Control Error: " & ex.Message)
+                    Call LogError.LogAgentEvent(AgentConstants.LogSection.MainThread, AgentConstants.LogLevel.Errors, "Shutdown Control Error: " & ex.Message)
                 End Try
             End Sub
 

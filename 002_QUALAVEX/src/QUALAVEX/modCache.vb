@@ -37,7 +37,7 @@ Module modCache
 
     Public Sub InitCache()
         Try
-            LogAgentEvent(2, 2, "Initializing Cache")
+            LogAgentEvent(AgentConstants.LogSection.Commands, AgentConstants.LogLevel.SignificantActivity, "Initializing Cache")
             ' On non-NT systems nothing is reset, so caching keeps whatever state it already had.
             If CompatOS(modEnums.Compatiblity.WinNT) = False Then Exit Sub
 
@@ -143,15 +143,15 @@ Module modCache
             End If
 
             If CachingEnabled Then
-                LogAgentEvent(2, 2, String.Format("Cache is Enabled: {0}   {1}   {2}", CachingEnabled, CachingImpersonate, CachingPath))
+                LogAgentEvent(AgentConstants.LogSection.Commands, AgentConstants.LogLevel.SignificantActivity, String.Format("Cache is Enabled: {0}   {1}   {2}", CachingEnabled, CachingImpersonate, CachingPath))
             Else
-                LogAgentEvent(2, 1, String.Format("Cache is not Enabled: {0}", errorFailed))
+                LogAgentEvent(AgentConstants.LogSection.Commands, AgentConstants.LogLevel.Errors, String.Format("Cache is not Enabled: {0}", errorFailed))
             End If
         Catch ex As Win32Exception
-            LogAgentEvent(2, 1, "Init Cache - NetworkError: " & ex.Message)
+            LogAgentEvent(AgentConstants.LogSection.Commands, AgentConstants.LogLevel.Errors, "Init Cache - NetworkError: " & ex.Message)
         Catch e As Exception
             traceSvc.WriteTraceException(e, "General error in modCache - InitCache")
-            LogAgentEvent(2, 1, "Caching Error, Init Cache :" & e.Message)
+            LogAgentEvent(AgentConstants.LogSection.Commands, AgentConstants.LogLevel.Errors, "Caching Error, Init Cache :" & e.Message)
             CachingEnabled = False
         End Try
     End Sub
@@ -182,17 +182,17 @@ Module modCache
                 End Using
             Catch ex As Win32Exception
                 UndoImpersonation(impersonationContext)
-                LogAgentEvent(2, 1, "Close Cache - NetworkError: " & ex.Message)
+                LogAgentEvent(AgentConstants.LogSection.Commands, AgentConstants.LogLevel.Errors, "Close Cache - NetworkError: " & ex.Message)
             Catch e As Exception
                 UndoImpersonation(impersonationContext)
                 traceSvc.WriteTraceException(e, "Error closing cache in modCache - ClostCache")
-                LogAgentEvent(2, 1, "Close Cache - Error A: " & e.Message)
+                LogAgentEvent(AgentConstants.LogSection.Commands, AgentConstants.LogLevel.Errors, "Close Cache - Error A: " & e.Message)
             Finally
                 UndoImpersonation(impersonationContext)
             End Try
         Catch ex As Exception
             traceSvc.WriteTraceException(ex, "General error in modCache - CloseCache")
-            LogAgentEvent(2, 1, "Close Cache - Error B: " & ex.Message)
+            LogAgentEvent(AgentConstants.LogSection.Commands, AgentConstants.LogLevel.Errors, "Close Cache - Error B: " & ex.Message)
         End Try
 
         Dim cacheDrive As String = "HKLM\Software\" & mainRegkey & "\" & LTServiceName.Substring(2) & ":CacheDrive"
@@ -261,13 +261,13 @@ Module modCache
             End Using
         Catch ex As Win32Exception
             UndoImpersonation(impersonationContext)
-            LogAgentEvent(2, 1, "Get File From Cache - NetworkError: " & ex.Message)
+            LogAgentEvent(AgentConstants.LogSection.Commands, AgentConstants.LogLevel.Errors, "Get File From Cache - NetworkError: " & ex.Message)
             Return False
         Catch e As Exception
             UndoImpersonation(impersonationContext)
             printLogs()
             traceSvc.WriteTraceException(e, "General error in modCache - GetFileFromCache(RemoteFile: ""{0}""; LocalFile: ""{1}""; AutoLockCacheFile: {2}; WaitOnDownload: {3})", RemoteFile, LocalFile, AutoLockCacheFile, WaitOnDownload)
-            LogAgentEvent(2, 1, "Get File From Cache - Error " & e.Message)
+            LogAgentEvent(AgentConstants.LogSection.Commands, AgentConstants.LogLevel.Errors, "Get File From Cache - Error " & e.Message)
             Return False
         Finally
             UndoImpersonation(impersonationContext)
@@ -319,11 +319,11 @@ Module modCache
             End Using
         Catch ex As Win32Exception
             UndoImpersonation(impersonationContext)
-            LogAgentEvent(2, 1, "Load Cache File - NetworkError: " & ex.Message)
+            LogAgentEvent(AgentConstants.LogSection.Commands, AgentConstants.LogLevel.Errors, "Load Cache File - NetworkError: " & ex.Message)
         Catch ex As Exception
             UndoImpersonation(impersonationContext)
             traceSvc.WriteTraceException(ex, "General error in modCache - LoadCacheFile(RemoteFile: ""{0}""; LocalFile: ""{1}"")", RemoteFile, LocalFile)
-            LogAgentEvent(2, 1, "Load Cache File - " & RemoteFile & " " & LocalFile & " " & CacheFilename & " - Error: " & ex.Message)
+            LogAgentEvent(AgentConstants.LogSection.Commands, AgentConstants.LogLevel.Errors, "Load Cache File - " & RemoteFile & " " & LocalFile & " " & CacheFilename & " - Error: " & ex.Message)
         Finally
             UndoImpersonation(impersonationContext)
         End Try
@@ -349,12 +349,12 @@ Module modCache
             printLogs()
         Catch ex As Win32Exception          'We have to catch exceptions outside of the "using" statments since the using statement will force the dispose of the network connections
             UndoImpersonation(impersonationContext)
-            LogAgentEvent(2, 1, "Lock Cache File - NetworkError: " & ex.Message)
+            LogAgentEvent(AgentConstants.LogSection.Commands, AgentConstants.LogLevel.Errors, "Lock Cache File - NetworkError: " & ex.Message)
         Catch e As Exception
             UndoImpersonation(impersonationContext)
             printLogs()
             traceSvc.WriteTraceException(e, "General error in modCache - LockCacheFile(RemoteFile: ""{0}""; LocalFile: ""{1}"")", RemoteFile, LocalFile)
-            LogAgentEvent(2, 1, "Caching Error, Lock Cache File:" & RemoteFile & " " & LocalFile & " " & CacheFilename & " " & e.Message)
+            LogAgentEvent(AgentConstants.LogSection.Commands, AgentConstants.LogLevel.Errors, "Caching Error, Lock Cache File:" & RemoteFile & " " & LocalFile & " " & CacheFilename & " " & e.Message)
         End Try
     End Sub
 
@@ -384,27 +384,27 @@ Module modCache
             End Using
         Catch ex As Win32Exception
             UndoImpersonation(impersonationContext)
-            LogAgentEvent(2, 1, "Unlock Cache File - NetworkError: " & ex.Message)
+            LogAgentEvent(AgentConstants.LogSection.Commands, AgentConstants.LogLevel.Errors, "Unlock Cache File - NetworkError: " & ex.Message)
         Catch ex As Exception
             UndoImpersonation(impersonationContext)
             traceSvc.WriteTraceException(ex, "General error in modCache - UnLockCacheFile(RemoteFile: ""{0}""; LocalFile: ""{1}"")", RemoteFile, LocalFile)
-            LogAgentEvent(2, 1, "Unlock Cache File - " & RemoteFile & " " & LocalFile & " " & CacheFilename & " - Error: " & ex.Message)
+            LogAgentEvent(AgentConstants.LogSection.Commands, AgentConstants.LogLevel.Errors, "Unlock Cache File - " & RemoteFile & " " & LocalFile & " " & CacheFilename & " - Error: " & ex.Message)
         Finally
             UndoImpersonation(impersonationContext)
         End Try
     End Sub
 
     Public Function GetUpdatesFromCache(ByVal ID As String, ByRef Update As IUpdate2, Optional ByVal AutoLockCacheFile As Boolean = True, Optional ByVal WaitOnDownload As Boolean = True) As Boolean
-        LogAgentEvent(2, 2, "Get Updates From Cache - ID = " & ID & " " & AutoLockCacheFile & " " & WaitOnDownload)
+        LogAgentEvent(AgentConstants.LogSection.Commands, AgentConstants.LogLevel.SignificantActivity, "Get Updates From Cache - ID = " & ID & " " & AutoLockCacheFile & " " & WaitOnDownload)
         If Not CachingEnabled Then
-            LogAgentEvent(2, 2, "Get Updates From Cache - Caching NOT enabled, exiting")
+            LogAgentEvent(AgentConstants.LogSection.Commands, AgentConstants.LogLevel.SignificantActivity, "Get Updates From Cache - Caching NOT enabled, exiting")
             Return False
         End If
 
         ' SystemSettings(7) must be true for update caching. Each update lives in a folder named
         ' by its ID, with the lock "<ID>.cache" beside that folder.
         If Not CBool(SystemSettings(7)) Then
-            LogAgentEvent(2, 2, "Get Updates From Cache - Could not find cache path, exiting")
+            LogAgentEvent(AgentConstants.LogSection.Commands, AgentConstants.LogLevel.SignificantActivity, "Get Updates From Cache - Could not find cache path, exiting")
             Return False
         End If
 
@@ -479,9 +479,9 @@ Module modCache
                             printLogs()
                             traceSvc.WriteTraceException(ex, "Error getting updates from cache in modCache - GetUpdatesFromCache(ID: {0}; AutoLockCacheFile: {1}; WaitOnDownload: {2})", ID, AutoLockCacheFile, WaitOnDownload)
                             If ex.Message.Contains("E_ACCESSDENIED") Then
-                                LogAgentEvent(2, 1, "Get Updates From Cache - Error A: " & ex.Message & " - Try mapping the cache drive.")
+                                LogAgentEvent(AgentConstants.LogSection.Commands, AgentConstants.LogLevel.Errors, "Get Updates From Cache - Error A: " & ex.Message & " - Try mapping the cache drive.")
                             Else
-                                LogAgentEvent(2, 1, "Get Updates From Cache - Error A: " & ex.Message)
+                                LogAgentEvent(AgentConstants.LogSection.Commands, AgentConstants.LogLevel.Errors, "Get Updates From Cache - Error A: " & ex.Message)
                             End If
 
                             Return False
@@ -503,7 +503,7 @@ Module modCache
             UndoImpersonation(impersonationContext)
             printLogs()
             traceSvc.WriteTraceException(ex, "General error in modCache - GetUpdatesFromCache(ID: {0}; AutoLockCacheFile: {1}; WaitOnDownload: {2})", ID, AutoLockCacheFile, WaitOnDownload)
-            LogAgentEvent(2, 1, "Get Updates From Cache - Error B: " & ex.Message)
+            LogAgentEvent(AgentConstants.LogSection.Commands, AgentConstants.LogLevel.Errors, "Get Updates From Cache - Error B: " & ex.Message)
             Return False
         Finally
             UndoImpersonation(impersonationContext)
@@ -526,7 +526,7 @@ Module modCache
         Try
             Using remoteCache As NetworkConnection = If(NetworkCache, New NetworkConnection(CachingPath, New NetworkCredential(CachingUsername, CachingPassword)), Nothing)
                 Try
-                    LogAgentEvent(2, 2, "Load Updates to Cache - Loading update with id " & ID & " to cache")
+                    LogAgentEvent(AgentConstants.LogSection.Commands, AgentConstants.LogLevel.SignificantActivity, "Load Updates to Cache - Loading update with id " & ID & " to cache")
                     'impersonate credentials to load from or save to secure cache
                     If CachingImpersonate Then Elevate(CachingUsername, CachingPassword, impersonationContext, Nothing)
 
@@ -601,7 +601,7 @@ Module modCache
                     UndoImpersonation(impersonationContext)
                     printLogs()
                     traceSvc.WriteTraceException(ex, "General error in modCache - LoadUpdatesToCache(ID: {0})", ID)
-                    LogAgentEvent(2, 1, "Load Updates to Cache - Error B:" & ex.Message)
+                    LogAgentEvent(AgentConstants.LogSection.Commands, AgentConstants.LogLevel.Errors, "Load Updates to Cache - Error B:" & ex.Message)
                 Finally
                     UndoImpersonation(impersonationContext)
                     printLogs()
@@ -609,15 +609,15 @@ Module modCache
                 ' The result is judged only by whether the cache folder exists.
                 If Not Directory.Exists(CacheDir) Then
                     traceSvc.WriteTrace("Patch ID {0} IS NOT confirmed in cache at {1}", ID, ExpandEnvironment(CachingPath))
-                    LogAgentEvent(2, 2, "Load Updates to cache - Patch ID: " & ID & " NOT confirmed in cache at " & ExpandEnvironment(CachingPath))
+                    LogAgentEvent(AgentConstants.LogSection.Commands, AgentConstants.LogLevel.SignificantActivity, "Load Updates to cache - Patch ID: " & ID & " NOT confirmed in cache at " & ExpandEnvironment(CachingPath))
                 Else
                     traceSvc.WriteTrace("Patch ID {0} IS confirmed in cache at {1}", ID, ExpandEnvironment(CachingPath))
-                    LogAgentEvent(2, 2, "Load Updates to cache - Patch ID: " & ID & " confirmed in cache at " & ExpandEnvironment(CachingPath))
+                    LogAgentEvent(AgentConstants.LogSection.Commands, AgentConstants.LogLevel.SignificantActivity, "Load Updates to cache - Patch ID: " & ID & " confirmed in cache at " & ExpandEnvironment(CachingPath))
                 End If
             End Using
         Catch ex As Win32Exception
             UndoImpersonation(impersonationContext)
-            LogAgentEvent(2, 1, "Load Updates to Cache - NetworkError: " & ex.Message)
+            LogAgentEvent(AgentConstants.LogSection.Commands, AgentConstants.LogLevel.Errors, "Load Updates to Cache - NetworkError: " & ex.Message)
         End Try
     End Sub
 
@@ -649,10 +649,10 @@ Module modCache
                 Next s
             End Using
         Catch ex As Win32Exception
-            LogAgentEvent(2, 1, "Copy Folder - NetworkError: " & ex.Message)
+            LogAgentEvent(AgentConstants.LogSection.Commands, AgentConstants.LogLevel.Errors, "Copy Folder - NetworkError: " & ex.Message)
         Catch e As Exception
             traceSvc.WriteTraceException(e, "General error in modCache - CopyFolder(Source: ""{0}""; Dest: ""{1}"")", Source, Dest)
-            LogAgentEvent(2, 1, "Caching Error, Copy Folder:" & e.Message)
+            LogAgentEvent(AgentConstants.LogSection.Commands, AgentConstants.LogLevel.Errors, "Caching Error, Copy Folder:" & e.Message)
         End Try
     End Sub
 
@@ -674,7 +674,7 @@ Module modCache
                 Next Dir
             End Using
         Catch ex As Win32Exception
-            LogAgentEvent(2, 1, "GetUpdateStrings - NetworkError: " & ex.Message)
+            LogAgentEvent(AgentConstants.LogSection.Commands, AgentConstants.LogLevel.Errors, "GetUpdateStrings - NetworkError: " & ex.Message)
         Catch e As Exception
             traceSvc.WriteTraceException(e, "General error in modCache - GetUpdatesStrings(Source: ""{0}"")", Source)
             addLog("Get Updates Strings - Error: " & e.Message)
@@ -682,7 +682,7 @@ Module modCache
     End Sub
 
     Public Sub UnlockUpdateCache(ByVal ID As String)
-        LogAgentEvent(2, 2, "Unlock Update Cache")
+        LogAgentEvent(AgentConstants.LogSection.Commands, AgentConstants.LogLevel.SignificantActivity, "Unlock Update Cache")
         If CachingEnabled = False Then Return
 
         ' generate local cache file based upon cache location and computed cache file name
@@ -705,22 +705,22 @@ Module modCache
                     ' remove the lock file from the cache
                     If File.Exists(LockFile) Then
                         File.Delete(LockFile)
-                        LogAgentEvent(2, 2, "Unlock Update Cache - Unlock file: " & ExpandEnvironment(CachingPath) & ID & ".cache")
+                        LogAgentEvent(AgentConstants.LogSection.Commands, AgentConstants.LogLevel.SignificantActivity, "Unlock Update Cache - Unlock file: " & ExpandEnvironment(CachingPath) & ID & ".cache")
                     End If
                 End Using
             Catch ex As Win32Exception
                 UndoImpersonation(impersonationContext)
-                LogAgentEvent(2, 1, "UnlockUpdateCache - NetworkError: " & ex.Message)
+                LogAgentEvent(AgentConstants.LogSection.Commands, AgentConstants.LogLevel.Errors, "UnlockUpdateCache - NetworkError: " & ex.Message)
             Catch ex As Exception
                 UndoImpersonation(impersonationContext)
                 traceSvc.WriteTraceException(ex, "Error while unlocking update cache in modCache - UnlockUpdateCache(ID: {0})", ID)
-                LogAgentEvent(2, 1, "Unlock Update Cache - Error: " & ex.Message)
+                LogAgentEvent(AgentConstants.LogSection.Commands, AgentConstants.LogLevel.Errors, "Unlock Update Cache - Error: " & ex.Message)
             Finally
                 UndoImpersonation(impersonationContext)
             End Try
         Catch ex As Exception
             traceSvc.WriteTraceException(ex, "General error in modCache - UnlockUpdateCache(ID: {0})", ID)
-            LogAgentEvent(2, 1, "Unlock Update Cache - Error: " & ex.Message)
+            LogAgentEvent(AgentConstants.LogSection.Commands, AgentConstants.LogLevel.Errors, "Unlock Update Cache - Error: " & ex.Message)
         End Try
     End Sub
 
@@ -791,7 +791,7 @@ Module modCache
             CacheFilename &= Path.GetExtension(LocalFile)
         Catch ex As Exception
             traceSvc.WriteTraceException(ex, "General error in modCache - GetCacheFilename(Filename: ""{0}""; LocalFile: ""{1}"")", Filename, LocalFile)
-            LogAgentEvent(2, 1, "Caching Error, Get Cache Filename:" & ex.Message)
+            LogAgentEvent(AgentConstants.LogSection.Commands, AgentConstants.LogLevel.Errors, "Caching Error, Get Cache Filename:" & ex.Message)
         End Try
         ' If an exception occurs, the name is returned as far as it got, which may still hold
         ' unconverted characters.
@@ -817,7 +817,7 @@ Module modCache
         ' SyncLock keeps concurrent callers from interleaving with queue writes in addLog.
         SyncLock (logQueue)
             While logQueue.Count > 0
-                LogAgentEvent(2, 2, logQueue.Dequeue)
+                LogAgentEvent(AgentConstants.LogSection.Commands, AgentConstants.LogLevel.SignificantActivity, logQueue.Dequeue)
             End While
         End SyncLock
     End Sub

@@ -9,7 +9,7 @@ Module modElevate
         ' and ImpersonationContext is left unchanged.
         If Params.Length >= ExpectedParameterCount + 2 Then
             Try
-                LogError.LogAgentEvent(4, 2, "Elevate Command Session to " & Command())
+                LogError.LogAgentEvent(AgentConstants.LogSection.MainThread, AgentConstants.LogLevel.SignificantActivity, "Elevate Command Session to " & Command())
                 ' The password arrives URL-encoded, so it must be decoded before Decrypt sees it.
                 Dim Password As String = System.Web.HttpUtility.UrlDecode(Params(ExpectedParameterCount + 1))
                 Dim Security As New EvvaLinSecurity("<encryption-passphrase>")
@@ -26,7 +26,7 @@ Module modElevate
                 Password = Nothing
             Catch ex As Exception
                 traceSvc.WriteTraceException(ex, "General error in modElevate - ElevateCommand(Params: ""{0}""; ExpectedParameterCount: {1})", ArgumentReader.JoinArray(Params, False, ", "), ExpectedParameterCount)
-                LogAgentEvent(4, 1, "Elevate Session error " & Command())
+                LogAgentEvent(AgentConstants.LogSection.MainThread, AgentConstants.LogLevel.Errors, "Elevate Session error " & Command())
             End Try
         End If
     End Sub
@@ -40,7 +40,7 @@ Module modElevate
         ' logon.
         If UserName.Trim() <> "" AndAlso Password.Trim() <> "" Then
             Try
-                LogError.LogAgentEvent(4, 2, "Elevate Session to " & Command())
+                LogError.LogAgentEvent(AgentConstants.LogSection.MainThread, AgentConstants.LogLevel.SignificantActivity, "Elevate Session to " & Command())
 
                 Dim sParts() As String = UserName.Split("\"c)
                 If sParts.Length = 2 Then
@@ -57,7 +57,7 @@ Module modElevate
                 NetLogon.UndoImpersonation(ImpersonationContext)
                 EleVatedSuccess = False
                 traceSvc.WriteTraceException(ex, "General error in modElevate - Elevate(UserName: {0}\{1})", EleVatedDomain, UserName)
-                LogAgentEvent(4, 1, "Elevate Session error " & Command())
+                LogAgentEvent(AgentConstants.LogSection.MainThread, AgentConstants.LogLevel.Errors, "Elevate Session error " & Command())
             End Try
             Elevate = EleVatedSuccess
         End If

@@ -18,7 +18,7 @@ Module modINI
             End If
             iniWrite = "OK"
         Catch ex As Exception
-            LogError.LogAgentEvent(0, 1, "iniWRite Error: " & Parameters & " " & ex.Message)
+            LogError.LogAgentEvent(AgentConstants.LogSection.Generic, AgentConstants.LogLevel.Errors, "iniWRite Error: " & Parameters & " " & ex.Message)
             iniWrite = "ERR"
         End Try
         ' Runs after both success and the Catch, since the Catch never rethrows.
@@ -43,7 +43,7 @@ Module modINI
             End If
             iniRead = strResult
         Catch ex As Exception
-            LogError.LogAgentEvent(0, 1, "iniRead Error: " & Parameters & " " & ex.Message)
+            LogError.LogAgentEvent(AgentConstants.LogSection.Generic, AgentConstants.LogLevel.Errors, "iniRead Error: " & Parameters & " " & ex.Message)
             iniRead = "URR"
         End Try
         ModCompatiblity.EnableWOW()

@@ -118,8 +118,8 @@ Module modServices
                     trData.Add("csvc", "1")
                     trData.Add("csvcdata", Compress(tmpSvcBuffer.ToString))
                 Catch ex As Exception
-                    LogError.LogAgentEvent(1, 1, String.Format("Exception caught in SendServices(): {0}", ex.Message))
-                    LogError.LogAgentEvent(1, 2, "Using backup method to SendServices.")
+                    LogError.LogAgentEvent(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.Errors, String.Format("Exception caught in SendServices(): {0}", ex.Message))
+                    LogError.LogAgentEvent(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.SignificantActivity, "Using backup method to SendServices.")
                     traceSvc.WriteTraceException(ex, "Error trying to gather service info in modServices - SendServices. Trying alternate method to gather service info.")
                     Dim tmpSvcBuffer As New Text.StringBuilder(5000)
                     For Each tmpSvc As ServiceProcess.ServiceController In ServiceProcess.ServiceController.GetServices
@@ -181,7 +181,7 @@ Module modServices
             returnData = trData
             SendServices = True
         Catch ex As Exception
-            LogError.LogAgentEvent(1, 1, "Services " & ex.Source & " - " & ex.Message)
+            LogError.LogAgentEvent(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.Errors, "Services " & ex.Source & " - " & ex.Message)
             SendServices = False
         End Try
         trData = Nothing

@@ -56,7 +56,7 @@ Module modTrackers
             End If
         Catch ex As Exception
             ' An exception stops the remaining rules, but ids already appended are still returned.
-            LogAgentEvent(1, 1, "Run Trackers Error:" + ex.Message)
+            LogAgentEvent(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.Errors, "Run Trackers Error:" + ex.Message)
         End Try
         Return sb.ToString()
     End Function
@@ -170,7 +170,7 @@ Module modTrackers
         Catch ex As Exception
             ' Any exception, such as CLng overflow or an invalid regex pattern, leaves the result
             ' False, even for NotRegexLike.
-            LogAgentEvent(1, 1, "Tracker Compare Results Error:" + ex.Message)
+            LogAgentEvent(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.Errors, "Tracker Compare Results Error:" + ex.Message)
         End Try
         Return ret
     End Function

@@ -23,7 +23,7 @@ Module modTray
             ContextTray.ReRegisterClient()
         Catch ex As Exception
             traceSvc.WriteTraceException(ex, "General error in modTray - RegistrTray(x: {0})", New Object() {x})
-            LogAgentEvent(4, 2, "Error in RegistrTray: " + ex.Message)
+            LogAgentEvent(AgentConstants.LogSection.MainThread, AgentConstants.LogLevel.SignificantActivity, "Error in RegistrTray: " + ex.Message)
         End Try
     End Sub
 

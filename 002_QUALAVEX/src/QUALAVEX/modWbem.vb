@@ -11,13 +11,13 @@ Module modWbem
     Public Function DoWbemQuery(ByVal address As String, ByVal queryNamespace As String, ByVal username As String, ByVal password As String, ByVal query As String, Optional ByVal portNumber As Integer = DEFAULT_WBEM_SECURE_PORT) As String
         Dim wbemClient As New Wbem.WbemClient(address, username, password, queryNamespace)
 
-        LogError.LogAgentEvent(5, 3, String.Format("Doing WBEM Query to host {0} - query:{1}   namespace:{2}", address, query, queryNamespace))
+        LogError.LogAgentEvent(AgentConstants.LogSection.Monitors, AgentConstants.LogLevel.NormalActivity, String.Format("Doing WBEM Query to host {0} - query:{1}   namespace:{2}", address, query, queryNamespace))
 
         Dim objSet As Wbem.CimInstancePathList = wbemClient.ExecQuery("wql2", query)
         If objSet Is Nothing Then
-            LogError.LogAgentEvent(5, 3, "List returned nothing")
+            LogError.LogAgentEvent(AgentConstants.LogSection.Monitors, AgentConstants.LogLevel.NormalActivity, "List returned nothing")
         Else
-            LogError.LogAgentEvent(5, 3, String.Format("List returned {0} instances", objSet.Count))
+            LogError.LogAgentEvent(AgentConstants.LogSection.Monitors, AgentConstants.LogLevel.NormalActivity, String.Format("List returned {0} instances", objSet.Count))
             If objSet.Count > 0 Then
                 If objSet.Count > 1 Then
                     ' The caller gets the same text for a count of 3 as for a single instance
@@ -28,10 +28,10 @@ Module modWbem
                         If objSet(0).Instance.Properties(0).IsSet Then
                             Return objSet(0).Instance.Properties(0).Value
                         Else
-                            LogError.LogAgentEvent(5, 3, String.Format("   Query property is not set"))
+                            LogError.LogAgentEvent(AgentConstants.LogSection.Monitors, AgentConstants.LogLevel.NormalActivity, String.Format("   Query property is not set"))
                         End If
                     Else
-                        LogError.LogAgentEvent(5, 3, String.Format("   Query has no properties"))
+                        LogError.LogAgentEvent(AgentConstants.LogSection.Monitors, AgentConstants.LogLevel.NormalActivity, String.Format("   Query has no properties"))
                     End If
                 End If
             Else

@@ -92,7 +92,7 @@ Module modEventLogs
             ' message both work on the cleaned text.
             argMessage = StringUtilities.RemoveSpecialCharactersFromString(argMessage)
 
-            LogError.LogAgentEvent(5, 3, "Incomming Event: " & argEventId & " " & argSource & " " & argEventLog)
+            LogError.LogAgentEvent(AgentConstants.LogSection.Monitors, AgentConstants.LogLevel.NormalActivity, "Incomming Event: " & argEventId & " " & argSource & " " & argEventLog)
 
             If Not IsUsingPilotEventLogMonitorEngine Then
                 'Test against monitors
@@ -103,14 +103,14 @@ Module modEventLogs
                     If EventId <> 0 AndAlso EventIDs.ContainsKey(CInt(EventId)) Then
                         'id found in at least one monitor
                         If EventIDs.Item(CInt(EventId)) Is Nothing Then
-                            LogError.LogAgentEvent(5, 3, "Nothing EventID")
+                            LogError.LogAgentEvent(AgentConstants.LogSection.Monitors, AgentConstants.LogLevel.NormalActivity, "Nothing EventID")
                             For Each ED In Diagnostics2.Events.Values
 
-                                LogError.LogAgentEvent(5, 3, "Event Log Pattern " & EventId & " " & ED.EventType.ToString & " " & ED.LogFile.ToLower.Trim & " " & _
+                                LogError.LogAgentEvent(AgentConstants.LogSection.Monitors, AgentConstants.LogLevel.NormalActivity, "Event Log Pattern " & EventId & " " & ED.EventType.ToString & " " & ED.LogFile.ToLower.Trim & " " & _
                                     ED.Source.ToLower.Trim & " " & ED.MsgPattern & " ")
                                 'id matches specific monitor (the one that was found by the id above)
                                 If ED.EventID = EventId OrElse ED.EventID = 0 Then
-                                    LogError.LogAgentEvent(5, 3, "Matched EventID1")
+                                    LogError.LogAgentEvent(AgentConstants.LogSection.Monitors, AgentConstants.LogLevel.NormalActivity, "Matched EventID1")
                                     If CheckIfEventLogMatchesMonitor(ED, argEntryType, argEventLog, argSource, argMessage) = True Then
                                         FoundMonitor = True
                                         Exit For
@@ -121,28 +121,28 @@ Module modEventLogs
                             ' Only one monitor is registered for this id, so its definition is
                             ' read straight from Diagnostics2.Events using the key stored in EventIDs.
                             ED = DirectCast(Diagnostics2.Events.Item(EventIDs.Item(CInt(EventId)).ToString), NetMonitor.EventDef)
-                            LogError.LogAgentEvent(5, 3, "Event Log Pattern " & EventId & " " & ED.EventType.ToString & " " & ED.LogFile.ToLower.Trim & " " & _
+                            LogError.LogAgentEvent(AgentConstants.LogSection.Monitors, AgentConstants.LogLevel.NormalActivity, "Event Log Pattern " & EventId & " " & ED.EventType.ToString & " " & ED.LogFile.ToLower.Trim & " " & _
                                 ED.Source.ToLower.Trim & " " & ED.MsgPattern & " ")
                             'id matches specific monitor (the one that was found by the id above
                             If ED.EventID = EventId Then
-                                LogError.LogAgentEvent(5, 3, "Matched EventID")
+                                LogError.LogAgentEvent(AgentConstants.LogSection.Monitors, AgentConstants.LogLevel.NormalActivity, "Matched EventID")
                                 FoundMonitor = CheckIfEventLogMatchesMonitor(ED, argEntryType, argEventLog, argSource, argMessage)
                             End If
                         End If
 
                     ElseIf EventIDs.ContainsKey(0) Then
                         'needed because event parameter of 0 is regular expression checked for every event...
-                        LogError.LogAgentEvent(5, 3, "Matched EventID 0")
+                        LogError.LogAgentEvent(AgentConstants.LogSection.Monitors, AgentConstants.LogLevel.NormalActivity, "Matched EventID 0")
 
                         ' The event's id has no entry of its own, but id-0 monitors exist. Every
                         ' definition is tried, and the first one that matches wins.
                         For Each ED In Diagnostics2.Events.Values
 
-                            LogError.LogAgentEvent(5, 3, "Event Log Pattern " & EventId & " " & ED.EventType.ToString & " " & ED.LogFile.ToLower.Trim & " " & _
+                            LogError.LogAgentEvent(AgentConstants.LogSection.Monitors, AgentConstants.LogLevel.NormalActivity, "Event Log Pattern " & EventId & " " & ED.EventType.ToString & " " & ED.LogFile.ToLower.Trim & " " & _
                                 ED.Source.ToLower.Trim & " " & ED.MsgPattern & " ")
                             'id matches specific monitor (the one that was found by the id above)
                             If ED.EventID = 0 OrElse ED.EventID = EventId Then
-                                LogError.LogAgentEvent(5, 3, "Matched EventID2")
+                                LogError.LogAgentEvent(AgentConstants.LogSection.Monitors, AgentConstants.LogLevel.NormalActivity, "Matched EventID2")
                                 If CheckIfEventLogMatchesMonitor(ED, argEntryType, argEventLog, argSource, argMessage) = True Then FoundMonitor = True : Exit For
                             End If
                         Next
@@ -155,7 +155,7 @@ Module modEventLogs
 
                         LogError.LogEvent("FOUND EventID and Alert " & EventId & ": " & argTimeGenerated.ToString & "  " & argSource.Trim, True, False)
                         Dim m As NetMonitor.MonitorDef = ED
-                        LogError.LogAgentEvent(5, 2, "Incoming event matched monitor " & m.Name)
+                        LogError.LogAgentEvent(AgentConstants.LogSection.Monitors, AgentConstants.LogLevel.SignificantActivity, "Incoming event matched monitor " & m.Name)
 
                         ' CurrentState stays 1 only while SendAlert runs and goes back to 0
                         ' afterwards, so each matching event sends a fresh alert.
@@ -164,7 +164,7 @@ Module modEventLogs
 
                         Dim alertText As String = EventId & ": " & argTimeGenerated.ToString & "  " & argSource.Trim & "-" & argMessage
 
-                        LogError.LogAgentEvent(5, 2, "   Sending in fail message:" & alertText)
+                        LogError.LogAgentEvent(AgentConstants.LogSection.Monitors, AgentConstants.LogLevel.SignificantActivity, "   Sending in fail message:" & alertText)
                         AgentCommands.SendAlert(m, alertText, False)
                         m.CurrentState = 0
                     End If
@@ -274,14 +274,14 @@ Module modEventLogs
                             Catch ex As Exception
                             End Try
                         End If
-                        LogError.LogAgentEvent(5, 2, "Event Log Cache is Full Discarding Events")
+                        LogError.LogAgentEvent(AgentConstants.LogSection.Monitors, AgentConstants.LogLevel.SignificantActivity, "Event Log Cache is Full Discarding Events")
                     End If
                     RegBuf.Close()
                 End If
                 RegBuf = Nothing
             End If
         Catch ex As Exception
-            LogError.LogAgentEvent(5, 1, "Error processing events:" & ex.Message)
+            LogError.LogAgentEvent(AgentConstants.LogSection.Monitors, AgentConstants.LogLevel.Errors, "Error processing events:" & ex.Message)
         End Try
     End Sub
 
@@ -378,16 +378,16 @@ Module modEventLogs
             ' skipped in any letter case.
             rsubCmds = Microsoft.Win32.Registry.LocalMachine.CreateSubKey(EvvaLinSvcBaseRegKey & "CrimsonEventChannels")
             If rsubCmds Is Nothing Then
-                LogError.LogAgentEvent(1, 3, "CrimsonEventChannels registry key does not appear to exist")
+                LogError.LogAgentEvent(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.NormalActivity, "CrimsonEventChannels registry key does not appear to exist")
             Else
                 'enum all channels present - only add channels with a non zero value.
                 Dim channelList As String() = rsubCmds.GetValueNames()
-                LogError.LogAgentEvent(1, 3, "CrimsonEventChannels has names count of " & channelList.Length)
+                LogError.LogAgentEvent(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.NormalActivity, "CrimsonEventChannels has names count of " & channelList.Length)
                 For Each valueName In channelList
                     If valueName.ToLower <> "rmm system" Then
                         value = rsubCmds.GetValue(valueName, 0)
                         If IsNumeric(value) AndAlso CInt(value) <> 0 Then
-                            LogError.LogAgentEvent(1, 2, "   Adding channel of " & valueName)
+                            LogError.LogAgentEvent(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.SignificantActivity, "   Adding channel of " & valueName)
                             argChannelList.Add(valueName)
                         End If
                     End If
@@ -395,7 +395,7 @@ Module modEventLogs
                 rsubCmds.Close()
             End If
         Catch ex As Exception
-            LogError.LogAgentEvent(1, 1, "Error getting custom event channels:" & ex.Message)
+            LogError.LogAgentEvent(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.Errors, "Error getting custom event channels:" & ex.Message)
         End Try
 
         'enumerate the custom event channels (from property)
@@ -405,12 +405,12 @@ Module modEventLogs
             For i As Integer = 1 To 20
                 If Main.ManagedDictionaryTemplateProperties.SafeCheckKey("lt_evchannel" & i) AndAlso Main.ManagedDictionaryTemplateProperties.SafeGetValue("lt_evchannel" & i) <> "" AndAlso
                     Not argChannelList.Contains(Main.ManagedDictionaryTemplateProperties.SafeGetValue("lt_evchannel" & i)) Then
-                    LogError.LogAgentEvent(1, 2, "   Adding channel of " & Main.ManagedDictionaryTemplateProperties.SafeGetValue("lt_evchannel" & i))
+                    LogError.LogAgentEvent(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.SignificantActivity, "   Adding channel of " & Main.ManagedDictionaryTemplateProperties.SafeGetValue("lt_evchannel" & i))
                     argChannelList.Add(Main.ManagedDictionaryTemplateProperties.SafeGetValue("lt_evchannel" & i))
                 End If
             Next
         Catch ex As Exception
-            LogError.LogAgentEvent(1, 1, "Error getting Property event channels:" & ex.Message)
+            LogError.LogAgentEvent(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.Errors, "Error getting Property event channels:" & ex.Message)
         End Try
     End Sub
 
@@ -462,7 +462,7 @@ Module modEventLogs
                         ' batch below holds the most recent events in the window.
                         returnedHandle = clsCrimsonEventLog.EventQuery(0, channel, QueryFilter, clsCrimsonEventLog.EventQueryFlags.EvtQueryChannelPath Or clsCrimsonEventLog.EventQueryFlags.EvtQueryReverseDirection)
                         If returnedHandle = 0 Then
-                            LogError.LogAgentEvent(1, 2, String.Format("Error getting channel {0} events: {1}", channel, clsCrimsonEventLog.LastError()))
+                            LogError.LogAgentEvent(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.SignificantActivity, String.Format("Error getting channel {0} events: {1}", channel, clsCrimsonEventLog.LastError()))
                         Else
                             ' A single EventNext call fetches at most 300 handles, so each run
                             ' sends no more than 300 events per channel. The array's upper bound
@@ -470,11 +470,11 @@ Module modEventLogs
                             rc = clsCrimsonEventLog.EventNext(returnedHandle, 300, events, -1, 0, cEventCount)
                             If Not rc Then
                                 'empty channel
-                                LogError.LogAgentEvent(1, 2, String.Format("Empty array for channel {0}: {1}", channel, clsCrimsonEventLog.LastError()))
+                                LogError.LogAgentEvent(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.SignificantActivity, String.Format("Empty array for channel {0}: {1}", channel, clsCrimsonEventLog.LastError()))
 
                             Else
                                 'parse event as is...
-                                LogError.LogAgentEvent(1, 2, String.Format("Event scan for channel {0} returned {1} events", channel, cEventCount))
+                                LogError.LogAgentEvent(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.SignificantActivity, String.Format("Event scan for channel {0} returned {1} events", channel, cEventCount))
                                 For eventIdx = 0 To cEventCount - 1
                                     Try
                                         If clsCrimsonEventLog.EventRender(Nothing, events(eventIdx), 1, 20000, eventXmlBuffer, eventXmlBufferSize, eventXmlBufferReq) Then
@@ -482,7 +482,7 @@ Module modEventLogs
                                             ' the byte count used, and the trailing null
                                             ' terminator is trimmed off.
                                             eventToSend = System.Text.Encoding.Unicode.GetString(eventXmlBuffer, 0, eventXmlBufferSize).TrimEnd(ChrW(0))
-                                            LogError.LogAgentEvent(1, 3, eventToSend)
+                                            LogError.LogAgentEvent(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.NormalActivity, eventToSend)
                                             totalChars += 1
                                             ' Sleeps 1 ms after every 20 rendered events to give
                                             ' the CPU back during large scans.
@@ -598,25 +598,25 @@ Module modEventLogs
                                                                 Exit For
                                                             End If
                                                         Else
-                                                            LogError.LogAgentEvent(1, 2, "Event should have already been sent - ignoring")
+                                                            LogError.LogAgentEvent(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.SignificantActivity, "Event should have already been sent - ignoring")
                                                         End If
                                                     Else
-                                                        LogError.LogAgentEvent(1, 2, "Event is too old - ignoring")
+                                                        LogError.LogAgentEvent(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.SignificantActivity, "Event is too old - ignoring")
                                                     End If
                                                 End If
                                             End If
                                         Else
-                                            LogError.LogAgentEvent(1, 2, "EventRender Failed ")
+                                            LogError.LogAgentEvent(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.SignificantActivity, "EventRender Failed ")
                                         End If
                                     Catch ex As Exception
-                                        LogError.LogAgentEvent(1, 1, String.Format("Event item for channel {0} returned Error: {1}", channel, ex.Message))
+                                        LogError.LogAgentEvent(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.Errors, String.Format("Event item for channel {0} returned Error: {1}", channel, ex.Message))
                                     End Try
                                 Next
                             End If
                             clsCrimsonEventLog.EventClose(returnedHandle)
                         End If
                     Catch ex As Exception
-                        LogError.LogAgentEvent(1, 1, String.Format("Event Get for channel {0} returned Error: {1}", channel, ex.Message))
+                        LogError.LogAgentEvent(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.Errors, String.Format("Event Get for channel {0} returned Error: {1}", channel, ex.Message))
                     End Try
                     Try
                         If channel.Length > 100 Then
@@ -636,7 +636,7 @@ Module modEventLogs
                             eventDataBuff.Add("cevt", "1")
                             eventDataBuff.Add("cevtdata", modCompression.Compress(ev.ToString))
 
-                            LogError.LogAgentEvent(1, 3, String.Format("Channel {0} has {1} events", channel, eventCount))
+                            LogError.LogAgentEvent(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.NormalActivity, String.Format("Channel {0} has {1} events", channel, eventCount))
 
                             ' eventCount is also checked, so a buffer without a counted record is
                             ' never sent.
@@ -646,18 +646,18 @@ Module modEventLogs
                             End If
                         End If
                     Catch ex As Exception
-                        LogError.LogAgentEvent(1, 1, String.Format("Event Send for channel {0} returned Error: {1}", channel, ex.Message))
+                        LogError.LogAgentEvent(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.Errors, String.Format("Event Send for channel {0} returned Error: {1}", channel, ex.Message))
                     End Try
                     ' A fresh collection for each channel, so LG and the other keys never carry
                     ' over to the next channel's send.
                     eventDataBuff = New Specialized.NameValueCollection
 
                 Catch ex As Exception
-                    LogError.LogAgentEvent(1, 1, String.Format("Event scan for channel {0} returned Error: {1}", channel, ex.Message))
+                    LogError.LogAgentEvent(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.Errors, String.Format("Event scan for channel {0} returned Error: {1}", channel, ex.Message))
                 End Try
             Next
         Catch ex As Exception
-            LogError.LogAgentEvent(1, 1, "Error getting Vista events:" & ex.Message)
+            LogError.LogAgentEvent(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.Errors, "Error getting Vista events:" & ex.Message)
         End Try
     End Sub
 
@@ -1190,7 +1190,7 @@ Module modEventLogs
                 eventCount = 0
                 ' ProbeInstalled and the last scan time are logged first, so a skipped syslog
                 ' upload can be traced.
-                LogError.LogAgentEvent(1, 2, $"Checking if syslogs should be sent - probe installed: {Settings.GlobalSettings(GSettings.ProbeInstalled)}   Last Scan: {LastEventScan}")
+                LogError.LogAgentEvent(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.SignificantActivity, $"Checking if syslogs should be sent - probe installed: {Settings.GlobalSettings(GSettings.ProbeInstalled)}   Last Scan: {LastEventScan}")
 
                 ' Syslog entries are sent only when ProbeInstalled is 1. They are read from
                 ' Syslog.txt in BasePath.
@@ -1210,18 +1210,18 @@ Module modEventLogs
                         ' Lines look like time,host,<PRI>message. Group 1 is the time, 2 the host
                         ' sent as the source, 3 the PRI number and 4 the message.
                         WULMatches = Regex.Matches(fileContents, "(.+)\,(\S+)\,\<(\d+)\>(.+)\r?\n")
-                        LogError.LogAgentEvent(1, 2, $"Syslog match collection found {WULMatches.Count} matches")
+                        LogError.LogAgentEvent(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.SignificantActivity, $"Syslog match collection found {WULMatches.Count} matches")
                         fileContents = Nothing
                         For Each eventMatch As Match In WULMatches
                             Try
-                                LogError.LogAgentEvent(1, 2, "Found syslog match:" & eventMatch.Groups(0).ToString())
+                                LogError.LogAgentEvent(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.SignificantActivity, "Found syslog match:" & eventMatch.Groups(0).ToString())
                                 ' A time that does not parse throws, and only that line is skipped
                                 ' by the catch below.
                                 Dim jungLogDate As Date = DateTime.Parse(eventMatch.Groups(1).ToString())
                                 'Need to store last time the events were polled in the registry
 
                                 If jungLogDate >= LastEventScan Then
-                                    LogError.LogAgentEvent(1, 2, " Match is newer than last check - adding")
+                                    LogError.LogAgentEvent(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.SignificantActivity, " Match is newer than last check - adding")
                                     'Inventory the event value
                                     Dim logLevel As Integer = CInt(eventMatch.Groups(3).ToString()) \ 8
                                     Dim logPriority As Integer = CInt(eventMatch.Groups(3).ToString()) Mod 8
@@ -1262,7 +1262,7 @@ Module modEventLogs
                                     eventCount += 1
                                 End If
                             Catch ex As Exception
-                                LogError.LogAgentEvent(1, 1, "Error parsing syslog:" & ex.Message)
+                                LogError.LogAgentEvent(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.Errors, "Error parsing syslog:" & ex.Message)
                             End Try
                             If eventCount > 300 Then Exit For
                             System.Threading.Thread.Sleep(1)
@@ -1270,7 +1270,7 @@ Module modEventLogs
                         WULMatches = Nothing
                         If ev.Length > 1 Then
                             'Send the events
-                            LogError.LogAgentEvent(1, 2, $"Sending syslog buffer to server: {ev.ToString()}")
+                            LogError.LogAgentEvent(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.SignificantActivity, $"Sending syslog buffer to server: {ev.ToString()}")
 
                             eventDataBuff.Add("LG", "Syslog")
                             eventDataBuff.Add("SCMD", "6")
@@ -1282,11 +1282,11 @@ Module modEventLogs
                             AgentCommands.ProcessIncomingCommands(commandsIn, Nothing)
                         End If
                     Else
-                        LogError.LogAgentEvent(1, 2, $"Syslog file does not appear to exist: {syslogFilePath}")
+                        LogError.LogAgentEvent(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.SignificantActivity, $"Syslog file does not appear to exist: {syslogFilePath}")
                     End If
                 End If
             Catch ex As Exception
-                LogError.LogAgentEvent(1, 1, "Error handling syslog buffer:" & ex.Message)
+                LogError.LogAgentEvent(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.Errors, "Error handling syslog buffer:" & ex.Message)
             End Try
 
             Return True
@@ -1331,7 +1331,7 @@ Module modEventLogs
                 Dim QueryFilter As String = "<QueryList><Query><Select>*</Select></Query></QueryList>"
                 If argChannel = "Security" AndAlso Not System.IO.File.Exists(ExpandEnvironment(BasePath & "\noeventseclimit")) AndAlso Not Main.ManagedDictionaryTemplateProperties.SafeCheckKey("lt_noeventseclimit") Then
                     '#define AUDIT_FAILURE                    0x8010000000000000
-                    LogError.LogAgentEvent(4, 3, "Event Security Monitoring Limits Enforced, Audit Failures only. Create a NoEventSecLimit file in the current folder to disable.")
+                    LogError.LogAgentEvent(AgentConstants.LogSection.MainThread, AgentConstants.LogLevel.NormalActivity, "Event Security Monitoring Limits Enforced, Audit Failures only. Create a NoEventSecLimit file in the current folder to disable.")
                     ' Keyword mask 4503599627370496 is the same bit as auditFailure in
                     ' getEventLevel, so without the override only audit-failure security events
                     ' from the auditing provider are delivered.
@@ -1344,7 +1344,7 @@ Module modEventLogs
                 Dim mySubscription As VistaSubscription = Nothing
 
                 myHandle.Handle = 0
-                LogError.LogAgentEvent(4, 3, "Register listener to " & argChannel)
+                LogError.LogAgentEvent(AgentConstants.LogSection.MainThread, AgentConstants.LogLevel.NormalActivity, "Register listener to " & argChannel)
                 ' An existing subscription for the channel is closed and its dictionary entry
                 ' reused. If the new subscribe call fails, the channel has no subscription until
                 ' the next call.
@@ -1360,12 +1360,12 @@ Module modEventLogs
                 returnedHandle = clsCrimsonEventLog.EventSubscribe(myHandle, 0, argChannel, QueryFilter, 0, 0, callback, clsCrimsonEventLog.EventSubscribeFlags.EVT_SUBSCRIBE_FLAG.EvtSubscribeToFutureEvents)
                 '0x00000001
                 If returnedHandle = IntPtr.Zero Then
-                    LogError.LogAgentEvent(4, 2, "Unable to listen to " & argChannel & " chanel:" & clsCrimsonEventLog.LastError())
+                    LogError.LogAgentEvent(AgentConstants.LogSection.MainThread, AgentConstants.LogLevel.SignificantActivity, "Unable to listen to " & argChannel & " chanel:" & clsCrimsonEventLog.LastError())
                 Else
                     mySubscription.RegisterSubscription(returnedHandle)
                 End If
             Catch ex As Exception
-                LogError.LogAgentEvent(1, 3, "Error subscribing to channel:" & argChannel & "   Message:" & ex.Message)
+                LogError.LogAgentEvent(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.NormalActivity, "Error subscribing to channel:" & argChannel & "   Message:" & ex.Message)
             End Try
         End SyncLock
     End Sub
@@ -1407,12 +1407,12 @@ Module modEventLogs
                                 SubscribeToChannel(sb.ToString)
                             End If
                         Catch ex As Exception
-                            LogError.LogAgentEvent(4, 1, "Error Subscribing to Channel: " & sb.ToString & " Error: " & ex.Message)
+                            LogError.LogAgentEvent(AgentConstants.LogSection.MainThread, AgentConstants.LogLevel.Errors, "Error Subscribing to Channel: " & sb.ToString & " Error: " & ex.Message)
                         End Try
                     End While
                     clsCrimsonEventLog.EventClose(enumChannelHandle.Handle)
                 Catch ex As Exception
-                    LogError.LogAgentEvent(4, 1, "Error Subscribing to Channels: " & ex.Message)
+                    LogError.LogAgentEvent(AgentConstants.LogSection.MainThread, AgentConstants.LogLevel.Errors, "Error Subscribing to Channels: " & ex.Message)
                 End Try
             End If
             ' The list is rebuilt on every start, so custom channels removed from the registry or
@@ -1421,7 +1421,7 @@ Module modEventLogs
             VistaInventoryChannels.AddRange(VistaEventChannels)
             VistaInventoryChannels.AddRange(channelsToSubscribeTo)
         Catch ex As Exception
-            LogError.LogAgentEvent(4, 1, "Error starting vista event logging:" & ex.Message)
+            LogError.LogAgentEvent(AgentConstants.LogSection.MainThread, AgentConstants.LogLevel.Errors, "Error starting vista event logging:" & ex.Message)
         End Try
     End Sub
 
@@ -1434,7 +1434,7 @@ Module modEventLogs
                 sub1.CloseSubscription()
             Next
         Catch ex As Exception
-            LogError.LogAgentEvent(4, 1, "Error stopping vista event logging:" & ex.Message)
+            LogError.LogAgentEvent(AgentConstants.LogSection.MainThread, AgentConstants.LogLevel.Errors, "Error stopping vista event logging:" & ex.Message)
         End Try
     End Sub
 
@@ -1455,9 +1455,9 @@ Module modEventLogs
             Dim definitions As List(Of NetMonitor.EventDef) = Diagnostics2.Events.Values.Cast(Of NetMonitor.EventDef).ToList()
             definitions.ForEach(AddressOf TestCultureAndSubstituteEventValues)
             EventLogMonitorSubscriptionManager.AddMonitorSubscription(definitions)
-            LogError.LogAgentEvent(5, 2, "Event log monitors: " & definitions.Count)
+            LogError.LogAgentEvent(AgentConstants.LogSection.Monitors, AgentConstants.LogLevel.SignificantActivity, "Event log monitors: " & definitions.Count)
         Catch ex As Exception
-            LogError.LogAgentEvent(5, 1, "Error starting event log monitors:" & ex.Message)
+            LogError.LogAgentEvent(AgentConstants.LogSection.Monitors, AgentConstants.LogLevel.Errors, "Error starting event log monitors:" & ex.Message)
         End Try
 
         If ModCompatiblity.CompatOS(modEnums.Compatiblity.VISTA) Then
@@ -1471,7 +1471,7 @@ Module modEventLogs
                     ClassicEventLogs.Add(log)
                 Next
             Catch ex As Exception
-                LogError.LogAgentEvent(4, 1, "Error starting event log watchers:" & ex.Message)
+                LogError.LogAgentEvent(AgentConstants.LogSection.MainThread, AgentConstants.LogLevel.Errors, "Error starting event log watchers:" & ex.Message)
             End Try
         End If
     End Sub
@@ -1502,7 +1502,7 @@ Module modEventLogs
                                 CStr(monitor.GetValue(LTMonitorKeys.DataOut, "")), CInt(monitor.GetValue(LTMonitorKeys.AlertType, 0)), CInt(monitor.GetValue(LTMonitorKeys.LastCollection, -1)),
                                 CUInt(monitor.GetValue(LTMonitorKeys.Version, 0)))
                         Catch ex As Exception
-                            LogError.LogAgentEvent(5, 1, "Error loading event log monitor " & name & ":" & ex.Message)
+                            LogError.LogAgentEvent(AgentConstants.LogSection.Monitors, AgentConstants.LogLevel.Errors, "Error loading event log monitor " & name & ":" & ex.Message)
                         End Try
                     End If
                 End Using
@@ -1536,23 +1536,23 @@ Module modEventLogs
     ''' </summary>
     Public Function CheckIfEventLogMatchesMonitor(ByVal eventLogDef As NetMonitor.EventDef, ByVal argEntryType As Integer, ByVal argEventLog As String, ByVal argSource As String, ByVal argMessage As String) As Boolean
         If eventLogDef.EventType <> 0 AndAlso eventLogDef.EventType <> argEntryType Then Return False
-        LogError.LogAgentEvent(5, 3, "Matched Type")
+        LogError.LogAgentEvent(AgentConstants.LogSection.Monitors, AgentConstants.LogLevel.NormalActivity, "Matched Type")
         'id and type match specific monitor (the one that was found by the id above)
 
         If eventLogDef.LogFile.ToLower.Trim <> "*" AndAlso eventLogDef.LogFile.ToLower.Trim <> argEventLog.ToLower.Trim Then
             Return False
         End If
-        LogError.LogAgentEvent(5, 3, "Matched Log")
+        LogError.LogAgentEvent(AgentConstants.LogSection.Monitors, AgentConstants.LogLevel.NormalActivity, "Matched Log")
         If eventLogDef.Source.ToLower.Trim <> "*" AndAlso eventLogDef.Source.ToLower.Trim <> argSource.ToLower.Trim Then
             Return False
         End If
-        LogError.LogAgentEvent(5, 3, "Matched Source")
+        LogError.LogAgentEvent(AgentConstants.LogSection.Monitors, AgentConstants.LogLevel.NormalActivity, "Matched Source")
 
         'Not sure how to handle patterns on anything other than english winders
         If eventLogDef.MsgPattern.ToLower.Trim <> "*" AndAlso Regex.IsMatch(argMessage, eventLogDef.MsgPattern, RegexOptions.IgnoreCase) = False Then
             Return False
         End If
-        LogError.LogAgentEvent(5, 3, "Matched Pattern")
+        LogError.LogAgentEvent(AgentConstants.LogSection.Monitors, AgentConstants.LogLevel.NormalActivity, "Matched Pattern")
         Return True
     End Function
 
@@ -1627,7 +1627,7 @@ Module modEventLogs
                     ' returnedBuffer is a byte count of UTF-16 text, so a 200-byte render decodes
                     ' to 100 characters.
                     eventXmlString = System.Text.Encoding.Unicode.GetString(renderedBuff, 0, returnedBuffer)
-                    LogError.LogAgentEvent(6, 3, "XML String:" & eventXmlString)
+                    LogError.LogAgentEvent(AgentConstants.LogSection.SelfSnmp, AgentConstants.LogLevel.NormalActivity, "XML String:" & eventXmlString)
                     If ParseCrimsonEvent(eventPtr, eventXmlString, PE) Then
                         ProcessIncomingEvent(PE.EventId, PE.Channel, PE.RecordNumber, PE.EventTime, PE.Provider, PE.DataText, PE.EventLevel)
                     End If
@@ -1659,13 +1659,13 @@ Module modEventLogs
             MyNamespaceManager.AddNamespace("t", "http://schemas.microsoft.com/win/2004/08/events/event")
             Dim providerNode As XmlNode = xmlDoc.SelectSingleNode("/t:Event/t:System/t:Provider/@Name", MyNamespaceManager)
             If providerNode Is Nothing Then
-                LogError.LogAgentEvent(1, 2, "Event has no provider - aborting conversion")
+                LogError.LogAgentEvent(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.SignificantActivity, "Event has no provider - aborting conversion")
                 Return False
             End If
             argEvent.Provider = providerNode.Value
             Dim timeNode As XmlNode = xmlDoc.SelectSingleNode("/t:Event/t:System/t:TimeCreated/@SystemTime", MyNamespaceManager)
             If timeNode Is Nothing Then
-                LogError.LogAgentEvent(1, 2, "Event has no time node - aborting conversion")
+                LogError.LogAgentEvent(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.SignificantActivity, "Event has no time node - aborting conversion")
                 Return False
             End If
             argEvent.EventTime = DateTime.Parse(timeNode.Value)
@@ -1687,14 +1687,14 @@ Module modEventLogs
             End If
             Dim eventIdNode As XmlNode = xmlDoc.SelectSingleNode("/t:Event/t:System/t:EventID", MyNamespaceManager)
             If eventIdNode Is Nothing Then
-                LogError.LogAgentEvent(1, 2, "Event has no eventid node - aborting conversion")
+                LogError.LogAgentEvent(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.SignificantActivity, "Event has no eventid node - aborting conversion")
                 Return False
             End If
             ' An id that does not parse becomes 0, which only id-0 monitors match.
             Integer.TryParse(eventIdNode.InnerText, argEvent.EventId)
             Dim channelNode As XmlNode = xmlDoc.SelectSingleNode("/t:Event/t:System/t:Channel", MyNamespaceManager)
             If channelNode Is Nothing Then
-                LogError.LogAgentEvent(1, 2, "Event has no channel node - aborting conversion")
+                LogError.LogAgentEvent(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.SignificantActivity, "Event has no channel node - aborting conversion")
                 Return False
             End If
             argEvent.Channel = channelNode.InnerText
@@ -1709,12 +1709,12 @@ Module modEventLogs
                     End If
                 End If
             Catch ex As Exception
-                LogError.LogAgentEvent(5, 1, "Error getting security event level:" & ex.Message)
+                LogError.LogAgentEvent(AgentConstants.LogSection.Monitors, AgentConstants.LogLevel.Errors, "Error getting security event level:" & ex.Message)
             End Try
 
             Dim recordIdNode As XmlNode = xmlDoc.SelectSingleNode("/t:Event/t:System/t:EventRecordID", MyNamespaceManager)
             If recordIdNode Is Nothing Then
-                LogError.LogAgentEvent(1, 2, "Event has no EventRecordId node - aborting conversion")
+                LogError.LogAgentEvent(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.SignificantActivity, "Event has no EventRecordId node - aborting conversion")
                 Return False
             End If
             Long.TryParse(recordIdNode.InnerText, argEvent.RecordNumber)
@@ -1734,10 +1734,10 @@ Module modEventLogs
                 Try
                     If clsCrimsonEventLog.EventFormatMessage(publisherMetadataHandle, argEventHandle, 0, 0, 0, CInt(clsCrimsonEventLog.EventFormatMessageFlags.EvtFormatMessageEvent), bufferSize, sb, bufferUsed) Then
                         argEvent.DataText = sb.ToString
-                        LogError.LogAgentEvent(1, 3, "Converted Message:" & argEvent.DataText)
+                        LogError.LogAgentEvent(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.NormalActivity, "Converted Message:" & argEvent.DataText)
                     Else
-                        LogError.LogAgentEvent(1, 2, "Error Formating message for event:" & argXmlString)
-                        LogError.LogAgentEvent(1, 2, "   Last Error:" & clsCrimsonEventLog.LastError().ToString())
+                        LogError.LogAgentEvent(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.SignificantActivity, "Error Formating message for event:" & argXmlString)
+                        LogError.LogAgentEvent(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.SignificantActivity, "   Last Error:" & clsCrimsonEventLog.LastError().ToString())
                     End If
                 Catch ex As Exception
                     LogError.LogEvent("Error FormatCrimsonEvent Buffer:" & sb.ToString & "   Exception:" & ex.Message, False, False)
@@ -1745,8 +1745,8 @@ Module modEventLogs
                 sb = Nothing
                 Call clsCrimsonEventLog.EventClose(publisherMetadataHandle)
             Else
-                LogError.LogAgentEvent(1, 2, "Error getting publisher metadata for event:" & argXmlString)
-                LogError.LogAgentEvent(1, 2, "   Last Error:" & clsCrimsonEventLog.LastError().ToString())
+                LogError.LogAgentEvent(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.SignificantActivity, "Error getting publisher metadata for event:" & argXmlString)
+                LogError.LogAgentEvent(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.SignificantActivity, "   Last Error:" & clsCrimsonEventLog.LastError().ToString())
             End If
             ' Fallback text joins each data node as "Name:value", or just the value when it has no
             ' Name, separated by spaces. For example: "User:x Status:y".
@@ -1757,7 +1757,7 @@ Module modEventLogs
                 If eventDataNodes IsNot Nothing Then
                     Dim isFirstNode As Boolean = True
                     For Each eventDataNode As XmlNode In eventDataNodes
-                        LogError.LogAgentEvent(1, 3, "Data Node Text:" & eventDataNode.InnerText)
+                        LogError.LogAgentEvent(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.NormalActivity, "Data Node Text:" & eventDataNode.InnerText)
                         If Not isFirstNode Then 'add separator
                             sb.Append(" ")
                         Else : isFirstNode = False
@@ -1773,7 +1773,7 @@ Module modEventLogs
                 argEvent.DataText = sb.ToString
                 sb = Nothing
             End If
-            LogError.LogAgentEvent(6, 3, $"EventId:{argEvent.EventId}  Channel:{argEvent.Channel}    Record:{argEvent.RecordNumber}      Time:{argEvent.EventTime}   Provider:{argEvent.Provider}     dataText:{argEvent.DataText}    Level:{argEvent.EventLevel}")
+            LogError.LogAgentEvent(AgentConstants.LogSection.SelfSnmp, AgentConstants.LogLevel.NormalActivity, $"EventId:{argEvent.EventId}  Channel:{argEvent.Channel}    Record:{argEvent.RecordNumber}      Time:{argEvent.EventTime}   Provider:{argEvent.Provider}     dataText:{argEvent.DataText}    Level:{argEvent.EventLevel}")
             Return True
         Catch ex As Exception
             LogError.LogEvent("Error ParseCrimsonEvent XML:" & argXmlString & "   Exception:" & ex.Message, False, False)

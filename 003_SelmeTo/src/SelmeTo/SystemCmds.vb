@@ -46,7 +46,7 @@ Friend Module SystemCmds
                 BootINI = Nothing
             End If
         Catch ex As Exception
-            LogAgentEvent(0, 1, "Remote Boot Mods Error: " & ex.Source & " " & ex.Message)
+            LogAgentEvent(AgentConstants.LogSection.Generic, AgentConstants.LogLevel.Errors, "Remote Boot Mods Error: " & ex.Source & " " & ex.Message)
         End Try
     End Sub
 
@@ -80,7 +80,7 @@ Friend Module SystemCmds
                 BootINI = Nothing
             End If
         Catch ex As Exception
-            LogAgentEvent(0, 1, "Set Safe Boot Mode Error: " & ex.Source & " " & ex.Message)
+            LogAgentEvent(AgentConstants.LogSection.Generic, AgentConstants.LogLevel.Errors, "Set Safe Boot Mode Error: " & ex.Source & " " & ex.Message)
         End Try
     End Sub
 
@@ -103,7 +103,7 @@ Friend Module SystemCmds
             System.IO.File.SetAttributes(ExpandEnvironment("%Systemdrive%\boot.ini"), IO.FileAttributes.ReadOnly Or IO.FileAttributes.Hidden)
             BootINI = Nothing
         Catch ex As Exception
-            LogAgentEvent(0, 1, "Set Last Boot Mode Error: " & ex.Source & " " & ex.Message)
+            LogAgentEvent(AgentConstants.LogSection.Generic, AgentConstants.LogLevel.Errors, "Set Last Boot Mode Error: " & ex.Source & " " & ex.Message)
         End Try
     End Sub
 
@@ -142,7 +142,7 @@ Friend Module SystemCmds
                 End If
             End If
         Catch ex As Exception
-            LogAgentEvent(0, 1, "ExpandEnvironment Error: " & ex.Source & " " & ex.Message)
+            LogAgentEvent(AgentConstants.LogSection.Generic, AgentConstants.LogLevel.Errors, "ExpandEnvironment Error: " & ex.Source & " " & ex.Message)
         End Try
         Return (Environment.ExpandEnvironmentVariables(Input))
     End Function
@@ -194,7 +194,7 @@ Friend Module SystemCmds
                             ofs.Write(binary, 0, CInt(s.Length))
                         End Using
                     Catch fex As Exception
-                        LogAgentEvent(0, 1,
+                        LogAgentEvent(AgentConstants.LogSection.Generic, AgentConstants.LogLevel.Errors,
                                       "Extracting File " & FileName & " save Exception:" & fex.Message &
                                       fex.StackTrace)
                     End Try
@@ -202,12 +202,12 @@ Friend Module SystemCmds
                     EnableWOW()
                     Return True
                 Else
-                    LogAgentEvent(0, 1, "Unable to find stream for extraction file " & FileName)
+                    LogAgentEvent(AgentConstants.LogSection.Generic, AgentConstants.LogLevel.Errors, "Unable to find stream for extraction file " & FileName)
                     Return False
                 End If
             End Using
         Catch ex As Exception
-            LogAgentEvent(0, 1, "Extracting File " & FileName & " general Exception:" & ex.Message & ex.StackTrace)
+            LogAgentEvent(AgentConstants.LogSection.Generic, AgentConstants.LogLevel.Errors, "Extracting File " & FileName & " general Exception:" & ex.Message & ex.StackTrace)
         End Try
     End Function
 
@@ -231,7 +231,7 @@ Friend Module SystemCmds
                 If DateDiff(DateInterval.Minute, llTimeChanged, (Now())) > 10 Then Return True
             End If
         Catch ex As Exception
-            LogAgentEvent(0, 1, "Idle ERR " & ex.Source & " - " & ex.Message)
+            LogAgentEvent(AgentConstants.LogSection.Generic, AgentConstants.LogLevel.Errors, "Idle ERR " & ex.Source & " - " & ex.Message)
         End Try
         Return False
     End Function

@@ -20,7 +20,7 @@ Friend Module WindowsControl
                 ShutdownControl = 0
             End If
         Catch ex As Exception
-            Call LogError.LogAgentEvent(4, 1, "WinControl " & ex.Source & " " & ex.Message)
+            Call LogError.LogAgentEvent(AgentConstants.LogSection.MainThread, AgentConstants.LogLevel.Errors, "WinControl " & ex.Source & " " & ex.Message)
             ShutdownControl = 1
         End Try
     End Function
@@ -46,7 +46,7 @@ Friend Module WindowsControl
                         ExitWindows(CInt(how), force)
                 End Select
             Catch ex As Exception
-                LogError.LogAgentEvent(4, 1, "Shutdown Control Error: " & ex.Message)
+                LogError.LogAgentEvent(AgentConstants.LogSection.MainThread, AgentConstants.LogLevel.Errors, "Shutdown Control Error: " & ex.Message)
             End Try
         End Sub
 

@@ -166,7 +166,7 @@ Public Class ServiceStartCommand
             End If
         Catch ex2 As Exception
             ' The partial result is cut to 200 characters so the log line stays bounded.
-            AgentMaintenance.LogTraced(2, 1,
+            AgentMaintenance.LogTraced(AgentConstants.LogSection.Commands, AgentConstants.LogLevel.Errors,
                                "Failed to execute RemoteCommand(" & Me._commandId & "," & result.ErrorLevel &
                                "," & 58 & "," & Left(result.ResultValue, 200) &
                                "): " & ex2.Message)

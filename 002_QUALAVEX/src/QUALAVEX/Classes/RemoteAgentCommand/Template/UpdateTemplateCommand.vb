@@ -42,7 +42,7 @@ Namespace QUALAVEX.Classes.RemoteAgentCommand.Template
             Dim aTemplateBuffer As String()
 
             If rawTemplateDataArray Is Nothing OrElse rawTemplateDataArray.Length = 0 Then
-                aLogger.LogAgentEvent(2, 1, "external array passed is invalid")
+                aLogger.LogAgentEvent(AgentConstants.LogSection.Commands, AgentConstants.LogLevel.Errors, "external array passed is invalid")
                 Return False
             End If
 
@@ -72,7 +72,7 @@ Namespace QUALAVEX.Classes.RemoteAgentCommand.Template
             ' A missing or empty server reply is logged and reported as failure before any parsing
             ' happens.
             If String.IsNullOrEmpty(temp) Then
-                aLogger.LogAgentEvent(2, 1, "external array passed is invalid")
+                aLogger.LogAgentEvent(AgentConstants.LogSection.Commands, AgentConstants.LogLevel.Errors, "external array passed is invalid")
                 Return False
             End If
 
@@ -84,7 +84,7 @@ Namespace QUALAVEX.Classes.RemoteAgentCommand.Template
         Private Function SaveToDisk() As Boolean
             Try
                 SyncLock aAgentTemplateLockObject
-                    aLogger.LogAgentEvent(2, 3, "saving template menu data to disk")
+                    aLogger.LogAgentEvent(AgentConstants.LogSection.Commands, AgentConstants.LogLevel.NormalActivity, "saving template menu data to disk")
                     ' Any exception from the save is logged without its details and turned into
                     ' False, so callers see only the result flag.
                     TrayMenuRepo.SaveMenus(aAgentTemplate.GetMenus(), _
@@ -93,7 +93,7 @@ Namespace QUALAVEX.Classes.RemoteAgentCommand.Template
                                            systemSettings)
                 End SyncLock
             Catch ex As Exception
-                aLogger.LogAgentEvent(2, 1, "unable to save template to disk")
+                aLogger.LogAgentEvent(AgentConstants.LogSection.Commands, AgentConstants.LogLevel.Errors, "unable to save template to disk")
                 Return False
             End Try
             Return True
@@ -107,7 +107,7 @@ Namespace QUALAVEX.Classes.RemoteAgentCommand.Template
         ''' </returns>
         Private Function RequestTemplateData() As String
             Dim asTemplateData As String
-            aLogger.LogAgentEvent(2, 3, "requesting template from main control server")
+            aLogger.LogAgentEvent(AgentConstants.LogSection.Commands, AgentConstants.LogLevel.NormalActivity, "requesting template from main control server")
             asTemplateData = String.Empty
 
             asTemplateData = aAgentCommunicationWrapper.SendInfo(modEnums.AgentCommandIDs.cmdGetCondensedTemplateInformation, New System.Collections.Specialized.NameValueCollection)

@@ -38,7 +38,7 @@ Namespace QUALAVEX.Classes.RemoteAgentCommand.Template.TrayMenus
                     Dim actionType As modEnums.TrayMenuActionType = CType([Enum].Parse(GetType(modEnums.TrayMenuActionType), values(7), True), modEnums.TrayMenuActionType)
                     menus.Add(New TrayMenu(values(0), values(1), CInt(values(2)), CInt(values(3)), values(4), values(5), values(6), CreateAction(actionType, values.Skip(8).ToArray())))
                 Catch ex As Exception
-                    logger.LogAgentEvent(2, 1, "tray menu field not understood: " & ex.Message)
+                    logger.LogAgentEvent(AgentConstants.LogSection.Commands, AgentConstants.LogLevel.Errors, "tray menu field not understood: " & ex.Message)
                 End Try
             Next
         End Sub
