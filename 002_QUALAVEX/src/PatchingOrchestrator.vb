@@ -51,7 +51,7 @@ Friend Module PatchingOrchestrator
             Dim countdownThread As New Thread(Sub() RebootCountdownWorker()) With {.IsBackground = True}
             countdownThread.Start()
         Else
-            ShowRebootPrompt(CType(Tray.Tray, IRemoteTray), PatchingSystem.SoftwarePolicy.RebootDeadline)
+            ShowRebootPrompt(Tray.Tray, PatchingSystem.SoftwarePolicy.RebootDeadline)
         End If
     End Function
 
@@ -126,7 +126,7 @@ Friend Module PatchingOrchestrator
             Dim trayMessage As String = ""
             Dim Tray As clsConsoles = Main.FindRootConsole(trayMessage, True)
             If Tray IsNot Nothing Then
-                ShowUpdateNotice(CType(Tray.Tray, IRemoteTray))
+                ShowUpdateNotice(Tray.Tray)
             Else
                 AgentMaintenance.AppendRotatingLog(StringTable.GetString(68285))
                 Dim notifyThread As New Thread(Sub() TrayNotifyWorker()) With {.IsBackground = True}
@@ -342,7 +342,7 @@ Friend Module PatchingOrchestrator
                 ' This is whole hours left. With a 4-hour deadline and 1 h 30 min elapsed, the
                 ' result is 4 − 1 = 3; with 48 hours and 25 elapsed, 23.
                 Dim remainingHours As Integer = CInt(deadline.TotalHours) - CInt(Math.Floor((Now - startTime).TotalHours))
-                ShowRebootPrompt(CType(Tray.Tray, IRemoteTray), remainingHours)
+                ShowRebootPrompt(Tray.Tray, remainingHours)
                 Return
             End If
             ' Polls every 10 seconds. If no tray appears before the deadline, the patches run
@@ -364,7 +364,7 @@ Friend Module PatchingOrchestrator
             Tray = Main.FindRootConsole(trayMessage, True)
         End While
         If Tray IsNot Nothing Then
-            ShowUpdateNotice(CType(Tray.Tray, IRemoteTray))
+            ShowUpdateNotice(Tray.Tray)
         End If
     End Sub
 

@@ -653,7 +653,7 @@ Module Inventory
                         Dim rt As String = "" 'The machine ID of the computer that is the root for this service
                         ' Asks the root console's tray for the browse list using message -102. A
                         ' missing root console throws, and " " is sent.
-                        Dim ret As String = CType(CType(Main.FindRootConsole(rt, True).TrayObject, IRemoteTray).MessageFromService(-102, ""), String)
+                        Dim ret As String = Main.FindRootConsole(rt, True).TrayObject.MessageFromService(-102, "")
                         If ret.Trim <> "" Then
                             Parameters.Add("blst", FormatString(ret))
                         Else
@@ -1254,7 +1254,7 @@ Module Inventory
                                                 ' separated by "||". Entries missing any of the
                                                 ' three parts are dropped, and a console that fails
                                                 ' is skipped without affecting the others.
-                                                Dim userDrives() As String = Split(CType(userConsole.TrayObject, IRemoteTray).GetUserDrives(), "||")
+                                                Dim userDrives() As String = Split(userConsole.TrayObject.GetUserDrives(), "||")
                                                 For Each userDrive As String In userDrives
                                                     Dim driveParts() As String = userDrive.Split("|"c)
                                                     If driveParts(0).Trim().Length > 0 And driveParts(1).Trim().Length > 0 And driveParts(2).Trim().Length > 0 Then

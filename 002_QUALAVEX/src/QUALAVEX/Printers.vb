@@ -19,8 +19,8 @@ Module Printers
                     If Not ModCompatiblity.CompatOS(modEnums.Compatiblity.Win2000) Then Exit Select
                     Try
                         Dim ErrMessage = ""
-                        Dim TRayObject = CType(Main.FindRootConsole(ErrMessage, True).TrayObject, IRemoteTray)
-                        Dim retVar As String = CStr(TRayObject.MessageFromService(-103, PrinterName))
+                        Dim TRayObject = Main.FindRootConsole(ErrMessage, True).TrayObject
+                        Dim retVar As String = TRayObject.MessageFromService(-103, PrinterName)
                         ErrorLevel = 0
                         Return "OK Set Default Printer to " & PrinterName
                     Catch
@@ -188,7 +188,7 @@ Module Printers
                                 CType(Settings.GlobalSettings(GSettings.UserConsoles), System.Collections.Hashtable)
 
                         For Each tmpObj In ThisHash.Values
-                            Dim Printers = Split(CType(CType(tmpObj, clsConsoles).TrayObject, IRemoteTray).GetUserPrinters, "||")
+                            Dim Printers = Split(CType(tmpObj, clsConsoles).TrayObject.GetUserPrinters, "||")
                             For Each tmp1 In Printers
                                 Dim Pieces = tmp1.Split("|"c)
                                 ' Each entry needs six pipe-separated fields, all non-blank. An

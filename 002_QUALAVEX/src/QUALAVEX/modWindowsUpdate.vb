@@ -208,7 +208,7 @@ Module modWindowsUpdate
                                     Try
                                         ' Each console tray is notified separately, so one failing
                                         ' tray does not stop the rest.
-                                        DirectCast(cChannel.TrayObject, IRemoteTray).MessageFromService(-8, Parameter)
+                                        cChannel.TrayObject.MessageFromService(-8, Parameter)
                                     Catch ex As Exception
                                         traceSvc.WriteTraceException(ex, "Error in modWindowsUpdate - SetWindowsUpdate(FunctionID: {0}, Parameter: {1})", FunctionID, Parameter)
                                     End Try
