@@ -457,7 +457,7 @@ Module ServiceState
             Dim dev As QUALAVEX.clsKnownDevice
             Try
                 For Each n As Xml.XmlNode In deviceNodes
-                    node = DirectCast(n, Xml.XmlNode)
+                    node = n
                     n1 = node.Item(StringTable.GetString(119989))
                     If n1 Is Nothing Then Continue For
                     uid = CInt(n1.InnerText)
@@ -575,7 +575,7 @@ Module ServiceState
                     ddt.TemplateValid = False
                 Next
                 For Each n As Xml.XmlNode In templateNodes
-                    node = DirectCast(n, Xml.XmlNode)
+                    node = n
                     n1 = node.Item(StringTable.GetString(119989))
                     If n1 IsNot Nothing Then
                         uid = CInt(n1.InnerText)
@@ -694,7 +694,7 @@ Module ServiceState
                     ct.TemplateValid = False
                 Next
                 For Each n As Xml.XmlNode In templateNodes
-                    node = DirectCast(n, Xml.XmlNode)
+                    node = n
                     n1 = node.Item(StringTable.GetString(119989))
                     If n1 IsNot Nothing Then
                         uid = CInt(n1.InnerText)
