@@ -59,7 +59,7 @@ Module SettingsUpdater
             Dim request As HttpWebRequest = CType(WebRequest.Create(SystemTasks.ExpandEvvaLinPath(url)), HttpWebRequest)
             request.ProtocolVersion = HttpVersion.Version10
             request.KeepAlive = False
-            request.Proxy = CType(CommandBuilder.GetWebProxy(), IWebProxy)
+            request.Proxy = CommandBuilder.GetWebProxy()
             request.IfModifiedSince = modDate
             request.AllowAutoRedirect = True
             request.AllowWriteStreamBuffering = False

@@ -1398,7 +1398,7 @@ Module Inventory
                                                     ' including the "UNK" default, sends 0 for both.
                                                     If diskInfo.StartsWith("IDE") OrElse diskInfo.StartsWith("SCSI") Then
                                                         .Add("it" & CStr(driveIndex), "1")
-                                                        .Add("sd" & CStr(driveIndex), CInt(DriveTechModule.Detect(physicalDrive, model)).ToString())
+                                                        .Add("sd" & CStr(driveIndex), DriveTechModule.Detect(physicalDrive, model).ToString())
                                                     Else
                                                         .Add("sd" & CStr(driveIndex), "0")
                                                         .Add("it" & CStr(driveIndex), "0")

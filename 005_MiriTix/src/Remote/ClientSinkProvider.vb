@@ -137,7 +137,7 @@ Public Class SecureClientSink
     Private Sub ProcessResponse(ByRef stream As Stream, state As Object)
         If state IsNot Nothing AndAlso stream IsNot Nothing Then
             ' Convert response stream to String
-            Dim data As String = CStr(StreamHelper.GetASCIIStringFromStream(stream, 4096))
+            Dim data As String = StreamHelper.GetASCIIStringFromStream(stream, 4096)
             stream.Close()
 
             ' Decrypt the data

@@ -138,7 +138,7 @@ Public Class SecureServerSink
         ' RemotingException.
         Try
             ' Convert Stream to String
-            Dim data As String = CStr(StreamHelper.GetASCIIStringFromStream(stream, 4096))
+            Dim data As String = StreamHelper.GetASCIIStringFromStream(stream, 4096)
             stream.Close()
 
             ' Decrypt the data

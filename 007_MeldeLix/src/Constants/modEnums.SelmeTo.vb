@@ -1745,7 +1745,7 @@ Public Module modEnums
     ''' </summary>
     Public Function ToggleOption(ByVal position As Integer, ByVal options As Integer) As Integer
         Dim val As Integer
-        val = 1 << CInt(position)
+        val = 1 << position
         Return options Xor val
     End Function
 
@@ -1757,7 +1757,7 @@ Public Module modEnums
     ''' </summary>
     Public Function CheckBit(ByVal position As Integer, ByVal options As Integer) As Boolean
         Dim i As Integer
-        i = 1 << CInt(position)
+        i = 1 << position
         Return (options And i) > 0
     End Function
 

@@ -208,7 +208,7 @@ Namespace Scripting
         Public Shared Function SqlIsCurrentInventoryDisk(ByVal computerId As String) As String
             Return String.Format("Select " &
                                  "IF(Computers.LastContact<DATE_ADD(NOW(), Interval -" &
-                                 CInt(CURRENT_INVENTORY_AUTOSTARTUP_THRESHOLD) &
+                                 CURRENT_INVENTORY_AUTOSTARTUP_THRESHOLD &
                                  " minute),0,TIMESTAMPDIFF(MINUTE,Last_Date,NOW())) " &
                                  "from drives Join Computers Using(ComputerID) " &
                                  "Where ComputerID={0} Order by Last_Date DESC LIMIT 1", SqlComputerId(computerId))
@@ -225,7 +225,7 @@ Namespace Scripting
         Public Shared Function SqlIsCurrentInventoryAutostartup(ByVal computerId As String) As String
             Return String.Format("Select " &
                                  "IF(Computers.LastContact<DATE_ADD(NOW(), Interval -" &
-                                 CInt(CURRENT_INVENTORY_AUTOSTARTUP_THRESHOLD) &
+                                 CURRENT_INVENTORY_AUTOSTARTUP_THRESHOLD &
                                  " minute),0,TIMESTAMPDIFF(MINUTE,Last_Date,NOW())) " &
                                  "from autostartup Join Computers Using(ComputerID) " &
                                  " Where ComputerID={0} Order by Last_Date DESC LIMIT 1", SqlComputerId(computerId))
@@ -234,7 +234,7 @@ Namespace Scripting
         Public Shared Function SqlIsCurrentInventoryEventlogs(ByVal computerId As String) As String
             Return String.Format("Select " &
                                  "IF(Computers.LastContact<DATE_ADD(NOW(), Interval -" &
-                                 CInt(CURRENT_INVENTORY_EVENTLOG_THRESHOLD) &
+                                 CURRENT_INVENTORY_EVENTLOG_THRESHOLD &
                                  " minute),0,TIMESTAMPDIFF(MINUTE,Last_Date,NOW())) " &
                                  "from eventlogs Join Computers Using(ComputerID) " &
                                  "Where ComputerID={0} Order by Last_Date DESC LIMIT 1", SqlComputerId(computerId))

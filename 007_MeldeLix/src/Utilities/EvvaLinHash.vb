@@ -353,7 +353,7 @@ Public Class EvvaLinHash
         Dim result As String = ""
         Dim I As Int32 = 0
         Do While I <= 15
-            result &= CStr(m_digest(I).ToString("x2"))
+            result &= m_digest(I).ToString("x2")
             I = I + 1
         Loop
         Return result
