@@ -102,8 +102,7 @@ Public Module NetMonitor
         Try
             RemoteEP = New Net.IPEndPoint(IP, port)
             Using s As New Net.Sockets.Socket(RemoteEP.AddressFamily, Net.Sockets.SocketType.Dgram, Net.Sockets.ProtocolType.Udp)
-                Dim tData As String = StringUtilities2.SanitizeMarkup(Data)
-                Data = tData
+                Data = StringUtilities2.SanitizeMarkup(Data)
                 Dim bytesSent As Integer = s.SendTo(Text.Encoding.GetEncoding(1252).GetBytes(Data), RemoteEP)
 
                 If l > 0 Then

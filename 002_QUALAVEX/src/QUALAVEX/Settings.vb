@@ -71,8 +71,7 @@ Namespace QUALAVEX
             Dim basekey As RegistryKey = Nothing
             Dim success As Boolean = False
             Try
-                Dim regBase As RegistryKey = Registry.LocalMachine.OpenSubKey(RegistryHelpers.DisplayTitle)
-                basekey = regBase
+                basekey = Registry.LocalMachine.OpenSubKey(RegistryHelpers.DisplayTitle)
                 If basekey IsNot Nothing Then
                     Using basekey
                         ' GetValue gets the same default that the result is compared against, so a

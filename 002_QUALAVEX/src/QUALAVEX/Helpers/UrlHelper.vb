@@ -4,8 +4,7 @@ Namespace QUALAVEX.Helpers
 
         Public Function GetFileUploadUrl(baseUrl As String) As String Implements IUrlHelper.GetFileUploadUrl
             ' Trimmed first so that the scheme test sees the scheme at the very start.
-            Dim trimmedUrl As String = baseUrl.Trim()
-            baseUrl = trimmedUrl
+            baseUrl = baseUrl.Trim()
             Dim preferedProtocol As String = If(baseUrl.StartsWith("https", StringComparison.InvariantCultureIgnoreCase), "https", "ws")
 
             Return New UriBuilder(baseUrl) With

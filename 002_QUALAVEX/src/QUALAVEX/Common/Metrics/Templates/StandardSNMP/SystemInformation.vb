@@ -374,8 +374,7 @@ Namespace QUALAVEX.Common.Metrics.Templates.StandardSNMP
 
         Private Function isAVersionThatCannotUseBulk(systemDescription As String) As Boolean
             ' The input is lowercased so the model names match regardless of letter case.
-            Dim val As String = systemDescription.ToLower
-            systemDescription = val
+            systemDescription = systemDescription.ToLower
 
             Return systemDescription.Contains("tl860") OrElse
                 systemDescription.Contains("dl990") OrElse
