@@ -1070,8 +1070,7 @@ Module SystemInventory
         If CompatibilityChecker.IsCompat(Compatiblity.WinNT) Then
             Try
                 Dim tmpInventory As New NameValueCollection
-                Dim resHashtable As NameValueCollection = tmpInventory
-                AddOperatingSystemInfo(resHashtable)
+                AddOperatingSystemInfo(tmpInventory)
                 If (Not String.IsNullOrEmpty(tmpInventory(StringTable.Lookup(245940)))) Then Return tmpInventory(StringTable.Lookup(245940))
             Catch ex As Exception
                 AgentMaintenance.LogTraced(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.Errors, StringTable.Lookup(245928) & ex.Message)
@@ -1319,8 +1318,7 @@ Module SystemInventory
         If CompatibilityChecker.IsCompat(Compatiblity.WinNT) Then
             Try
                 Dim tmpInventory As New NameValueCollection
-                Dim resHashtable As NameValueCollection = tmpInventory
-                AddOperatingSystemInfo(resHashtable)
+                AddOperatingSystemInfo(tmpInventory)
                 If (Not String.IsNullOrEmpty(tmpInventory(StringTable.Lookup(246233)))) Then Return tmpInventory(StringTable.Lookup(246233))
             Catch ex As Exception
                 AgentMaintenance.LogTraced(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.Errors, StringTable.Lookup(246466) & ex.Message)

@@ -11,8 +11,7 @@ Friend Class TextHolder
     ''' Maps only these five codes, so any other input returns -1; for example, 64 gives 8.
     ''' </summary>
     Friend Shared Function NormalizeCode(ByVal code As Int32) As Int32
-        Dim selected As Int32 = code
-        Select Case selected
+        Select Case code
             Case 64
                 Return 8
 

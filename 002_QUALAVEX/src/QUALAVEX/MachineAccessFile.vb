@@ -141,8 +141,7 @@ Public Class MachineAccessFile
                     CheckFile = "Invalid compare criteria."
                 End If
             ElseIf File.Exists(FileName) Then
-                Dim s As String = CheckType
-                Select Case s
+                Select Case CheckType
                     Case "Accessed"
                         CheckFile = File.GetLastWriteTime(FileName).ToString
                     Case "Version"
@@ -159,8 +158,7 @@ Public Class MachineAccessFile
                 End Select
                 ErrorLevel = 0
             ElseIf Directory.Exists(FileName) Then
-                Dim s As String = CheckType
-                Select Case s
+                Select Case CheckType
                     Case "Accessed"
                         CheckFile = Directory.GetLastWriteTime(FileName).ToString
                     Case "Size"
@@ -191,12 +189,11 @@ Public Class MachineAccessFile
                 ' CInt throws OverflowException when the length exceeds Integer.MaxValue, and the
                 ' exception reaches the caller.
                 Dim BytesFromFile As Byte() = New Byte(CInt(streamLocal.Length) - 1) {}
-                Dim _BytesFromFile As Byte() = BytesFromFile ' Copy the reference.
-                streamLocal.Read(_BytesFromFile, 0, _BytesFromFile.Length)
+                streamLocal.Read(BytesFromFile, 0, BytesFromFile.Length)
                 streamLocal.Close()
                 Try
                     Dim Hash As EvvaLinHash = New EvvaLinHash()
-                    Hash.ComputeHash(_BytesFromFile)
+                    Hash.ComputeHash(BytesFromFile)
                     Dim HashBuilder As StringBuilder = New StringBuilder() ' String Builder
                     Dim HashBytes As Byte() = Hash.GetDigestBytes
                     Dim IteratorMax As Integer = HashBytes.Length - 1
@@ -207,7 +204,6 @@ Public Class MachineAccessFile
                     Next
                     EvvaLinHashFile = HashBuilder.ToString
                 Finally
-                    _BytesFromFile = Nothing ' The byte array
                 End Try
             End Using
         End If

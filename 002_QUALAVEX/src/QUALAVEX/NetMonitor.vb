@@ -154,9 +154,7 @@ Public Module NetMonitor
 
         CompareResult = UseMonitorValue
         Try
-            Dim NMData As String = nm.DataIn
-
-            Dim DataInValue As String = NMData
+            Dim DataInValue As String = nm.DataIn
             Try
                 DataInValue = nm.GetDataInText(Result)
             Catch ex As Exception

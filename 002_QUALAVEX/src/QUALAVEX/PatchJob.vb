@@ -195,8 +195,7 @@ Public Class PatchJob
     ''' <summary>Formats a TimeSpan object to a more user friendly string representation.</summary>
     Public Function FormatDuration(duration As TimeSpan) As String
         Dim formatedDuration As String
-        Dim total = duration.TotalSeconds
-        Dim seconds = total
+        Dim seconds = duration.TotalSeconds
         ' Under a minute the full TotalSeconds is printed, so fractions show, as in "1.5 seconds",
         ' while exactly 1 gives "1 second". Negative spans also land here.
         If seconds < 60 Then

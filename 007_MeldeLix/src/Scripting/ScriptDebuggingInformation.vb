@@ -290,8 +290,7 @@ Public Class ScriptDebuggingInformation
     ''' never removed one at a time; only ClearDebugInfo empties the table.
     ''' </summary>
     Public Sub SetStepDebuggingInformation(ByVal scriptId As Integer, ByVal scriptSection As Integer, ByVal scriptStep As Integer, ByVal isBreakPoint As Boolean, Optional commandOverride As Integer = 0, Optional commandText As String = "")
-        Dim currentSection As Integer = scriptSection
-        If currentSection = 1 Then
+        If scriptSection = 1 Then
             scriptStep = 1
         End If
         If _scripts.ContainsKey(scriptId) = False Then

@@ -1432,8 +1432,7 @@ Public Class ScriptInstance : Implements IScriptInstance
    ''' InternalRestoreVariablesFromXml. A Nothing value throws on ToString.
    ''' </summary>
    Private Sub CreateDictionaryElement(ByVal doc As XmlDocument, ByVal parentNode As XmlElement, ByVal varName As String, ByVal valueObject As Object)
-      Dim element As XmlElement = doc.CreateElement("dictionary_element")
-      Dim varNode As XmlElement = element
+      Dim varNode As XmlElement = doc.CreateElement("dictionary_element")
       varNode.InnerText = varName
       parentNode.AppendChild(varNode)
       Dim valueNode As XmlElement
