@@ -786,8 +786,7 @@ Module modWindowsUpdate
 
         ' Version needs at least major.minor, and a string it cannot parse throws to the caller. A
         ' failed or empty lookup returns 0.0.
-        Dim updateAgentVersion As New Version(rawVersion)
-        Return updateAgentVersion
+        Return New Version(rawVersion)
     End Function
 
     Public Function TryApplyingFeatureUpdateRegistrySettings() As Boolean

@@ -36,9 +36,7 @@ Namespace Utilities
                         DLLInMemory.Read(bytes, 0, CInt(DLLInMemory.Length))
 
                         ' loads the DLL
-                        Dim result = Assembly.Load(bytes)
-
-                        Return result
+                        Return Assembly.Load(bytes)
                     End Using
                 End If
             Catch ex As Exception
