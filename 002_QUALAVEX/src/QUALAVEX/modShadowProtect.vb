@@ -540,7 +540,6 @@ Module modShadowProtect
 									WORes.Add("shis" & CStr(Vol), AgentCommunications.FormatString(Task.MaxImageSize.ToString()))
 									WORes.Add("shio" & CStr(Vol), AgentCommunications.FormatString(Task.IoThrottle.ToString()))
 									Dim SnapObj As Object = Nothing
-									Dim IOCC As Object = Nothing
 									Try
 										Dim o As Object = Nothing
 										Dim pre As Object = Nothing
@@ -565,11 +564,7 @@ Module modShadowProtect
 										If Not SnapObj Is Nothing Then
 											ReleaseComObject(SnapObj)
 										End If
-										If Not IOCC Is Nothing Then
-											ReleaseComObject(IOCC)
-										End If
 										SnapObj = Nothing
-										IOCC = Nothing
 									End Try
 									Try
 										Dim cccBac As Object = Nothing
