@@ -212,7 +212,7 @@ Namespace QUALAVEX
         ''' UploadMonitorTrendingData: sends the trending data of the monitor of the id.
         ''' </summary>
         Public Shared Function UploadTrendingData(ByVal id As String) As String
-            Return NetMonitor.BuildTrendingPayload(FindMonitor(id))
+            Return NetMonitor.UploadTrendingData(FindMonitor(id))
         End Function
 
         ''' <summary>

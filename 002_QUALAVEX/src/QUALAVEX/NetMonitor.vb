@@ -229,12 +229,12 @@ Evaluate:
     End Function
 
     ''' <summary>
-    ''' Flattens every tracker into name/value pairs and sends them to the server as
-    ''' cmdSendTrendingData and hands the reply to ProcessIncomingCommands. Returns a summary with
-    ''' tracker and point counts, or an error text; exceptions are logged and returned as text, never
-    ''' thrown.
+    ''' Flattens every tracker into name/value pairs, sends them to the server as cmdSendTrendingData and
+    ''' runs the server's reply through AgentCommands.ProcessIncomingCommands. Returns a summary
+    ''' with tracker and point counts when the reply is accepted, or an error text; exceptions are
+    ''' logged and returned as text, never thrown.
     ''' </summary>
-    Friend Function BuildTrendingPayload(ByVal monitor As MonitorDef) As String
+    Friend Function UploadTrendingData(ByVal monitor As MonitorDef) As String
         Dim payload As New System.Collections.Specialized.NameValueCollection()
         payload.Clear()
 
