@@ -42,16 +42,16 @@ Friend Module PatchingOrchestrator
     End Sub
 
     Public Function PromptForReboot() As Boolean
-        Dim rebootMessage As String = ""
-        Dim Tray As clsConsoles = Main.FindRootConsole(rebootMessage, True)
-        If Tray Is Nothing Then
+        Dim userSid As String = ""
+        Dim rootConsole As clsConsoles = Main.FindRootConsole(userSid, True)
+        If rootConsole Is Nothing Then
             AgentMaintenance.AppendRotatingLog(StringTable.GetString(68093))
             ' With no tray connected, a background thread keeps looking for one until the reboot
             ' deadline, then runs the pending patches without a prompt.
             Dim countdownThread As New Thread(Sub() RebootCountdownWorker()) With {.IsBackground = True}
             countdownThread.Start()
         Else
-            ShowRebootPrompt(Tray.Tray, PatchingSystem.SoftwarePolicy.RebootDeadline)
+            ShowRebootPrompt(rootConsole.Tray, PatchingSystem.SoftwarePolicy.RebootDeadline)
         End If
     End Function
 
@@ -123,10 +123,10 @@ Friend Module PatchingOrchestrator
 
             SetJobsRunning(False)
 
-            Dim trayMessage As String = ""
-            Dim Tray As clsConsoles = Main.FindRootConsole(trayMessage, True)
-            If Tray IsNot Nothing Then
-                ShowUpdateNotice(Tray.Tray)
+            Dim userSid As String = ""
+            Dim rootConsole As clsConsoles = Main.FindRootConsole(userSid, True)
+            If rootConsole IsNot Nothing Then
+                ShowUpdateNotice(rootConsole.Tray)
             Else
                 AgentMaintenance.AppendRotatingLog(StringTable.GetString(68285))
                 Dim notifyThread As New Thread(Sub() TrayNotifyWorker()) With {.IsBackground = True}
@@ -336,13 +336,13 @@ Friend Module PatchingOrchestrator
         Dim deadline As New TimeSpan(PatchingSystem.SoftwarePolicy.RebootDeadline, 0, 0)
         Dim startTime As Date = Now
         While Now - startTime < deadline
-            Dim trayMessage As String = ""
-            Dim Tray As clsConsoles = Main.FindRootConsole(trayMessage, True)
-            If Tray IsNot Nothing Then
+            Dim userSid As String = ""
+            Dim rootConsole As clsConsoles = Main.FindRootConsole(userSid, True)
+            If rootConsole IsNot Nothing Then
                 ' This is whole hours left. With a 4-hour deadline and 1 h 30 min elapsed, the
                 ' result is 4 − 1 = 3; with 48 hours and 25 elapsed, 23.
                 Dim remainingHours As Integer = CInt(deadline.TotalHours) - CInt(Math.Floor((Now - startTime).TotalHours))
-                ShowRebootPrompt(Tray.Tray, remainingHours)
+                ShowRebootPrompt(rootConsole.Tray, remainingHours)
                 Return
             End If
             ' Polls every 10 seconds. If no tray appears before the deadline, the patches run
@@ -356,15 +356,15 @@ Friend Module PatchingOrchestrator
         ' Polls every 10 seconds and gives up silently after 2 hours without a tray.
         Dim timeout As New TimeSpan(2, 0, 0)
         Dim startTime As Date = Now
-        Dim trayMessage As String = ""
-        Dim Tray As clsConsoles = Main.FindRootConsole(trayMessage, True)
-        While Tray Is Nothing AndAlso Now - startTime < timeout
+        Dim userSid As String = ""
+        Dim rootConsole As clsConsoles = Main.FindRootConsole(userSid, True)
+        While rootConsole Is Nothing AndAlso Now - startTime < timeout
             Thread.Sleep(10000)
-            trayMessage = ""
-            Tray = Main.FindRootConsole(trayMessage, True)
+            userSid = ""
+            rootConsole = Main.FindRootConsole(userSid, True)
         End While
-        If Tray IsNot Nothing Then
-            ShowUpdateNotice(Tray.Tray)
+        If rootConsole IsNot Nothing Then
+            ShowUpdateNotice(rootConsole.Tray)
         End If
     End Sub
 

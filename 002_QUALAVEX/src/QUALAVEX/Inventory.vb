@@ -650,10 +650,10 @@ Module Inventory
                     If File.Exists(BasePath & "\NoNetScan") OrElse ManagedDictionaryTemplateProperties.SafeCheckKey("lt_nonetscan") Then
                         Parameters.Add("blst", " ")
                     Else
-                        Dim rt As String = "" 'The machine ID of the computer that is the root for this service
+                        Dim userSid As String = "" 'Gets the SID of the root console's user, which is not used here
                         ' Asks the root console's tray for the browse list using message -102. A
                         ' missing root console throws, and " " is sent.
-                        Dim ret As String = Main.FindRootConsole(rt, True).TrayObject.MessageFromService(-102, "")
+                        Dim ret As String = Main.FindRootConsole(userSid, True).TrayObject.MessageFromService(-102, "")
                         If ret.Trim <> "" Then
                             Parameters.Add("blst", FormatString(ret))
                         Else

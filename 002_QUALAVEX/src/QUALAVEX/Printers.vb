@@ -18,8 +18,8 @@ Module Printers
                     ' console user's tray. Any failure falls through to "ERR".
                     If Not ModCompatiblity.CompatOS(modEnums.Compatiblity.Win2000) Then Exit Select
                     Try
-                        Dim ErrMessage = ""
-                        Dim TRayObject = Main.FindRootConsole(ErrMessage, True).TrayObject
+                        Dim userSid = ""
+                        Dim TRayObject = Main.FindRootConsole(userSid, True).TrayObject
                         Dim retVar As String = TRayObject.MessageFromService(-103, PrinterName)
                         ErrorLevel = 0
                         Return "OK Set Default Printer to " & PrinterName
