@@ -1642,9 +1642,9 @@ Module Inventory
             Dim query As New ObjectQuery("ASSOCIATORS OF {Win32_PnPEntity.DeviceID='" & DeviceID & "'} WHERE AssocClass=Win32_SystemDriverPNPEntity Role=Antecedent")
             Using searcher As New ManagementObjectSearcher(query)
                 Try
-                    Dim needsData As Boolean = False
+                    Dim driverAppended As Boolean = False
                     For Each mo As ManagementObject In searcher.Get()
-                        If Not needsData Then
+                        If Not driverAppended Then
 
                             ReturnBuf.Append(",")
                             ' Only the file name after the last backslash of the driver path is
@@ -1656,7 +1656,7 @@ Module Inventory
                             ' gives "10.0.1".
                             If driverVersion.IndexOf(" "c) > 0 Then driverVersion = driverVersion.Substring(0, driverVersion.IndexOf(" "c)).Trim()
                             ReturnBuf.Append(driverVersion)
-                            needsData = True
+                            driverAppended = True
                         End If
                         mo.Dispose()
                     Next

@@ -149,7 +149,7 @@ Public Module NetMonitor
 
     '/// This function compares two network monitoring return values.
     Public Function CompareResult(ByRef nm As MonitorDef, ByVal Result As String, Optional ByVal ResultCulture As System.Globalization.CultureInfo = Nothing) As Boolean
-        Dim IsNumber As Boolean = True
+        Dim dataInRead As Boolean = True
         Dim UseMonitorValue As Boolean = False
 
         CompareResult = UseMonitorValue
@@ -160,11 +160,11 @@ Public Module NetMonitor
             Catch ex As Exception
                 Diagnostics2.Tracer.WriteTraceException(ex, "")
                 AgentMaintenance.LogTraced(AgentConstants.LogSection.Monitors, AgentConstants.LogLevel.SignificantActivity, "** CompareResult failed at GetDataInText: " & ex.Message)
-                IsNumber = False
+                dataInRead = False
                 CompareResult = True
             End Try
 
-            If IsNumber Then
+            If dataInRead Then
                 Dim tracker As MonitorTendingDataTracker = Nothing
                 Select Case nm.ValueToUse
                     Case MonitorDef.ValueToUseType.DailyValue
