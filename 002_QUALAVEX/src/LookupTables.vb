@@ -15,18 +15,18 @@ Friend Module LookupTables
         ''' Defaults are Size 0, Kind 2 and Hint "". For example, New ColumnDef(a, b) has the same
         ''' Size and Kind as New ColumnDef(a, b, 0, 2), but its Hint is "" instead of Nothing.
         ''' </summary>
-        Public Sub New(ByVal ik As String, ByVal it As String)
-            Name = ik
-            Title = it
+        Public Sub New(ByVal name As String, ByVal title As String)
+            Me.Name = name
+            Me.Title = title
             Size = 0
             Kind = 2
             Hint = ""
         End Sub
 
-        Public Sub New(ByVal ik As String, ByVal it As String, ByVal itemT As Integer)
-            Name = ik
-            Title = it
-            Size = itemT
+        Public Sub New(ByVal name As String, ByVal title As String, ByVal size As Integer)
+            Me.Name = name
+            Me.Title = title
+            Me.Size = size
             Kind = 2
             Hint = ""
         End Sub
@@ -36,23 +36,23 @@ Friend Module LookupTables
         ''' that reads Hint must accept both. A VB comparison Hint = "" is true for either, but
         ''' Hint.Length throws on Nothing.
         ''' </summary>
-        Public Sub New(ByVal ik As String, ByVal it As String, ByVal itemT As Integer, ByVal keyVis As Integer)
-            Name = ik
-            Title = it
-            Size = itemT
-            Kind = keyVis
+        Public Sub New(ByVal name As String, ByVal title As String, ByVal size As Integer, ByVal kind As Integer)
+            Me.Name = name
+            Me.Title = title
+            Me.Size = size
+            Me.Kind = kind
             Hint = Nothing
         End Sub
 
         ''' <summary>
-        ''' Hint is taken as given, so passing Nothing for ikde leaves Hint as Nothing.
+        ''' Hint is taken as given, so passing Nothing for hint leaves Hint as Nothing.
         ''' </summary>
-        Public Sub New(ByVal ik As String, ByVal it As String, ByVal itemT As Integer, ByVal keyVis As Integer, ByVal ikd As Integer, ByVal ikde As String)
-            Name = ik
-            Title = it
-            Size = itemT
-            Kind = keyVis
-            Hint = ikde
+        Public Sub New(ByVal name As String, ByVal title As String, ByVal size As Integer, ByVal kind As Integer, ByVal ikd As Integer, ByVal hint As String)
+            Me.Name = name
+            Me.Title = title
+            Me.Size = size
+            Me.Kind = kind
+            Me.Hint = hint
         End Sub
 
     End Structure
