@@ -173,15 +173,15 @@ Namespace QUALAVEX
 
             Protected Overloads Shared Function CheckEntryPoint(ByVal library As String, ByVal [method] As String) As Boolean
                 If CompatOS(Compatiblity.WinNT) Then
-                    Dim mod_Renamed As IntPtr = LoadLibrary(library)
-                    If Not mod_Renamed.Equals(IntPtr.Zero) Then
+                    Dim libraryHandle As IntPtr = LoadLibrary(library)
+                    If Not libraryHandle.Equals(IntPtr.Zero) Then
                         ' The library is freed on both paths, so this check never leaves the DLL
                         ' loaded.
-                        If Not GetProcAddress(mod_Renamed, [method]).Equals(IntPtr.Zero) Then
-                            FreeLibrary(mod_Renamed)
+                        If Not GetProcAddress(libraryHandle, [method]).Equals(IntPtr.Zero) Then
+                            FreeLibrary(libraryHandle)
                             Return True
                         End If
-                        FreeLibrary(mod_Renamed)
+                        FreeLibrary(libraryHandle)
                     End If
                 End If
                 Return False
