@@ -49,7 +49,7 @@ Namespace QUALAVEX.BranoViaLibrary
             reportPendingChangesTimer.Enabled = True
             reportPendingChangesTimer.AutoReset = True
 
-            AddHandler reportPendingChangesTimer.Elapsed, Sub() cf()
+            AddHandler reportPendingChangesTimer.Elapsed, Sub() ReportScanProgress()
             reportPendingChangesTimer.Start()
 
         End Sub
@@ -824,7 +824,7 @@ Namespace QUALAVEX.BranoViaLibrary
         ''' Runs on the timer thread and reads both list counts without their locks. It reports only
         ''' while waiting.
         ''' </summary>
-        Private Sub cf()
+        Private Sub ReportScanProgress()
             If (enumCurrentState.Equals(enumSyncScanState.StateWaiting) = True) Then
                 If ((listPendingQuickScans.Count > 0) OrElse (listPendingAdvancedScans.Count > 0)) Then
                     AddSystemEvent(String.Format("Network scan progress...{0} addresses awaiting scan: {1} Basic, {2} Advanced", listPendingQuickScans.Count + listPendingAdvancedScans.Count, listPendingQuickScans.Count, listPendingAdvancedScans.Count), clsBranoViaEvent.ProbeEventLevel.EventLevelNormal)
