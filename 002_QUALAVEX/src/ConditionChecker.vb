@@ -62,7 +62,7 @@ Module ConditionChecker
 
     ''' <summary>
     ''' expected is the configured Result. actual is the expanded Definition value. Any exception,
-    ''' such as an invalid regex or a CLng overflow, is logged and gives False.
+    ''' such as an invalid regex, is logged and gives False.
     ''' </summary>
     Public Function CompareValues(ByVal comparator As Comparors, ByVal expected As String, ByVal actual As String) As Boolean
         Dim matched As Boolean = False
@@ -86,7 +86,7 @@ Module ConditionChecker
                     ' example, "10" equals "10.0" as numbers, and "abc" matches "abcdef" by
                     ' prefix.
                     If IsNumeric(expected.Trim()) And IsNumeric(actual.Trim()) Then
-                        If CLng(expected.Trim()) = CLng(actual.Trim()) Then
+                        If CDbl(expected.Trim()) = CDbl(actual.Trim()) Then
                             matched = True
                         End If
                     ElseIf IsDate(expected.Trim()) And IsDate(actual.Trim()) Then
@@ -100,7 +100,7 @@ Module ConditionChecker
                     ' This matches when actual is greater than expected, for example expected "10"
                     ' and actual "12".
                     If IsNumeric(actual.Trim()) And IsNumeric(expected) Then
-                        If CLng(expected) < CLng(actual.Trim()) Then
+                        If CDbl(expected) < CDbl(actual.Trim()) Then
                             matched = True
                         End If
                     ElseIf IsDate(expected.Trim()) And IsDate(actual.Trim()) Then
@@ -113,7 +113,7 @@ Module ConditionChecker
                 Case Comparors.LessThan
                     ' This matches when actual is less than expected.
                     If IsNumeric(actual.Trim()) And IsNumeric(expected) Then
-                        If CLng(expected) > CLng(actual.Trim()) Then
+                        If CDbl(expected) > CDbl(actual.Trim()) Then
                             matched = True
                         End If
                     ElseIf IsDate(expected.Trim()) And IsDate(actual.Trim()) Then
@@ -125,7 +125,7 @@ Module ConditionChecker
                     End If
                 Case Comparors.NotEqual
                     If IsNumeric(expected.Trim()) And IsNumeric(actual.Trim()) Then
-                        If CLng(expected.Trim()) <> CLng(actual.Trim()) Then
+                        If CDbl(expected.Trim()) <> CDbl(actual.Trim()) Then
                             matched = True
                         End If
                     ElseIf IsDate(expected.Trim()) And IsDate(actual.Trim()) Then
@@ -158,7 +158,7 @@ Module ConditionChecker
                     If expected.IndexOf(StringTable.GetString(4945)) > -1 AndAlso IsNumeric(actual) Then
                         Dim bounds As String() = Split(expected, StringTable.GetString(4945))
                         If bounds.Length > 1 AndAlso IsNumeric(bounds(0)) AndAlso IsNumeric(bounds(1)) Then
-                            If CInt(actual) >= CInt(bounds(0)) AndAlso CInt(actual) <= CInt(bounds(1)) Then
+                            If CDbl(actual) >= CDbl(bounds(0)) AndAlso CDbl(actual) <= CDbl(bounds(1)) Then
                                 matched = True
                             End If
                         Else
