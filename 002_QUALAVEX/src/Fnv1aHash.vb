@@ -9,7 +9,7 @@ Friend NotInheritable Class Fnv1aHash
 
         If text IsNot Nothing Then
             For index As Integer = 0 To text.Length - 1
-                hash = (CUInt(AscW(text(index))) Xor hash) * &H1000193UI
+                hash = CUInt((CULng(CUInt(AscW(text(index))) Xor hash) * &H1000193UL) And &HFFFFFFFFUL)
             Next
         End If
         Return hash
