@@ -473,12 +473,18 @@ Partial Friend Module BitsJobHelper
                             For Each keyName As String In bitsJobs.GetValueNames
                                 Dim keyJobId As String = keyName
                                 ' CInt throws on data that isn't numeric, and New Guid below
-                                ' throws on a name that isn't a GUID. GetJob throws for an ID BITS
-                                ' no longer holds. Any of these ends the whole pass at the outer
-                                ' Catch, and the remaining records are left untouched.
+                                ' throws on a name that isn't a GUID. Either ends the whole pass
+                                ' at the outer Catch, and the remaining records are left untouched.
+                                ' A record whose job BITS no longer holds is logged and removed.
                                 Dim keyScriptId As String = CInt(bitsJobs.GetValue(keyName, 37704))
                                 If keyJobId <> "" Then
-                                    bitsManager.GetJob(New Guid(keyJobId), Job)
+                                    Try
+                                        bitsManager.GetJob(New Guid(keyJobId), Job)
+                                    Catch ex As COMException When ex.ErrorCode = &H80200001
+                                        AgentMaintenance.LogTraced(AgentConstants.LogSection.MainThread, AgentConstants.LogLevel.Errors, "BITSHelper.CheckForCompletedJobs: " & ex.Message)
+                                        bitsJobs.DeleteValue(keyName, False)
+                                        Continue For
+                                    End Try
                                     If (Job IsNot Nothing) Then
                                         Dim curState As BG_JOB_STATE
                                         Job.GetState(curState)
@@ -509,12 +515,12 @@ Partial Friend Module BitsJobHelper
                                                         ' error text can't start a new variable.
                                                         QUALAVEX.AgentCommands.RunScriptOnMe(keyScriptId, "$BITSBYTESTOTAL=" & progressInfo.BytesTotal & _
                                                                         "$BITSBYTESTRANSFERRED=" & progressInfo.BytesTransferred & _
-                                                                        "$BITSFILESTOTAL=" & progressInfo.FilesTransferred & _
-                                                                        "$BITSFILESTRANSFERRED=" & progressInfo.FilesTotal & _
+                                                                        "$BITSFILESTOTAL=" & progressInfo.FilesTotal & _
+                                                                        "$BITSFILESTRANSFERRED=" & progressInfo.FilesTransferred & _
                                                                         "$BITSJOBID=" & System.Web.HttpUtility.UrlEncode(keyJobId) & _
                                                                         "$BITSJOBSTATE=" & System.Web.HttpUtility.UrlEncode(curState.ToString) & _
                                                                         "$BITSJOBSTARTTIME=" & System.Web.HttpUtility.UrlEncode(Date.FromFileTime(CLng(JobTimes.CreationTime.Ticks)).ToString("dddd dd MMMM yyyy hh:mm:ss tt", Globalization.CultureInfo.InvariantCulture)) & _
-                                                                        "$BITSJOBENDTIME=" & System.Web.HttpUtility.UrlEncode(Date.FromFileTime(CLng(JobTimes.ModificationTime.Ticks)).ToString("dddd dd MMMM yyyy hh:mm:ss tt")) & _
+                                                                        "$BITSJOBENDTIME=" & System.Web.HttpUtility.UrlEncode(Date.FromFileTime(CLng(JobTimes.ModificationTime.Ticks)).ToString("dddd dd MMMM yyyy hh:mm:ss tt", Globalization.CultureInfo.InvariantCulture)) & _
                                                                         "$BITSJOBERROR=" & System.Web.HttpUtility.UrlEncode(JobError), 5)
                                                         JobTimes = Nothing
                                                         progressInfo = Nothing

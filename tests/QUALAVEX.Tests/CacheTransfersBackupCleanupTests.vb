@@ -63,6 +63,9 @@ Public Class CacheTransfersBackupCleanupTests
             server.PointAgentHere()
             server.WaitUntilAnswered()
             Try
+                ' A record of a job that BITS no longer holds, as after a restart, is dropped and
+                ' holds up no other record.
+                BitsJobHelper.SaveJobRecord(Guid.NewGuid().ToString(), 79)
                 Dim files As String = Settings.SystemSettings(16).ToString() & "/files/"
                 Dim target As String = Path.Combine(data, "hello.txt")
                 Dim line() As String = Run(RemoteCommandIDs.BitsDownload, files & "hello.txt|" & target & "|77").Split("|"c)
@@ -80,6 +83,7 @@ Public Class CacheTransfersBackupCleanupTests
                 Assert.Contains("ScriptID=77&Parameters=$BITSBYTESTOTAL=6$BITSBYTESTRANSFERRED=6$", log)
                 Assert.Contains("$BITSJOBSTATE=BG_JOB_STATE_TRANSFERRED$", log)
                 Assert.DoesNotContain("ScriptID=78", log)
+                Assert.DoesNotContain("ScriptID=79", log)
                 Assert.Equal(0, Registry.LocalMachine.OpenSubKey(RegistryHelpers.DisplayTitle & "\Bits").ValueCount)
             Finally
                 Registry.LocalMachine.DeleteSubKeyTree("SOFTWARE\" & Settings.MainRegkey, False)
