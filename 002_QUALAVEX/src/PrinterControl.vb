@@ -22,7 +22,8 @@ Friend Module PrinterControl
                                 Dim reply As String = CStr(tray.MessageFromService(-103, printerName))
                                 resultCode = 0
                                 Return StringTable.fmf(157318) & printerName
-                            Catch
+                            Catch ex As Exception
+                                AgentMaintenance.WriteLog(StringTable.fmf(157572) & ex.Message, False, False)
                             End Try
                         End If
                     Case MiriTix.Utilities.Printer_Control_Commands.Delete
@@ -56,11 +57,17 @@ Friend Module PrinterControl
                         Dim printerHandle As Integer
                         printerDefaults.DesiredAccess = 983052
                         MiriTix.Utilities.LibWrap.OpenPrinter(printerName, printerHandle, printerDefaults)
+                        If printerHandle = 0 Then
+                            Exit Select
+                        End If
                         ' The command value itself is passed to SetPrinter at level 0 with no
                         ' buffer, so Pause and Resume must equal the spooler's command codes.
-                        MiriTix.Utilities.LibWrap.SetPrinter(printerHandle, 0, 0, command)
+                        Dim setResult As Integer = MiriTix.Utilities.LibWrap.SetPrinter(printerHandle, 0, 0, command)
                         MiriTix.Utilities.LibWrap.ClosePrinter(printerHandle)
                         printerDefaults = Nothing
+                        If setResult = 0 Then
+                            Exit Select
+                        End If
                         resultCode = 0
                         Return StringTable.fmf(157484) & printerName
                     Case MiriTix.Utilities.Printer_Control_Commands.TestPage
@@ -76,8 +83,8 @@ Friend Module PrinterControl
             Return StringTable.fmf(157616) & ex.Message
         End Try
 
-        ' Reached when a compatibility check fails, the tray call throws, or no case matches the
-        ' command.
+        ' Reached when a compatibility check fails, the tray call throws, the printer cannot be
+        ' opened or controlled, or no case matches the command.
         Return StringTable.fmf(35449)
     End Function
 End Module
