@@ -108,7 +108,7 @@ Friend Class ProcessRunner
                                     Exit While
                                 Else
                                     process.Kill()
-                                    AgentMaintenance.WriteLog(StringTable.fmf(81362) + process.MainModule.FileName + StringTable.fmf(40955) + CStr(process.TotalProcessorTime.TotalMilliseconds) + StringTable.fmf(40955) + CStr(lastProcessTime), False, False)
+                                    AgentMaintenance.WriteLog(StringTable.fmf(81362) + startInfo.FileName + StringTable.fmf(40955) + CStr(process.TotalProcessorTime.TotalMilliseconds) + StringTable.fmf(40955) + CStr(lastProcessTime), False, False)
                                 End If
                                 Exit While
                             End If
@@ -121,9 +121,10 @@ Friend Class ProcessRunner
         Catch ex As Exception
             d = StringTable.fmf(21060) + ex.Message
         End Try
-        ' The reader threads are not joined. Execute returns whatever they have stored after this
-        ' pause.
-        Thread.Sleep(500)
+        ' The reader threads are joined for up to 5 s each, so Execute returns everything they
+        ' have read unless a process the child left running still holds its pipes.
+        If outputThread.IsAlive Then outputThread.Join(5000)
+        If errorThread.IsAlive Then errorThread.Join(5000)
         Try
             If errorOutput Is Nothing Then
                 d = standardOutput
@@ -133,12 +134,13 @@ Friend Class ProcessRunner
         Catch ex As Exception
             d = errorOutput
         End Try
-        ' Execute can run only once, because it clears process below. After that, Dispose has
+        ' Execute can run only once, because it disposes and clears process below. After that, Dispose has
         ' nothing to release.
         exitCode = process.ExitCode
         errorThread = Nothing
         outputThread = Nothing
         startInfo = Nothing
+        process.Dispose()
         process = Nothing
         Return d
     End Function
