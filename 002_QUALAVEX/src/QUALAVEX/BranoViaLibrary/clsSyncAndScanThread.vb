@@ -236,10 +236,10 @@ Namespace QUALAVEX.BranoViaLibrary
                 End While
             ElseIf (listPendingAdvancedScans.Count > 0) Then
                 ' Advanced scans start only while more than 5 workers are free, leaving room for
-                ' other tasks. The busy-count test is strict: with MaxIpScans 3 a scan still
-                ' starts at 3 busy, so up to 4 run at once.
+                ' other tasks. The busy-count test includes the limit: with MaxIpScans 3 no scan
+                ' starts at 3 busy, so up to 3 run at once.
                 While (listPendingAdvancedScans.Count > 0) AndAlso (GetFreeWorkerThreadCount() > 5)
-                    If GetBusyWorkerThreadCount(clsWorkerThread.WorkerTask.ctDoIpScan) > refProbeSystem.MaxIpScans Then
+                    If GetBusyWorkerThreadCount(clsWorkerThread.WorkerTask.ctDoIpScan) >= refProbeSystem.MaxIpScans Then
                         Exit While
                     End If
                     Dim ts As TimeSpan
@@ -337,8 +337,8 @@ Namespace QUALAVEX.BranoViaLibrary
 
         ''' <summary>
         ''' Target worker count is 50 + AdditionalResources. With AdditionalResources 10 and 55
-        ''' workers, agentsManaged is 5, but the loop runs from max+1 to max+6 inclusive and creates
-        ''' 6 threads. Scan-only threads are created first until the desired discovery count is met;
+        ''' workers, agentsManaged is 5, and the loop runs from max+1 to max+5 inclusive and creates
+        ''' 5 threads. Scan-only threads are created first until the desired discovery count is met;
         ''' the rest get permission 255. When over target, at most one free worker is closed per
         ''' call.
         ''' </summary>
@@ -353,9 +353,9 @@ Namespace QUALAVEX.BranoViaLibrary
                     ' If the resource count has gone up, add another work unit thread.
                     Dim desiredScanThreads As Integer = GetDesiredNumberScanOnlyThreads() - GetTotalWorkerCount(clsWorkerThread.PermissionFlags.TaskIpScanDiscovery)
                     Dim currentMaxId As Integer = FindHighestWorkerThreadNumber()
-                    LogProbeEvent(clsBranoViaEvent.ProbeEventSources.BaseSystem, clsBranoViaEvent.ProbeEventLevel.EventLevelNormal, String.Format("Thread Control: Current Max ID: {0} | Delta: {1} + 1", currentMaxId, agentsManaged))
-                    LogProbeEvent(clsBranoViaEvent.ProbeEventSources.BaseSystem, clsBranoViaEvent.ProbeEventLevel.EventLevelNormal, String.Format("Thread Control: Adding threads : {0}   Discovery Count: {1}", currentMaxId + agentsManaged + 1, desiredScanThreads))
-                    For threadIndex As Integer = currentMaxId + 1 To currentMaxId + agentsManaged + 1
+                    LogProbeEvent(clsBranoViaEvent.ProbeEventSources.BaseSystem, clsBranoViaEvent.ProbeEventLevel.EventLevelNormal, String.Format("Thread Control: Current Max ID: {0} | Delta: {1}", currentMaxId, agentsManaged))
+                    LogProbeEvent(clsBranoViaEvent.ProbeEventSources.BaseSystem, clsBranoViaEvent.ProbeEventLevel.EventLevelNormal, String.Format("Thread Control: Adding threads : {0}   Discovery Count: {1}", currentMaxId + agentsManaged, desiredScanThreads))
+                    For threadIndex As Integer = currentMaxId + 1 To currentMaxId + agentsManaged
                         If desiredScanThreads > 0 Then
                             Dim newThreadInstance As New clsWorkerThread(threadIndex, refProbeSystem.AgentInstaller, clsWorkerThread.PermissionFlags.TaskIpScanDiscovery)
                             desiredScanThreads -= 1
@@ -488,20 +488,22 @@ Namespace QUALAVEX.BranoViaLibrary
             (clsBranoViaCapabilities.CapabilityFlags.FeatureDiscoveryScan)) Then
                 Return Nothing
             End If
-            For Each currentDevice In listFoundDevices
-                If currentDevice.IsDetectionScanWarranted Then
-                    If returnDevice Is Nothing Then
-                        returnDevice = currentDevice
-                    Else
-                        ' Strict less-than keeps the earlier device on equal timestamps, so the
-                        ' oldest scan wins.
-                        If currentDevice.LastDetectionScan < returnDevice.LastDetectionScan Then
-                            'The scan is more pressing
+            SyncLock listFoundDevices
+                For Each currentDevice In listFoundDevices
+                    If currentDevice.IsDetectionScanWarranted Then
+                        If returnDevice Is Nothing Then
                             returnDevice = currentDevice
+                        Else
+                            ' Strict less-than keeps the earlier device on equal timestamps, so the
+                            ' oldest scan wins.
+                            If currentDevice.LastDetectionScan < returnDevice.LastDetectionScan Then
+                                'The scan is more pressing
+                                returnDevice = currentDevice
+                            End If
                         End If
                     End If
-                End If
-            Next
+                Next
+            End SyncLock
             Return returnDevice
         End Function
 
@@ -513,18 +515,20 @@ Namespace QUALAVEX.BranoViaLibrary
             (clsBranoViaCapabilities.CapabilityFlags.FeatureCollectionScan)) Then
                 Return Nothing
             End If
-            For Each currentDevice In listFoundDevices
-                If currentDevice.IsCollectionScanWarranted Then
-                    If returnDevice Is Nothing Then
-                        returnDevice = currentDevice
-                    Else
-                        If currentDevice.LastCollectionScan < returnDevice.LastCollectionScan Then
-                            'The scan is more pressing
+            SyncLock listFoundDevices
+                For Each currentDevice In listFoundDevices
+                    If currentDevice.IsCollectionScanWarranted Then
+                        If returnDevice Is Nothing Then
                             returnDevice = currentDevice
+                        Else
+                            If currentDevice.LastCollectionScan < returnDevice.LastCollectionScan Then
+                                'The scan is more pressing
+                                returnDevice = currentDevice
+                            End If
                         End If
                     End If
-                End If
-            Next
+                Next
+            End SyncLock
             Return returnDevice
         End Function
 
@@ -536,18 +540,20 @@ Namespace QUALAVEX.BranoViaLibrary
             (clsBranoViaCapabilities.CapabilityFlags.FeatureBackgroundScan)) Then
                 Return Nothing
             End If
-            For Each currentDevice In listFoundDevices
-                If currentDevice.IsBackgroundScanWarranted Then
-                    If returnDevice Is Nothing Then
-                        returnDevice = currentDevice
-                    Else
-                        If currentDevice.LastNetworkInformationScan < returnDevice.LastNetworkInformationScan Then
-                            'The scan is more pressing
+            SyncLock listFoundDevices
+                For Each currentDevice In listFoundDevices
+                    If currentDevice.IsBackgroundScanWarranted Then
+                        If returnDevice Is Nothing Then
                             returnDevice = currentDevice
+                        Else
+                            If currentDevice.LastNetworkInformationScan < returnDevice.LastNetworkInformationScan Then
+                                'The scan is more pressing
+                                returnDevice = currentDevice
+                            End If
                         End If
                     End If
-                End If
-            Next
+                Next
+            End SyncLock
             Return returnDevice
         End Function
 
@@ -664,15 +670,15 @@ Namespace QUALAVEX.BranoViaLibrary
                     End If
 
                     Dim boolWithinScanWindow As Boolean = False
-                    ' Current local time is rebuilt as hh:mm tt on 2000-01-01, dropping seconds
+                    ' Current local time is rebuilt as HH:mm on 2000-01-01, dropping seconds
                     ' and the real date. Window start and stop are compared against it directly,
                     ' so they need the same 2000-01-01 date for a time-of-day test to hold.
-                    Dim dtCurrentUserTime = DateTime.Parse("2000-01-01 " & Now.ToString("hh:mm tt")) 'Don't care about the date here
+                    Dim dtCurrentUserTime = DateTime.Parse("2000-01-01 " & Now.ToString("HH:mm")) 'Don't care about the date here
                     If scanWindowStopTime = scanWindowStartTime Then
                         boolWithinScanWindow = True
                     ElseIf scanWindowStopTime > scanWindowStartTime Then
                         boolWithinScanWindow = (dtCurrentUserTime >= scanWindowStartTime) AndAlso (dtCurrentUserTime <= scanWindowStopTime)
-                    ElseIf dateScanWindowStopTime < scanWindowStartTime Then
+                    ElseIf scanWindowStopTime < scanWindowStartTime Then
                         'the scan window wraps overnight
                         Dim scanWindowStopTomorrow As DateTime = scanWindowStopTime.AddDays(1)
                         ' Overnight window, for example 22:00 to 04:00: at 01:00 the current time
@@ -724,7 +730,7 @@ Namespace QUALAVEX.BranoViaLibrary
 
         ''' <summary>
         ''' ScanNumber is reset here and counts quick scans dispatched afterwards. Any exception is
-        ''' swallowed, which leaves whatever was queued so far and skips the summary event.
+        ''' logged, which leaves whatever was queued so far and skips the summary event.
         ''' </summary>
         Private Sub QueueIpAddressesToScan()
             Dim strCurrentIpAddress As String
@@ -801,7 +807,7 @@ Namespace QUALAVEX.BranoViaLibrary
                 AddSystemEvent("Network scan queued " & listPendingQuickScans.Count.ToString & " ip addresses", clsBranoViaEvent.ProbeEventLevel.EventLevelNormal)
                 'We now know what Ip addresses we need to ping. Let's use worker threads to probe them.
             Catch ex As Exception
-
+                LogProbeEvent(clsBranoViaEvent.ProbeEventSources.NetworkScan, clsBranoViaEvent.ProbeEventLevel.EventLevelWarning, "Unable to queue ip addresses for scan: " & ex.Message)
             End Try
 
         End Sub
