@@ -258,7 +258,7 @@ Public Class DriveMetricTemplate
                     ' as 70.
                     driveUsedPercent = 1 - driveUsedPercent
                     .UpdateObjectModelValue(New EvvaLin.Interfaces.Classes.Metrics.MetricObjectModelValue() With {
-                .ObjectModelKey = $"{DriveMetricTemplate.MyTableName}.{r.RecordKey}.{DriveMetricTemplate.ValueName_Fragmentation}.Percent",
+                .ObjectModelKey = $"{DriveMetricTemplate.MyTableName}.{r.RecordKey}.{DriveMetricTemplate.ValueName_SpaceFree}.Percent",
                 .ValueType = IMetricObjectModelValue.ValueTypes.Integer,
                 .Value = CInt(driveUsedPercent * 100)
             })
@@ -321,7 +321,7 @@ Public Class DriveMetricTemplate
             bestUsedPercent = 1 - bestPercentUsed
 
             dataStore.UpdateObjectModelValue(New EvvaLin.Interfaces.Classes.Metrics.MetricObjectModelValue() With {
-                .ObjectModelKey = $"{DriveMetricTemplate.MyTableName}.{ValueName_PerDriveHistory}.{ValueName_Fragmentation}.Percent",
+                .ObjectModelKey = $"{DriveMetricTemplate.MyTableName}.{ValueName_PerDriveHistory}.{ValueName_SpaceFree}.Percent",
                 .ValueType = IMetricObjectModelValue.ValueTypes.Integer,
                 .Value = CInt(bestUsedPercent * 100)
             })
