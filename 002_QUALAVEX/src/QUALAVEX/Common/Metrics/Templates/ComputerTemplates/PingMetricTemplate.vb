@@ -221,9 +221,9 @@ Namespace QUALAVEX.Common.Metrics.Templates.ComputerTemplates
             ' The same four stored times feed both the statistics and the response percent.
             Dim pd As PingStatistics = ConvertPingTimeToPingData(CInt(singleValue.DataValues(CP_VALUE_ONE_MILLI)), CInt(singleValue.DataValues(CP_VALUE_TWO_MILLI)), CInt(singleValue.DataValues(CP_VALUE_THREE_MILLI)), CInt(singleValue.DataValues(CP_VALUE_FOUR_MILLI)))
             Call CreateObjectModelValue(dataStore, targetKey, "AverageMs", IMetricObjectModelValue.ValueTypes.NumericAutoDetect, pd.AverageMs)
-            Call CreateObjectModelValue(dataStore, targetKey, "LastMs", IMetricObjectModelValue.ValueTypes.NumericAutoDetect, pd.MaxMs)
-            Call CreateObjectModelValue(dataStore, targetKey, "Minms", IMetricObjectModelValue.ValueTypes.NumericAutoDetect, pd.AverageMs)
-            Call CreateObjectModelValue(dataStore, targetKey, "MaxMs", IMetricObjectModelValue.ValueTypes.NumericAutoDetect, pd.LastMs)
+            Call CreateObjectModelValue(dataStore, targetKey, "LastMs", IMetricObjectModelValue.ValueTypes.NumericAutoDetect, pd.LastMs)
+            Call CreateObjectModelValue(dataStore, targetKey, "Minms", IMetricObjectModelValue.ValueTypes.NumericAutoDetect, pd.MinMs)
+            Call CreateObjectModelValue(dataStore, targetKey, "MaxMs", IMetricObjectModelValue.ValueTypes.NumericAutoDetect, pd.MaxMs)
             Dim resPercent As Integer = GetPingResponsePercent(CInt(singleValue.DataValues(CP_VALUE_ONE_MILLI)), CInt(singleValue.DataValues(CP_VALUE_TWO_MILLI)), CInt(singleValue.DataValues(CP_VALUE_THREE_MILLI)), CInt(singleValue.DataValues(CP_VALUE_FOUR_MILLI)))
             Call CreateObjectModelValue(dataStore, targetKey, "ResponsePercent", IMetricObjectModelValue.ValueTypes.StringValue, resPercent)
             Call CreateObjectModelValue(dataStore, targetKey, "FailPercent", IMetricObjectModelValue.ValueTypes.StringValue, 100 - resPercent)
