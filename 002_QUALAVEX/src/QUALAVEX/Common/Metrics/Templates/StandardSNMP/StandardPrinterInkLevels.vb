@@ -601,9 +601,9 @@ Public Class StandardPrinterInkLevels
     End Function
 
     ''' <summary>
-    ''' Returns the percent and display text for one supply. A capacity of -2 with a level of -3
-    ''' gives 50% and "Some Remaining". Any other level with capacity -2, or a capacity of zero or
-    ''' below, gives 0% and "Unknown".
+    ''' Returns the percent and display text for one supply. A level of -3 with a capacity of -2
+    ''' or above zero gives 50% and "Some Remaining". Any other negative level, any other level with
+    ''' capacity -2, or a capacity of zero or below, gives 0% and "Unknown".
     ''' </summary>
     Private Function GetSupplyValues(level As Integer, capacity As Integer) As SupplyValues
         Dim values As New SupplyValues()
@@ -621,7 +621,12 @@ Public Class StandardPrinterInkLevels
 
             End If
 
-        ElseIf capacity > 0 Then
+        ElseIf capacity > 0 AndAlso level = -3 Then
+            'Indeterminate amount remaining
+            values.LevelPercent = 50
+            values.LevelDisplay = "Some Remaining"
+
+        ElseIf capacity > 0 AndAlso level >= 0 Then
             ' Integer division truncates, so level 350 of capacity 1000 gives 35, and level 999 of
             ' 1000 gives 99. The capacity > 0 test above keeps this from dividing by zero.
             values.LevelPercent = 100 * level \ capacity
