@@ -156,7 +156,7 @@ Namespace QUALAVEX.Common.Metrics.Templates.StandardSNMP
                 tempValuesList.Add(New MetricVirtualValue With {.ValueName = _upsOutputPercentLoad, .ValueType = IMetricVirtualValue.ValueTypes.Number, .ValueDescription = _upsOutputPercentLoad, .CondenseMethod = IMetricVirtualValue.CondenseMethods.Average})
                 tempValuesList.Add(New MetricVirtualValue With {.ValueName = _upsBatteryCurrent, .ValueType = IMetricVirtualValue.ValueTypes.Percent, .ValueDescription = _upsBatteryCurrent, .CondenseMethod = IMetricVirtualValue.CondenseMethods.Average})
                 tempValuesList.Add(New MetricVirtualValue With {.ValueName = _upsBatteryTemperature, .ValueType = IMetricVirtualValue.ValueTypes.Percent, .ValueDescription = _upsBatteryTemperature, .CondenseMethod = IMetricVirtualValue.CondenseMethods.Average})
-                tempValuesList.Add(New MetricVirtualValue With {.ValueName = _upsOutputSource, .ValueType = IMetricVirtualValue.ValueTypes.Number, .ValueDescription = _upsOutputSource, .CondenseMethod = IMetricVirtualValue.CondenseMethods.Average})
+                tempValuesList.Add(New MetricVirtualValue With {.ValueName = _upsOutputSource, .ValueType = IMetricVirtualValue.ValueTypes.Number, .ValueDescription = _upsOutputSource, .CondenseMethod = IMetricVirtualValue.CondenseMethods.Newest})
                 ' The list is assigned only after it is filled. A concurrent caller sees either
                 ' Nothing, and builds its own list, or a complete list, never a partial one.
                 virtualValueList = tempValuesList
