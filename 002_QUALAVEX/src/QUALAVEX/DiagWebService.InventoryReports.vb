@@ -301,7 +301,7 @@ Partial Class DiagWebService
                 Dim items As New List(Of String)
                 ' Notes that are blank after URL decoding produce no line.
                 If data.Item("notes") IsNot Nothing AndAlso HttpUtility.UrlDecode(data.Item("notes")).Trim <> "" Then
-                    sb.AppendLine(GetPropertyLine("Notes", HttpUtility.HtmlEncode(data.Item("notes")), True, False))
+                    sb.AppendLine(GetPropertyLine("Notes", HttpUtility.HtmlEncode(HttpUtility.UrlDecode(data.Item("notes"))), True, False))
                 End If
                 ' Only the exact value "0" is Default. A missing or any other value is shown as
                 ' Custom.
@@ -334,11 +334,12 @@ Partial Class DiagWebService
                         For Each folder As String In items
                             sb.AppendLine(HttpUtility.HtmlEncode(folder) & GetLineBreak(1) & " ")
                         Next
-                        ' The 7 characters cut here must equal what the loop appends after the
+                        ' The characters cut here must equal what the loop appends after the
                         ' last folder: the GetLineBreak(1) text, the trailing space and the
                         ' AppendLine newline. If that suffix changes, this count must change with
                         ' it.
-                        sb.Remove(sb.Length - 7, 7)
+                        Dim folderSuffixLength As Integer = GetLineBreak(1).Length + 1 + Environment.NewLine.Length
+                        sb.Remove(sb.Length - folderSuffixLength, folderSuffixLength)
                     Else
                         sb.Append("(none)")
                     End If
@@ -403,10 +404,11 @@ Partial Class DiagWebService
                         For Each value As String In options.Values
                             sb.AppendLine(HttpUtility.HtmlEncode(value) & GetLineBreak(1))
                         Next
-                        ' The 7 characters cut here are tied to the suffix the loop appends after
+                        ' The characters cut here are tied to the suffix the loop appends after
                         ' the last value, the GetLineBreak(1) text plus the AppendLine newline. If
                         ' either part changes, this count must change too.
-                        sb.Remove(sb.Length - 7, 7)
+                        Dim optionSuffixLength As Integer = GetLineBreak(1).Length + Environment.NewLine.Length
+                        sb.Remove(sb.Length - optionSuffixLength, optionSuffixLength)
                         sb.AppendLine("</p>")
                         ' The selected option is stored as a key, and its display value is shown.
                         If HasValue(data.Item("selectedoption")) AndAlso options.ContainsKey(HttpUtility.UrlDecode(data.Item("selectedoption"))) Then
