@@ -1,3 +1,4 @@
+
 Namespace QUALAVEX
 ''' <summary>
 ''' Evaluates infix arithmetic by converting it to a postfix queue and running that queue on a stack
@@ -15,13 +16,13 @@ Public Class EquationEvaluator
 
         ''' <summary>
         ''' A smaller number binds tighter. An incoming operator pops the one on the stack only when
-        ''' its number is strictly greater. "=" and "!" have no entry.
+        ''' its number is greater than or equal to it. "=" and "!" have no entry.
         ''' </summary>
         Private Shared ReadOnly Precendence As New Dictionary(Of String, Integer) From {
             {"*", 1},
-            {"/", 2},
+            {"/", 1},
             {"+", 3},
-            {"-", 4},
+            {"-", 3},
             {"^", 5}
         }
 
@@ -69,7 +70,7 @@ LeaveFunction:
         Public Shared Function IsNumeric(argToken As String) As Boolean
             Dim number As Double
             Dim result As Boolean
-            If Double.TryParse(argToken, number) Then
+            If Double.TryParse(argToken, Globalization.NumberStyles.Float Or Globalization.NumberStyles.AllowThousands, Globalization.CultureInfo.InvariantCulture, number) Then
                 ' it's a number
                 result = True
             Else
@@ -187,7 +188,7 @@ LeaveFunction:
                         strBuilder = String.Empty
                     End If
                     lstTokens.Add(argExpression(i).ToString())
-                    bLastWasToken = True
+                    bLastWasToken = argExpression(i) <> ")"c
                 Case Char.IsLetterOrDigit(argExpression(i)), argExpression(i) = "."c, argExpression(i) = "%"c, argExpression(i) = "-"c AndAlso bLastWasToken = True
                     strBuilder = strBuilder & argExpression(i)
                     bLastWasToken = False
@@ -223,7 +224,7 @@ LeaveFunction:
                     While theStack.Count > 0 AndAlso TokenHelper.NumericToken(theStack.Peek())
                         ' AndAlso binds tighter than OrElse, so this reads (A AndAlso B AndAlso C)
                         ' OrElse (D AndAlso E).
-                        If TokenHelper.Multiplication(g) AndAlso theStack.Count > 0 AndAlso TokenHelper.Precedence(g) > TokenHelper.Precedence(theStack.Peek()) OrElse TokenHelper.IsFunction(g) AndAlso TokenHelper.Precedence(g) >= TokenHelper.Precedence(theStack.Peek()) Then
+                        If TokenHelper.Multiplication(g) AndAlso theStack.Count > 0 AndAlso TokenHelper.Precedence(g) >= TokenHelper.Precedence(theStack.Peek()) OrElse TokenHelper.IsFunction(g) AndAlso TokenHelper.Precedence(g) >= TokenHelper.Precedence(theStack.Peek()) Then
                             theQueue.Enqueue(theStack.Pop)
                         Else : Exit While : End If
                     End While
@@ -273,10 +274,10 @@ LeaveFunction:
             val = argQueue.Dequeue
             Select Case True
                 Case TokenHelper.IsNumeric(val)
-                    theStack.Push(Convert.ToDouble(val))
-                ' The hashtable key must include the surrounding quotes, and its value's ToString
-                ' must parse as a Double.
-                Case TokenHelper.IsString(val)
+                    theStack.Push(Convert.ToDouble(val, Globalization.CultureInfo.InvariantCulture))
+                ' The hashtable key is the token itself (quotes included for a quoted name), and
+                ' its value's ToString must parse as a Double.
+                Case TokenHelper.IsString(val), TokenHelper.IsVariable(val)
                     If argHashTable Is Nothing Then Throw New InvalidExpressionException("No hashtable provided for values.")
                     If Not argHashTable.ContainsKey(val) Then Throw New InvalidExpressionException("Hashtable does not contain a mapping for " & val)
 
