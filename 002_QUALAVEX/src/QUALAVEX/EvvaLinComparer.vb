@@ -276,25 +276,26 @@ Public Class EvvaLinComparer
         If _courierValueOptionDict Is Nothing Then
             SyncLock _valueOptionDictionaryNonLocalizedLock
                 If _courierValueOptionDict Is Nothing Then
-                    _courierValueOptionDict = New Dictionary(Of Integer, String)
-                    _courierValueOptionDict.Add(CInt(Comparers.Exists), "Exists")
-                    _courierValueOptionDict.Add(CInt(Comparers.Missing), "Missing")
-                    _courierValueOptionDict.Add(CInt(Comparers.Equals), "Equals")
-                    _courierValueOptionDict.Add(CInt(Comparers.NotEquals), "Not Equals")
-                    _courierValueOptionDict.Add(CInt(Comparers.LessThan), "Less Than")
-                    _courierValueOptionDict.Add(CInt(Comparers.LessThanOrEqual), "Less Than Or Equal")
-                    _courierValueOptionDict.Add(CInt(Comparers.GreaterThan), "Greater Than")
-                    _courierValueOptionDict.Add(CInt(Comparers.GreaterThanOrEqual), "Greater Than Or Equal")
-                    _courierValueOptionDict.Add(CInt(Comparers.Contains), "Contains")
-                    _courierValueOptionDict.Add(CInt(Comparers.NotContains), "Does Not Contain")
-                    _courierValueOptionDict.Add(CInt(Comparers.InSet), "In Set (1,2,3,...)")
-                    _courierValueOptionDict.Add(CInt(Comparers.NotInSet), "Not in Set (1,2,3,...)")
-                    _courierValueOptionDict.Add(CInt(Comparers.Anything), "Anything")
-                    _courierValueOptionDict.Add(CInt(Comparers.Between), "Between (Value1:Value2)")
-                    _courierValueOptionDict.Add(CInt(Comparers.RegexLike), "Matches Regex")
-                    _courierValueOptionDict.Add(CInt(Comparers.NotRegexLike), "Does Not Match Regex")
-                    _courierValueOptionDict.Add(CInt(Comparers.StateBased), "State Based")
-                    _courierValueOptionDict.Add(CInt(Comparers.NeverMatch), "Never Match")
+                    Dim newDict = New Dictionary(Of Integer, String)
+                    newDict.Add(CInt(Comparers.Exists), "Exists")
+                    newDict.Add(CInt(Comparers.Missing), "Missing")
+                    newDict.Add(CInt(Comparers.Equals), "Equals")
+                    newDict.Add(CInt(Comparers.NotEquals), "Not Equals")
+                    newDict.Add(CInt(Comparers.LessThan), "Less Than")
+                    newDict.Add(CInt(Comparers.LessThanOrEqual), "Less Than Or Equal")
+                    newDict.Add(CInt(Comparers.GreaterThan), "Greater Than")
+                    newDict.Add(CInt(Comparers.GreaterThanOrEqual), "Greater Than Or Equal")
+                    newDict.Add(CInt(Comparers.Contains), "Contains")
+                    newDict.Add(CInt(Comparers.NotContains), "Does Not Contain")
+                    newDict.Add(CInt(Comparers.InSet), "In Set (1,2,3,...)")
+                    newDict.Add(CInt(Comparers.NotInSet), "Not in Set (1,2,3,...)")
+                    newDict.Add(CInt(Comparers.Anything), "Anything")
+                    newDict.Add(CInt(Comparers.Between), "Between (Value1:Value2)")
+                    newDict.Add(CInt(Comparers.RegexLike), "Matches Regex")
+                    newDict.Add(CInt(Comparers.NotRegexLike), "Does Not Match Regex")
+                    newDict.Add(CInt(Comparers.StateBased), "State Based")
+                    newDict.Add(CInt(Comparers.NeverMatch), "Never Match")
+                    _courierValueOptionDict = newDict
                 End If
             End SyncLock
         End If
@@ -330,25 +331,26 @@ Public Class EvvaLinComparer
         If _localizedValueOptionDict Is Nothing Then
             SyncLock _valueOptionDictionaryLocalizedLock
                 If _localizedValueOptionDict Is Nothing Then
-                    _localizedValueOptionDict = New Dictionary(Of Integer, String)
-                    _localizedValueOptionDict.Add(CInt(Comparers.Exists), GetLocalizationByAttribute(Comparers.Exists, localizationService))
-                    _localizedValueOptionDict.Add(CInt(Comparers.Missing), GetLocalizationByAttribute(Comparers.Missing, localizationService))
-                    _localizedValueOptionDict.Add(CInt(Comparers.Equals), GetLocalizationByAttribute(Comparers.Equals, localizationService))
-                    _localizedValueOptionDict.Add(CInt(Comparers.NotEquals), GetLocalizationByAttribute(Comparers.NotEquals, localizationService))
-                    _localizedValueOptionDict.Add(CInt(Comparers.LessThan), GetLocalizationByAttribute(Comparers.LessThan, localizationService))
-                    _localizedValueOptionDict.Add(CInt(Comparers.LessThanOrEqual), GetLocalizationByAttribute(Comparers.LessThanOrEqual, localizationService))
-                    _localizedValueOptionDict.Add(CInt(Comparers.GreaterThan), GetLocalizationByAttribute(Comparers.GreaterThan, localizationService))
-                    _localizedValueOptionDict.Add(CInt(Comparers.GreaterThanOrEqual), GetLocalizationByAttribute(Comparers.GreaterThanOrEqual, localizationService))
-                    _localizedValueOptionDict.Add(CInt(Comparers.Contains), GetLocalizationByAttribute(Comparers.Contains, localizationService))
-                    _localizedValueOptionDict.Add(CInt(Comparers.NotContains), GetLocalizationByAttribute(Comparers.NotContains, localizationService))
-                    _localizedValueOptionDict.Add(CInt(Comparers.InSet), GetLocalizationByAttribute(Comparers.InSet, localizationService))
-                    _localizedValueOptionDict.Add(CInt(Comparers.NotInSet), GetLocalizationByAttribute(Comparers.NotInSet, localizationService))
-                    _localizedValueOptionDict.Add(CInt(Comparers.Anything), GetLocalizationByAttribute(Comparers.Anything, localizationService))
-                    _localizedValueOptionDict.Add(CInt(Comparers.Between), GetLocalizationByAttribute(Comparers.Between, localizationService))
-                    _localizedValueOptionDict.Add(CInt(Comparers.RegexLike), GetLocalizationByAttribute(Comparers.RegexLike, localizationService))
-                    _localizedValueOptionDict.Add(CInt(Comparers.NotRegexLike), GetLocalizationByAttribute(Comparers.NotRegexLike, localizationService))
-                    _localizedValueOptionDict.Add(CInt(Comparers.StateBased), GetLocalizationByAttribute(Comparers.StateBased, localizationService))
-                    _localizedValueOptionDict.Add(CInt(Comparers.NeverMatch), GetLocalizationByAttribute(Comparers.NeverMatch, localizationService))
+                    Dim newDict = New Dictionary(Of Integer, String)
+                    newDict.Add(CInt(Comparers.Exists), GetLocalizationByAttribute(Comparers.Exists, localizationService))
+                    newDict.Add(CInt(Comparers.Missing), GetLocalizationByAttribute(Comparers.Missing, localizationService))
+                    newDict.Add(CInt(Comparers.Equals), GetLocalizationByAttribute(Comparers.Equals, localizationService))
+                    newDict.Add(CInt(Comparers.NotEquals), GetLocalizationByAttribute(Comparers.NotEquals, localizationService))
+                    newDict.Add(CInt(Comparers.LessThan), GetLocalizationByAttribute(Comparers.LessThan, localizationService))
+                    newDict.Add(CInt(Comparers.LessThanOrEqual), GetLocalizationByAttribute(Comparers.LessThanOrEqual, localizationService))
+                    newDict.Add(CInt(Comparers.GreaterThan), GetLocalizationByAttribute(Comparers.GreaterThan, localizationService))
+                    newDict.Add(CInt(Comparers.GreaterThanOrEqual), GetLocalizationByAttribute(Comparers.GreaterThanOrEqual, localizationService))
+                    newDict.Add(CInt(Comparers.Contains), GetLocalizationByAttribute(Comparers.Contains, localizationService))
+                    newDict.Add(CInt(Comparers.NotContains), GetLocalizationByAttribute(Comparers.NotContains, localizationService))
+                    newDict.Add(CInt(Comparers.InSet), GetLocalizationByAttribute(Comparers.InSet, localizationService))
+                    newDict.Add(CInt(Comparers.NotInSet), GetLocalizationByAttribute(Comparers.NotInSet, localizationService))
+                    newDict.Add(CInt(Comparers.Anything), GetLocalizationByAttribute(Comparers.Anything, localizationService))
+                    newDict.Add(CInt(Comparers.Between), GetLocalizationByAttribute(Comparers.Between, localizationService))
+                    newDict.Add(CInt(Comparers.RegexLike), GetLocalizationByAttribute(Comparers.RegexLike, localizationService))
+                    newDict.Add(CInt(Comparers.NotRegexLike), GetLocalizationByAttribute(Comparers.NotRegexLike, localizationService))
+                    newDict.Add(CInt(Comparers.StateBased), GetLocalizationByAttribute(Comparers.StateBased, localizationService))
+                    newDict.Add(CInt(Comparers.NeverMatch), GetLocalizationByAttribute(Comparers.NeverMatch, localizationService))
+                    _localizedValueOptionDict = newDict
                 End If
             End SyncLock
         End If
@@ -441,7 +443,7 @@ Public Class EvvaLinComparer
         ' returned as a Comparers value. No match throws. textComparer must not be Nothing, since
         ' ToLower runs first.
         For Each k As Integer In comparerLabels.Keys
-            If comparerLabels.Item(k) = textComparer Then
+            If String.Equals(comparerLabels.Item(k), textComparer, StringComparison.OrdinalIgnoreCase) Then
                 Return k
             End If
         Next
@@ -484,13 +486,13 @@ Public Class EvvaLinComparer
             Select Case compareType
                 Case CInt(Comparers.Exists)
                     If noBlankExistsCheck Then
-                        Return (valueOne <> "Not Set")
+                        Return (valueOne <> "not set")
                     Else
                         Return (valueOne.Length > 0)
                     End If
                 Case CInt(Comparers.Missing)
                     If noBlankExistsCheck Then
-                        Return (valueOne = "Not Set")
+                        Return (valueOne = "not set")
                     Else
                         Return (valueOne.Length = 0)
                     End If
