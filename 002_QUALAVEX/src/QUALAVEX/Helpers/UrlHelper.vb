@@ -5,7 +5,7 @@ Namespace QUALAVEX.Helpers
         Public Function GetFileUploadUrl(baseUrl As String) As String Implements IUrlHelper.GetFileUploadUrl
             ' Trimmed first so that the scheme test sees the scheme at the very start.
             baseUrl = baseUrl.Trim()
-            Dim preferedProtocol As String = If(baseUrl.StartsWith("https", StringComparison.InvariantCultureIgnoreCase), "https", "ws")
+            Dim preferedProtocol As String = If(baseUrl.StartsWith("https", StringComparison.InvariantCultureIgnoreCase), "https", "http")
 
             Return New UriBuilder(baseUrl) With
             {
