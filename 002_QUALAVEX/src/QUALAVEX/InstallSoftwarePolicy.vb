@@ -216,8 +216,8 @@ Public Class InstallSoftwarePolicy
         InstallSoftwarePolicy.AddNodeAndData(InstallSoftwarePolicy.CUSTOM_DAYS, CustomDays.ToString, rootNode, xdoc)
         InstallSoftwarePolicy.AddNodeAndData(InstallSoftwarePolicy.POLICY_OPTIONS, Options.ToString, rootNode, xdoc)
         InstallSoftwarePolicy.AddNodeAndData(InstallSoftwarePolicy.POLICY_UPTIME, Uptime.ToString, rootNode, xdoc)
-        ' CVSS is written with the current culture's number format, and RevertFromXmlNode parses
-        ' it the same way. Writing and reading therefore need to use the same decimal separator.
+        ' CVSS is written with the current culture's number format. RevertFromXmlNode reads the
+        ' invariant format first and falls back to the current culture, so both read back.
         InstallSoftwarePolicy.AddNodeAndData(InstallSoftwarePolicy.POLICY_CVSS, CVSS.ToString, rootNode, xdoc)
         InstallSoftwarePolicy.AddNodeAndData(InstallSoftwarePolicy.PROMPT_INTERVAL, PromptInterval.ToString, rootNode, xdoc)
         InstallSoftwarePolicy.AddNodeAndData(InstallSoftwarePolicy.REBOOT_DEADLINE, RebootDeadline.ToString, rootNode, xdoc)
@@ -278,7 +278,9 @@ Public Class InstallSoftwarePolicy
                 Case InstallSoftwarePolicy.POLICY_UPTIME
                     Uptime = xn.InnerText
                 Case InstallSoftwarePolicy.POLICY_CVSS
-                    CVSS = xn.InnerText
+                    Dim cvssValue As Double
+                    If Not Double.TryParse(xn.InnerText, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, cvssValue) Then cvssValue = xn.InnerText
+                    CVSS = cvssValue
                 Case InstallSoftwarePolicy.PROMPT_INTERVAL
                     PromptInterval = xn.InnerText
                 Case InstallSoftwarePolicy.REBOOT_DEADLINE
