@@ -378,7 +378,7 @@ Module Inventory
                     ' daylight time gives -240 minutes, and "tz" becomes -4.
                     Dim utcOff As Integer = -tZone.Bias
                     If (tmpOffset = 2) Then utcOff -= tZone.DaylightBias
-                    Parameters.Add("tz", (utcOff / 60.0).ToString())
+                    Parameters.Add("tz", (utcOff / 60.0).ToString(CultureInfo.InvariantCulture))
                     tZone = Nothing
                 Catch ex As Exception
                     ' The fallback replaces a comma decimal separator with a dot, so "5,5" becomes
@@ -1639,7 +1639,7 @@ Module Inventory
         DisableWOW()
         Dim ReturnBuf As New StringBuilder(1000)
         Try
-            Dim query As New ObjectQuery("ASSOCIATORS OF {Win32_PnPEntity.DeviceID='" & DeviceID & "'} WHERE AssocClass=Win32_SystemDriverPNPEntity Role=Antecedent")
+            Dim query As New ObjectQuery("ASSOCIATORS OF {Win32_PnPEntity.DeviceID='" & DeviceID.Replace("\", "\\") & "'} WHERE AssocClass=Win32_SystemDriverPNPEntity Role=Antecedent")
             Using searcher As New ManagementObjectSearcher(query)
                 Try
                     Dim driverAppended As Boolean = False
