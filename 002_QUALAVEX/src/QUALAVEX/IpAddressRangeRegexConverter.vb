@@ -25,7 +25,7 @@ Public Class IpAddressRangeRegexConverter
         ' The prefix is stripped only when present after trimming; unprefixed input goes to
         ' ReverseMap unchanged.
         If IsIpAddressRange(input) Then
-            input = RemoveRangeIdentifier(input)
+            input = RemoveRangeIdentifier(input.TrimStart())
         End If
 
         input = ReverseMap(input)
@@ -49,12 +49,12 @@ Public Class IpAddressRangeRegexConverter
     ''' <param name="input">Input regex.</param>
     ''' <returns>Regex in address block format.</returns>
     Public Shared Function IpAddressesToRegex(ByVal input As String) As String
-        ' Unlike IsIpAddressRange, this check does not trim and uses the culture-sensitive
-        ' StartsWith overload. input must not be Nothing.
-        Dim changeState = (input.StartsWith(td.ifc(74898)))
+        ' Like IsIpAddressRange, this check ignores leading whitespace; unlike it, it uses the
+        ' culture-sensitive StartsWith overload. input must not be Nothing.
+        Dim changeState = (input.TrimStart().StartsWith(td.ifc(74898)))
 
         If changeState Then
-            input = RemoveRangeIdentifier(input)
+            input = RemoveRangeIdentifier(input.TrimStart())
         End If
 
         Dim subExpressions As New List(Of String)()
