@@ -34,6 +34,7 @@ Public Class LTNetLoader
             If ex.InnerException IsNot Nothing Then
                 LTNetActivationThread.WriteLTNetAccessLog(String.Format("   Inner Exception: {0}", ex.InnerException.Message))
             End If
+            Throw
         End Try
 
         ' These calls cache each library type and its members in Shared fields. They must run
@@ -185,7 +186,7 @@ Public Class LTNetLoader
 
             If deviceEvent.GetType() Is LTNetDeviceEventArgs.DeviceEventArgsType Then
                 Dim newArgs As LTNetDeviceEventArgs = New LTNetDeviceEventArgs(deviceEvent)
-                LTNetActivationThread.WriteLTNetAccessLog(String.Format("  Raising event for device", newArgs.Device.DeviceName))
+                LTNetActivationThread.WriteLTNetAccessLog(String.Format("  Raising event for device {0}", If(newArgs.Device Is Nothing, Nothing, newArgs.Device.DeviceName)))
                 RaiseEvent NewDeviceDetected(newArgs)
             End If
         End Sub
@@ -743,9 +744,9 @@ Public Class LTNetLoader
             DeviceName = _propertyInfoDeviceName.GetValue(o, Nothing)
             DeviceDescription = _propertyInfoDeviceDescription.GetValue(o, Nothing)
             Dim ipObject = _propertyInfoSNMPIP.GetValue(o, Nothing)
-            Me.SNMPIP = New LTNetIP(ipObject)
+            If ipObject IsNot Nothing Then Me.SNMPIP = New LTNetIP(ipObject)
             Dim snmpAuthObject As Object = _propertyInfoSNMPAuth.GetValue(o, Nothing)
-            Me.SnmpAuth = New LTNetSNMPAuth(snmpAuthObject)
+            If snmpAuthObject IsNot Nothing Then Me.SnmpAuth = New LTNetSNMPAuth(snmpAuthObject)
         End Sub
 
         Public Shared Property HostType As System.Type
