@@ -64,24 +64,25 @@ Module ModSMBIOSEnums
         Unified = 5
     End Enum
     ''' <summary>
-    ''' Unlike most enums here this one starts at 0. Members are not ordered by way count:
-    ''' FullyAssociative is 5, 8-way is 6 and 20-way is 12, so numeric comparison does not rank
+    ''' Values are the raw firmware codes, starting at 1. Members are not ordered by way count:
+    ''' FullyAssociative is 6, 8-way is 7 and 20-way is 14, so numeric comparison does not rank
     ''' associativity.
     ''' </summary>
     Enum SMBAssociativity
-        Other = 0
-        Unknown = 1
-        DirectMapped = 2
-        _2waySetAssociative = 3
-        _4waySetAssociative = 4
-        FullyAssociative = 5
-        _8waySetAssociative = 6
-        __12waySetAssociative = 7
-        _24waySetAssociative = 8
-        _32waySetAssociative = 9
-        _48waySetAssociative = 10
-        _64waySetAssociative = 11
-        _20waySetAssociative = 12
+        Other = 1
+        Unknown = 2
+        DirectMapped = 3
+        _2waySetAssociative = 4
+        _4waySetAssociative = 5
+        FullyAssociative = 6
+        _8waySetAssociative = 7
+        _16waySetAssociative = 8
+        __12waySetAssociative = 9
+        _24waySetAssociative = 10
+        _32waySetAssociative = 11
+        _48waySetAssociative = 12
+        _64waySetAssociative = 13
+        _20waySetAssociative = 14
     End Enum
     Enum SMBProcessorType
         Other = 1
@@ -197,8 +198,8 @@ Module ModSMBIOSEnums
         PowerSupplyFan = 7
         HeatPipe = 8
         IntRefridgeration = 9
-        ActiveCooling = 10
-        PassiveCooling = 11
+        ActiveCooling = 16
+        PassiveCooling = 17
     End Enum
     Enum SMBCoolingDeviceStatus
         Other = 1
