@@ -323,7 +323,7 @@ Public Class PatchJob
     End Function
 
     ''' <summary>
-    ''' Any value other than Microsoft and ThirdParty, including MicrosoftThirdParty, returns
+    ''' Any value other than Microsoft, ThirdParty and MicrosoftThirdParty returns
     ''' "Unknown".
     ''' </summary>
     Public Function GetPatchJobPolicyTypeDisplayText() As String
@@ -332,6 +332,8 @@ Public Class PatchJob
                 Return "Microsoft"
             Case PatchJobPolicyType.ThirdParty
                 Return "Third Party"
+            Case PatchJobPolicyType.MicrosoftThirdParty
+                Return "Microsoft and Third Party"
             Case Else
                 Return "Unknown"
         End Select
