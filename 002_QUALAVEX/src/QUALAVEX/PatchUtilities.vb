@@ -287,11 +287,14 @@ Public Module PatchUtilities
 						failedDownloads.Remove(actualPath)
 					End If
 
-					' varList must be non-null when any download has an alias. The alias is
-					' written into the caller's dictionary, so later downloads, the install
-					' command and both instructions see the local path.
+					' When varList is missing, a new one is created for an alias. The alias is
+					' written into varList, the caller's dictionary when one was given, so later
+					' downloads, the install command and both instructions see the local path.
 					If (dfi.AliasName.Length > 0) Then 'We have an alias name that we have to add to the variable list.
 						Dim aliasName As String = dfi.AliasNameAsVariable
+						If varList Is Nothing Then
+							varList = New Dictionary(Of String, String)
+						End If
 						If (varList.ContainsKey(aliasName)) Then
 							varList.Item(aliasName) = actualPath
 						Else
