@@ -29,7 +29,7 @@ Module Printers
                     ' A name containing a double quote is refused, since the name is wrapped in
                     ' quotes on the command line; Exit Select falls through to "ERR".
                     If InStr(PrinterName, """") > 0 Then Exit Select
-                    Processes.RunProcess("cmd.exe", "/c wmic printer where name=""" & PrinterName & """ call CancelAllJobs", 0, "", True, "", "", "", False)
+                    Processes.RunProcess("cmd.exe", "/c wmic printer where name=""" & PrinterName.Replace("\", "\\") & """ call CancelAllJobs", 0, "", True, "", "", "", False)
                     ErrorLevel = 0
                     Return "Print Jobs Canceled for Printer: " & PrinterName
 
@@ -38,12 +38,13 @@ Module Printers
                     Dim hPrinter As Integer
                     Dim pd As PRINTER_DEFAULTS = Nothing
                     pd.DesiredAccess = 983052
-                    LibWrap.OpenPrinter(PrinterName, hPrinter, pd)
+                    If Not CBool(LibWrap.OpenPrinter(PrinterName, hPrinter, pd)) Then Exit Select
                     ' Command is passed straight through as the SetPrinter command, so the pause
                     ' and resume enum values must match the Win32 printer-control codes.
-                    LibWrap.SetPrinter(hPrinter, 0, 0, Command)
+                    Dim setOk As Boolean = CBool(LibWrap.SetPrinter(hPrinter, 0, 0, Command))
                     LibWrap.ClosePrinter(hPrinter)
                     pd = Nothing
+                    If Not setOk Then Exit Select
                     ErrorLevel = 0
                     Return "OK Printer Control command sent to " & PrinterName
                 Case Printer_Control_Commands.PRINTER_CONTROL_TESTPAGE
