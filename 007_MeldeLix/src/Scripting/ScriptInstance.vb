@@ -723,7 +723,7 @@ Public Class ScriptInstance : Implements IScriptInstance
                Try
                   ' The key is used as a regular expression pattern, and matching ignores case. A
                   ' key whose pattern fails is skipped silently.
-                  originalString = System.Text.RegularExpressions.Regex.Replace(originalString, aKey, myInternalVariables(aKey).ToString().Replace("$", "\$"), System.Text.RegularExpressions.RegexOptions.IgnoreCase)
+                  originalString = System.Text.RegularExpressions.Regex.Replace(originalString, aKey, myInternalVariables(aKey).ToString().Replace("$", "$$"), System.Text.RegularExpressions.RegexOptions.IgnoreCase)
                Catch ex As Exception
                   ' Probably trying to replace %nodename% with information in the actuate XML
                End Try
@@ -738,7 +738,7 @@ Public Class ScriptInstance : Implements IScriptInstance
             If lowStr.Contains(aKey) Then
                ' Replace all the occurances of the key with the value
                Try
-                  originalString = System.Text.RegularExpressions.Regex.Replace(originalString, aKey, myScriptVariables(aKey).ToString().Replace("$", "\$"), System.Text.RegularExpressions.RegexOptions.IgnoreCase)
+                  originalString = System.Text.RegularExpressions.Regex.Replace(originalString, aKey, myScriptVariables(aKey).ToString().Replace("$", "$$"), System.Text.RegularExpressions.RegexOptions.IgnoreCase)
                Catch ex As Exception
 
                End Try
@@ -1420,7 +1420,7 @@ Public Class ScriptInstance : Implements IScriptInstance
 
          result = True
       Catch ex As Exception
-         Me.ProcessingUnit.Host.LogErrorMessage("Error assigning values  Retrieved from XML Instance Information. " + ex.Message)
+         If Me.ProcessingUnit IsNot Nothing Then Me.ProcessingUnit.Host.LogErrorMessage("Error assigning values  Retrieved from XML Instance Information. " + ex.Message)
          result = False
       End Try
 
