@@ -40,7 +40,7 @@ Public Class ScriptTimeRecorder
     Public Function PipeSerialize() As String Implements ITimeRecorder.PipeSerialize
         Dim report As StringBuilder = New StringBuilder()
         'Add header
-        report.Append(String.Format("TR|{0}", StringUtilities.EvvaLinStringEncode(Me.TicketID), Me.TicketCloseOn, StringUtilities.EvvaLinStringEncode(Me.Subject), StringUtilities.EvvaLinStringEncode(Me.Category), StringUtilities.EvvaLinStringEncode(Me.Requestor)))
+        report.Append(String.Format("TR|{0}|{1}|{2}|{3}|{4}", StringUtilities.EvvaLinStringEncode(Me.TicketID), Me.TicketCloseOn, StringUtilities.EvvaLinStringEncode(Me.Subject), StringUtilities.EvvaLinStringEncode(Me.Category), StringUtilities.EvvaLinStringEncode(Me.Requestor)))
         'Add lines
         Dim tr As ScriptTimeRecord
         For Each trecord As ITimeRecord In Me.TimeRecords
