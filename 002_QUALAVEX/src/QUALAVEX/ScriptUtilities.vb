@@ -25,7 +25,7 @@ Public Class ScriptUtilities
                             parameter = parameter.TrimEnd("\"c)
                             parameter = parameter.Substring(0, parameter.LastIndexOf("\"c)) & "\" & parameter.Substring(parameter.LastIndexOf("\"c) + 1) & "\"
                         Else
-                            parameter = parameter.Substring(0, parameter.LastIndexOf("\"c)) & "\" & parameter.Substring(parameter.LastIndexOf("\"c) + 1)
+                            If parameter.LastIndexOf("\"c) > -1 Then parameter = parameter.Substring(0, parameter.LastIndexOf("\"c)) & "\" & parameter.Substring(parameter.LastIndexOf("\"c) + 1)
                         End If
                 End Select
             Case Else
@@ -33,7 +33,7 @@ Public Class ScriptUtilities
                     If parameter.EndsWith("\") Then 'it's just the registry root string but end with backslash so just append \\
                         parameter = parameter & "\"
                     Else 'it's just the registry root string 
-                        parameter = parameter.Substring(0, parameter.LastIndexOf("\"c)) & "\" & parameter.Substring(parameter.LastIndexOf("\"c) + 1)
+                        If parameter.LastIndexOf("\"c) > -1 Then parameter = parameter.Substring(0, parameter.LastIndexOf("\"c)) & "\" & parameter.Substring(parameter.LastIndexOf("\"c) + 1)
                     End If
                 End If
         End Select
@@ -48,7 +48,7 @@ Public Class ScriptUtilities
         ' String.Replace is case-sensitive, so only the listed spellings change. For example,
         ' "\HKLM\Software\WOW6432Node\X" becomes "\HKLM\SOFTWARE\X".
         If Not ScriptInstance.IsTargetOs64Bit Then
-            parameter = parameter.Replace("\WOW6432Node", "").Replace("\Software", "\SOFTWARE").Replace("wow6432Node", "").Replace("\software\", "\SOFTWARE\").Replace("wow432node", "")
+            parameter = parameter.Replace("\WOW6432Node", "").Replace("\Software", "\SOFTWARE").Replace("wow6432Node", "").Replace("\software\", "\SOFTWARE\").Replace("wow6432node", "")
         End If
 
         Return parameter
@@ -307,7 +307,7 @@ Public Class ScriptUtilities
                                 Exit Select
                             End If
                         Case &H5 'Windows 2016
-                            If tos.IndexOf("Windows") > -1 AndAlso tos.IndexOf("2000") > -1 AndAlso tos.IndexOf("2016") > -1 Then
+                            If tos.IndexOf("Windows") > -1 AndAlso tos.IndexOf("2016") > -1 Then
                                 Return True
                             Else
                                 Exit Select
@@ -320,13 +320,13 @@ Public Class ScriptUtilities
                             End If
                         Case &H7 'Vista
                             ' manual test for Vista because it is also contained in Windows 7.
-                            If (tos.IndexOf("Windows") > -1 OrElse tos.IndexOf("Vista") > -1) AndAlso tos.IndexOf("7") = -1 Then
+                            If tos.IndexOf("Vista") > -1 AndAlso tos.IndexOf("7") = -1 Then
                                 Return True
                             Else
                                 Exit Select
                             End If
                         Case &H8 'Windows XP
-                            If (tos.IndexOf("Windows") > -1 OrElse tos.IndexOf("Vista") > -1) AndAlso tos.IndexOf("7") > -1 Then
+                            If (tos.IndexOf("Windows") > -1 OrElse tos.IndexOf("Vista") > -1) AndAlso tos.IndexOf("XP") > -1 Then
                                 Return True
                             Else
                                 Exit Select
