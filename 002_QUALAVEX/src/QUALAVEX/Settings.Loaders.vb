@@ -155,7 +155,7 @@ Namespace QUALAVEX
 
                     Diagnostics2.Debug.WriteTrace("Reading Counters")
                     'Counters
-                    Dim regCounters As Microsoft.Win32.RegistryKey = RegKey.CreateSubKey(ValueNames.Counters)
+                    Using regCounters As Microsoft.Win32.RegistryKey = RegKey.CreateSubKey(ValueNames.Counters)
                     Dim cntr As Integer = 0
                     ' Reads value names "0" through "15", which is 16 entries. SystemSchedule
                     ' needs at least 16 elements.
@@ -163,6 +163,7 @@ Namespace QUALAVEX
                         SystemSchedule(cntr) = regCounters.GetValue(CStr(cntr), New DateTime(2007, 1, 1, 5, 0, 0))
                         cntr += 1
                     Loop While cntr <= 15
+                    End Using
                 End Using
                 ' Runs after the key is closed and overrides the registry value of slot 26 when
                 ' either XML file exists. It stores an Integer 1, while the registry read may have
