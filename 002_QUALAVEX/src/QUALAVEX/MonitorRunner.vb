@@ -114,8 +114,7 @@ Namespace QUALAVEX
         End Function
 
         ''' <summary>
-        ''' Saves the settings while the monitor table takes no changes: SaveSettings enumerates it
-        ''' and empties it when that fails.
+        ''' Saves the settings while the monitor table takes no changes: SaveSettings enumerates it.
         ''' </summary>
         Private Shared Sub SaveMonitors()
             Dim table As Hashtable = MonitorTable()

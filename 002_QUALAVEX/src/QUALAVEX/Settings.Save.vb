@@ -203,7 +203,7 @@ Partial Public Module Settings
                             ' Subkeys are named regEventKeyName followed by the Id, so equal Ids
                             ' share a subkey.
                             For Each singleEventItem As RecordStore.ExtendedRecord In EventSet
-                                Dim EventKey As RegistryKey = regKey.CreateSubKey(regEventKeyName & singleEventItem.Id)
+                                Using EventKey As RegistryKey = regKey.CreateSubKey(regEventKeyName & singleEventItem.Id)
                                 EventKey.SetValue(LTEventKeys.Id, singleEventItem.Id)
                                 EventKey.SetValue(LTEventKeys.ClearResults, singleEventItem.ClearResults)
                                 EventKey.SetValue(LTEventKeys.LastModified, singleEventItem.LastModified)
@@ -214,6 +214,7 @@ Partial Public Module Settings
                                 EventKey.SetValue(LTEventKeys.Result, singleEventItem.Result)
                                 EventKey.SetValue(LTEventKeys.RegenSoftware, singleEventItem.RegenSoftware)
                                 EventKey.SetValue(LTEventKeys.RunAgent, singleEventItem.RunAgent)
+                                End Using
                                 Threading.Thread.Sleep(0)
                             Next
                         End If
@@ -475,7 +476,7 @@ Partial Public Module Settings
                         ' event's values overwrite the monitor's in that subkey. DataCollector,
                         ' DeviceId and FailCount are not written for events, so those keep the
                         ' monitor's values. If Diagnostics2.Events is Nothing, the For Each throws
-                        ' and the Catch below empties the monitor table.
+                        ' and the Catch below logs it.
                         For Each e As NetMonitor.EventDef In Diagnostics2.Events.Values
                             If Not e Is Nothing Then
                                 Using regMonitorinstanceKey As RegistryKey = regMonitorKey.CreateSubKey(e.Name)
@@ -520,12 +521,13 @@ Partial Public Module Settings
                 End Using
 
             Catch ex As Exception
-                ' Any exception anywhere in the monitor section ends here, and this line replaces
-                ' the in-memory monitor table with a new, empty synchronized Hashtable. By then
-                ' the LTMonitorSet subtree may already be deleted or only partly written. One bad
-                ' monitor or event therefore leaves memory with no monitors and the registry with
-                ' only what was written before the failure.
-                GlobalSettings(GSettings.Monitors) = Hashtable.Synchronized(New Hashtable())
+                ' Any exception anywhere in the monitor section ends here. By then the
+                ' LTMonitorSet subtree may already be deleted or only partly written. The
+                ' in-memory monitor table is kept so a later save writes it again; a new, empty
+                ' synchronized Hashtable is set only when no table exists.
+                If GlobalSettings(GSettings.Monitors) Is Nothing Then
+                    GlobalSettings(GSettings.Monitors) = Hashtable.Synchronized(New Hashtable())
+                End If
                 Diagnostics2.Log.WriteTraceException(ex, "SaveSettings")
                 AgentMaintenance.LogTraced(AgentConstants.LogSection.MainThread, AgentConstants.LogLevel.Errors, "Exception occured saving 'LTMonitorSet'." & vbTab & ex.Message)
             End Try
