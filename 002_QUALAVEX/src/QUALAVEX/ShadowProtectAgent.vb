@@ -20,12 +20,13 @@ Module ShadowProtectAgent
     ''' </summary>
     Friend Function RunBackupJob(ByVal volumeKey As String, ulServer As String, ullogin As String, ulpassword As String, ByVal ulsvc_url As String, ulsvc_login As String, ulsvc_password As String, ByVal ullogoff_policy As String,
                         ByVal ulgpo_time As Long, ByVal ullocal_drive_letter As String, ByVal ultimeout As Long, ByVal ulreconnect As Long, ByVal ulextra_path_custom As String, Optional ByRef resultCode As Integer = 0) As String
+        Dim manager As Object = Nothing
+        Dim drive As Object = Nothing
         Try
-            Dim manager As Object = CreateObject(StringTable.fmf(251956))
+            manager = CreateObject(StringTable.fmf(251956))
             If manager Is Nothing Then
                 Return StringTable.fmf(252125)
             End If
-            Dim drive As Object = Nothing
             drive = CallByName(CallByName(manager, StringTable.fmf(252467), CallType.Get), StringTable.fmf(252588), CallType.Get, volumeKey)
             If drive Is Nothing Then
                 Return StringTable.fmf(253220)
@@ -192,10 +193,15 @@ Module ShadowProtectAgent
             resultCode = 0
 
             Marshal.ReleaseComObject(drive)
+            drive = Nothing
             Marshal.ReleaseComObject(manager)
+            manager = Nothing
             Return StringTable.fmf(253241)
         Catch ex As Exception
             Return StringTable.fmf(253391) & ex.Message
+        Finally
+            If drive IsNot Nothing Then Marshal.ReleaseComObject(drive)
+            If manager IsNot Nothing Then Marshal.ReleaseComObject(manager)
         End Try
     End Function
 
@@ -222,7 +228,10 @@ Module ShadowProtectAgent
                 ' Jobs are looked up by name, and a missing job returns its own message before
                 ' anything runs.
                 job = CallByName(manager, StringTable.fmf(253329), CallType.Get, jobName)
-                If job Is Nothing Then Return StringTable.fmf(253324)
+                If job Is Nothing Then
+                    Marshal.ReleaseComObject(manager)
+                    Return StringTable.fmf(253324)
+                End If
                 CallByName(job, StringTable.fmf(253374), CallType.Method, True)
                 Marshal.ReleaseComObject(job)
                 Marshal.ReleaseComObject(manager)
@@ -234,7 +243,10 @@ Module ShadowProtectAgent
                 manager = CreateObject(StringTable.fmf(251956))
                 If manager Is Nothing Then Return StringTable.fmf(252125)
                 job = CallByName(manager, StringTable.fmf(253329), CallType.Get, jobName)
-                If job Is Nothing Then Return StringTable.fmf(253324)
+                If job Is Nothing Then
+                    Marshal.ReleaseComObject(manager)
+                    Return StringTable.fmf(253324)
+                End If
                 CallByName(job, StringTable.fmf(253374), CallType.Method, False)
                 Marshal.ReleaseComObject(job)
                 Marshal.ReleaseComObject(manager)
@@ -262,7 +274,10 @@ Module ShadowProtectAgent
                 manager = CreateObject(StringTable.fmf(251956))
                 If manager Is Nothing Then Return StringTable.fmf(252125)
                 job = CallByName(manager, StringTable.fmf(253329), CallType.Get, jobName)
-                If job Is Nothing Then Return StringTable.fmf(253324)
+                If job Is Nothing Then
+                    Marshal.ReleaseComObject(manager)
+                    Return StringTable.fmf(253324)
+                End If
                 CallByName(job, StringTable.fmf(253537), CallType.Method)
                 Marshal.ReleaseComObject(job)
                 Marshal.ReleaseComObject(manager)
@@ -274,7 +289,10 @@ Module ShadowProtectAgent
                 manager = CreateObject(StringTable.fmf(251956))
                 If manager Is Nothing Then Return StringTable.fmf(252125)
                 job = CallByName(manager, StringTable.fmf(253329), CallType.Get, jobName)
-                If job Is Nothing Then Return StringTable.fmf(253324)
+                If job Is Nothing Then
+                    Marshal.ReleaseComObject(manager)
+                    Return StringTable.fmf(253324)
+                End If
                 CallByName(job, StringTable.fmf(252861), CallType.Method, value)
                 Marshal.ReleaseComObject(job)
                 Marshal.ReleaseComObject(manager)
