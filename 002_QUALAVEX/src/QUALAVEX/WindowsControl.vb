@@ -136,6 +136,7 @@ Namespace QUALAVEX
                         Throw New PrivilegeException(FormatError(Marshal.GetLastWin32Error()))
                     End If
 
+                    Try
                     Dim lpSystemName As String = ""
                     If 0 = LookupPrivilegeValue(lpSystemName, privilege, tokenLuid) Then
                         Throw New PrivilegeException(FormatError(Marshal.GetLastWin32Error()))
@@ -153,6 +154,9 @@ Namespace QUALAVEX
                         oldState, returnLen) Then
                         Throw New PrivilegeException(FormatError(Marshal.GetLastWin32Error()))
                     End If
+                    Finally
+                        CloseHandle(hToken)
+                    End Try
                 End If
             End Sub
 
