@@ -196,6 +196,14 @@ Public Class ProbeListenersTests
             SendUdp(19852, datagram.ToArray())
             StubServerProcess.WaitFor(Function() collector.ThreadTask = "UDP In Packet Count:2", "the second report did not arrive")
             Assert.Contains("|6: 15 packets, 5000 bytes", collector.ToString())
+
+            ' A router up 30 days sends an uptime and a flow sequence above 2^31.
+            device.NetFlowTrackingPeriod = 5
+            Dim longUp() As Byte = datagram.ToArray()
+            longUp(4) = &H9A : longUp(5) = &H7E : longUp(6) = &HC8 : longUp(16) = &H80
+            SendUdp(19852, longUp)
+            StubServerProcess.WaitFor(Function() collector.ThreadTask = "UDP In Packet Count:3", "the third report did not arrive")
+            StubServerProcess.WaitFor(Function() collector.ToString().Contains("|6: 30 packets, 10000 bytes"), "the long-running router's flows were dropped")
         Finally
             collector.AttemptToStopThread()
             modProbeVariables.listFoundDevices.Clear()

@@ -13,10 +13,10 @@ Friend Class clsCollectedDataNetflow
 #Region "Class Variables"
     Private intDeviceId As Integer = 0
     Private intProtocolVersion As Integer = 0
-    Private longSysUpTime As Integer = 0
+    Private longSysUpTime As Long = 0
     Private longEpochSeconds As Long = 0
     Private longResidualSeconds As Long = 0
-    Private intNumberFlows As Integer = 0
+    Private intNumberFlows As Long = 0
     Private intEngineType As Integer = 0
     Private intEngineId As Integer = 0
     Private intSamplingInfo As Integer = 0
@@ -85,11 +85,11 @@ Friend Class clsCollectedDataNetflow
         End Set
     End Property
 
-    Public Property NumberFlows() As Integer
+    Public Property NumberFlows() As Long
         Get
             Return intNumberFlows
         End Get
-        Set(ByVal Value As Integer)
+        Set(ByVal Value As Long)
             intNumberFlows = Value
         End Set
     End Property
