@@ -152,6 +152,22 @@ Public Class ProbeListenersTests
             probeSettings.TftpServerIpFilter = "127.0.0.2"
             Assert.Null(TftpRead(19870, "up.bin", errorCode))
             Assert.Equal(2, errorCode)
+
+            ' A late duplicate ACK of the block before is followed by a resend of the block.
+            probeSettings.TftpServerIpFilter = "127.0.0.1"
+            Using client As New UdpClient(New IPEndPoint(IPAddress.Loopback, 0))
+                client.Client.ReceiveTimeout = 6000
+                Dim request() As Byte = Text.Encoding.ASCII.GetBytes(ChrW(0) & ChrW(1) & "up.bin" & ChrW(0) & "octet" & ChrW(0))
+                client.Send(request, request.Length, New IPEndPoint(IPAddress.Loopback, 19870))
+                Dim from As New IPEndPoint(IPAddress.Any, 0)
+                client.Receive(from)
+                Threading.Thread.Sleep(1500)
+                While client.Available > 0
+                    client.Receive(from)
+                End While
+                client.Send({0, 4, 0, 0}, 4, from)
+                Assert.Equal(New Byte() {0, 3, 0, 1}, client.Receive(from).Take(4))
+            End Using
         Finally
             server.AttemptToStopThread()
         End Try

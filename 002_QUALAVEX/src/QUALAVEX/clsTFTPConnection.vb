@@ -71,16 +71,18 @@ Public Class clsTFTPConnection
                             Do
                                 Try
                                     'RECEIVE SERVER RESPONSE
+                                    retransmit = False
                                     Dim TempRemote As New Net.IPEndPoint(Destination.Address, 0)
                                     Dim Receiveme() As Byte = Sock.Receive(TempRemote)
 
                                     If Receiveme.Length > 1 Then
                                         If Receiveme(1) = 4 Then
                                             ' A wrong block number in an ACK keeps this loop
-                                            ' waiting for another reply without resending.
-                                            If Receiveme.Length >= 4 AndAlso ((Receiveme(2) * 256) + Receiveme(3)) = CurrentPacket Then
+                                            ' waiting for another reply; a timeout resends.
+                                            If Receiveme.Length >= 4 AndAlso ((Receiveme(2) * 256) + Receiveme(3)) = (CurrentPacket Mod 65536) Then
                                                 CurrentPacket += 1
                                                 retransmit = False
+                                                retransmittime = 1000
                                             Else
                                                 retransmit = True
                                             End If
@@ -102,6 +104,8 @@ Public Class clsTFTPConnection
                                     ' timeout flag makes the outer loop resend the same block.
                                     Threading.Thread.Sleep(retransmittime)
                                     retransmittime *= 2
+                                    NoDataCount *= 2
+                                    Sock.GenSocket.SetSocketOption(Net.Sockets.SocketOptionLevel.Socket, Net.Sockets.SocketOptionName.ReceiveTimeout, NoDataCount)
                                     hastimedout = True
                                 End Try
                             Loop While retransmit
@@ -138,7 +142,7 @@ Public Class clsTFTPConnection
                             LogService.LogIfEnabled(0, 3, "Receiving TFTP Datablock size " + data.Length.ToString)
                             If data.Length > 1 Then
                                 If data(1) = 3 Then
-                                    If data.Length >= 4 AndAlso ((data(2) * 256) + data(3)) = (CurrentPacket + 1) Then
+                                    If data.Length >= 4 AndAlso ((data(2) * 256) + data(3)) = ((CurrentPacket + 1) Mod 65536) Then
                                         CurrentPacket += 1
                                         If data.Length > 4 Then
                                             fs.Write(data, 4, data.Length - 4)
@@ -161,6 +165,8 @@ Public Class clsTFTPConnection
                                 NoDataCount *= 2
                                 Sock.GenSocket.SetSocketOption(Net.Sockets.SocketOptionLevel.Socket, Net.Sockets.SocketOptionName.ReceiveTimeout, NoDataCount)
                             End If
+                        Catch ex As IO.IOException
+                            Throw
                         Catch
                             NoDataCount *= 2
                             Sock.GenSocket.SetSocketOption(Net.Sockets.SocketOptionLevel.Socket, Net.Sockets.SocketOptionName.ReceiveTimeout, NoDataCount)
@@ -181,6 +187,10 @@ Public Class clsTFTPConnection
             End If
         Catch ex2 As Exception
             LogService.LogIfEnabled(0, 1, "Error in TFTP Transfer: " & ex2.Message)
+            If Sock IsNot Nothing Then
+                Sock.Close()
+                Sock = Nothing
+            End If
         End Try
         Try
             ' Keyed by the client's address string. This runs whether the transfer succeeded or
