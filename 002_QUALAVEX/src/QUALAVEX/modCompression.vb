@@ -33,6 +33,7 @@ Module modCompression
         Catch ex As Exception
             traceSvc.WriteTraceException(ex, "General error in modCompression - Compress(Data: ""{0}"")", Data)
             LogError.LogAgentEvent(WTEventType.Information, 1, "Compress Error: " & ex.Message)
+            Throw
         End Try
         Return Ret
     End Function
@@ -73,6 +74,7 @@ Module modCompression
         Catch ex As Exception
             traceSvc.WriteTraceException(ex, "General error in modCompression - Uncompress(Data: ""{0}"")", Data)
             LogError.LogAgentEvent(WTEventType.Information, 1, "UNCompress Error: " & ex.Message)
+            Throw
         End Try
         Return Ret
     End Function
