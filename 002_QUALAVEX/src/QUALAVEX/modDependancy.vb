@@ -11,6 +11,7 @@ Module modDependancy
     ''' </summary>
     Public Sub ParseDependancys(DepString As String)
         Try
+            FailedDep = False
             Using ds As New DataSet()
                 Using xmlreader As New StringReader(DepString)
                     ds.ReadXml(xmlreader, XmlReadMode.ReadSchema)
@@ -36,7 +37,6 @@ Module modDependancy
     Public Function CheckDepFile(rs As DataRow) As Boolean
         Try
             Dim bDownload As Boolean = False
-            FailedDep = False
             Dim basePath As String = SystemCmds.ExpandEnvironment(String.Format("{0}\{1}", rs("Location"), rs("FileName")))
             If IO.File.Exists(basePath) Then
                 If DebugFunctions.EvvaLinPropertyExists("ForceLocalDependencies", "") Then
