@@ -9,7 +9,7 @@ Module modLookups
     ''' <summary>
     ''' Index 0 is a placeholder, so a Printer MIB supply type code of 3 reads directly as "Toner".
     ''' </summary>
-    Public strSuppliesTypeLookup As String() = New String() {"Unspecified", "Other", "Unknown", "Toner", "Waste Toner", "Ink", "Ink Cartridge", "Ink Ribbon", "Waste Ink", "OPC", "Developer", "Fuser Oil", "Solid Wax", "Ribbon Wax", "Waste Wax", "Fuser", "Corona Wire", "Fuser Oil Wick", "Cleaner Unit", "Fuser Cleaning Pad", "Transfer Unit", "Toner Cartridge", "Fuser Oiler", "Water", "Waste Water", "Glue Water Additive", "Binding Supply", "Banding Supply", "Stitching Wire", "Shrink Wrap", "Paper Wrap", "Staples", "Inserts", "Covers"}
+    Public strSuppliesTypeLookup As String() = New String() {"Unspecified", "Other", "Unknown", "Toner", "Waste Toner", "Ink", "Ink Cartridge", "Ink Ribbon", "Waste Ink", "OPC", "Developer", "Fuser Oil", "Solid Wax", "Ribbon Wax", "Waste Wax", "Fuser", "Corona Wire", "Fuser Oil Wick", "Cleaner Unit", "Fuser Cleaning Pad", "Transfer Unit", "Toner Cartridge", "Fuser Oiler", "Water", "Waste Water", "Glue Water Additive", "Waste Paper", "Binding Supply", "Banding Supply", "Stitching Wire", "Shrink Wrap", "Paper Wrap", "Staples", "Inserts", "Covers"}
     ''' <summary>
     ''' The index matches the IANA ifType code, so 6 is "ethernet-csmacd ". Codes above 32 have no
     ''' entry, and many names carry trailing spaces, so trim them before comparing.
@@ -179,7 +179,7 @@ New OidPrefixLookupStruct("1.3.6.1.2.1.43.10.2.1.15.", "prtMarkerStatus")}
         Public Sub New(ByVal a As String, ByVal b As String, ByVal c As Integer, ByVal required_snmp_version As Integer, ByVal interpret_as_code As Integer, ByVal interpret_support As String)
             oid_prefix = a
             oid_name = b
-            required_snmp_version = c
+            Me.required_snmp_version = c
             oid_interpet_as_code = interpret_as_code
             oid_inerpret_support = interpret_support
         End Sub
