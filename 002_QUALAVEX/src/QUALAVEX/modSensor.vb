@@ -9,6 +9,7 @@ Namespace QUALAVEX
 Module modSensor
     Private SDKInstance As CPUIDSDK
     Private SensorsEnabled As Boolean
+    Private ReadOnly SensorLock As New Object
 
     ''' <summary>
     ''' Checks run cheapest-first: DLL present, not a VM, no opt-out, supported OS, explicit opt-in
@@ -108,8 +109,8 @@ Module modSensor
                     Dim SensorVersion As Integer
                     SDKInstance.GetDllVersion(SensorVersion)
                     Settings.traceSvc.WriteTrace("Sensor init successful in modSensor - InitSensors: Sensor driver version: {0}", SensorVersion)
-                    LogError.LogAgentEvent(Settings.SYSTEM_LOG, LogError.Event_Type.Error, String.Format("Sensor Version: {0}", SensorVersion))
-                    LogError.LogAgentEvent(Settings.SYSTEM_LOG, LogError.Event_Type.Error, "Sensors enabled: True")
+                    LogError.LogAgentEvent(Settings.SYSTEM_LOG, LogError.Event_Type.Information, String.Format("Sensor Version: {0}", SensorVersion))
+                    LogError.LogAgentEvent(Settings.SYSTEM_LOG, LogError.Event_Type.Information, "Sensors enabled: True")
                     SensorsEnabled = True
                     ' Success skips the error logging but must still reach the marker delete.
                     GoTo finally_exsit
@@ -131,7 +132,9 @@ finally_exsit:
 
     Sub CloseSensors()
         Try
+            SyncLock SensorLock
             If SensorsEnabled Then
+                SensorsEnabled = False
                 SDKInstance.Close()
                 SDKInstance.DestroyInstance()
 
@@ -150,6 +153,7 @@ finally_exsit:
                     LogError.LogAgentEvent(Settings.SYSTEM_LOG, LogError.Event_Type.Error, String.Format("Sensor Close unable to clean up registry SYSTEM\CurrentControlSet\services\cpuz136\"))
                 End Try
             End If
+            End SyncLock
         Catch ex As Exception
             LogError.LogAgentEvent(Settings.SYSTEM_LOG, LogError.Event_Type.Error, String.Format("Sensor Close Error: {0}", ex.Message))
         End Try
@@ -157,7 +161,9 @@ finally_exsit:
 
     Sub UpdateSensorData()
         Try
-            If SensorsEnabled Then SDKInstance.RefreshInformation()
+            SyncLock SensorLock
+                If SensorsEnabled Then SDKInstance.RefreshInformation()
+            End SyncLock
         Catch ex As Exception
             LogError.LogAgentEvent(Settings.SYSTEM_LOG, LogError.Event_Type.Error, String.Format("Sensors Update Error: {0}", ex.Message))
         End Try
@@ -170,6 +176,7 @@ finally_exsit:
     Sub GetSensors(ByRef Status As Specialized.NameValueCollection)
         Settings.traceSvc.WriteTrace("Entering modSensor - GetSensors")
         Try
+            SyncLock SensorLock
             If Not SensorsEnabled Then
                 Settings.traceSvc.WriteTrace("Sensor check skipped in modSensor - GetSensors: SensorsEnabled is false")
                 ' When sensors are off, the server receives only this flag and no sensor keys.
@@ -281,6 +288,7 @@ finally_exsit:
                     Next
                 Next
             End If
+            End SyncLock
         Catch ex As Exception
             Settings.traceSvc.WriteTraceException(ex, "General error in modSensor - GetSensors")
             LogError.LogAgentEvent(Settings.SYSTEM_LOG, LogError.Event_Type.Error, String.Format("Sensors Get Error: {0}", ex.Message))
@@ -293,6 +301,7 @@ finally_exsit:
     ''' callers cannot tell these from a real zero reading.
     ''' </summary>
     Function GetSensorValue(sensorId As String, sensorClass As Integer, ByRef stringResult As String) As Single
+        SyncLock SensorLock
         If SensorsEnabled = False Then Return 0.0
 
         Try
@@ -303,6 +312,7 @@ finally_exsit:
             Dim SensorMax As Single
             Dim SensorMin As Single
             Dim SensorDeviceID As Integer
+            Dim SensorLimit As Single
 
             ' "0" asks for an aggregate across all devices. Fan and voltage return the lowest
             ' reading, and other classes return the highest. With no sensors of the class, fan and
@@ -318,7 +328,7 @@ finally_exsit:
                     DeviceName = SDKInstance.GetDeviceName(deviceId)
 
                     For sensorIdx As Integer = 0 To SDKInstance.GetNumberOfSensors(deviceId, sensorClass) - 1
-                        If SDKInstance.GetSensorInfos(deviceId, sensorIdx, sensorClass, Nothing, SensorName, ReturnedClass, SensorValue, SensorMin, SensorMax) Then
+                        If SDKInstance.GetSensorInfos(deviceId, sensorIdx, sensorClass, Nothing, SensorName, ReturnedClass, SensorValue, SensorMin, SensorLimit) Then
                             If sensorClass = SENSOR_CLASSES.SC_FAN OrElse sensorClass = SENSOR_CLASSES.SC_VOLTAGE Then
                                 'Return lowest sensor On all devices.
                                 If SensorValue < SensorMax Then
@@ -353,6 +363,7 @@ finally_exsit:
         End Try
 
         Return 0.0
+        End SyncLock
     End Function
 
 #Region "Registry Sensor Check"
@@ -404,19 +415,21 @@ finally_exsit:
     ''' InitSensors repeats every opt-out and platform check, so a reset can leave sensors disabled.
     ''' </summary>
     Private Sub sensorReset()
-        CloseSensors()
-        InitSensors()
+        SyncLock SensorLock
+            CloseSensors()
+            InitSensors()
+        End SyncLock
     End Sub
 
     Public Sub LaunchSensorFileWatcher()
         Dim dirWatcher As New IO.FileSystemWatcher With {
             .Path = ExpandEnvironment(BasePath),
-            .Filter = "sensors",
+            .Filter = "sensors*",
             .NotifyFilter = IO.NotifyFilters.DirectoryName Or IO.NotifyFilters.FileName
         }
-        ' Watcher events arrive on thread-pool threads, so this evaluation can run alongside other
-        ' sensor calls. The event arguments are ignored, and every change re-reads all opt-in
-        ' sources.
+        ' Watcher events arrive on thread-pool threads; sensorReset takes SensorLock, so a reset
+        ' waits for the sensor calls in progress. The event arguments are ignored, and every change
+        ' re-reads all opt-in sources.
         AddHandler dirWatcher.Created, Sub() sensorEvaluateStateChange()
         AddHandler dirWatcher.Deleted, Sub() sensorEvaluateStateChange()
         AddHandler dirWatcher.Renamed, Sub() sensorEvaluateStateChange()
