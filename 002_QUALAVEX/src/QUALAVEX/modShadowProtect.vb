@@ -555,9 +555,9 @@ Module modShadowProtect
 										pre = Nothing
 										SnapObj.GetFinishCommand(fin, pre)
 										WORes.Add("shpre" & CStr(Vol), AgentCommunications.FormatString(If(o Is Nothing = True, String.Empty, o.ToString())))
-										WORes.Add("shps" & CStr(Vol), AgentCommunications.FormatString(If(o Is Nothing = True, String.Empty, post.ToString())))
-										WORes.Add("shpb" & CStr(Vol), AgentCommunications.FormatString(If(o Is Nothing = True, String.Empty, fin.ToString())))
-										WORes.Add("shct" & CStr(Vol), AgentCommunications.FormatString(If(o Is Nothing = True, String.Empty, pre.ToString())))
+										WORes.Add("shps" & CStr(Vol), AgentCommunications.FormatString(If(post Is Nothing = True, String.Empty, post.ToString())))
+										WORes.Add("shpb" & CStr(Vol), AgentCommunications.FormatString(If(fin Is Nothing = True, String.Empty, fin.ToString())))
+										WORes.Add("shct" & CStr(Vol), AgentCommunications.FormatString(If(pre Is Nothing = True, String.Empty, pre.ToString())))
 									Catch ex As Exception
 										LogError.LogAgentEvent(LogLevels.Warning, LogType.File_System, "Error getting SP command values: " & ex.Message)
 									Finally
