@@ -122,15 +122,15 @@ Module modTrackers
                     End If
 
                 Case Comparors.InSet
-                    ' The added comma lets the last entry split like the others. Entries must
-                    ' match exactly and case-sensitively: in "a, b" the entry " b" never matches
+                    ' The added comma lets the last entry split like the others. Entries are
+                    ' trimmed and must match case-sensitively: in "a, b" the entry " b" matches
                     ' "b".
                     CompareTo &= ","
                     If CompareTo.IndexOf(","c) > -1 Then
                         Dim b As Boolean = False
                         For Each itm As String In CompareTo.Split(","c)
-                            If itm.Length > 0 Then
-                                If itm = Result.Trim Then
+                            If itm.Trim.Length > 0 Then
+                                If itm.Trim = Result.Trim Then
                                     b = True
                                     Exit For
                                 End If
