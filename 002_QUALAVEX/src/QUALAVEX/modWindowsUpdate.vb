@@ -136,7 +136,7 @@ Module modWindowsUpdate
                 Case 3  'Force check for updates
                     ' This is the "Auto Update" key, separate from the AU policy key the other
                     ' cases write. Both values are written as strings.
-                    Using AU = Registry.LocalMachine.CreateSubKey("SOFTWARE\Policies\Microsoft\Windows\WindowsUpdate\Auto Update")
+                    Using AU = Registry.LocalMachine.CreateSubKey("SOFTWARE\Microsoft\Windows\CurrentVersion\WindowsUpdate\Auto Update")
                         If AU IsNot Nothing Then
                             RunProcess("NET1.exe", " STOP wuauserv", 0, "", True, "", "", "", False)
                             AU.SetValue("NextDetectionTime", "2007-01-02 10:44:04")
@@ -151,13 +151,13 @@ Module modWindowsUpdate
                         ' Splitting on the colon always gives at least two parts here, and
                         ' anything after a second colon is ignored. Only the numeric form is
                         ' checked, not the ranges in the message; for "0:3", day 0 and hour 3 are
-                        ' written as strings.
+                        ' written as DWORD values.
                         If IsNumeric(tArr(0).Trim) And IsNumeric(tArr(1).Trim) Then
                             RunProcess("NET1.exe", " STOP wuauserv", 0, "", True, "", "", "", False)
                             Using AU = Registry.LocalMachine.CreateSubKey(POLICIES_MICROSOFT_WINDOWS_WINDOWSUPDATE_AU)
                                 If AU IsNot Nothing Then
-                                    AU.SetValue("ScheduledInstallDay", tArr(0).Trim)
-                                    AU.SetValue("ScheduledInstallTime", tArr(1).Trim)
+                                    AU.SetValue("ScheduledInstallDay", CInt(tArr(0).Trim))
+                                    AU.SetValue("ScheduledInstallTime", CInt(tArr(1).Trim))
                                     AU.SetValue("AUOptions", 4)
                                     AU.SetValue("NoAutoUpdate", 0)
                                     AU.Close()
@@ -231,7 +231,7 @@ Module modWindowsUpdate
                         ' The settings page list is changed only on Windows 10 and later, on top
                         ' of the per-user switch above.
                         If CompatOS(Compatiblity.Windows10) Then
-                            Windows10ToggleUX(Parameter)
+                            Windows10ToggleUX(DisableUI.ToString())
                         End If
 
                         R = String.Format("{0} Access to the Windows Update Agent", If(DisableUI = 1, "Disabled", "Enabled"))
@@ -543,7 +543,12 @@ Module modWindowsUpdate
             SetWindowsUpdateServiceStartType(WindowsServiceStartType.MANUAL)
         End If
 
-        Dim serviceStarted As Boolean = StartWindowsUpdateService()
+        Dim serviceStarted As Boolean = False
+        Try
+            serviceStarted = StartWindowsUpdateService()
+        Catch ex As Exception
+            traceSvc.WriteTraceException(ex, "Error in modWindowsUpdate - ApplyWindows10UpdateServiceSettings")
+        End Try
         If Not (serviceStarted) Then
             LogAgentEvent(0, EventLogEntryType.Error, "Unable to start windows update service to set auto-update policy. Some settings may not apply until the service starts and checks for updates.")
             SetWindowsUpdateServiceStartType(currentStartType)
@@ -557,24 +562,29 @@ Module modWindowsUpdate
             SetWindowsUpdateServiceStartType(WindowsServiceStartType.DISABLED)
         End If
 
-        'We want the service to set the registry keys by scanning for updates.
-        'We verify powershell is available before we call / shell it.
-        Using PowerShellKey As RegistryKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\PowerShell")
-            ' PowerShell is detected only by its registry key.
-            If PowerShellKey IsNot Nothing Then
-                LogEvent("Running PowerShell command to have Windows Update service check for updates which will apply registry settings.", False, False)
-                RunProcess("powershell.exe", "-Command ""(New-Object -ComObject Microsoft.Update.AutoUpdate).DetectNow()""", 0, "", True, "", "", "", False)
-            Else 'Use the old style
-                LogEvent("Running UsoClient command to have Windows Update service check for updates which will apply registry settings.", False, False)
-                RunProcess("CMD.exe", "/C ""CD /D ""%windir%\system32"" && UsoClient.exe startscan""", 0, "", True, "", "", "", False)
-            End If
-        End Using
+        Dim serviceStopped As Boolean = False
+        Try
+            'We want the service to set the registry keys by scanning for updates.
+            'We verify powershell is available before we call / shell it.
+            Using PowerShellKey As RegistryKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\PowerShell")
+                ' PowerShell is detected only by its registry key.
+                If PowerShellKey IsNot Nothing Then
+                    LogEvent("Running PowerShell command to have Windows Update service check for updates which will apply registry settings.", False, False)
+                    RunProcess("powershell.exe", "-Command ""(New-Object -ComObject Microsoft.Update.AutoUpdate).DetectNow()""", 0, "", True, "", "", "", False)
+                Else 'Use the old style
+                    LogEvent("Running UsoClient command to have Windows Update service check for updates which will apply registry settings.", False, False)
+                    RunProcess("CMD.exe", "/C ""CD /D ""%windir%\system32"" && UsoClient.exe startscan""", 0, "", True, "", "", "", False)
+                End If
+            End Using
 
-        LogEvent("Stopping Windows Update service to block the download of updates after applying policy from registry settings.", False, False)
+            LogEvent("Stopping Windows Update service to block the download of updates after applying policy from registry settings.", False, False)
 
-        'Stop the service again to stop it from downloading the updates per policy which was set.
-        'This assumes the service wasn't started before the process kicked off.
-        Dim serviceStopped As Boolean = StopWindowsUpdateService()
+            'Stop the service again to stop it from downloading the updates per policy which was set.
+            'This assumes the service wasn't started before the process kicked off.
+            serviceStopped = StopWindowsUpdateService()
+        Catch ex As Exception
+            traceSvc.WriteTraceException(ex, "Error in modWindowsUpdate - ApplyWindows10UpdateServiceSettings")
+        End Try
         ' On failure the original start type is restored here and no worker is started.
         If Not (serviceStopped) Then
             LogAgentEvent(0, EventLogEntryType.Error, "Unable to force windows update service to stop checking for updates while setting the auto-update policy.")
@@ -594,9 +604,9 @@ Module modWindowsUpdate
     End Sub
 
     ''' <summary>
-    ''' Runs on its own thread and nothing here catches exceptions. In .NET an unhandled exception
-    ''' on any thread ends the process, and StartWindowsUpdateService can throw when its 30 second
-    ''' wait runs out.
+    ''' Runs on its own thread. In .NET an unhandled exception on any thread ends the process,
+    ''' and StartWindowsUpdateService can throw when its 30 second wait runs out, so that call is
+    ''' wrapped and a throw counts as a failed start.
     ''' </summary>
     Private Sub AccomplishPostWindowsUpdateSettingRestart(windowsStartType As WindowsServiceStartType)
         LogEvent("Background Worker: AccomplishPostWindowsUpdateSettingRestart: Waiting 10 seconds to restart service.", False, False)
@@ -617,7 +627,12 @@ Module modWindowsUpdate
         LogEvent("Background Worker: AccomplishPostWindowsUpdateSettingRestart: Trying to start the Windows Update service if it is not already running.", False, False)
 
         ' Started whatever the restored start type is.
-        Dim serviceStarted = StartWindowsUpdateService()
+        Dim serviceStarted As Boolean = False
+        Try
+            serviceStarted = StartWindowsUpdateService()
+        Catch ex As Exception
+            traceSvc.WriteTraceException(ex, "Error in modWindowsUpdate - AccomplishPostWindowsUpdateSettingRestart")
+        End Try
         If Not (serviceStarted) Then
             LogAgentEvent(0, EventLogEntryType.Error, "Unable to start the Windows Update service. This will cause patching to fail.")
             Return
