@@ -70,7 +70,7 @@ Module RoleDefinitionLoader
 				Dim match As RoleMatch = EvaluateDefinition(definition)
 				If match IsNot Nothing Then
 					retl.Add(match)
-					retl.AddRange(CollectMatches(definitions, definition.ParentId))
+					If definition.ParentId <> key Then retl.AddRange(CollectMatches(definitions, definition.ParentId))
 				End If
 			End If
 		Next
