@@ -175,9 +175,11 @@ Module ServiceState
     ''' </summary>
     Public Sub StopAllThreads()
         Dim threadsToStop As New List(Of QUALAVEX.clsThreadBase)
-        For Each thd As QUALAVEX.clsThreadBase In ServiceState2.ThreadList
-            threadsToStop.Add(thd)
-        Next
+        SyncLock ServiceState2.ThreadList
+            For Each thd As QUALAVEX.clsThreadBase In ServiceState2.ThreadList
+                threadsToStop.Add(thd)
+            Next
+        End SyncLock
         For Each thd As QUALAVEX.clsThreadBase In threadsToStop
             LogService.WriteLogEntry(StringTable.GetString(119435) + thd.ThreadName)
             thd.KeeepRunning = False
