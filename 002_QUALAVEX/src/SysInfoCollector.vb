@@ -372,8 +372,7 @@ Module SysInfoCollector
             postCollection.Add(StringTable.Lookup(141596), RoleDefinitionLoader.JoinRoleEntries(RoleDefinitionLoader.LoadRoleDefinitions()))
             If startScript Then
                 Diagnostics2.TraceService.WriteTrace(StringTable.Lookup(141584))
-                ' The posting result is assigned to the function name, but the Return True below
-                ' replaces it, so callers get True whenever no exception occurs.
+                ' The posting result is assigned to the function name and returned to callers.
                 CollectSystemInfo = AgentCommands.ProcessIncomingCommands(CommandBuilder.SendInfo(modEnums.AgentCommandIDs.cmdInventory, postCollection, ""), Nothing)
             Else
                 CollectSystemInfo = True
@@ -381,7 +380,7 @@ Module SysInfoCollector
 
             sysInfo = postCollection
             Diagnostics2.TraceService.WriteTrace(StringTable.Lookup(141608))
-            Return True
+            Return CollectSystemInfo
         Catch ex As Exception
             Diagnostics2.TraceService.WriteTrace(StringTable.Lookup(141808))
             Return False
@@ -599,7 +598,7 @@ Module SysInfoCollector
                 Try
                     ' A marker file or registry key suppresses the tray query and posts the
                     ' placeholder.
-                    If File.Exists(Settings.BasePath & StringTable.Lookup(142260)) OrElse Diagnostics2.AgentRegistry.SafeCheckKey(StringTable.Lookup(142243)) Then
+                    If File.Exists(SystemTasks.ExpandEvvaLinPath(Settings.BasePath & StringTable.Lookup(142260))) OrElse Diagnostics2.AgentRegistry.SafeCheckKey(StringTable.Lookup(142243)) Then
                         postCollection.Add(StringTable.Lookup(142428), StringTable.Lookup(40955))
                     Else
                         Dim trayUser As String = ""
@@ -971,10 +970,10 @@ Module SysInfoCollector
                 ' split on "=", so each piece begins with the text that followed an "=".
                 Dim analysisLines As String() = Regex.Replace(ProcessRunner2.RunProcess(SystemTasks.ExpandEvvaLinPath(StringTable.Lookup(139485)), String.Format(StringTable.Lookup(139518), driveLetter), 0, "", False, "", "", "", False).Replace(StringTable.Lookup(34862), StringTable.Lookup(40955)).Replace(StringTable.Lookup(34860), StringTable.Lookup(40955)), StringTable.Lookup(139508), StringTable.Lookup(40955)).Split("="c)
 
-                If CompatibilityChecker.CompatiblityLevel(modEnums.Compatiblity.WindowsVista) Then
-                    postCollection.Add(StringTable.Lookup(139369), StringTable.Lookup(36307))
-                ElseIf CompatibilityChecker.CompatiblityLevel(modEnums.Compatiblity.Windows8) Then
+                If CompatibilityChecker.CompatiblityLevel(modEnums.Compatiblity.Windows8) Then
                     postCollection.Add(StringTable.Lookup(139369), StringTable.Lookup(34978))
+                ElseIf CompatibilityChecker.CompatiblityLevel(modEnums.Compatiblity.WindowsVista) Then
+                    postCollection.Add(StringTable.Lookup(139369), StringTable.Lookup(36307))
                 Else
                     postCollection.Add(StringTable.Lookup(139369), StringTable.Lookup(37704))
                 End If
@@ -1036,8 +1035,12 @@ Module SysInfoCollector
                         Dim fragmentation As String = parts(2).Trim().Split(" "c)(0).Trim()
                         If IsNumeric(fragmentation) Then
                             postCollection.Add(StringTable.Lookup(139399), fragmentation)
-                            parts(3) = parts(3).Trim().Substring(2, 2)
-                            postCollection.Add(StringTable.Lookup(139451), parts(3))
+                            If parts.Length > 3 AndAlso parts(3).Trim().Length >= 4 Then
+                                parts(3) = parts(3).Trim().Substring(2, 2)
+                                postCollection.Add(StringTable.Lookup(139451), parts(3))
+                            Else
+                                postCollection.Add(StringTable.Lookup(139451), StringTable.Lookup(37704))
+                            End If
                             reported = True
                         End If
                     End If
