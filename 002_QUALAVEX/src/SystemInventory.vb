@@ -378,7 +378,7 @@ Module SystemInventory
                         ' and writes one entry per WMI processor instance. Apart from cpuArch and
                         ' cpuSpeed, taken from the first instance, only the 22772 field and the
                         ' IsEnabled flag come from each instance; the rest are fixed placeholders.
-                        Using allCPUs As ManagementObjectCollection = New ManagementClass(StringTable.Lookup(251415)).GetInstances
+                        Using cpuClass As New ManagementClass(StringTable.Lookup(251415)), allCPUs As ManagementObjectCollection = cpuClass.GetInstances
                             Dim cCount = 1
                             For Each CurrentCPU As ManagementObject In allCPUs
                                 tmpResults.Add(StringTable.Lookup(62798) & cCount & StringTable.Lookup(31693), StringTable.Lookup(251903) & cCount)
@@ -877,8 +877,7 @@ Module SystemInventory
                 result.SecondaryLabel = table(3).ToString
             Next
         ElseIf CompatibilityChecker.IsCompat(Compatiblity.WinNT) Then
-            Dim smbiosClass As New ManagementClass(StringTable.Lookup(249854), StringTable.Lookup(249835), New ObjectGetOptions())
-            Dim smbiosData As ManagementObjectCollection = smbiosClass.GetInstances
+            Using smbiosClass As New ManagementClass(StringTable.Lookup(249854), StringTable.Lookup(249835), New ObjectGetOptions()), smbiosData As ManagementObjectCollection = smbiosClass.GetInstances
             For Each smbiosObject As ManagementObject In smbiosData
                 ' The third argument joins the two property values as text before converting them,
                 ' so values 2 and 7 give 27, not 9.
@@ -887,6 +886,7 @@ Module SystemInventory
                 result.PrimaryLabel = smbiosObject(StringTable.Lookup(249743)).ToString & StringTable.Lookup(34036) & smbiosObject(StringTable.Lookup(249778)).ToString
                 result.SecondaryLabel = smbiosObject(StringTable.Lookup(249761)).ToString
             Next
+            End Using
         ElseIf CompatibilityChecker.IsCompat(Compatiblity.MAC) Then
         ElseIf CompatibilityChecker.IsCompat(Compatiblity.LINUX) Then
         End If
@@ -948,12 +948,12 @@ Module SystemInventory
                     If macAddr <> "" Then
                         ' The separator is swapped for the 35341 lookup before the MAC goes into
                         ' the query. If the query fails or finds nothing, descr keeps adapter.Id.
-                        Dim NICS As New ManagementObjectSearcher(StringTable.Lookup(245812) & macAddr.Replace(StringTable.Lookup(48089), StringTable.Lookup(35341)) & StringTable.Lookup(34865))
+                        Using NICS As New ManagementObjectSearcher(StringTable.Lookup(245812) & macAddr.Replace(StringTable.Lookup(48089), StringTable.Lookup(35341)) & StringTable.Lookup(34865))
                         For Each objNIC As ManagementObject In NICS.Get
                             descr = objNIC(StringTable.Lookup(246012)).ToString
                             Exit For
                         Next
-                        NICS.Dispose()
+                        End Using
                     End If
                 Catch
                 End Try
@@ -1195,17 +1195,17 @@ Module SystemInventory
                         resHashtable.Add(StringTable.Lookup(246209), StringTable.Lookup(37704))
                     End If
                     Try
-                        If LibWrap.GetSystemMetrics(&H87) <> 0 Then
+                        If LibWrap.GetSystemMetrics(87) <> 0 Then
                             resHashtable.Add(StringTable.Lookup(246271), StringTable.Lookup(34978))
                         Else
                             resHashtable.Add(StringTable.Lookup(246271), StringTable.Lookup(37704))
                         End If
-                        If LibWrap.GetSystemMetrics(&H86) <> 0 Then
+                        If LibWrap.GetSystemMetrics(86) <> 0 Then
                             resHashtable.Add(StringTable.Lookup(246259), StringTable.Lookup(34978))
                         Else
                             resHashtable.Add(StringTable.Lookup(246259), StringTable.Lookup(37704))
                         End If
-                        If LibWrap.GetSystemMetrics(&H88) <> 0 Then
+                        If LibWrap.GetSystemMetrics(88) <> 0 Then
                             resHashtable.Add(StringTable.Lookup(246263), StringTable.Lookup(34978))
                         Else
                             resHashtable.Add(StringTable.Lookup(246263), StringTable.Lookup(37704))
@@ -1370,7 +1370,9 @@ Module SystemInventory
     Public Function CountProcessors() As Integer
         Dim processorCount As Integer
         Try
-            processorCount = (New ManagementClass(StringTable.Lookup(251415))).GetInstances.Count
+            Using processorClass As New ManagementClass(StringTable.Lookup(251415)), processorInstances As ManagementObjectCollection = processorClass.GetInstances
+                processorCount = processorInstances.Count
+            End Using
         Catch ex As Exception
             AgentMaintenance.LogTraced(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.Errors, StringTable.Lookup(246418) & ex.Message & StringTable.Lookup(246448))
             processorCount = 1
