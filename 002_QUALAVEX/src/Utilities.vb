@@ -45,11 +45,16 @@ Module ArchiveUtils
                     ' containing "..\", is skipped without a log line and without stopping the
                     ' loop.
                     If IsInsideFolder(targetFolder, destination) Then
+                        Directory.CreateDirectory(Path.GetDirectoryName(Path.GetFullPath(destination)))
+                        If Not entry.IsDirectory Then
                         Using output = File.Create(destination)
                             Dim count As Long = entry.Size
-                            ' The bound is entry.Size, so the buffer holds Size + 1 bytes. The
-                            ' loop below keeps reading until Read returns 0, so one read need not
-                            ' fill it.
+                            If count < 0 Then
+                                count = 4095
+                            End If
+                            ' The bound is entry.Size, or 4095 when the size is unknown, so the
+                            ' buffer holds one byte more. The loop below keeps reading until Read
+                            ' returns 0, so one read need not fill it.
                             Dim buffer(count) As Byte
                             count = zipStream.Read(buffer, 0, buffer.Length)
 
@@ -63,6 +68,7 @@ Module ArchiveUtils
 
                             output.Close()
                         End Using
+                        End If
                     End If
 
                     entry = zipStream.GetNextEntry()
