@@ -377,7 +377,7 @@ Public Class EvvaLinHash
                 argPassPhrase = legacyWelcomingMessage
             End If
 
-            If salt.Length <> 8 Then
+            If salt.Length <> 8 OrElse System.Text.Encoding.UTF8.GetByteCount(salt) <> 8 Then
                 salt = ""
                 Dim saltbytes(8) As Byte
                 Dim cRandom As Security.Cryptography.RandomNumberGenerator = Security.Cryptography.RandomNumberGenerator.Create
