@@ -32,7 +32,7 @@ Public Class LanguageTools
         Get
             ' Falling back to the application culture loads no table, so nothing is translated
             ' until a culture is set.
-            If _currentCultureInfo Is Nothing Then _currentCultureInfo = Application.CurrentCulture
+            If _currentCultureInfo Is Nothing Then Return Application.CurrentCulture
             Return _currentCultureInfo
         End Get
         Set(ByVal value As CultureInfo)
