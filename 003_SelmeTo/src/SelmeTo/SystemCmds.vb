@@ -250,6 +250,7 @@ Friend Module SystemCmds
         If CompatOS(modEnums.Compatiblity.WinNT) Then
             Dim ourShortcut As IShellLinkA
             ourShortcut = CType(Activator.CreateInstance(Type.GetTypeFromCLSID(New Guid("00021401-0000-0000-C000-000000000046"))), IShellLinkA)
+            Try
             ' The working directory is tPath's folder. A tPath with no backslash makes LastIndexOf
             ' return -1 and Substring throw.
             ourShortcut.SetWorkingDirectory(tPath.Substring(0, tPath.LastIndexOf("\")))
@@ -258,8 +259,10 @@ Friend Module SystemCmds
             If iPath.Length > 0 Then ourShortcut.SetIconLocation(iPath, 0)
             CType(ourShortcut, System.Runtime.InteropServices.ComTypes.IPersistFile).Save(lPath & lName & ".lnk",
                                                                                           True)
-            Marshal.ReleaseComObject(ourShortcut)
-            ourShortcut = Nothing
+            Finally
+                Marshal.ReleaseComObject(ourShortcut)
+                ourShortcut = Nothing
+            End Try
         End If
     End Sub
 
