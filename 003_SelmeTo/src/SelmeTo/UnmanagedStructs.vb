@@ -4,19 +4,19 @@ Namespace SelmeTo
 <StructLayout(LayoutKind.Sequential)> Friend Structure SECURITY_DESCRIPTOR
     Friend Revision As Byte
     Friend Sbz1 As Byte
-    Friend Control As Long
-    Friend Owner As Long
-    Friend Group As Long
-    Friend sACL As ACL
-    Friend Dacl As ACL
+    Friend Control As Int16
+    Friend Owner As IntPtr
+    Friend Group As IntPtr
+    Friend sACL As IntPtr
+    Friend Dacl As IntPtr
 End Structure
 
 <StructLayout(LayoutKind.Sequential)> Friend Structure ACL
     Friend AclRevision As Byte
     Friend Sbz1 As Byte
-    Friend AclSize As Int32
-    Friend AceCount As Int32
-    Friend Sbz2 As Int32
+    Friend AclSize As Int16
+    Friend AceCount As Int16
+    Friend Sbz2 As Int16
 End Structure
 
 <StructLayout(LayoutKind.Sequential)> Friend Structure ACL_SIZE_INFORMATION
@@ -57,7 +57,7 @@ End Structure
     Friend pLuid As LUID
     Friend Attributes As Int32
 End Structure
-<StructLayout(LayoutKind.Sequential, Pack:=1)> Friend Structure SID_AND_ATTRIBUTES
+<StructLayout(LayoutKind.Sequential)> Friend Structure SID_AND_ATTRIBUTES
     Friend Sid As IntPtr
     Friend Attributes As Int32
 End Structure
@@ -101,33 +101,33 @@ End Enum
 <StructLayout(LayoutKind.Sequential)> Structure DEVMODE
     ' from winspool.h
     <MarshalAs(UnmanagedType.ByValTStr, SizeConst:=32)> Friend dmDeviceName As String
-    Friend dmSpecVersion As Int32
-    Friend dmDriverVersion As Int32
-    Friend dmSize As Int32
+    Friend dmSpecVersion As Int16
+    Friend dmDriverVersion As Int16
+    Friend dmSize As Int16
     ''' <summary>
     ''' Counts driver-private bytes that follow this structure in unmanaged memory and are not
     ''' fields of this type.
     ''' </summary>
-    Friend dmDriverExtra As Int32
+    Friend dmDriverExtra As Int16
     Friend dmFields As Int32
     'dev mode
-    Friend dmOrientation As Int32
-    Friend dmPaperSize As Int32
-    Friend dmPaperLength As Int32
-    Friend dmPaperWidth As Int32
-    Friend dmScale As Int32
-    Friend dmCopies As Int32
-    Friend dmDefaultSource As Int32
-    Friend dmPrintQuality As Int32
+    Friend dmOrientation As Int16
+    Friend dmPaperSize As Int16
+    Friend dmPaperLength As Int16
+    Friend dmPaperWidth As Int16
+    Friend dmScale As Int16
+    Friend dmCopies As Int16
+    Friend dmDefaultSource As Int16
+    Friend dmPrintQuality As Int16
 
     '  printer
-    Friend dmColor As Int32
-    Friend dmDuplex As Int32
-    Friend dmYResolution As Int32
-    Friend dmTTOption As Int32
-    Friend dmCollate As Int32
+    Friend dmColor As Int16
+    Friend dmDuplex As Int16
+    Friend dmYResolution As Int16
+    Friend dmTTOption As Int16
+    Friend dmCollate As Int16
     <MarshalAs(UnmanagedType.ByValTStr, SizeConst:=32)> Friend dmFormName As String
-    Friend dmUnusedPadding As Int32
+    Friend dmUnusedPadding As Int16
     Friend dmBitsPerPel As Int32
     Friend dmPelsWidth As Int32
     Friend dmPelsHeight As Int32
@@ -139,7 +139,7 @@ End Structure
 
 <StructLayout(LayoutKind.Sequential)> Structure PRINTER_DEFAULTS
     Friend pDatatype As String
-    Friend pDevMode As Int32
+    Friend pDevMode As IntPtr
     Friend DesiredAccess As Int32
 End Structure
 
@@ -195,8 +195,8 @@ End Structure
 '
 
 Structure PROCESS_INFORMATION
-    Dim hProcess As Int32
-    Dim hThread As Int32
+    Dim hProcess As IntPtr
+    Dim hThread As IntPtr
     Dim dwProcessId As Int32
     Dim dwThreadId As Int32
 End Structure
@@ -291,9 +291,9 @@ End Structure
 
 Structure MOUSEHOOKSTRUCT
     Dim pt As PT
-    Dim HWND As Integer
+    Dim HWND As IntPtr
     Dim wHitTestCode As Integer
-    Dim dwExtraInfo As Integer
+    Dim dwExtraInfo As IntPtr
 End Structure
 
 Structure RECT
