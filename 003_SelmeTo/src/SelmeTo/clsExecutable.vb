@@ -28,7 +28,7 @@ Namespace SelmeTo
 
         Protected Overridable Overloads Sub Dispose(ByVal disposing As Boolean)
             If disposing Then
-                mProcess.Dispose()
+                If mProcess IsNot Nothing Then mProcess.Dispose()
                 mProcessStartInfo = Nothing
             End If
         End Sub
@@ -43,6 +43,7 @@ Namespace SelmeTo
                     mProcess.StandardInput.WriteLine(DataIN)
                     mProcess.StandardInput.Flush()
                 End If
+                mProcess.StandardInput.Close()
                 ReadThreadOUT.Start()
                 ReadThreadERR.Start()
                 Try
@@ -72,7 +73,8 @@ Namespace SelmeTo
             Catch ex As Exception    'Errors at the beginning of the execution (not compile type errors)
                 Run = ""
             End Try
-            Thread.Sleep(500)
+            If ReadThreadOUT.IsAlive Then ReadThreadOUT.Join(5000)
+            If ReadThreadERR.IsAlive Then ReadThreadERR.Join(5000)
             Try
                 If Errors Is Nothing Then
                     Run = OutPut
@@ -85,6 +87,7 @@ Namespace SelmeTo
             ReadThreadERR = Nothing
             ReadThreadOUT = Nothing
             mProcessStartInfo = Nothing
+            mProcess.Dispose()
             mProcess = Nothing
         End Function
 
