@@ -46,6 +46,8 @@ Module modHotFix
                                 End If
                             End If
                         Next
+                    Else
+                        sHFixes &= "The update search did not succeed." & vbCrLf
                     End If
                     wuResult = Nothing
                 End With
@@ -53,8 +55,8 @@ Module modHotFix
                 sHFixes &= "Could not connect to the Windows Update Server or WSUS Server."
             End If
 
-            ' Also reached when the search did not succeed, which is then reported as nothing to
-            ' install.
+            ' Also reached when the search did not succeed, which is reported above and then as
+            ' nothing to install.
             If wuColl.Count > 0 Then
                 Try
                     Dim wuDL As UpdateDownloader = wuSess.CreateUpdateDownloader()
@@ -70,8 +72,8 @@ Module modHotFix
                                 Dim wuRes As IInstallationResult = .Install()
                                 ' The result covers the whole batch, so every title gets the same
                                 ' outcome; any result but full success counts as failure for all.
+                                If wuRes.RebootRequired Then Reboot = True
                                 If wuRes.ResultCode = OperationResultCode.orcSucceeded Then
-                                    If wuRes.RebootRequired Then Reboot = True
                                     For Each sTitle As String In HFixTitles
                                         sHFixes &= sTitle & " downloaded and installed successfully." & vbCrLf
                                     Next
@@ -90,7 +92,8 @@ Module modHotFix
                         Next
                     End If
                 Catch rmt As Exception
-                    ' Any download or install exception ends up here and is not logged.
+                    ' Any download or install exception ends up here and is logged.
+                    LogError.LogEvent("Install HotFixes " & rmt.Message, True)
                     sHFixes &= "For Language Packs the Current Logged in User must be Admin." & vbCrLf
                 End Try
             Else
