@@ -2,11 +2,11 @@ Namespace Utilities
 Public Structure ACL
 	Public AclRevision As Byte
 	Public Sbz1 As Byte
-	Public AclSize As Integer
+	Public AclSize As UShort
 	''' <summary>
 	''' AceCount gives how many ACEs follow this header.
 	''' </summary>
-	Public AceCount As Integer
-	Public Sbz2 As Integer
+	Public AceCount As UShort
+	Public Sbz2 As UShort
 End Structure
 End Namespace
