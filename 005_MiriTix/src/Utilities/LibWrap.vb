@@ -16,7 +16,7 @@ Public Class LibWrap
     ''' PRINTER_DEFAULTS.
     ''' </summary>
     Public Declare Function SetPrinter Lib "winspool.drv" Alias "SetPrinterA" (ByVal hPrinter As Integer, ByVal Level As Integer, ByRef pPrinter As Integer, ByVal Command As Printer_Control_Commands) As Integer
-    Public Declare Function EnumPrinters Lib "winspool.drv" Alias "EnumPrinters" (ByVal flags As Integer, ByVal name As String, ByVal Level As Integer, ByRef pPrinterEnum As Integer, ByVal cdBuf As Integer, ByVal ByRefpcbNeeded As Integer, ByRef pcReturned As Integer) As Integer
+    Public Declare Function EnumPrinters Lib "winspool.drv" Alias "EnumPrintersA" (ByVal flags As Integer, ByVal name As String, ByVal Level As Integer, ByRef pPrinterEnum As Integer, ByVal cdBuf As Integer, ByRef ByRefpcbNeeded As Integer, ByRef pcReturned As Integer) As Integer
     Public Declare Function SetDefaultPrinter Lib "winspool.drv" Alias "SetDefaultPrinterA" (ByVal pszPrinter As String) As Integer
     ''' <summary>
     ''' dwLen counts characters including the null. Calling with dwLen = 0 returns False and sets
@@ -28,8 +28,8 @@ Public Class LibWrap
     ''' The strings inside are UTF-16, because this binds GetPrinterW.
     ''' </summary>
     Public Declare Function GetPrinter Lib "winspool.drv" Alias "GetPrinterW" (hPrinter As Integer, Level As Integer, pPrinter As IntPtr, cbBuf As Integer, ByRef pcbNeeded As Integer) As Integer
-    Public Declare Function GetTokenInformation Lib "advapi32.dll" (TokenHandle As IntPtr, TokenInformationClass As TOKEN_INFORMATION_CLASS, TokenInformation As TOKEN_USER, TokenInformationLength As Integer, ReturnLength As Integer) As Integer
-    Public Declare Function GetTokenInformation Lib "advapi32.dll" (TokenHandle As IntPtr, TokenInformationClass As TOKEN_INFORMATION_CLASS, TokenInformation As TOKEN_USER2, TokenInformationLength As Integer, ReturnLength As Integer) As Integer
+    Public Declare Function GetTokenInformation Lib "advapi32.dll" (TokenHandle As IntPtr, TokenInformationClass As TOKEN_INFORMATION_CLASS, ByRef TokenInformation As TOKEN_USER, TokenInformationLength As Integer, ByRef ReturnLength As Integer) As Integer
+    Public Declare Function GetTokenInformation Lib "advapi32.dll" (TokenHandle As IntPtr, TokenInformationClass As TOKEN_INFORMATION_CLASS, ByRef TokenInformation As TOKEN_USER2, TokenInformationLength As Integer, ByRef ReturnLength As Integer) As Integer
     ''' <summary>
     ''' For a size query, pass 0 as the buffer and the length. The call fails with
     ''' ERROR_INSUFFICIENT_BUFFER (122) and ReturnLength holds the number of bytes to allocate.
@@ -95,7 +95,7 @@ Public Class LibWrap
         ByVal lpApplicationName As String, _
         ByVal lpCommandLine As String, _
         ByVal lpProcessAttributes As Integer, _
-        ByRef lpThreadAttributes As Integer, _
+        ByVal lpThreadAttributes As Integer, _
         ByVal bInheritHandles As Boolean, _
         ByVal dwCreationFlags As Integer, _
         ByVal lpEnvironment As String, _
@@ -213,7 +213,7 @@ Public Class LibWrap
     ''' <summary>
     ''' Use this after a WNet call returns ERROR_EXTENDED_ERROR (1208).
     ''' </summary>
-    Public Declare Function WNetGetLastError Lib "mpr.dll" Alias "WNetGetLastErrorW" (ByRef lpError As Integer, ByVal lpErrorBuf As String, ByVal nErrorBufSize As Integer, ByVal lpNameBuf As String, ByVal nNameBufSize As Integer) As Integer
+    Public Declare Unicode Function WNetGetLastError Lib "mpr.dll" Alias "WNetGetLastErrorW" (ByRef lpError As Integer, ByVal lpErrorBuf As String, ByVal nErrorBufSize As Integer, ByVal lpNameBuf As String, ByVal nNameBufSize As Integer) As Integer
     ''' <summary>
     ''' The enumeration handle must be closed with WNetCloseEnum. Enumerate until
     ''' ERROR_NO_MORE_ITEMS (259).
@@ -240,7 +240,7 @@ Public Class LibWrap
     Public Declare Function SelectObject Lib "gdi32" (ByVal hdc As IntPtr, ByVal hObject As Integer) As Integer
 
     Public Declare Function GetDeviceCaps Lib "gdi32" (ByVal hdc As IntPtr, ByVal nIndex As Integer) As Integer
-    Public Declare Function DeleteEnhMetafile Lib "gdi32" Alias "DeleteEnhMetafileW" (ByVal hEMF As IntPtr) As Boolean
+    Public Declare Function DeleteEnhMetafile Lib "gdi32" Alias "DeleteEnhMetaFile" (ByVal hEMF As IntPtr) As Boolean
     ''' <summary>
     ''' The COLORREF layout is &amp;H00BBGGRR, so pure red is 255. A point outside the clip region
     ''' gives -1.
@@ -281,7 +281,7 @@ Public Class LibWrap
     Public Declare Function SetScrollPos Lib "user32.dll" (ByVal hWnd As IntPtr, ByVal nBar As Integer, ByVal nPos As Integer, ByVal bRedraw As Boolean) As Integer
     Public Declare Function SetCursorPos Lib "user32.dll" (ByVal X As Integer, ByVal Y As Integer) As Boolean
 
-    Public Declare Sub Mouse_Event Lib "user32.dll" (ByVal dwFlags As Integer, ByVal dx As Integer, ByVal dy As Integer, ByVal cButtons As Integer, ByVal dwExtraInfo As Integer)
+    Public Declare Sub Mouse_Event Lib "user32.dll" Alias "mouse_event" (ByVal dwFlags As Integer, ByVal dx As Integer, ByVal dy As Integer, ByVal cButtons As Integer, ByVal dwExtraInfo As Integer)
     Public Declare Function FlashWindow Lib "user32.dll" (ByVal hWnd As Integer, ByVal bInvert As Integer) As Integer
     Public Declare Function FlashWindowEx Lib "user32.dll" (ByRef pfwi As FlashWInfo) As Integer
     Public Declare Function GetWindowLong Lib "user32.dll" Alias "GetWindowLongA" (ByVal hwnd As Integer, ByVal nIndex As Integer) As Integer
@@ -354,7 +354,7 @@ Public Class LibWrap
     <DllImport("userenv.dll", EntryPoint:="GetUserProfileDirectoryW", CharSet:=CharSet.Unicode, SetLastError:=True)>
     Public Shared Function GetUserProfileDirectory(ByVal hToken As IntPtr, <MarshalAs(UnmanagedType.LPWStr)> ByVal lpProfileDir As String, ByRef lpcchSize As Integer) As Boolean
     End Function
-    Public Declare Function GetCurrentThemeName Lib "uxtheme.dll" (ByVal pszThemeFileName As String, ByVal dwMaxNameChars As Integer, ByVal pszColorBuff As String, ByVal cchMaxColorChars As Integer, ByVal pszSizeBuff As String, ByVal cchMaxSizeChars As Integer) As Int64
+    Public Declare Unicode Function GetCurrentThemeName Lib "uxtheme.dll" (ByVal pszThemeFileName As String, ByVal dwMaxNameChars As Integer, ByVal pszColorBuff As String, ByVal cchMaxColorChars As Integer, ByVal pszSizeBuff As String, ByVal cchMaxSizeChars As Integer) As Integer
     ''' <summary>
     ''' UTC = local + Bias, in minutes. UTC+1 gives a Bias of -60. The return value is 1 for
     ''' standard time, 2 for daylight time and -1 on failure.
@@ -382,7 +382,7 @@ Public Class LibWrap
     ''' </summary>
     Public Declare Function GetTickCount Lib "kernel32" () As UInt32
     Public Declare Function CreateProcess Lib "kernel32" Alias "CreateProcessA" _
-    (ByVal lpApplicationName As String, ByVal lpCommandLine As String, ByRef lpProcessAttributes As SECURITY_ATTRIBUTES, ByRef lpThreadAttributes As SECURITY_ATTRIBUTES, ByVal bInheritHandles As Integer, ByVal dwCreationFlags As Integer, ByRef lpEnvironment As IntPtr, ByVal lpCurrentDriectory As String, ByRef lpStartupInfo As STARTUPINFOW, ByRef lpProcessInformation As PROCESS_INFORMATION) As Integer
+    (ByVal lpApplicationName As String, ByVal lpCommandLine As String, ByRef lpProcessAttributes As SECURITY_ATTRIBUTES, ByRef lpThreadAttributes As SECURITY_ATTRIBUTES, ByVal bInheritHandles As Integer, ByVal dwCreationFlags As Integer, ByVal lpEnvironment As IntPtr, ByVal lpCurrentDriectory As String, ByRef lpStartupInfo As STARTUPINFOW, ByRef lpProcessInformation As PROCESS_INFORMATION) As Integer
     Public Declare Function TerminateProcess Lib "kernel32" (ByVal hHandle As Integer, ByVal exitcode As Integer) As Integer
     Public Declare Function FormatMessage Lib "Kernel32.dll" Alias "FormatMessageA" (ByVal dwFlags As Integer, ByVal lpSource As IntPtr, ByVal dwMessageId As Integer, ByVal dwLanguageId As Integer, ByVal lpBuffer As System.Text.StringBuilder, ByVal nSize As Integer, ByVal Arguments As Integer) As Integer
     Public Declare Auto Function FormatMessageW Lib "Kernel32.dll" ( _
@@ -407,18 +407,18 @@ Public Class LibWrap
     ''' GetProcAddress exists only in ANSI form, so the default ANSI marshalling matches.
     ''' </summary>
     Public Declare Function GetProcAddress Lib "Kernel32.dll" (ByVal hModule As IntPtr, ByVal lpProcName As String) As IntPtr
-    Public Declare Auto Sub CopyMemoryFixedInfo Lib "Kernel32.dll" Alias "CopyMemory" (<Out()> ByVal dest As FixedInfo, ByVal source As Byte(), ByVal size As Integer)
-    Public Declare Auto Sub CopyMemoryIPAddrString Lib "Kernel32.dll" Alias "CopyMemory" (ByRef dest As IPAddrString, ByVal source As IntPtr, ByVal size As Integer)
-    Public Declare Auto Sub CopyMemoryIPAdapterInfo Lib "Kernel32.dll" Alias "CopyMemory" (ByRef dest As IPAdapterInfo, ByVal source As Byte(), ByVal size As Integer)
-    Public Declare Auto Sub CopyMemoryIPAdapterInfoP Lib "Kernel32.dll" Alias "CopyMemory" (ByRef dest As IPAdapterInfo, ByVal source As IntPtr, ByVal size As Integer)
-    Public Declare Auto Sub CopyMemoryPtr Lib "Kernel32.dll" Alias "CopyMemory" (ByRef dest As TOKEN_USER, ByRef source As IntPtr, ByVal size As Integer)
+    Public Declare Auto Sub CopyMemoryFixedInfo Lib "Kernel32.dll" Alias "RtlMoveMemory" (<Out()> ByVal dest As FixedInfo, ByVal source As Byte(), ByVal size As Integer)
+    Public Declare Auto Sub CopyMemoryIPAddrString Lib "Kernel32.dll" Alias "RtlMoveMemory" (ByRef dest As IPAddrString, ByVal source As IntPtr, ByVal size As Integer)
+    Public Declare Auto Sub CopyMemoryIPAdapterInfo Lib "Kernel32.dll" Alias "RtlMoveMemory" (ByRef dest As IPAdapterInfo, ByVal source As Byte(), ByVal size As Integer)
+    Public Declare Auto Sub CopyMemoryIPAdapterInfoP Lib "Kernel32.dll" Alias "RtlMoveMemory" (ByRef dest As IPAdapterInfo, ByVal source As IntPtr, ByVal size As Integer)
+    Public Declare Auto Sub CopyMemoryPtr Lib "Kernel32.dll" Alias "RtlMoveMemory" (ByRef dest As TOKEN_USER, ByRef source As IntPtr, ByVal size As Integer)
     ''' <summary>
     ''' dest must point to at least size bytes of unmanaged memory.
     ''' </summary>
-    Public Declare Auto Sub CopyMemorySC Lib "Kernel32.dll" Alias "CopyMemory" (ByVal dest As IntPtr, source As SC_ACTION(), ByVal size As Integer)
-    Public Declare Auto Sub CopyMemoryInt Lib "Kernel32.dll" Alias "CopyMemory" (ByRef dest As Integer, ByRef source As Byte, ByVal size As Integer)
+    Public Declare Auto Sub CopyMemorySC Lib "Kernel32.dll" Alias "RtlMoveMemory" (ByVal dest As IntPtr, source As SC_ACTION(), ByVal size As Integer)
+    Public Declare Auto Sub CopyMemoryInt Lib "Kernel32.dll" Alias "RtlMoveMemory" (ByRef dest As Integer, ByRef source As Byte, ByVal size As Integer)
     Public Declare Auto Sub CopyMemoryString Lib "Kernel32.dll" Alias "RtlMoveMemory" (ByRef anyDest As String, ByRef anySrc As IntPtr, ByVal lngLen As Integer)
-    Public Declare Auto Sub CopyMemoryIPAdapterIndexMap Lib "Kernel32.dll" Alias "CopyMemory" (ByRef dest As IPAdapterIndexMap, ByRef source As Byte, ByVal size As Integer)
+    Public Declare Auto Sub CopyMemoryIPAdapterIndexMap Lib "Kernel32.dll" Alias "RtlMoveMemory" (ByRef dest As IPAdapterIndexMap, ByRef source As Byte, ByVal size As Integer)
     Public Declare Sub Sleep Lib "Kernel32.dll" (ByVal dwMilliseconds As Integer)
     Public Declare Function IsWow64Process Lib "Kernel32" (ByVal hProcess As IntPtr, ByRef Wow64Process As Integer) As Integer
     ''' <summary>
@@ -442,7 +442,7 @@ Public Class LibWrap
     ''' forever.
     ''' </summary>
     Public Declare Auto Function WaitForSingleObject Lib "kernel32" (ByVal hHandle As Integer, ByVal dwMilliseconds As Integer) As Integer
-    Public Declare Function GetModuleFileNameEx Lib "Kernel32.dll" Alias "GetModuleFileNameExA" (ByVal hHandle As Integer, ByVal hModule As Integer, ByVal lpFileName As String, ByVal nSize As Integer) As Integer
+    Public Declare Function GetModuleFileNameEx Lib "psapi.dll" Alias "GetModuleFileNameExA" (ByVal hHandle As Integer, ByVal hModule As Integer, ByVal lpFileName As String, ByVal nSize As Integer) As Integer
     ''' <summary>
     ''' Failure returns 0, not -1. Close the result with CloseHandle.
     ''' </summary>
@@ -529,7 +529,7 @@ Public Class LibWrap
     ''' <summary>
     ''' Winsock must be initialized in the process first.
     ''' </summary>
-    Public Declare Function GetHostName Lib "ws2_32.dll" (ByVal host_name As String, ByVal namelen As Integer) As Integer
+    Public Declare Function GetHostName Lib "ws2_32.dll" Alias "gethostname" (ByVal host_name As String, ByVal namelen As Integer) As Integer
     ''' <summary>
     ''' The returned hostent belongs to Winsock and is overwritten by the next call on the thread.
     ''' </summary>
@@ -632,7 +632,7 @@ Public Class LibWrap
     ''' <summary>
     ''' Passing a zero hInternet applies the option to all sessions in the process.
     ''' </summary>
-    Public Declare Function InternetSetOption Lib "wininet.dll" (ByVal hInternet As IntPtr, ByVal dwOption As Integer, ByVal lpBuffer As IntPtr, ByRef lpdwBufferLength As Integer) As Boolean
+    Public Declare Function InternetSetOption Lib "wininet.dll" Alias "InternetSetOptionA" (ByVal hInternet As IntPtr, ByVal dwOption As Integer, ByVal lpBuffer As IntPtr, ByVal lpdwBufferLength As Integer) As Boolean
     Public Declare Function SendMessage Lib "user32.dll" Alias "SendMessageA" _
         (ByVal hWnd As IntPtr, ByVal Msg As Integer, _
         ByVal wParam As Integer, ByRef lParam As Integer) As Integer
@@ -654,7 +654,7 @@ Public Class LibWrap
     Public Declare Auto Function EnumProcesses Lib "psapi.dll" ( _
         ByVal pProcessIds() As Integer, _
         ByVal cb As Integer, _
-        ByVal pBytesReturned As Integer) As Integer
+        ByRef pBytesReturned As Integer) As Integer
 
     ''' <summary>
     ''' The same lifetime rule applies to every delegate declared here. A delegate passed to
