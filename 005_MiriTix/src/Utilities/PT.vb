@@ -3,7 +3,7 @@ Namespace Utilities
 ''' These are the point coordinates used by MOUSEHOOKSTRUCT.
 ''' </summary>
 Public Structure PT
-	Public x As Long
-	Public y As Long
+	Public x As Integer
+	Public y As Integer
 End Structure
 End Namespace
