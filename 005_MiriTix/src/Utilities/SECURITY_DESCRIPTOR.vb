@@ -2,13 +2,13 @@ Namespace Utilities
 Public Structure SECURITY_DESCRIPTOR
     Public Revision As Byte
     Public Sbz1 As Byte
-    Public Control As Long
-    Public Owner As Long
-    Public Group As Long
+    Public Control As Short
+    Public Owner As IntPtr
+    Public Group As IntPtr
     ''' <summary>
-    ''' Both ACL headers are embedded by value, not referenced through pointers.
+    ''' Both ACLs are referenced through pointers, not embedded by value.
     ''' </summary>
-    Public sACL As ACL
-    Public Dacl As ACL
+    Public sACL As IntPtr
+    Public Dacl As IntPtr
 End Structure
 End Namespace
