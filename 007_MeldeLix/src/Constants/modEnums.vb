@@ -34,7 +34,7 @@ Namespace Constants
             ' VB keeps only the low five bits of an Integer shift count, so position 32 tests the
             ' same bit as position 0.
             Dim v As Integer = 1 << position
-            If (options And v) > 0 Then
+            If (options And v) <> 0 Then
                 result = True
             Else
                 result = False
