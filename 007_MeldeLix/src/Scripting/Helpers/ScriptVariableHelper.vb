@@ -43,10 +43,10 @@ Public Class ScriptVariableHelper
 			If input.IndexOf(key, StringComparison.OrdinalIgnoreCase) = -1 Then Continue For
 
 			Try
-				' The key is used as a regex pattern. Doubling "$" keeps dollar signs in the value
+				' The key is matched as literal text. Doubling "$" keeps dollar signs in the value
 				' literal instead of being read as group references. If the replacement throws,
 				' this key is skipped and the text stays as it was.
-				input = Regex.Replace(input, key, variableList(key).ToString().Replace("$", "$$"), RegexOptions.IgnoreCase)
+				input = Regex.Replace(input, Regex.Escape(key), variableList(key).ToString().Replace("$", "$$"), RegexOptions.IgnoreCase)
 			Catch
 			End Try
 		Next
