@@ -483,13 +483,13 @@ Public Class ScriptProcessingUnit
             sp.OriginalParameters.Add(si.CurrentStepInformation.ParamThree)
             sp.OriginalParameters.Add(si.CurrentStepInformation.ParamFour)
             sp.OriginalParameters.Add(si.CurrentStepInformation.ParamFive)
-            scriptFunction.ProcessScriptParameters(_myHost, si, sp)
-            ' Logged after processing so the log shows the processed parameter values.
-            LogCurrentStep(si, Me._myHost, sp, scriptFunction, thisStepToken)
-            'ok this is the longest possible time
-            'consider this function call will be calling out to the host to perform some task
-            'this call can take a long time. Until the host responds, this calling function will bash for brass unless release it
             Try
+                scriptFunction.ProcessScriptParameters(_myHost, si, sp)
+                ' Logged after processing so the log shows the processed parameter values.
+                LogCurrentStep(si, Me._myHost, sp, scriptFunction, thisStepToken)
+                'ok this is the longest possible time
+                'consider this function call will be calling out to the host to perform some task
+                'this call can take a long time. Until the host responds, this calling function will bash for brass unless release it
                 result = scriptFunction.ExecuteScriptFunction(_myHost, si, sp, thisStepToken)
                 If result.ResultCode = ScriptFunctionResult.ResultCodes.StepFailed Then
                     si.SetInternalVariableValue("%lastfailfunc%", scriptFunction.FunctionIdentifier.ToString)
