@@ -172,7 +172,7 @@ Namespace Scripting
             SyncLock _lockObject
                 Try
                     For Each te As ThreadEvent In q
-                        sb.AppendLine(String.Format("      {0}: {1}", te.Timestamp.ToString("MM/dd/yyyy hh:mm:ss.fff"), te.Message))
+                        sb.AppendLine(String.Format("      {0}: {1}", te.Timestamp.ToString("MM/dd/yyyy HH:mm:ss.fff"), te.Message))
                     Next
                 Catch ex As Exception
                     'do nothing
