@@ -22,6 +22,15 @@ Public Class MeldeLixTests
         Assert.Equal(3.0, ev.Evaluate("8-3-2"))
         Assert.Equal(8.0, ev.Evaluate("8/2*2"))
         Assert.Equal(-10.0, ev.Evaluate("(2+3)*-2"))
+        Assert.Equal(4.0, ev.Evaluate("(2+3)-1"))
+        ' Numbers read the same in every culture.
+        Dim saved As CultureInfo = Thread.CurrentThread.CurrentCulture
+        Try
+            Thread.CurrentThread.CurrentCulture = New CultureInfo("de-DE")
+            Assert.Equal(3.0, ev.Evaluate("1.5*2"))
+        Finally
+            Thread.CurrentThread.CurrentCulture = saved
+        End Try
         Assert.Throws(Of InvalidExpressionException)(Function() ev.Evaluate("%max%-%avg%", vars))
         Assert.Throws(Of InvalidExpressionException)(Function() ev.Evaluate("%max%*2"))
     End Sub

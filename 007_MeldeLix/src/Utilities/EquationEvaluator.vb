@@ -1,3 +1,4 @@
+
 Namespace Utilities
 ''' <summary>
 ''' Evaluates infix arithmetic with %name% placeholders in three steps: tokenize, convert to postfix
@@ -8,7 +9,7 @@ Public Class EquationEvaluator
         ' input Expression: (3+4)*%time%/((2-1)*5)+pow(2,2)
         ' Output : "(","3","+","4",")","*","%time%","/","(","(",'2","-","1",")","*","5",")","+","pow","(","2",",","2",")"
         Dim lstToken = New List(Of String)()
-        ' True at the start and after any operator, parenthesis or comma, so a '-' there becomes
+        ' True at the start and after any operator, '(' or comma, so a '-' there becomes
         ' the sign of the next number. "3*-2" gives "3","*","-2", while "3-2" gives "3","-","2".
         Dim allowSignedNumber As Boolean = True
         Dim temp = String.Empty
@@ -25,7 +26,7 @@ Public Class EquationEvaluator
                     temp = String.Empty
                 End If
                 lstToken.Add(c.ToString())
-                allowSignedNumber = True
+                allowSignedNumber = (c <> ")"c)
                 ' When a char is not an operator or reach here it is allowed either
                 '   a. Letter (for the Function)
                 '   b. digit (for the number)
@@ -145,7 +146,7 @@ Public Class EquationEvaluator
 
 
             If TokenHelper.IsNumber(token) Then
-                valueStack.Push(Convert.ToDouble(token))
+                valueStack.Push(Convert.ToDouble(token, Globalization.CultureInfo.InvariantCulture))
 
             ElseIf TokenHelper.IsEvvaLinVariable(token) Then
                 If argHashTable Is Nothing Then
@@ -286,9 +287,9 @@ Public Class EquationEvaluator
 
         Public Shared Function IsNumber(argToken As String) As Boolean
             Dim buffer As Double
-            ' Uses the current culture and accepts a leading sign and exponents, for example "-2"
+            ' Uses the invariant culture and accepts a leading sign and exponents, for example "-2"
             ' and "1e3".
-            If Double.TryParse(argToken, buffer) Then
+            If Double.TryParse(argToken, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, buffer) Then
                 Return True
             End If
             Return False
