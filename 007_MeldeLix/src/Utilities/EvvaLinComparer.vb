@@ -48,7 +48,7 @@ Public Class EvvaLinComparer
         If (_optionsDictionary Is Nothing) Then
             SyncLock (_optionsLock)
                 If (_optionsDictionary Is Nothing) Then
-                    _optionsDictionary = New Dictionary(Of Integer, String)()
+                    Dim _optionsDictionary As New Dictionary(Of Integer, String)()
                     _optionsDictionary.Add(0, "Exists")
                     _optionsDictionary.Add(12, "Missing")
 
@@ -73,6 +73,7 @@ Public Class EvvaLinComparer
 
                     _optionsDictionary.Add(16, "State Based")
                     _optionsDictionary.Add(17, "Never Match (log only)")
+                    EvvaLinComparer._optionsDictionary = _optionsDictionary
                 End If
             End SyncLock
         End If
@@ -101,7 +102,7 @@ Public Class EvvaLinComparer
         If (_localizedOptionsDictionary Is Nothing) Then
             SyncLock (_localizedOptionsLock)
                 If (_localizedOptionsDictionary Is Nothing) Then
-                    _localizedOptionsDictionary = New Dictionary(Of Integer, String)()
+                    Dim _localizedOptionsDictionary As New Dictionary(Of Integer, String)()
                     _localizedOptionsDictionary.Add(0, GetLocalizationByAttribute(Comparers.Exists, localizationService))
                     _localizedOptionsDictionary.Add(12, GetLocalizationByAttribute(Comparers.Missing, localizationService))
 
@@ -126,6 +127,7 @@ Public Class EvvaLinComparer
 
                     _localizedOptionsDictionary.Add(16, GetLocalizationByAttribute(Comparers.StateBased, localizationService))
                     _localizedOptionsDictionary.Add(17, GetLocalizationByAttribute(Comparers.NeverMatch, localizationService))
+                    EvvaLinComparer._localizedOptionsDictionary = _localizedOptionsDictionary
                 End If
             End SyncLock
         End If
@@ -147,7 +149,7 @@ Public Class EvvaLinComparer
         If (_helperTextDictionary Is Nothing) Then
             SyncLock (_helperTextLock)
                 If (_helperTextDictionary Is Nothing) Then
-                    _helperTextDictionary = New Dictionary(Of Comparers, String)()
+                    Dim _helperTextDictionary As New Dictionary(Of Comparers, String)()
                     _helperTextDictionary.Add(Comparers.Exists, "Returns true if the value is not an empty string.")
                     _helperTextDictionary.Add(Comparers.Missing, "Returns true if the value is an empty string.")
 
@@ -167,6 +169,7 @@ Public Class EvvaLinComparer
                     _helperTextDictionary.Add(Comparers.RegexLike, "Returns true if the specified regex matches the value. Regex is case insensitive.")
                     _helperTextDictionary.Add(Comparers.StateBased, "Returns the state of the object (Normal, Warning, Error) based on the comparison of the value with the specified state comparisons. The state will change only if the value is outside the range of it's current state.")
                     _helperTextDictionary.Add(Comparers.NotEquals, "Returns true if the value does not match the specified input exactly.")
+                    EvvaLinComparer._helperTextDictionary = _helperTextDictionary
                 End If
             End SyncLock
         End If
