@@ -137,13 +137,13 @@ Module ConditionChecker
                     End If
                 Case Comparors.InSet
                     expected &= StringTable.GetString(33910)
-                    ' Items are not trimmed and are compared case-sensitively with the trimmed
+                    ' Items are trimmed and compared case-sensitively with the trimmed
                     ' actual. Empty items are ignored. Without any comma, nothing matches.
                     If expected.IndexOf(","c) > -1 Then
                         Dim found As Boolean = False
                         Dim items As String() = expected.Split(","c)
                         For Each item As String In items
-                            If item.Length > 0 AndAlso item = actual.Trim() Then
+                            If item.Trim().Length > 0 AndAlso item.Trim() = actual.Trim() Then
                                 found = True
                                 Exit For
                             End If
