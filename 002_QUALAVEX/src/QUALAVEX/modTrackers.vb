@@ -79,10 +79,9 @@ Module modTrackers
                     If (Result.Trim = "Closed") OrElse (Result.Trim = "Timeout") Then
                         Exit Function
                     Else
-                        ' CLng rounds, so "5.4" equals "5". Values outside the Long range throw
-                        ' and fall to the catch.
+                        ' Compared as Double, so "5.4" does not equal "5".
                         If IsNumeric(CompareTo.Trim) And IsNumeric(Result.Trim) Then
-                            If CLng(CompareTo.Trim) = CLng(Result.Trim) Then ret = True
+                            If CDbl(CompareTo.Trim) = CDbl(Result.Trim) Then ret = True
                         ElseIf IsDate(CompareTo.Trim) And IsDate(Result.Trim) Then
                             If CDate(CompareTo.Trim) = CDate(Result.Trim) Then ret = True
                         Else
@@ -96,7 +95,7 @@ Module modTrackers
                     ' True when Result is greater than the expected value. Only Result is trimmed
                     ' here.
                     If IsNumeric(Result.Trim) And IsNumeric(CompareTo) Then
-                        If CLng(CompareTo) < CLng(Result.Trim) Then ret = True
+                        If CDbl(CompareTo) < CDbl(Result.Trim) Then ret = True
                     ElseIf IsDate(Result.Trim) And IsDate(CompareTo) Then
                         If CDate(CompareTo) < CDate(Result.Trim) Then ret = True
                     Else
@@ -105,7 +104,7 @@ Module modTrackers
 
                 Case Comparors.LessThan
                     If IsNumeric(Result.Trim) And IsNumeric(CompareTo) Then
-                        If CLng(CompareTo) > CLng(Result.Trim) Then ret = True
+                        If CDbl(CompareTo) > CDbl(Result.Trim) Then ret = True
                     ElseIf IsDate(Result.Trim) And IsDate(CompareTo) Then
                         If CDate(CompareTo) > CDate(Result.Trim) Then ret = True
                     Else
@@ -114,7 +113,7 @@ Module modTrackers
 
                 Case Comparors.NotEquals
                     If IsNumeric(CompareTo.Trim) And IsNumeric(Result.Trim) Then
-                        If CLng(CompareTo.Trim) <> CLng(Result.Trim) Then ret = True
+                        If CDbl(CompareTo.Trim) <> CDbl(Result.Trim) Then ret = True
                     ElseIf IsDate(CompareTo.Trim) And IsDate(Result.Trim) Then
                         If CDate(CompareTo.Trim) <> CDate(Result.Trim) Then ret = True
                     Else
@@ -148,7 +147,7 @@ Module modTrackers
                     If (CompareTo.IndexOf(" and ") > -1) AndAlso IsNumeric(Result) Then
                         Dim s() As String = Split(CompareTo, " and ")
                         If (s.Length > 1) AndAlso IsNumeric(s(0)) AndAlso IsNumeric(s(1)) Then
-                            If (CInt(Result) >= CInt(s(0)) AndAlso CInt(Result) <= CInt(s(1))) Then ret = True
+                            If (CDbl(Result) >= CDbl(s(0)) AndAlso CDbl(Result) <= CDbl(s(1))) Then ret = True
                         Else
                             ret = False
                         End If
@@ -168,8 +167,8 @@ Module modTrackers
             End Select
 
         Catch ex As Exception
-            ' Any exception, such as CLng overflow or an invalid regex pattern, leaves the result
-            ' False, even for NotRegexLike.
+            ' Any exception, such as an invalid regex pattern, leaves the result False, even for
+            ' NotRegexLike.
             LogAgentEvent(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.Errors, "Tracker Compare Results Error:" + ex.Message)
         End Try
         Return ret
