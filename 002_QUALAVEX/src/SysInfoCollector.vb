@@ -319,8 +319,8 @@ Module SysInfoCollector
                         offsetMinutes -= zoneInformation.DaylightBias
                     End If
                     ' "/" is floating division, so half-hour zones keep their fraction: -330
-                    ' minutes gives -5.5, formatted in the current culture.
-                    postCollection.Add(StringTable.Lookup(80561), (offsetMinutes / 60).ToString())
+                    ' minutes gives -5.5, formatted with a dot whatever the culture.
+                    postCollection.Add(StringTable.Lookup(80561), (offsetMinutes / 60).ToString(CultureInfo.InvariantCulture))
                     zoneInformation = Nothing
                 Catch ex As Exception
                     ' The fallback takes the offset from TimeZone.CurrentTimeZone and applies a
