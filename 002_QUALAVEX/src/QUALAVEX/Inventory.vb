@@ -647,7 +647,7 @@ Module Inventory
                 Try
                     ' A NoNetScan marker file or template key skips network browsing. Blank or
                     ' failed results become a single space.
-                    If File.Exists(BasePath & "\NoNetScan") OrElse ManagedDictionaryTemplateProperties.SafeCheckKey("lt_nonetscan") Then
+                    If File.Exists(ExpandEnvironment(BasePath & "\NoNetScan")) OrElse ManagedDictionaryTemplateProperties.SafeCheckKey("lt_nonetscan") Then
                         Parameters.Add("blst", " ")
                     Else
                         Dim userSid As String = "" 'Gets the SID of the root console's user, which is not used here
