@@ -59,9 +59,8 @@ Module modSensor
                 fs.Close()
             End Using
 
-            Dim HardwareIds As Management.ManagementObjectCollection
             Try
-                HardwareIds = (New ManagementClass("Win32_BaseBoard")).GetInstances
+                Using baseBoard As New ManagementClass("Win32_BaseBoard"), HardwareIds As Management.ManagementObjectCollection = baseBoard.GetInstances
 
                 For Each item As System.Management.ManagementObject In HardwareIds
                     ' Only the first baseboard instance decides. A non-PowerEdge product or an
@@ -73,6 +72,7 @@ Module modSensor
                     ' the NoSensors check until that file is removed.
                     Exit Sub
                 Next
+                End Using
             Catch ex As Exception
                 ' If the WMI query fails, the PowerEdge check is skipped and initialisation goes
                 ' ahead.
