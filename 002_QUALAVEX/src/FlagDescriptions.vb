@@ -224,7 +224,7 @@ Friend Module FlagDescriptions
         PowerSupplyFan
         HeatPipe
         IntRefridgeration
-        ActiveCooling
+        ActiveCooling = &H10
         PassiveCooling
     End Enum
 
@@ -518,17 +518,17 @@ Friend Module FlagDescriptions
     End Enum
 
     ''' <summary>
-    ''' Other = 0 here, unlike the enums above. A raw 1 reads as Unknown and a raw 3 as
-    ''' _2waySetAssociative.
+    ''' Values are the raw firmware codes, starting at 1 like the enums above.
     ''' </summary>
     Public Enum SMBAssociativity
-        Other = 0
+        Other = 1
         Unknown
         DirectMapped
         _2waySetAssociative
         _4waySetAssociative
         FullyAssociative
         _8waySetAssociative
+        _16waySetAssociative
         __12waySetAssociative
         _24waySetAssociative
         _32waySetAssociative
