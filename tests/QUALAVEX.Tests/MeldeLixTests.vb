@@ -163,6 +163,14 @@ Public Class MeldeLixTests
     End Sub
 
     <Fact>
+    Public Sub VariablesKeepTheirDollarSignsAndMatchTheirNamesAsText()
+        Dim si As New ScriptInstance(NewScript(7, "x"))
+        si.SetInternalVariableValue("%share%", "\\srv\C$")
+        si.SetVariables(New Dictionary(Of String, String) From {{"@a.b@", "D$1"}})
+        Assert.Equal("\\srv\C$ D$1 @axb@", si.DoVariableReplacements("%share% @a.b@ @axb@"))
+    End Sub
+
+    <Fact>
     Public Sub ArchivedInstanceComesBackWithItsResultAndTimeRecords()
         Dim si As New ScriptInstance(NewScript(7, "x"))
         si.SetInternalVariableValue("%x%", "5")

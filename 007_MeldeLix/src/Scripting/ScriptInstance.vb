@@ -721,9 +721,8 @@ Public Class ScriptInstance : Implements IScriptInstance
             If lowStr.Contains(aKey) Then
                ' Replace all the occurances of the key with the value
                Try
-                  ' The key is used as a regular expression pattern, and matching ignores case. A
-                  ' key whose pattern fails is skipped silently.
-                  originalString = System.Text.RegularExpressions.Regex.Replace(originalString, aKey, myInternalVariables(aKey).ToString().Replace("$", "$$"), System.Text.RegularExpressions.RegexOptions.IgnoreCase)
+                  ' The key is matched as literal text, ignoring case.
+                  originalString = System.Text.RegularExpressions.Regex.Replace(originalString, System.Text.RegularExpressions.Regex.Escape(aKey), myInternalVariables(aKey).ToString().Replace("$", "$$"), System.Text.RegularExpressions.RegexOptions.IgnoreCase)
                Catch ex As Exception
                   ' Probably trying to replace %nodename% with information in the actuate XML
                End Try
@@ -738,7 +737,7 @@ Public Class ScriptInstance : Implements IScriptInstance
             If lowStr.Contains(aKey) Then
                ' Replace all the occurances of the key with the value
                Try
-                  originalString = System.Text.RegularExpressions.Regex.Replace(originalString, aKey, myScriptVariables(aKey).ToString().Replace("$", "$$"), System.Text.RegularExpressions.RegexOptions.IgnoreCase)
+                  originalString = System.Text.RegularExpressions.Regex.Replace(originalString, System.Text.RegularExpressions.Regex.Escape(aKey), myScriptVariables(aKey).ToString().Replace("$", "$$"), System.Text.RegularExpressions.RegexOptions.IgnoreCase)
                Catch ex As Exception
 
                End Try
