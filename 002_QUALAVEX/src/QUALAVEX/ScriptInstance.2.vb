@@ -596,15 +596,14 @@ Public Class ScriptProcessingUnit
             sp.OriginalParameters.Add(si.CurrentStepInformation.ParamFour)
             sp.OriginalParameters.Add(si.CurrentStepInformation.ParamFive)
 
-            ' Parameters are processed before logging so the log shows the values the function
-            ' will receive.
-            sb.ProcessScriptParameters(m_ScriptProcessingUnitHost, si, sp)
-
-            PerformStandardScriptStepLogic(si, m_ScriptProcessingUnitHost, sp, sb, preProcessSWL)
-
-
             'execute the function, with a try just in case a function fails in ways that we cannot account for.
             Try
+                ' Parameters are processed before logging so the log shows the values the function
+                ' will receive.
+                sb.ProcessScriptParameters(m_ScriptProcessingUnitHost, si, sp)
+
+                PerformStandardScriptStepLogic(si, m_ScriptProcessingUnitHost, sp, sb, preProcessSWL)
+
                 scriptResult = sb.ExecuteScriptFunction(m_ScriptProcessingUnitHost, si, sp, preProcessSWL)
 
                 If (scriptResult.ResultCode = ScriptFunctionResult.ResultCodes.StepSucceeded) Then
