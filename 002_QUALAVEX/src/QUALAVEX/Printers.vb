@@ -23,7 +23,8 @@ Module Printers
                         Dim retVar As String = TRayObject.MessageFromService(-103, PrinterName)
                         ErrorLevel = 0
                         Return "OK Set Default Printer to " & PrinterName
-                    Catch
+                    Catch ex As Exception
+                        LogError.LogEvent("PrnControl " & ex.Message, False, False)
                     End Try
                 Case Printer_Control_Commands.PRINTER_CONTROL_PURGE
                     ' A name containing a double quote is refused, since the name is wrapped in
