@@ -5,10 +5,11 @@ Module modShadowProtect
 	''' stages applied. ErrorLevel is set only on success.
 	''' </summary>
 	Friend Function ShadowProtectEdit(ByVal ExistingJobID As String, ByVal PreviousSource As String, ByVal Source As String, ByVal ImageName As String, ByVal BackupLocation As String, ByVal UserName As String, ByVal Password As String, ByVal Comment As String, ByVal Options As Long, ByVal AdvOptions As String, ByVal SchType As Long, ByVal InitialState As Long, ByVal PackedTriggers As String, Optional ByRef ErrorLevel As Integer = 0) As String
+		Dim SPObj As Object = Nothing
+		Dim SPJob As Object = Nothing
 		Try
-			Dim SPObj As Object = CreateObject("ShadowStor.ShadowProtect")
+			SPObj = CreateObject("ShadowStor.ShadowProtect")
 			If SPObj Is Nothing = False Then
-				Dim SPJob As Object = Nothing
 				SPJob = SPObj.Jobs.GetBackupJob(ExistingJobID)
 				If (SPJob Is Nothing) = False Then
 					If Source.Length > 0 AndAlso ImageName.Length > 0 Then
@@ -179,8 +180,6 @@ Module modShadowProtect
 						End Try
 					End If
 					ErrorLevel = 0
-					ReleaseComObject(SPJob)
-					ReleaseComObject(SPObj)
 					Return "Edited Existing Backup Job"
 				Else
 					Return "Existing Job Not Found"
@@ -189,6 +188,9 @@ Module modShadowProtect
 			Return "ShadowProtect Missing"
 		Catch ex As Exception
 			Return "Shadow Protect Edit Error: " & ex.Message
+		Finally
+			If SPJob IsNot Nothing Then ReleaseComObject(SPJob)
+			If SPObj IsNot Nothing Then ReleaseComObject(SPObj)
 		End Try
 	End Function
 	''' <summary>
@@ -209,6 +211,7 @@ Module modShadowProtect
 				End If
 				Dim SPJob As Object = SPObj.FindObject(JobID)
 				If SPJob Is Nothing Then
+					ReleaseComObject(SPObj)
 					Return "JobID Missing"
 				End If
 				SPJob.Enable(True)
@@ -225,6 +228,7 @@ Module modShadowProtect
 				End If
 				Dim SPJob As Object = SPObj.FindObject(JobID)
 				If SPJob Is Nothing Then
+					ReleaseComObject(SPObj)
 					Return "JobID Missing"
 				End If
 				SPJob.Enable(False)
@@ -262,6 +266,7 @@ Module modShadowProtect
 				End If
 				Dim SPJob As Object = SPObj.FindObject(JobID)
 				If SPJob Is Nothing Then
+					ReleaseComObject(SPObj)
 					Return "JobID Missing"
 				End If
 				SPJob.cancel()
@@ -278,6 +283,7 @@ Module modShadowProtect
 				End If
 				Dim SPJob As Object = SPObj.FindObject(JobID)
 				If SPJob Is Nothing Then
+					ReleaseComObject(SPObj)
 					Return "JobID Missing"
 				End If
 				SPJob.Execute(RunType)
