@@ -616,12 +616,11 @@ Module ShadowProtectAgent
                                             CallByName(spaceSource, StringTable.fmf(249865), CallType.Method, spaceArgs3)
                                             spaceValue3 = spaceArgs3(0)
                                             spaceValue4 = spaceArgs3(1)
-                                            ' Whether spaceValue1 came back decides whether all
-                                            ' four fields carry values or are sent empty.
+                                            ' A value that did not come back is sent empty.
                                             values.Add(StringTable.fmf(249918) & CStr(index), CommandBuilder.EncodeValue(If(spaceValue1 IsNot Nothing, spaceValue1.ToString(), String.Empty)))
-                                            values.Add(StringTable.fmf(249904) & CStr(index), CommandBuilder.EncodeValue(If(spaceValue1 IsNot Nothing, spaceValue2.ToString(), String.Empty)))
-                                            values.Add(StringTable.fmf(249909) & CStr(index), CommandBuilder.EncodeValue(If(spaceValue1 IsNot Nothing, spaceValue3.ToString(), String.Empty)))
-                                            values.Add(StringTable.fmf(249902) & CStr(index), CommandBuilder.EncodeValue(If(spaceValue1 IsNot Nothing, spaceValue4.ToString(), String.Empty)))
+                                            values.Add(StringTable.fmf(249904) & CStr(index), CommandBuilder.EncodeValue(If(spaceValue2 IsNot Nothing, spaceValue2.ToString(), String.Empty)))
+                                            values.Add(StringTable.fmf(249909) & CStr(index), CommandBuilder.EncodeValue(If(spaceValue3 IsNot Nothing, spaceValue3.ToString(), String.Empty)))
+                                            values.Add(StringTable.fmf(249902) & CStr(index), CommandBuilder.EncodeValue(If(spaceValue4 IsNot Nothing, spaceValue4.ToString(), String.Empty)))
                                         Catch ex2 As Exception
                                             AgentMaintenance.LogTraced(AgentConstants.LogSection.Inventory, AgentConstants.LogLevel.Errors, StringTable.fmf(249891) & ex2.Message)
                                         End Try
