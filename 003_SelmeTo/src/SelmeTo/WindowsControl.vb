@@ -132,6 +132,7 @@ Friend Module WindowsControl
                     If LibWrap.OpenProcessToken(Process.GetCurrentProcess().Handle, 40, hToken) = 0 Then _
                         Throw New PrivilegeException(FormatError(Marshal.GetLastWin32Error()))
 
+                    Try
                     Dim privLuid As MiriTix.Utilities.LUID
                     If LibWrap.LookupPrivilegeValue("", privilege, privLuid) = 0 Then _
                         Throw New PrivilegeException(FormatError(Marshal.GetLastWin32Error()))
@@ -148,6 +149,9 @@ Friend Module WindowsControl
                                                      4 + (12*newState.PrivilegeCount),
                                                      oldState, 4 + (12*oldState.PrivilegeCount)) = 0 Then _
                         Throw New PrivilegeException(FormatError(Marshal.GetLastWin32Error()))
+                    Finally
+                        LibWrap.CloseHandle(hToken)
+                    End Try
                 End If
             End If
         End Sub
