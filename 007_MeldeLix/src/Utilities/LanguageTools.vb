@@ -23,7 +23,7 @@ Public Class LanguageTools
             ' runs, nothing is translated and lookups return the original or default text.
             If _currentCultureInfo Is Nothing Then
                 'Default to the current U.I. culture if nothing is set...
-                _currentCultureInfo = Application.CurrentCulture
+                Return Application.CurrentCulture
             End If
             Return _currentCultureInfo
         End Get
