@@ -370,9 +370,8 @@ Public Class SoftwareDefinition
       AddNodeAndData(LANGUAGE_CODE, LanguageCode, elem, doc)
 
       AddNodeAndData(READINESS, DefinitionReadiness.ToString, elem, doc)
-      ' CVSS is written with the current culture and read back with CDbl, which also uses the
-      ' current culture. A file must therefore be read under a culture with the same decimal
-      ' separator it was written with.
+      ' CVSS is written with the current culture. It is read back in the invariant format first,
+      ' falling back to the current culture, so both read back.
       AddNodeAndData(DEFINITION_CVSS, CVSS.ToString, elem, doc)
       AddNodeAndData(OS_BITS, ApplicableOperatingSystemBits.ToString, elem, doc)
       AddNodeAndData(OS_TYPES, ApplicableOperatingSystemTypes.ToString, elem, doc)
@@ -472,7 +471,9 @@ Public Class SoftwareDefinition
                RemovalBasics.SetFromEncryptedText(childNode.InnerText)
 
             Case DEFINITION_CVSS
-               CVSS = CDbl(childNode.InnerText)
+               Dim cvssValue As Double
+               If Not Double.TryParse(childNode.InnerText, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, cvssValue) Then cvssValue = CDbl(childNode.InnerText)
+               CVSS = cvssValue
 
             Case OS_BITS
                ApplicableOperatingSystemBits = CInt(childNode.InnerText)
