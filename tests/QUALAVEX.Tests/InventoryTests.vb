@@ -32,6 +32,9 @@ Public Class InventoryTests
         Assert.Equal({"tz", "pcd", "SCMD", "frd"}, rows.AllKeys)
         Assert.Equal("2", rows("SCMD"))
         Assert.Equal("1|serial 1|key%7C1||2|serial 2|key%7C2", rows("frd"))
+        ' A top-level definition without an id of its own is detected once.
+        Settings.GlobalSettings(EvvaLin.Interfaces.GSettings.RoleDefinitionPaths) = New ArrayList From {Role(7, "%QV_TEST_VERSION%", "at", "", "", "", 0)}
+        Assert.Equal("7|serial 7|key%7C7", modRoleDefinitions.DetectedRolesToString(modRoleDefinitions.DetectRoles()))
         Settings.GlobalSettings.Remove(EvvaLin.Interfaces.GSettings.RoleDefinitionPaths)
         Assert.Equal("||", modRoleDefinitions.DetectedRolesToString(modRoleDefinitions.DetectRoles()))
     End Sub

@@ -154,7 +154,7 @@ Quit:
                 Dim res As modRoleDefinitions.DetectedRole = AttemptRoleDetect(def)
                 If Not res Is Nothing Then
                     returnList.Add(res)
-                    returnList.AddRange(FindRoles(roles, def.GUID))
+                    If def.GUID <> ParentGUID Then returnList.AddRange(FindRoles(roles, def.GUID))
                 End If
             End If
         Next
