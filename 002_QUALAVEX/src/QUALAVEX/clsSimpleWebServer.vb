@@ -465,7 +465,11 @@ Public Class clsSimpleWebServer
         End If
         sb.AppendLine("   </tr>")
 
-        For Each probeThread As clsThreadBase In listThreads
+        Dim threadsShown As List(Of clsThreadBase)
+        SyncLock listThreads
+            threadsShown = New List(Of clsThreadBase)(listThreads)
+        End SyncLock
+        For Each probeThread As clsThreadBase In threadsShown
             sb.AppendLine("   <tr>")
 
             sb.AppendLine("      <td>" & probeThread.ThreadName & "</td>")
