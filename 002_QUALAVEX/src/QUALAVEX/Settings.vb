@@ -239,7 +239,7 @@ Namespace QUALAVEX
                             Catch
 
                             End Try
-                            regKey = Nothing
+                            If regKey IsNot Nothing Then regKey.Close()
                         Next
                         reg.Close()
                     End Using
@@ -271,7 +271,7 @@ Namespace QUALAVEX
                                 temp.Add(New RecordStore.ExtendedRecord(CInt(regKey.GetValue("TicketID")), CStr(regKey.GetValue("IDKey")), CStr(regKey.GetValue("Name")), CStr(regKey.GetValue("MachineEmail")), CStr(regKey.GetValue("MachineFrom")), CStr(regKey.GetValue(StringTable.fmf(230197), StringTable.fmf(34978))), CStr(regKey.GetValue("DateLastModified", "")), CStr(regKey.GetValue("TicketStatus", "")), CStr(regKey.GetValue("LocationID", "")), CStr(regKey.GetValue("DateLastNotified", ""))))
                             Catch
                             End Try
-                            regKey = Nothing
+                            If regKey IsNot Nothing Then regKey.Close()
                         Next
                         reg.Close()
                     End Using
@@ -298,7 +298,7 @@ Namespace QUALAVEX
                                 temp.Add(New RoleDefinitionLoader.RoleDefinition(CInt(regKey.GetValue("ScriptId")), CStr(regKey.GetValue("Computer Name")), CStr(regKey.GetValue("ClientName")), CStr(regKey.GetValue("ScriptName")), CStr(regKey.GetValue(StringTable.fmf(56452))), CStr(regKey.GetValue("Comment")), CStr(regKey.GetValue("DateModlfied")), CStr(regKey.GetValue("DateTimeToStart")), CStr(regKey.GetValue("LastStatus")), CInt(regKey.GetValue(StringTable.fmf(230197), StringTable.fmf(37704)))))
                             Catch
                             End Try
-                            regKey = Nothing
+                            If regKey IsNot Nothing Then regKey.Close()
                         Next
                         ' Unlike the other loaders, this one replaces an existing list, so it can
                         ' be run again.
