@@ -1751,14 +1751,13 @@ Public Module modEnums
 
     ''' <summary>
     ''' Tests bit number position of options. VB masks the shift count to its low five bits, so
-    ''' position 32 tests bit 0 again. Position 31 builds Integer.MinValue, and And then gives a
-    ''' number that is not above zero, so only positions 0 to 30 can read True. Example: CheckBit(2,
-    ''' 5) is True and CheckBit(1, 5) is False.
+    ''' position 32 tests bit 0 again. Position 31 builds Integer.MinValue and tests the sign bit.
+    ''' Example: CheckBit(2, 5) is True and CheckBit(1, 5) is False.
     ''' </summary>
     Public Function CheckBit(ByVal position As Integer, ByVal options As Integer) As Boolean
         Dim i As Integer
         i = 1 << position
-        Return (options And i) > 0
+        Return (options And i) <> 0
     End Function
 
     ''' <summary>
