@@ -4,8 +4,8 @@ Namespace Utilities
 ''' </summary>
 Public Structure MOUSEHOOKSTRUCT
 	Public pt As PT
-	Public HWND As Integer
+	Public HWND As IntPtr
 	Public wHitTestCode As Integer
-	Public dwExtraInfo As Integer
+	Public dwExtraInfo As IntPtr
 End Structure
 End Namespace
