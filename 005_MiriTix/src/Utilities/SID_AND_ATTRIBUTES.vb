@@ -1,7 +1,7 @@
 Imports System.Runtime.InteropServices
 
 Namespace Utilities
-<StructLayout(LayoutKind.Sequential, Pack:=1)>
+<StructLayout(LayoutKind.Sequential)>
 Public Structure SID_AND_ATTRIBUTES
 	''' <summary>
 	''' Sid is a pointer, and the SID bytes live in separate unmanaged memory.
