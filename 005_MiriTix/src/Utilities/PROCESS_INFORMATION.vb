@@ -3,8 +3,8 @@ Public Structure PROCESS_INFORMATION
 	''' <summary>
 	''' The caller owns the handles returned here and must close them.
 	''' </summary>
-	Public hProcess As Integer
-	Public hThread As Integer
+	Public hProcess As IntPtr
+	Public hThread As IntPtr
 	Public dwProcessId As Integer
 	Public dwThreadId As Integer
 End Structure
