@@ -1,7 +1,7 @@
 Namespace Utilities
 Public Structure PRINTER_DEFAULTS
 	Public pDatatype As String
-	Public pDevMode As Integer
+	Public pDevMode As IntPtr
 	''' <summary>
 	''' DesiredAccess takes PrinterAccessRights values such as PRINTER_ACCESS_USE.
 	''' </summary>
