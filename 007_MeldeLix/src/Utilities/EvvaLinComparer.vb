@@ -48,32 +48,32 @@ Public Class EvvaLinComparer
         If (_optionsDictionary Is Nothing) Then
             SyncLock (_optionsLock)
                 If (_optionsDictionary Is Nothing) Then
-                    Dim _optionsDictionary As New Dictionary(Of Integer, String)()
-                    _optionsDictionary.Add(0, "Exists")
-                    _optionsDictionary.Add(12, "Missing")
+                    Dim newDict As New Dictionary(Of Integer, String)()
+                    newDict.Add(0, "Exists")
+                    newDict.Add(12, "Missing")
 
-                    _optionsDictionary.Add(1, "Equals")
-                    _optionsDictionary.Add(2, "Not Equals")
+                    newDict.Add(1, "Equals")
+                    newDict.Add(2, "Not Equals")
 
-                    _optionsDictionary.Add(4, "Less Than")
-                    _optionsDictionary.Add(13, "Less Than/Equal")
-                    _optionsDictionary.Add(3, "Greater Than")
-                    _optionsDictionary.Add(14, "Greater Than/Equal")
+                    newDict.Add(4, "Less Than")
+                    newDict.Add(13, "Less Than/Equal")
+                    newDict.Add(3, "Greater Than")
+                    newDict.Add(14, "Greater Than/Equal")
 
-                    _optionsDictionary.Add(5, "Contains")
-                    _optionsDictionary.Add(9, "Does Not Contain")
+                    newDict.Add(5, "Contains")
+                    newDict.Add(9, "Does Not Contain")
 
-                    _optionsDictionary.Add(7, "In Set (aa,bb)")
-                    _optionsDictionary.Add(15, "Not In Set (aa,bb)")
+                    newDict.Add(7, "In Set (aa,bb)")
+                    newDict.Add(15, "Not In Set (aa,bb)")
 
-                    _optionsDictionary.Add(6, "Anything")
-                    _optionsDictionary.Add(8, "Between xx and yy")
-                    _optionsDictionary.Add(10, "Regex Match")
-                    _optionsDictionary.Add(11, "Does Not Regex Match")
+                    newDict.Add(6, "Anything")
+                    newDict.Add(8, "Between xx and yy")
+                    newDict.Add(10, "Regex Match")
+                    newDict.Add(11, "Does Not Regex Match")
 
-                    _optionsDictionary.Add(16, "State Based")
-                    _optionsDictionary.Add(17, "Never Match (log only)")
-                    EvvaLinComparer._optionsDictionary = _optionsDictionary
+                    newDict.Add(16, "State Based")
+                    newDict.Add(17, "Never Match (log only)")
+                    _optionsDictionary = newDict
                 End If
             End SyncLock
         End If
@@ -102,32 +102,32 @@ Public Class EvvaLinComparer
         If (_localizedOptionsDictionary Is Nothing) Then
             SyncLock (_localizedOptionsLock)
                 If (_localizedOptionsDictionary Is Nothing) Then
-                    Dim _localizedOptionsDictionary As New Dictionary(Of Integer, String)()
-                    _localizedOptionsDictionary.Add(0, GetLocalizationByAttribute(Comparers.Exists, localizationService))
-                    _localizedOptionsDictionary.Add(12, GetLocalizationByAttribute(Comparers.Missing, localizationService))
+                    Dim newDict As New Dictionary(Of Integer, String)()
+                    newDict.Add(0, GetLocalizationByAttribute(Comparers.Exists, localizationService))
+                    newDict.Add(12, GetLocalizationByAttribute(Comparers.Missing, localizationService))
 
-                    _localizedOptionsDictionary.Add(1, GetLocalizationByAttribute(Comparers.Equals, localizationService))
-                    _localizedOptionsDictionary.Add(2, GetLocalizationByAttribute(Comparers.NotEquals, localizationService))
+                    newDict.Add(1, GetLocalizationByAttribute(Comparers.Equals, localizationService))
+                    newDict.Add(2, GetLocalizationByAttribute(Comparers.NotEquals, localizationService))
 
-                    _localizedOptionsDictionary.Add(4, GetLocalizationByAttribute(Comparers.LessThan, localizationService))
-                    _localizedOptionsDictionary.Add(13, GetLocalizationByAttribute(Comparers.LessThanOrEqual, localizationService))
-                    _localizedOptionsDictionary.Add(3, GetLocalizationByAttribute(Comparers.GreaterThan, localizationService))
-                    _localizedOptionsDictionary.Add(14, GetLocalizationByAttribute(Comparers.GreaterThanOrEqual, localizationService))
+                    newDict.Add(4, GetLocalizationByAttribute(Comparers.LessThan, localizationService))
+                    newDict.Add(13, GetLocalizationByAttribute(Comparers.LessThanOrEqual, localizationService))
+                    newDict.Add(3, GetLocalizationByAttribute(Comparers.GreaterThan, localizationService))
+                    newDict.Add(14, GetLocalizationByAttribute(Comparers.GreaterThanOrEqual, localizationService))
 
-                    _localizedOptionsDictionary.Add(5, GetLocalizationByAttribute(Comparers.Contains, localizationService))
-                    _localizedOptionsDictionary.Add(9, GetLocalizationByAttribute(Comparers.NotContains, localizationService))
+                    newDict.Add(5, GetLocalizationByAttribute(Comparers.Contains, localizationService))
+                    newDict.Add(9, GetLocalizationByAttribute(Comparers.NotContains, localizationService))
 
-                    _localizedOptionsDictionary.Add(7, GetLocalizationByAttribute(Comparers.InSet, localizationService))
-                    _localizedOptionsDictionary.Add(15, GetLocalizationByAttribute(Comparers.NotInSet, localizationService))
+                    newDict.Add(7, GetLocalizationByAttribute(Comparers.InSet, localizationService))
+                    newDict.Add(15, GetLocalizationByAttribute(Comparers.NotInSet, localizationService))
 
-                    _localizedOptionsDictionary.Add(6, GetLocalizationByAttribute(Comparers.Anything, localizationService))
-                    _localizedOptionsDictionary.Add(8, GetLocalizationByAttribute(Comparers.Between, localizationService))
-                    _localizedOptionsDictionary.Add(10, GetLocalizationByAttribute(Comparers.RegexLike, localizationService))
-                    _localizedOptionsDictionary.Add(11, GetLocalizationByAttribute(Comparers.NotRegexLike, localizationService))
+                    newDict.Add(6, GetLocalizationByAttribute(Comparers.Anything, localizationService))
+                    newDict.Add(8, GetLocalizationByAttribute(Comparers.Between, localizationService))
+                    newDict.Add(10, GetLocalizationByAttribute(Comparers.RegexLike, localizationService))
+                    newDict.Add(11, GetLocalizationByAttribute(Comparers.NotRegexLike, localizationService))
 
-                    _localizedOptionsDictionary.Add(16, GetLocalizationByAttribute(Comparers.StateBased, localizationService))
-                    _localizedOptionsDictionary.Add(17, GetLocalizationByAttribute(Comparers.NeverMatch, localizationService))
-                    EvvaLinComparer._localizedOptionsDictionary = _localizedOptionsDictionary
+                    newDict.Add(16, GetLocalizationByAttribute(Comparers.StateBased, localizationService))
+                    newDict.Add(17, GetLocalizationByAttribute(Comparers.NeverMatch, localizationService))
+                    _localizedOptionsDictionary = newDict
                 End If
             End SyncLock
         End If
@@ -149,27 +149,27 @@ Public Class EvvaLinComparer
         If (_helperTextDictionary Is Nothing) Then
             SyncLock (_helperTextLock)
                 If (_helperTextDictionary Is Nothing) Then
-                    Dim _helperTextDictionary As New Dictionary(Of Comparers, String)()
-                    _helperTextDictionary.Add(Comparers.Exists, "Returns true if the value is not an empty string.")
-                    _helperTextDictionary.Add(Comparers.Missing, "Returns true if the value is an empty string.")
+                    Dim newDict As New Dictionary(Of Comparers, String)()
+                    newDict.Add(Comparers.Exists, "Returns true if the value is not an empty string.")
+                    newDict.Add(Comparers.Missing, "Returns true if the value is an empty string.")
 
-                    _helperTextDictionary.Add(Comparers.Equals, "Returns true if the value matches the specified input exactly.")
-                    _helperTextDictionary.Add(Comparers.Anything, "Returns true always.")
-                    _helperTextDictionary.Add(Comparers.Between, "Returns true if the numeric value is between the specified input values. Input should be in format: XXX and YYY")
-                    _helperTextDictionary.Add(Comparers.Contains, "Returns true if the value contains the specified input.")
-                    _helperTextDictionary.Add(Comparers.GreaterThan, "Returns true if the value is greater than the specified input. Returns false if the value is equal to the specified input.")
-                    _helperTextDictionary.Add(Comparers.GreaterThanOrEqual, "Returns true if the value is greater than the specified input. Returns true if the value is equal to the specified input.")
-                    _helperTextDictionary.Add(Comparers.InSet, "Returns true if the value is equal to at least one value in the specified set. Input should be in format: XXX,YYY,ZZZ")
-                    _helperTextDictionary.Add(Comparers.NotInSet, "Returns true if the value is not equal to any value in the specified set. Input should be in format: XXX,YYY,ZZZ")
-                    _helperTextDictionary.Add(Comparers.LessThan, "Returns true if the value is less than the specified input. Returns false if the value is equal to the specified input.")
-                    _helperTextDictionary.Add(Comparers.LessThanOrEqual, "Returns true if the value is less than the specified input. Returns true if the value is equal to the specified input.")
-                    _helperTextDictionary.Add(Comparers.NeverMatch, "Returns false always.")
-                    _helperTextDictionary.Add(Comparers.NotContains, "Returns true if the value does not contain the specified input.")
-                    _helperTextDictionary.Add(Comparers.NotRegexLike, "Returns true if the specified regex does not match the value. Regex is case insensitive.")
-                    _helperTextDictionary.Add(Comparers.RegexLike, "Returns true if the specified regex matches the value. Regex is case insensitive.")
-                    _helperTextDictionary.Add(Comparers.StateBased, "Returns the state of the object (Normal, Warning, Error) based on the comparison of the value with the specified state comparisons. The state will change only if the value is outside the range of it's current state.")
-                    _helperTextDictionary.Add(Comparers.NotEquals, "Returns true if the value does not match the specified input exactly.")
-                    EvvaLinComparer._helperTextDictionary = _helperTextDictionary
+                    newDict.Add(Comparers.Equals, "Returns true if the value matches the specified input exactly.")
+                    newDict.Add(Comparers.Anything, "Returns true always.")
+                    newDict.Add(Comparers.Between, "Returns true if the numeric value is between the specified input values. Input should be in format: XXX and YYY")
+                    newDict.Add(Comparers.Contains, "Returns true if the value contains the specified input.")
+                    newDict.Add(Comparers.GreaterThan, "Returns true if the value is greater than the specified input. Returns false if the value is equal to the specified input.")
+                    newDict.Add(Comparers.GreaterThanOrEqual, "Returns true if the value is greater than the specified input. Returns true if the value is equal to the specified input.")
+                    newDict.Add(Comparers.InSet, "Returns true if the value is equal to at least one value in the specified set. Input should be in format: XXX,YYY,ZZZ")
+                    newDict.Add(Comparers.NotInSet, "Returns true if the value is not equal to any value in the specified set. Input should be in format: XXX,YYY,ZZZ")
+                    newDict.Add(Comparers.LessThan, "Returns true if the value is less than the specified input. Returns false if the value is equal to the specified input.")
+                    newDict.Add(Comparers.LessThanOrEqual, "Returns true if the value is less than the specified input. Returns true if the value is equal to the specified input.")
+                    newDict.Add(Comparers.NeverMatch, "Returns false always.")
+                    newDict.Add(Comparers.NotContains, "Returns true if the value does not contain the specified input.")
+                    newDict.Add(Comparers.NotRegexLike, "Returns true if the specified regex does not match the value. Regex is case insensitive.")
+                    newDict.Add(Comparers.RegexLike, "Returns true if the specified regex matches the value. Regex is case insensitive.")
+                    newDict.Add(Comparers.StateBased, "Returns the state of the object (Normal, Warning, Error) based on the comparison of the value with the specified state comparisons. The state will change only if the value is outside the range of it's current state.")
+                    newDict.Add(Comparers.NotEquals, "Returns true if the value does not match the specified input exactly.")
+                    _helperTextDictionary = newDict
                 End If
             End SyncLock
         End If
