@@ -1,4 +1,3 @@
-
 Namespace QUALAVEX
 ''' <summary>
 ''' Evaluates infix arithmetic by converting it to a postfix queue and running that queue on a stack

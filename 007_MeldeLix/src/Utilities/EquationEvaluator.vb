@@ -1,4 +1,3 @@
-
 Namespace Utilities
 ''' <summary>
 ''' Evaluates infix arithmetic with %name% placeholders in three steps: tokenize, convert to postfix
