@@ -543,12 +543,7 @@ Module modWindowsUpdate
             SetWindowsUpdateServiceStartType(WindowsServiceStartType.MANUAL)
         End If
 
-        Dim serviceStarted As Boolean = False
-        Try
-            serviceStarted = StartWindowsUpdateService()
-        Catch ex As Exception
-            traceSvc.WriteTraceException(ex, "Error in modWindowsUpdate - ApplyWindows10UpdateServiceSettings")
-        End Try
+        Dim serviceStarted As Boolean = TryStartWindowsUpdateService("ApplyWindows10UpdateServiceSettings")
         If Not (serviceStarted) Then
             LogAgentEvent(0, EventLogEntryType.Error, "Unable to start windows update service to set auto-update policy. Some settings may not apply until the service starts and checks for updates.")
             SetWindowsUpdateServiceStartType(currentStartType)
@@ -627,12 +622,7 @@ Module modWindowsUpdate
         LogEvent("Background Worker: AccomplishPostWindowsUpdateSettingRestart: Trying to start the Windows Update service if it is not already running.", False, False)
 
         ' Started whatever the restored start type is.
-        Dim serviceStarted As Boolean = False
-        Try
-            serviceStarted = StartWindowsUpdateService()
-        Catch ex As Exception
-            traceSvc.WriteTraceException(ex, "Error in modWindowsUpdate - AccomplishPostWindowsUpdateSettingRestart")
-        End Try
+        Dim serviceStarted As Boolean = TryStartWindowsUpdateService("AccomplishPostWindowsUpdateSettingRestart")
         If Not (serviceStarted) Then
             LogAgentEvent(0, EventLogEntryType.Error, "Unable to start the Windows Update service. This will cause patching to fail.")
             Return
@@ -691,6 +681,19 @@ Module modWindowsUpdate
 
             Return (windowsUpdateService.Status = ServiceControllerStatus.Stopped)
         End Using
+    End Function
+
+    ''' <summary>
+    ''' StartWindowsUpdateService for callers that must go on: a throw (its wait running out) is
+    ''' traced under caller and counts as a failed start.
+    ''' </summary>
+    Private Function TryStartWindowsUpdateService(ByVal caller As String) As Boolean
+        Try
+            Return StartWindowsUpdateService()
+        Catch ex As Exception
+            traceSvc.WriteTraceException(ex, "Error in modWindowsUpdate - " & caller)
+            Return False
+        End Try
     End Function
 
     Public Function StartWindowsUpdateService() As Boolean
