@@ -191,11 +191,6 @@ Module ShadowProtectAgent
             End If
             ' Reached only when no stage returned early.
             resultCode = 0
-
-            Marshal.ReleaseComObject(drive)
-            drive = Nothing
-            Marshal.ReleaseComObject(manager)
-            manager = Nothing
             Return StringTable.fmf(253241)
         Catch ex As Exception
             Return StringTable.fmf(253391) & ex.Message
