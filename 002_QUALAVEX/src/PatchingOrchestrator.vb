@@ -125,16 +125,18 @@ Friend Module PatchingOrchestrator
 
             Dim userSid As String = ""
             Dim rootConsole As clsConsoles = Main.FindRootConsole(userSid, True)
+            Dim removed As List(Of SoftwareDefinition) = PatchingSystem.PendingRemoveThirdPartyPatches
+            Dim updated As List(Of SoftwareDefinition) = PatchingSystem.PendingUpdateThirdPartyPatches
             If rootConsole IsNot Nothing Then
-                ShowUpdateNotice(rootConsole.Tray)
+                ShowUpdateNotice(rootConsole.Tray, removed, updated)
             Else
                 AgentMaintenance.AppendRotatingLog(StringTable.GetString(68285))
-                Dim notifyThread As New Thread(Sub() TrayNotifyWorker()) With {.IsBackground = True}
+                Dim notifyThread As New Thread(Sub() TrayNotifyWorker(removed, updated)) With {.IsBackground = True}
                 notifyThread.Start()
             End If
 
-            ' ShowUpdateNotice reads these lists, so they are cleared only after the notice. An
-            ' exception before this point leaves them in place.
+            ' The notice, now or from the worker, reads the lists taken above, so they are cleared
+            ' here. An exception before this point leaves them in place.
             PatchingSystem.PendingUpdateThirdPartyPatches = Nothing
             PatchingSystem.PendingRemoveThirdPartyPatches = Nothing
         Catch e As Exception
@@ -318,13 +320,13 @@ Friend Module PatchingOrchestrator
         Tray.MessageFromService(-106, messageArgs)
     End Sub
 
-    Private Sub ShowUpdateNotice(Tray As IRemoteTray)
+    Private Sub ShowUpdateNotice(Tray As IRemoteTray, removed As List(Of SoftwareDefinition), updated As List(Of SoftwareDefinition))
         Dim messageArgs(3) As Object
         Dim msg As String = StringTable.GetString(69404)
-        For Each item As SoftwareDefinition In PatchingSystem.PendingRemoveThirdPartyPatches
+        For Each item As SoftwareDefinition In removed
             msg &= String.Format(StringTable.GetString(69494), item.DefinitionName)
         Next
-        For Each item As SoftwareDefinition In PatchingSystem.PendingUpdateThirdPartyPatches
+        For Each item As SoftwareDefinition In updated
             msg &= String.Format(StringTable.GetString(69494), item.DefinitionName)
         Next
         messageArgs(0) = msg.TrimEnd(New Char() {","c})
@@ -352,7 +354,7 @@ Friend Module PatchingOrchestrator
         RunPendingThirdPartyPatches()
     End Sub
 
-    Private Sub TrayNotifyWorker()
+    Private Sub TrayNotifyWorker(removed As List(Of SoftwareDefinition), updated As List(Of SoftwareDefinition))
         ' Polls every 10 seconds and gives up silently after 2 hours without a tray.
         Dim timeout As New TimeSpan(2, 0, 0)
         Dim startTime As Date = Now
@@ -364,7 +366,7 @@ Friend Module PatchingOrchestrator
             rootConsole = Main.FindRootConsole(userSid, True)
         End While
         If rootConsole IsNot Nothing Then
-            ShowUpdateNotice(rootConsole.Tray)
+            ShowUpdateNotice(rootConsole.Tray, removed, updated)
         End If
     End Sub
 
