@@ -102,6 +102,26 @@ Public Class PatchingTests
     End Sub
 
     <Fact>
+    Public Sub AFailedPreInstallScriptStopsTheInstall()
+        ' The pre-install script ends failed (its goto finds no label), so the installer never runs.
+        Dim script As New MeldeLix.Scripting.PackedScript()
+        script.InitializeScriptDataSet()
+        script.ModifyScriptGuid(Guid.NewGuid().ToString())
+        script.AddScriptStep(MeldeLix.Scripting.PackedScript.FunctionTypes.InitialCheck, MeldeLix.Scripting.PackedScript.FunctionIdentifiers.InitialIfTrue, "", "", "", "", "", 0, 0, 0)
+        script.AddScriptStep(MeldeLix.Scripting.PackedScript.FunctionTypes.ThenSection, MeldeLix.Scripting.PackedScript.FunctionIdentifiers.ScriptGoto, ":missing", "", "", "", "", 0, 0, 0)
+        Dim basics As SoftwareDefinition.DefinitionBasics = New SoftwareDefinition().InstallBasics
+        basics.PreInstruction.InstructionType = SoftwareDefinition.DefinitionBasics.AdvancedInstructionTypes.RunCustomScript
+        basics.PreInstruction.InstructionSupport = script.ConvertToXml()
+        Dim marker As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
+        basics.ExecutionCommand = "touch"
+        basics.ExecutionParameters = marker
+        Dim transcript As New Text.StringBuilder()
+        Assert.False(PatchUtilities.RunSoftwareDefinitionBasics(basics, New PatchingHost(), New UltimateHost(), transcript))
+        Assert.Contains("Preinstruction failed", transcript.ToString())
+        Assert.False(File.Exists(marker))
+    End Sub
+
+    <Fact>
     Public Sub WindowsUpdateCommandWritesThePolicyValuesOfItsFunction()
         Dim windowsUpdate As Func(Of String, String) = AgentCommands.Handlers(RemoteCommandIDs.WindowsUpdate)
         Const explorer As String = "SOFTWARE\Microsoft\Windows\CurrentVersion\Policies\Explorer"

@@ -140,9 +140,10 @@ Public Module PatchUtilities
 				Loop Until si.IsFinished
 
 				progressLog.Append(si.ScriptLog)
+				If si.CurrentScriptState = ScriptInstance.ScriptStates.FinishedFailed Then Return False
 		End Select
-		' Every instruction type reaches this line, so the result is always True. Script outcomes
-		' appear only in progressLog.
+		' A custom script that failed gives False above. The script files' outcomes appear only in
+		' progressLog.
 		Return True
 	End Function
 	''' <summary>
