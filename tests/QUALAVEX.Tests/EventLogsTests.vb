@@ -57,6 +57,10 @@ Public Class EventLogsTests
         Diagnostics2.Events.Clear()
         modEventLogs.StartEventLogging()
         Try
+            ' Entries that arrive empty are passed over and hold no place among those handled.
+            For i As Integer = 1 To 3
+                modEventLogs.EventLogWatcherHandler(Nothing, New EntryWrittenEventArgs())
+            Next
             EventLog.WriteEntry(source, "all is well", EventLogEntryType.Information, 3000)
             EventLog.WriteEntry(source, "Disk 2: bad  block", EventLogEntryType.Error, 1001)
             StubServerProcess.WaitFor(Function() server.Requests().Contains("CMD=5"), "no alert was posted")

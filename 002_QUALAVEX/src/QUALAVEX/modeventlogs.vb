@@ -61,12 +61,11 @@ Module modEventLogs
         CurrentEventProcess += 1
         If CurrentEventProcess <= cMaxEventProcess Then
             Try
-                If e.Entry Is Nothing Then Exit Sub
-                EventLogWatcher(Sender, e)
+                If e.Entry IsNot Nothing Then EventLogWatcher(Sender, e)
             Catch ex As Exception
             End Try
-            CurrentEventProcess -= 1
         End If
+        CurrentEventProcess -= 1
     End Sub
 
     Public Sub ProcessIncomingEvent(ByVal argEventId As Long,
