@@ -147,6 +147,20 @@ Public Class MeldeLixTests
             Assert.Equal(2, stepRead.IndentationCount)
         Next
 
+        ' A script without steps writes no step table; it reads back and takes steps all the same.
+        Dim empty As New PackedScript()
+        empty.InitializeScriptDataSet()
+        empty.ModifyScriptGuid(ps.ScriptGuid)
+        Dim emptyFromXml As New PackedScript()
+        emptyFromXml.RevertFromXmlString(empty.ConvertToXml())
+        row("ScriptData") = Encoding.ASCII.GetBytes(empty.BuildLtScriptsStepsColumn())
+        Dim emptyFromRow As New PackedScript()
+        Assert.True(emptyFromRow.LoadFromDataRow(row))
+        For Each loaded As PackedScript In {emptyFromXml, emptyFromRow}
+            loaded.AddScriptStep(PackedScript.FunctionTypes.ThenSection, PackedScript.FunctionIdentifiers.ScriptLogMessage, "y", "", "", "", "", 0, 0, 0)
+            Assert.Equal("y", loaded.GetScriptStepsForFunctionType(PackedScript.FunctionTypes.ThenSection).Single().ParamOne)
+        Next
+
         ' Script data of another script is refused, and a licensed script is not written without a key.
         row("ScriptGuid") = Guid.NewGuid().ToString()
         Assert.False(New PackedScript().LoadFromDataRow(row))

@@ -1848,6 +1848,7 @@ Public Class PackedScript
         _scriptTable = _sciptDataSet.Tables(ScriptTableName)
 
         ' Grab the scripts table
+        If _sciptDataSet.Tables(ScriptStepsTableName) Is Nothing Then _sciptDataSet.Tables.Add(ScriptStepsTableName)
         _scriptStepsTable = _sciptDataSet.Tables(ScriptStepsTableName)
 
         ' Script data saved before some header or step columns existed is read without them. This
@@ -2003,6 +2004,7 @@ Public Class PackedScript
                     _scriptTable = _sciptDataSet.Tables(ScriptTableName)
 
                     ' Grab the scripts table
+                    If _sciptDataSet.Tables(ScriptStepsTableName) Is Nothing Then _sciptDataSet.Tables.Add(_scriptStepsTable.Clone())
                     _scriptStepsTable = _sciptDataSet.Tables(ScriptStepsTableName)
                 Case "si"
                     ' The text converts to Integer implicitly, and non-numeric text throws.
