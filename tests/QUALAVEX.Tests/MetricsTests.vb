@@ -64,6 +64,10 @@ Public Class MetricsTests
         Assert.Equal(contact, Run(RemoteCommandIDs.NetGetSNMPOID, Snmpd & "|" & Access(2, "public") & "|1.3.6.1.2.1.1.4.0"))
         ' The read-only community may not set: the agent's noAccess (6).
         Assert.Equal("6", Assert.Throws(Of CommandFailedException)(Function() Run(RemoteCommandIDs.NetSetSNMPOID, Snmpd & "|" & Access(2, "public") & "|1.3.6.1.2.1.1.4.0|x")).Message)
+
+        ' Version 3 credentials read back whole.
+        Dim v3 As SnmpAccess = SnmpAccess.DecodeAccessString(New SnmpAccess("ops", 2, "auth key", 1, "priv key").GetEncodedAccessString())
+        Assert.Equal({"3", "ops", "2", "auth key", "1", "priv key"}, {CStr(v3.SnmpVersion), v3.UserName, CStr(v3.AuthMethod), v3.AuthKey, CStr(v3.EncryptMethod), v3.EncryptKey})
     End Sub
 
     <Fact>

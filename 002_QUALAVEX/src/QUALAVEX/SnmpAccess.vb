@@ -131,9 +131,9 @@ Public Class SnmpAccess
             Case 1, 2
                 strResult = SnmpVersion.ToString & "," & EvvaLinStringEncode(CommunityName)
             Case 3
-                ' Five fields in this order: user, encrypt method, encrypt key, auth method, auth
-                ' key.
-                strResult = String.Format("{0},{1},{2},{3},{4}", _
+                ' Six fields in this order: version, user, encrypt method, encrypt key, auth
+                ' method, auth key.
+                strResult = String.Format("{0},{1},{2},{3},{4},{5}", SnmpVersion, _
                                           EvvaLinStringEncode(UserName), _
                                         EncryptMethod, _
                                         EvvaLinStringEncode(EncryptKey), _
