@@ -64,12 +64,16 @@ Friend Class PilotEventLogMonitorSubscriptionManager
     Private ReadOnly _defintitionSelectorMap As IDictionary(Of NetMonitor.EventDef, ICollection(Of IWindowsEventLogSubscriptionSelector)) = New Dictionary(Of NetMonitor.EventDef, ICollection(Of IWindowsEventLogSubscriptionSelector))()
 
     Public Sub AddMonitorSubscription(definitions As IEnumerable(Of NetMonitor.EventDef)) Implements IEventLogMonitorSubscriptionManager.AddMonitorSubscription
-        ' Subscriptions stay off while the batch is added and are enabled once at the end.
+        ' Subscriptions stay off while the batch is added and are enabled once at the end, also
+        ' when a definition throws.
         Me._subscriptionManager.SubscriptionsEnabled = False
-        For Each definition In definitions
-            Me.AddMonitorSubscription(definition)
-        Next
-        Me._subscriptionManager.SubscriptionsEnabled = True
+        Try
+            For Each definition In definitions
+                Me.AddMonitorSubscription(definition)
+            Next
+        Finally
+            Me._subscriptionManager.SubscriptionsEnabled = True
+        End Try
     End Sub
 
     Public Sub AddMonitorSubscription(definition As NetMonitor.EventDef) Implements IEventLogMonitorSubscriptionManager.AddMonitorSubscription
