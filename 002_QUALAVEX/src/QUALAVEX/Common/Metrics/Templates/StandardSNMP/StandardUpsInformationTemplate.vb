@@ -89,7 +89,7 @@ Namespace QUALAVEX.Common.Metrics.Templates.StandardSNMP
         ''' </summary>
         Private Const upsIdentModel As String = "1.3.6.1.2.1.33.1.1.2"
         Private Const upsBasicIdentName As String = "1.3.6.1.4.1.318.1.1.1.1.1.2"
-        Private Const upsBasicIdentAttachedDevices As String = "1.3.6.1.2.1.33.1.1.6"
+        Private Const upsIdentManufacturer As String = "1.3.6.1.2.1.33.1.1.1"
         Private Const upsFirmwareRevision As String = "1.3.6.1.4.1.318.1.1.1.1.2.1"
         Private Const upsBasicIdentSerialNumber As String = "1.3.6.1.4.1.318.1.1.1.1.2.3"
         Private Const upsBasicIdentUPSSoftwareVersion As String = "1.3.6.1.2.1.33.1.1.3"
@@ -213,7 +213,7 @@ Namespace QUALAVEX.Common.Metrics.Templates.StandardSNMP
             Return New List(Of IDataGatherInstruction) From {
                     DataGatherInstruction.CreateSnmpGetInstruction(cleanOid(upsIdentModel)),
                     DataGatherInstruction.CreateSnmpGetInstruction(cleanOid(upsBasicIdentName)),
-                    DataGatherInstruction.CreateSnmpGetInstruction(cleanOid(upsBasicIdentAttachedDevices)),
+                    DataGatherInstruction.CreateSnmpGetInstruction(cleanOid(upsIdentManufacturer)),
                     DataGatherInstruction.CreateSnmpGetInstruction(cleanOid(upsFirmwareRevision)),
                     DataGatherInstruction.CreateSnmpGetInstruction(cleanOid(upsBasicIdentSerialNumber)),
                     DataGatherInstruction.CreateSnmpGetInstruction(cleanOid(upsBasicIdentUPSSoftwareVersion)),
@@ -240,7 +240,7 @@ Namespace QUALAVEX.Common.Metrics.Templates.StandardSNMP
             UpdateRecord(r, collectedData, upsBasicIdentName, "upsIdentName", "")
             ' This reading is stored under "upsIdentManufacturer". That name must match the
             ' virtual value list and the lookup in UpdateMetricObjectModelValues.
-            UpdateRecord(r, collectedData, upsBasicIdentAttachedDevices, "upsIdentManufacturer", "")
+            UpdateRecord(r, collectedData, upsIdentManufacturer, "upsIdentManufacturer", "")
             UpdateRecord(r, collectedData, upsFirmwareRevision, "FirmwareRevision", "")
             UpdateRecord(r, collectedData, upsBasicIdentSerialNumber, _upsBasicIdentSerialNumber, "")
             UpdateRecord(r, collectedData, upsBasicIdentUPSSoftwareVersion, _upsBasicIdentUPSSoftwareVersion, "")
