@@ -342,7 +342,7 @@ Module UpdateShareCache
                 End If
 
                 Using StageConnection As NetworkConnection = OpenShareConnection()
-                    WriteLockFile(SystemTasks.ExpandEvvaLinPath(CachePath) + filePath + StringTable.GetString(194854), scriptFileName)
+                    WriteLockFile(Path.Combine(SystemTasks.ExpandEvvaLinPath(CachePath), filePath & StringTable.GetString(194854)), scriptFileName)
                 End Using
 
                 ' This method has no Finally, so this call is what reverts impersonation on
