@@ -231,11 +231,11 @@ Module NetworkStatistics
                     mib.dwRemotePort = 0
 
                     mib = CType(Runtime.InteropServices.Marshal.PtrToStructure(lngPortPtr, GetType(_MIB_TCPROW)), _MIB_TCPROW)
-                    ' Only LISTEN rows are kept, and a port already present as ";port;" is not
-                    ' added again.
+                    ' Only LISTEN rows are kept, and a port already in the list, the first one
+                    ' included, is not added again.
                     If (mib.dwState = CInt(MeldeLix.Constants.modEnums.MIB_TCP_STATE.MIB_TCP_STATE_LISTEN)) Then
                         Try
-                            If (retVal.IndexOf(";" & CStr(ReverseShort(mib.dwLocalPort)) & ";") = -1) Then
+                            If ((";" & retVal).IndexOf(";" & CStr(ReverseShort(mib.dwLocalPort)) & ";") = -1) Then
                                 retVal = retVal & CStr(ReverseShort(mib.dwLocalPort)) & ";"
                             End If
                         Catch
@@ -259,8 +259,8 @@ Module NetworkStatistics
                     mibT = CType(Runtime.InteropServices.Marshal.PtrToStructure(lngPortPtrT, GetType(_MIB_UDPROW)), _MIB_UDPROW)
                     Try
                         ' UDP ports are kept only if they are between 1 and 10000 and not already
-                        ' listed with the ";U" suffix.
-                        If ((retVal.IndexOf(";" & CStr(ReverseShort(mibT.dwLocalPort)) & ";U") = -1) AndAlso ReverseShort(mibT.dwLocalPort) <= 10000 AndAlso ReverseShort(mibT.dwLocalPort) > 0) Then
+                        ' listed with the ";U" suffix, which the next entry follows directly.
+                        If (((";" & retVal.Replace("U", "U;")).IndexOf(";" & CStr(ReverseShort(mibT.dwLocalPort)) & ";U") = -1) AndAlso ReverseShort(mibT.dwLocalPort) <= 10000 AndAlso ReverseShort(mibT.dwLocalPort) > 0) Then
                             retVal += CStr(ReverseShort(mibT.dwLocalPort)) & ";U"
                         End If
                     Catch ex As Exception
