@@ -186,6 +186,11 @@ Public Class ProbeListenersTests
         Try
             ServiceState.SyncMonitoredDevices(devices.DocumentElement.ChildNodes)
             Dim device As clsMonitoredDevice = Assert.Single(modProbeVariables.listFoundDevices)
+            ' A port that another program holds is tried again once it is free.
+            Using taken As New Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.Udp) With {.ExclusiveAddressUse = True}
+                taken.Bind(New IPEndPoint(IPAddress.Loopback, 19852))
+                collector.UpdateNetFlowListeningPort(19852)
+            End Using
             collector.UpdateNetFlowListeningPort(19852)
             ' Header: version 5, 3 flows; each flow: addresses, interfaces 1 and 2, packets, bytes,
             ' ports and protocol at byte 38 of its 48.
@@ -269,6 +274,12 @@ Public Class ProbeListenersTests
         Dim traps As New clsSnmpTrapReceiver()
         Try
             server.WaitUntilAnswered(Function() AgentCommunications.SendInfo(0, New NameValueCollection(), "") <> "")
+            ' The sync goes on past a port that another program holds, and opens it at the next sync.
+            Using taken As New Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.Udp) With {.ExclusiveAddressUse = True}
+                taken.Bind(New IPEndPoint(IPAddress.Loopback, 19853))
+                modProbeVariables.refProbeSystem.PeformSynchonization(syslog)
+                Assert.Equal({0, 19854}, {syslog.ListeningPort, traps.ListeningPort})
+            End Using
             modProbeVariables.refProbeSystem.PeformSynchonization(syslog)
             Assert.Equal({19853, 19854}, {syslog.ListeningPort, traps.ListeningPort})
 

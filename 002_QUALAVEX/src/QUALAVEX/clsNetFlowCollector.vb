@@ -240,8 +240,8 @@ Friend Class clsNetFlowCollector
                     End If
 
                     Me.ThreadSubTask = "Starting New thread"
-                    ' If binding fails, no thread runs, but intUdpPort already holds the new port,
-                    ' so repeating the same port does nothing.
+                    ' If binding fails, no thread runs and intUdpPort goes back to 0, so the next
+                    ' call with the same port tries again.
                     refUdpServer = New System.Net.Sockets.UdpClient(Me.intUdpPort)
                     threadRunningThread = New Threading.Thread(AddressOf GetUDPData)
                     threadRunningThread.Priority = Threading.ThreadPriority.BelowNormal
@@ -250,6 +250,8 @@ Friend Class clsNetFlowCollector
                     threadRunningThread.Start()
 
                 Catch ex As Exception
+                    Me.intUdpPort = 0
+                    AddSystemEvent("Netflow port " & listening_port.ToString & " could not be opened: " & ex.Message, clsBranoViaEvent.ProbeEventLevel.EventLevelWarning)
                 End Try
             End If
         End If

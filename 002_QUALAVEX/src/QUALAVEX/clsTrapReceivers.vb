@@ -25,8 +25,14 @@ Public MustInherit Class clsUdpReceiverThread
         If listener IsNot Nothing Then listener.Close()
         listener = Nothing
         _ListeningPort = port
-        If port > 0 Then listener = New Net.Sockets.UdpClient(port)
-        ThreadTask = If(port > 0, "Listening on port " & port, "Not listening")
+        Try
+            If port > 0 Then listener = New Net.Sockets.UdpClient(port)
+        Catch ex As Net.Sockets.SocketException
+            ' A port that cannot be opened now is tried again at the next call.
+            _ListeningPort = 0
+            LogProbeEvent(ProbeConstants.ProbeLogSection.Generic, ProbeConstants.ProbeLogLevel.Errors, ThreadName & ": port " & port & ": " & ex.Message)
+        End Try
+        ThreadTask = If(listener IsNot Nothing, "Listening on port " & port, "Not listening")
     End Sub
 
     Private Sub ReceiveLoop()
