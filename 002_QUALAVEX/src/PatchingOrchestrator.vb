@@ -183,6 +183,8 @@ Friend Module PatchingOrchestrator
             AgentCommands.ProcessIncomingCommands(serverResponse, responses)
             If String.IsNullOrEmpty(serverResponse) Then
                 AgentMaintenance.AppendRotatingLog(StringTable.GetString(68724))
+                PatchingSystem.SoftwarePolicy.InDaytimePatching = False
+                SetDaytimePatching(False)
                 Return False
             End If
 
@@ -213,6 +215,8 @@ Friend Module PatchingOrchestrator
             AgentCommands.ProcessIncomingCommands(serverResponse, responses)
             If String.IsNullOrEmpty(serverResponse) Then
                 AgentMaintenance.AppendRotatingLog(StringTable.GetString(68724))
+                PatchingSystem.SoftwarePolicy.InDaytimePatching = False
+                SetDaytimePatching(False)
                 Return False
             End If
 

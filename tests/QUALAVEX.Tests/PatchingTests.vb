@@ -122,6 +122,29 @@ Public Class PatchingTests
     End Sub
 
     <Fact>
+    Public Sub DaytimePatchingIsTurnedOffAgainWhenTheServerSendsNoPatches()
+        Using server As New StubServerProcess()
+            server.PointAgentHere()
+            server.WaitUntilAnswered()
+            Directory.CreateDirectory(Path.Combine(server.Data, "answers"))
+            File.WriteAllText(Path.Combine(server.Data, "answers", "37.txt"), "")
+            WithAgentKey(
+                Sub()
+                    PatchingSystem.SoftwarePolicy = New InstallSoftwarePolicy()
+                    Try
+                        Assert.Throws(Of CommandFailedException)(Function() AgentCommands.Handlers(QualaVexCommandIDs.StartAppCareDaytimePatching)(""))
+                    Finally
+                        PatchingSystem.SoftwarePolicy = Nothing
+                    End Try
+                    Assert.Equal(0, PatchingSystem.PatchStats.DaytimePatching)
+                    Dim flags() As String = server.RequestLines().Where(Function(line) line.Contains("80409=")).ToArray()
+                    Assert.Equal(2, flags.Length)
+                    Assert.Contains(" 80409=0&", flags(1))
+                End Sub)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub WindowsUpdateCommandWritesThePolicyValuesOfItsFunction()
         Dim windowsUpdate As Func(Of String, String) = AgentCommands.Handlers(RemoteCommandIDs.WindowsUpdate)
         Const explorer As String = "SOFTWARE\Microsoft\Windows\CurrentVersion\Policies\Explorer"
