@@ -311,7 +311,7 @@ Module modEventLogs
     Friend Function GetEventMessage(ByRef objEntry As System.Diagnostics.EventLogEntry) As String
         Try
             Dim hModule As IntPtr = IntPtr.Zero '// The event message is in (typically) an EXE or DLL file.
-            Dim dwFormatFlags As Integer = &H1100
+            Dim dwFormatFlags As Integer = &H1000
 
             ' Instance ids below 2 skip formatting and use the entry's Message as it is.
             If objEntry.InstanceId < 2 Then Return objEntry.Message
