@@ -298,9 +298,13 @@ Module NetworkStatistics
                 End If
                 ' New Byte(ptrSize) holds ptrSize + 1 bytes.
                 Dim ptr As Byte() = New Byte(ptrSize) {}
+                ' The records link to each other by addresses inside ptr, so it stays pinned until
+                ' the walk ends.
+                Dim pinned As Runtime.InteropServices.GCHandle = Runtime.InteropServices.GCHandle.Alloc(ptr, Runtime.InteropServices.GCHandleType.Pinned)
                 Dim adapInfo As MiriTix.Utilities.IPAdapterInfo = Nothing
                 retCode = MiriTix.Utilities.LibWrap.GetAdaptersInfo(ptr, ptrSize)
                 If (retCode <> 0) Then
+                    pinned.Free()
                     adapInfo = Nothing
                     ptr = Nothing
                     Return "0.0.0.0"
@@ -316,13 +320,14 @@ Module NetworkStatistics
                     Else
 
                         ptr_i_p = adapInfo.NextPointer
-                        If (ptr_i_p.ToInt32 <> 0) Then
+                        If (ptr_i_p <> IntPtr.Zero) Then
                             MiriTix.Utilities.LibWrap.CopyMemoryIPAdapterInfoP(adapInfo, ptr_i_p, Runtime.InteropServices.Marshal.SizeOf(adapInfo))
                         End If
                     End If
-                Loop While (ptr_i_p.ToInt32 <> 0)
+                Loop While (ptr_i_p <> IntPtr.Zero)
 
                 ' release resources
+                pinned.Free()
                 g_lst = Nothing
                 ptrSize = Nothing
                 ptr = Nothing
