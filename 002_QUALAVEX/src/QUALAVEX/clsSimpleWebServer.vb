@@ -158,6 +158,8 @@ Public Class clsSimpleWebServer
             Catch ex As Exception
                 REM Return general error message
                 LogProbeEvent(ProbeConstants.ProbeLogSection.Generic, ProbeConstants.ProbeEventTypeError, "HTTP Listener Exception:" & ex.Message)
+                REM free the listener before the loop makes a new one
+                Me.activeHttpListener?.Close()
 
                 REM sleep thread if continuing loop
                 If KeeepRunning Then
