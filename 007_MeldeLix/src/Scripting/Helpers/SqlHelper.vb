@@ -1184,9 +1184,9 @@ SetValue:
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Shared Function FormatDateForInsert(ByVal argDate As DateTime) As String
-        ' No culture is passed, so the ":" separators and the calendar come from the current
-        ' culture. The Kind of the date is ignored and no time zone conversion takes place.
-        Return argDate.ToString("yyyy-MM-dd HH:mm:ss")
+        ' The invariant culture keeps the Gregorian calendar and the ":" separators whatever the
+        ' thread's culture. The Kind of the date is ignored and no time zone conversion takes place.
+        Return argDate.ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture)
 
     End Function
 
