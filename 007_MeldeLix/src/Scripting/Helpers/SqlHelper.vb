@@ -1264,6 +1264,9 @@ SetValue:
                     ' same table object that was passed in is changed and returned.
                     UpdatedDataTable.Rows.RemoveAt(intRow)
 
+                Case DataRowState.Deleted
+                    ' A deleted row is a change whose values can no longer be read; it is kept.
+
                 Case Else
                     Dim updatedRow As DataRow = UpdatedDataTable.Rows(intRow)
 
