@@ -1098,8 +1098,8 @@ Public Class SqlHelper
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Shared Function SetDataSetValueOnlyIfDifferent(ByVal dr As Data.DataRow, ByVal columnIndex As Integer, ByVal newValue As Object) As Boolean
-        ' Only DBNull.Value counts as null here. Nothing is not DBNull and goes on to the
-        ' comparisons below.
+        ' Nothing is written as DBNull.Value, the null a data row holds.
+        If newValue Is Nothing Then newValue = DBNull.Value
         Dim newIsDBNull As Boolean = IsDBNull(newValue)
         Dim oldIsDBNull As Boolean = IsDBNull(dr(columnIndex))
 
