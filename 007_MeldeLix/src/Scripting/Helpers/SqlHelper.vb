@@ -1574,7 +1574,7 @@ SetValue:
 
         'Add the default value, if it exists
         If argColumn.ColumnDefaultValue IsNot Nothing Then
-            sb.Append(String.Format(" DEFAULT ({0})  ", StringUtilities.EscapeStringForSql(argColumn.ColumnDefaultValue)))
+            sb.Append(String.Format(" DEFAULT ('{0}')  ", StringUtilities.EscapeStringForSql(argColumn.ColumnDefaultValue)))
 
         End If
 
@@ -1758,7 +1758,7 @@ SetValue:
 
         'Add the default value, if it exists
         If argColumn.ColumnDefaultValue IsNot Nothing Then
-            sb.Append(String.Format(" DEFAULT ({0})  ", StringUtilities.EscapeStringForSql(argColumn.ColumnDefaultValue)))
+            sb.Append(String.Format(" DEFAULT ('{0}')  ", StringUtilities.EscapeStringForSql(argColumn.ColumnDefaultValue)))
 
         End If
 
