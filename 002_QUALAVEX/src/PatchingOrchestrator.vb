@@ -1530,7 +1530,7 @@ Friend Module PatchingOrchestrator
     End Function
 
     Public Function GetSystemBootTime() As Date
-        Dim UptimeSpan As TimeSpan = TimeSpan.FromMilliseconds(Environment.TickCount)
+        Dim UptimeSpan As TimeSpan = TimeSpan.FromMilliseconds(MiriTix.Utilities.LibWrap.GetTickCount64())
         Return DateTime.Now.Subtract(UptimeSpan)
     End Function
 
