@@ -185,8 +185,8 @@ public class MachineAccessFile
         
         try
         {
-            // Echoes the path back without touching the file system.
-            if (Operators.CompareString(CheckType, "CheckFileOrDir", false) == 0)
+            // Echoes the path of a file or directory that exists; a missing one is reported below.
+            if (Operators.CompareString(CheckType, "CheckFileOrDir", false) == 0 && (File.Exists(FileName) || Directory.Exists(FileName)))
             {
                 CheckFile = FileName;
                 ErrorLevel = 0;

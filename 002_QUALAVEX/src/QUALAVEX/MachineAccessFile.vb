@@ -94,8 +94,8 @@ Public Class MachineAccessFile
     Public Shared Function CheckFile(ByVal rah As IRemoteAgentHost, ByVal CheckType As String, ByVal FileName As String, Optional ByRef ErrorLevel As Integer = 0) As String
         CheckFile = ""
         Try
-            If (CheckType = "Exists") Then
-                ' Echoes the name back without touching the disk.
+            If (CheckType = "Exists") AndAlso (File.Exists(FileName) OrElse Directory.Exists(FileName)) Then
+                ' Echoes the name of a file or folder that exists; a missing one is reported below.
                 CheckFile = FileName
                 ErrorLevel = 0
             ElseIf (CheckType = "Hash") Then
