@@ -352,7 +352,7 @@ Public Class LibWrap
     ''' small the call returns False and lpcchSize receives the required count.
     ''' </summary>
     <DllImport("userenv.dll", EntryPoint:="GetUserProfileDirectoryW", CharSet:=CharSet.Unicode, SetLastError:=True)>
-    Public Shared Function GetUserProfileDirectory(ByVal hToken As IntPtr, <MarshalAs(UnmanagedType.LPWStr)> ByVal lpProfileDir As String, ByRef lpcchSize As Integer) As Boolean
+    Public Shared Function GetUserProfileDirectory(ByVal hToken As IntPtr, ByVal lpProfileDir As System.Text.StringBuilder, ByRef lpcchSize As Integer) As Boolean
     End Function
     Public Declare Unicode Function GetCurrentThemeName Lib "uxtheme.dll" (ByVal pszThemeFileName As String, ByVal dwMaxNameChars As Integer, ByVal pszColorBuff As String, ByVal cchMaxColorChars As Integer, ByVal pszSizeBuff As String, ByVal cchMaxSizeChars As Integer) As Integer
     ''' <summary>
