@@ -616,7 +616,7 @@ Module SystemInventory
                 Try
                     ' The whole adapter scan is skipped when the file under BasePath exists or the
                     ' program key is present.
-                    If Not System.IO.File.Exists(Environment.ExpandEnvironmentVariables(QUALAVEX.Settings.BasePath & StringTable.Lookup(248342))) AndAlso Not Main.ManagedDictionaryTemplateProperties.SafeCheckKey(StringTable.Lookup(248333)) Then
+                    If Not System.IO.File.Exists(SystemTasks.ExpandEvvaLinPath(QUALAVEX.Settings.BasePath & StringTable.Lookup(248342))) AndAlso Not Main.ManagedDictionaryTemplateProperties.SafeCheckKey(StringTable.Lookup(248333)) Then
                         Dim NICCount = 1
                         Dim strPhysicalNICQuery = StringTable.Lookup(248382)
                         If CompatibilityChecker.IsCompat(Compatiblity.WinXP) Then strPhysicalNICQuery = StringTable.Lookup(248536)
